@@ -1,0 +1,197 @@
+Option Strict Off
+Option Explicit On
+
+#Region "Imports"
+
+Imports System.Collections.Generic
+Imports System.Windows.Forms
+Imports System.Drawing
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports GTA.Math.Vector3
+Imports System.Media
+Imports NAudio
+Imports System.Timers
+Imports System.Runtime.CompilerServices
+
+#End Region
+
+Partial Public Class PortalScript
+	Inherits GTA.Script
+
+	Private Sub ProcessBlackHoles()
+		Dim textColor As Color
+		Dim camPos As Vector3 = THelper.getPlayerCamPos()
+		Dim aimDir As Vector3 = GetAimDirection2()
+		' Walks backwards so that RemoveAt(i) below does not shift the indices of holes still to
+		' be checked.
+		For i As Integer = _carriageList.blackHoles.Count - 1 To 0 Step -1
+			Dim hole As Effects.TBlackHole = _carriageList.blackHoles(i)
+			' Takes the point on the aim ray at the hole's distance from the camera. The hole
+			' counts as aimed at when that point lies within half its size, never less than 1
+			' unit. For example, size 6 gives 3 units and size 1 gives 1.
+			If hole.pos.DistanceTo(camPos + aimDir * camPos.DistanceTo(hole.pos)) < System.Math.Max(1.0, hole.getSize() * 0.5) Then
+				ControlSettings.DrawRect(0.93, 0.91, 0.18, 0.03, Color.Black)
+				ControlSettings.DrawText(TokenDecoder.BlackHolePrefix & GetStatusText2() & TokenDecoder.BlackHoleSuffix, 0.847, 0.9, textColor, False, True, 0.25, 0, True)
+				If CBool(_resetKey.justPressed()) Then
+					hole.remove()
+					_carriageList.blackHoles.RemoveAt(i)
+				End If
+			End If
+		Next
+	End Sub
+
+	Private Sub ProcessPortals()
+		Dim textColor As Color
+		Dim camPos As Vector3 = THelper.getPlayerCamPos()
+		Dim aimDir As Vector3 = GetAimDirection2()
+		For i As Integer = _carriageList.portalsList.Count - 1 To 0 Step -1
+			Dim portal As Effects.TPortal = _carriageList.portalsList(i)
+			' A portal is aimed at when either end lies within 1 unit of the aim ray, measured the
+			' same way as for black holes.
+			If portal.destPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.destPos)) < 1.0F OrElse portal.iniPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.iniPos)) < 1.0F Then
+				ControlSettings.DrawRect(0.93, 0.94, 0.18, 0.03, Color.Black)
+				ControlSettings.DrawText(TokenDecoder.PortalPrefix & GetStatusText2() & TokenDecoder.PortalSuffix, 0.847, 0.93, textColor, False, True, 0.25, 0, True)
+				If CBool(_resetKey.justPressed()) Then
+					portal.remove()
+				End If
+			End If
+		Next
+	End Sub
+
+	Private Function HasWorldEffects() As Boolean
+		' OrElse short-circuits, so _activeEntities2 is read only when _carriageList is Nothing.
+		Return _carriageList IsNot Nothing OrElse _activeEntities2.Count > 0
+	End Function
+
+	''' <summary>
+	''' The handle is recorded only once. Any exception is swallowed, so a failure partway leaves
+	''' the earlier steps applied.
+	''' </summary>
+	Private Shared Sub HideEntity(ByVal entity As Entity, ByRef entities As List(Of Entity))
+		Try
+			If Not THelper.entityListContains(entities, entity.Handle) Then
+				entities.Add(entity)
+			End If
+			If THelper.isPed(entity) Then
+				CType(entity, Ped).Kill()
+				CType(entity, Ped).Task.ClearAllImmediately()
+			End If
+			entity.IsVisible = False
+			entity.FreezePosition = True
+			' WorldDown is (0, 0, -1), so the entity is parked at (0, 0, -100).
+			entity.Position = Vector3.WorldDown * 100.0F
+		Catch ex As Exception
+		End Try
+	End Sub
+
+	Partial Public Class AttackBehavior
+
+		Public [thanosEnt] As Effects
+		Dim _ped As Ped
+		Public _isOk As Boolean
+		Private _specialAttack As SpecialAttackType
+		Public [type] As Allegiance
+		Private _spawnTime As DateTime
+		Private _lastSpawnTime As DateTime
+		Private _lastCheck As DateTime
+		Private _enemyEntity As Entity
+		Private _allyEntity As Entity
+		Private _ownerEntity As Entity
+		Private _hasOwner As Boolean
+		Private _targetBlip As Blip
+		Private _nextUpdate As DateTime
+		Private _isActive As Boolean
+		Private _isDead As Boolean
+		Private _isReady As Boolean
+		Private _isHidden As Boolean
+		Private _phase As Byte
+		Private _lastWarning As DateTime
+		Private _isFrozen As Boolean
+		Private _retryCount As Integer
+		Private _alertLevel As Byte
+		Private _lastAlert As DateTime
+		Private _targetPos As Vector3
+		Private _portal As Effects.TPortal
+		Private _travelDistance As Double
+		Private _lastSeen As DateTime
+		Private _wasSeen As Boolean
+		Private _spawnIndex As Integer
+		Private _hitCount As Integer
+		Private _attackInterval As Integer
+		Private _currentAttack As SpecialAttackType
+		Private _excludedAttacks As List(Of SpecialAttackType)
+		Private _targetInfo As SpecialAttackType
+		Private _attemptCount As Integer
+		Private _lastHit As DateTime
+		Private _stance As Byte
+		Private _lastStanceChange As DateTime
+		Private _lastMove As DateTime
+		Private _lastAttack As DateTime
+
+		''' <summary>
+		''' Killers only get a yellow blip. Allies and enemies are also snapped to a street and
+		''' given a move target.
+		''' </summary>
+		Public Sub [startUp]()
+			Dim direction As Vector3
+			Dim startingPos As Vector3
+			THelper.disablePedAmbAnims(_ped)
+			_targetBlip = (_ped.AddBlip())
+			If (Me.[type] = Allegiance.killer) Then
+				_targetBlip.Name = TokenDecoder.KillerBlipName
+				_targetBlip.Color = BlipColor.Yellow
+			Else
+				Dim displacement As Double = 5
+
+				_ped.Position = World.GetNextPositionOnStreet(_ped.Position)
+				If (Me.[type] = Allegiance.Ally) Then
+					_targetBlip.Name = TokenDecoder.AllyBlipName
+					_targetBlip.Color = BlipColor.Blue
+
+					If THelper.entityIs(_ownerEntity, Game.Player.Character) Then
+						direction = GameplayCamera.Direction
+					Else
+						direction = THelper.RotationToDirection(Me._ownerEntity.Rotation)
+					End If
+					' Z is zeroed without renormalising, so a pitched camera shortens the offset.
+					' At 60 degrees down, 5 units becomes 2.5.
+					direction.Z = 0
+					startingPos = Me._ownerEntity.Position
+					displacement = 5
+				ElseIf (Me.[type] = Allegiance.enemy) Then
+					_targetBlip.Name = TokenDecoder.EnemyBlipName
+					_targetBlip.Color = BlipColor.Red
+
+					direction = THelper.RotationToDirection(_enemyEntity.Rotation)
+					direction.Z = 0
+					startingPos = _enemyEntity.Position
+					displacement = 100
+				End If
+				startingPos += direction * CSng(displacement) + Vector3.WorldUp * 0.2F
+				Dim finalPos As Vector3 = THelper.getNextPositionOnStreet(startingPos, THelper.streetType.any, 0, 0)
+				' The street point is used only within 50 units. Otherwise the raw offset point is
+				' kept.
+				If (finalPos.DistanceTo(startingPos) < 50) Then
+					startingPos = finalPos + Vector3.WorldUp * 1
+				End If
+
+				If (Me.[type] = Allegiance.enemy) Then
+					startingPos += Vector3.WorldUp * 100
+				End If
+
+				Me.QueueMoveTarget(startingPos + Vector3.WorldUp * 0.5F)
+
+				If (Me.[type] = Allegiance.enemy) Then
+					' Only enemies start in phase 1 with a warning timestamp.
+					Me._phase = 1
+					Me._lastWarning = Now
+				End If
+			End If
+
+		End Sub
+
+	End Class
+
+End Class

@@ -1,0 +1,67 @@
+Imports GTA
+
+Partial Public Class PortalScript
+    Inherits Script
+
+    Private Shared _statusIndex As Integer
+
+    ''' <summary>
+    ''' Checks at most once a second. The timer is reset before the file is read, so a failed or
+    ''' unmatched read waits a full second before retrying.
+    ''' </summary>
+    Private Sub CheckRefresh()
+        Dim current As DateTime = Now
+        Dim elapsed As TimeSpan = current.Subtract(_lastRefresh)
+        If elapsed.TotalMilliseconds > 1000.0R Then
+            _lastRefresh = Now
+            If _routeState.ReadString(TokenDecoder.CommandSection, TokenDecoder.CommandKey, "", True) = THelper.getScriptname() Then
+                _routeState.WriteRawValue(TokenDecoder.ResetSection, TokenDecoder.ResetKey, "")
+                If Not Initialize(True) Then
+                    Return
+                End If
+                ' BackupHandle, _aimMenu and MainEntity may be Nothing and are skipped. The next
+                ' three are reset unguarded, so they must be set before any matching command
+                ' arrives.
+                If BackupHandle IsNot Nothing Then BackupHandle.Reset()
+                If _aimMenu IsNot Nothing Then _aimMenu.Reset()
+                _cacheHandle.Reset()
+                _extraEntity.Reset()
+                _logHandle.Reset()
+                If MainEntity IsNot Nothing Then
+                    MainEntity.Reset()
+                    MainEntity.Apply()
+                End If
+                If _cameraController.Update() Then
+                    Return
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Shared Function Initialize(Optional ByVal enabled As Boolean = True) As Boolean
+        Dim result As Boolean
+        Try
+            result = True
+        Catch ex As Exception
+            result = True
+        End Try
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' _statusIndex is Shared, so all instances report one status. Values other than 0, 1 and 2,
+    ''' including negative ones, give StatusUnknown.
+    ''' </summary>
+    Private Function GetStatusText() As String
+        If _statusIndex = 0 Then
+            Return TokenDecoder.StatusIdle
+        ElseIf _statusIndex = 1 Then
+            Return TokenDecoder.StatusArmed
+        ElseIf _statusIndex = 2 Then
+            Return TokenDecoder.StatusActive
+        Else
+            Return TokenDecoder.StatusUnknown
+        End If
+    End Function
+
+End Class

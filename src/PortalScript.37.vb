@@ -1,0 +1,33 @@
+Imports GTA
+
+Partial Public Class PortalScript
+    Inherits Script
+
+    Partial Public Class Effects
+
+        Partial Public Class TStonePed
+            Public victim As Entity
+            Private _entityChecks As PortalScript.Effects
+            ''' <summary>
+            ''' No initializer, so this list stays Nothing until assigned and must be created before
+            ''' props are added.
+            ''' </summary>
+            Private _attachedProps As List(Of Prop)
+            Public bIsStone As Boolean
+            ''' <summary>
+            ''' Until set, this holds Date.MinValue, as does _lastUpdate.
+            ''' </summary>
+            Private _lastStoneTime As Date
+            Public bExploded As Boolean
+            Private _healthThreshold As Integer
+            Private _animInfo As PortalScript.Effects.TStonePed.AnimInfo
+            Private _isActive As Boolean
+            Private _isReset As Boolean
+            Public type As PortalScript.SpecialAttackType
+            Private _lastUpdate As Date
+
+        End Class
+
+    End Class
+
+End Class

@@ -1,0 +1,196 @@
+Imports System.Drawing
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Partial Public Class PortalScript
+    Inherits GTA.Script
+
+    Partial Public Class Effects
+
+        Partial Friend Class AirborneProp
+            Private SmoothedSpeed As Double
+            Private LastActiveTime As DateTime
+            Private SpinAngle As Double
+
+            ''' <summary>
+            ''' Runs once per frame: steers, lights and speeds up the prop, and detonates it once it
+            ''' has hit something, lost its airborne state or sat out of water too long.
+            ''' </summary>
+            Public Sub Tick()
+                Dim total As TimeSpan
+                Dim currentTime As DateTime
+                ' With debug timing on, only the elapsed time is checked, and the prop is not
+                ' steered, lit or moved.
+                If DebugTimingEnabled Then
+                    currentTime = Now
+                    total = currentTime.Subtract(LastCheckTime)
+                    If total.TotalMilliseconds > 50 Then
+                        Throw New Exception(TokenDecoder.DebugTimeoutMessage)
+                    End If
+                    Return
+                End If
+
+                Dim tm = Effects._preloadedModelHashes
+                Dim mdl = obj.Model
+
+                Dim objIsFocused = tm.Contains(mdl.Hash)
+
+                If THelper.Exists(AttachedEntity) Then
+                    'lets steer
+                    MoveDirection += (Vector3.Normalize(AttachedEntity.Position - obj.Position) - MoveDirection) * 0.1F
+                End If
+                ' -666 turns off the vertical pull; otherwise Z closes 1% of its gap to
+                ' HoverHeight per tick.
+                If HoverHeight <> -666 Then
+                    MoveDirection.Z += (HoverHeight - MoveDirection.Z) * 0.01
+                End If
+
+                Dim light = True
+
+                Dim lightColor = Color.FromArgb(255, 255, 200, 50)
+
+                If light Then
+                    ' Preloaded models are always lit; others are lit only if on screen or within
+                    ' 100 units of the camera.
+                    If Not objIsFocused AndAlso Not obj.IsOnScreen AndAlso obj.Position.DistanceTo(GameplayCamera.Position) >= 100 Then
+                        light = False
+                    End If
+                End If
+                If light Then
+                    Dim posOff = obj.Position + MoveDirection * 10
+                    If objIsFocused Then
+                        World.DrawLightWithRange(posOff + MoveDirection * 25, lightColor, 45, 5)
+                        World.DrawLightWithRange(posOff + MoveDirection * 25, lightColor, 20, 10)
+                        World.DrawLightWithRange(posOff + Vector3.WorldUp * 25 + MoveDirection * 10, lightColor, 75, 10)
+                        World.DrawLightWithRange(posOff + MoveDirection * 25, lightColor, 75, 10)
+                    Else
+                        World.DrawLightWithRange(posOff, lightColor, 45, 5)
+                        World.DrawLightWithRange(posOff, lightColor, 20, 10)
+                    End If
+                End If
+
+                Dim velocLen = obj.Velocity.Length
+
+                Dim flew As Boolean = Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING, obj)
+
+                If Not flew Then
+                    flew = Not THelper.isEntInAir(obj, 5, IntersectOptions.Everything, 0.5)
+                End If
+                If flew Then
+                    Native.Function.Call(Hash.SET_ENTITY_RECORDS_COLLISIONS, obj, False)
+                    Native.Function.Call(Hash.SET_ENTITY_RECORDS_COLLISIONS, obj, True)
+                    If Not thanosEnt.timeFrozen() Then
+                        ' While time runs, a hit is ignored if the prop still moves faster than
+                        ' 80% of maxSpeed, so with maxSpeed 100 anything above 80 keeps flying.
+                        If velocLen > maxSpeed * 0.8 Then
+                            flew = False
+                        End If
+                    End If
+                End If
+
+                ' Idle limit in milliseconds, measured from LastActiveTime, which only advances
+                ' out of water.
+                Dim maxTimeFromStart% = 50
+
+                If objIsFocused Then
+                    maxTimeFromStart = 200
+                End If
+
+                If Not obj.IsInWater Then
+                    LastActiveTime = Now
+                End If
+
+                If Not flew Then
+                    ' Touching the attached entity in either direction counts as a hit.
+                    If Not THelper.Exists(AttachedEntity) OrElse ((Not AttachedEntity.IsTouching(obj)) AndAlso (Not obj.IsTouching(AttachedEntity))) Then
+
+                    Else
+                        flew = True
+                    End If
+                End If
+
+                currentTime = Now
+                total = currentTime.Subtract(LastCheckTime)
+
+                ' Nothing detonates in the first 200 ms after LastCheckTime.
+                If (total.TotalMilliseconds > 200) AndAlso (flew OrElse (thanosEnt.GetElapsedMilliseconds(LastActiveTime) > maxTimeFromStart)) Then
+                    detonate()
+                Else
+                    If Not thanosEnt.timeFrozen() Then
+                        Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, obj, maxSpeed)
+                        If obj.Velocity.Length < maxSpeed Then
+                            'we want to go fast AF
+                            obj.Velocity = MoveDirection * CSng(maxSpeed)
+                            obj.ApplyForce(MoveDirection * CSng(maxSpeed))
+                        End If
+                    Else
+                        ' In frozen time the speed threshold is scaled by the force factor.
+                        If obj.Velocity.Length < (maxSpeed * thanosEnt.GetForceFactor()) Then
+                            thanosEnt.SetEntityVelocity(obj, MoveDirection * CSng(maxSpeed), 1.0)
+                        End If
+                    End If
+                    If Not AbortOnFailure AndAlso thanosEnt.timeFrozen() Then
+                        currentTime = Now
+                        total = currentTime.Subtract(LastCheckTime)
+                        If total.TotalMilliseconds > 500 AndAlso obj.Velocity.Length < 250 Then
+                            Throw New Exception(TokenDecoder.FlightStartedMessage)
+                        End If
+                    End If
+
+                    If HoverHeight = -1 Then
+                        obj.Rotation = THelper.directionToRotation(MoveDirection, SpinAngle)
+                    Else
+                        Dim flatPointDirection As Vector3 = MoveDirection
+                        ' Forcing Z to -1 keeps the nose tilted downward whatever the hover
+                        ' setting.
+                        flatPointDirection.Z = -1
+
+                        obj.Rotation = THelper.directionToRotation(flatPointDirection, SpinAngle)
+                    End If
+                    SpinAngle += RampTime
+
+                    ' The wrap drops the remainder, so 358 plus 5 becomes 0, not 3.
+                    If SpinAngle > 360 Then
+                        SpinAngle = 0
+                    End If
+
+                    ' Closes half the gap each tick: from 0 toward a steady 40 it reads 20, then
+                    ' 30.
+                    SmoothedSpeed += (obj.Velocity.Length - SmoothedSpeed) * 0.5
+                    If PortalScript._frameCounter Mod 100 = 0 Then
+                        ' Checked only every 100th frame, so the prop must sit within 1 unit of
+                        ' EffectOffset on that frame.
+                        If thanosEnt.GetElapsedMilliseconds(LastCheckTime) > 300 AndAlso obj.Position.DistanceTo(EffectOffset) < 1 Then
+                            detonate()
+
+                            If (Not AbortOnFailure) Then
+                                Throw New Exception(TokenDecoder.TargetReachedUnstartedMessage)
+                            End If
+                            Throw New Exception(TokenDecoder.TargetReachedMessage)
+                        End If
+                    End If
+
+                    If FxPending Then
+                        currentTime = Now
+                        total = currentTime.Subtract(LastCheckTime)
+                        If total.TotalMilliseconds > 300 Then
+                            startFX()
+                        End If
+                    End If
+                End If
+            End Sub
+
+            Private Sub StopSound()
+                ' Stop failures are swallowed, and Sound is only cleared when stopPlay returns
+                ' normally.
+                Try
+                    Sound.stopPlay(True)
+                    Sound = Nothing
+                Catch
+                End Try
+            End Sub
+        End Class
+    End Class
+
+End Class

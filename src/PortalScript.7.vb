@@ -1,0 +1,154 @@
+Imports System.Media
+Imports System.Windows
+Imports System.Windows.Forms
+Imports GTA.Math
+Imports NAudio.Wave
+Imports GTA
+Imports GTA.Native
+Imports System.Drawing
+Imports System.Reflection.Emit
+
+Partial Public Class PortalScript
+    Inherits Script
+
+#Region "Methods"
+
+    Private Sub ToggleEnabled()
+        _isEnabled = Not _isEnabled
+        ' Saved on every toggle, so the state persists right away.
+        SettingsFile.WriteBoolean(TokenDecoder.SettingsSection, TokenDecoder.EnabledKey, _isEnabled)
+    End Sub
+
+    Private Sub ScriptKeyDown(sender As Object, e As KeyEventArgs)
+        ' HandleKeyPress still runs when no hotkey handler exists.
+        If _hotkeys IsNot Nothing Then _hotkeys.keyDown(e.KeyCode)
+        HandleKeyPress(e.KeyCode)
+    End Sub
+
+    Private Sub FillCarriageIds()
+        _carriageIds.Add(-1063472968)
+        _carriageIds.Add(589548997)
+        _carriageIds.Add(862871082)
+        _carriageIds.Add(431612653)
+        _carriageIds.Add(1043035044)
+        _carriageIds.Add(-655644382)
+        _carriageIds.Add(1021745343)
+        _carriageIds.Add(1821241621)
+        _carriageIds.Add(267702115)
+        _carriageIds.Add(-1114695146)
+        _carriageIds.Add(681787797)
+        _carriageIds.Add(729253480)
+        _carriageIds.Add(1380570124)
+        _carriageIds.Add(-805588751)
+        _carriageIds.Add(-614573584)
+        _carriageIds.Add(-365135956)
+        _carriageIds.Add(-897497569)
+        _carriageIds.Add(-591697261)
+        _carriageIds.Add(-507269705)
+        _carriageIds.Add(1327054116)
+        _carriageIds.Add(2135655372)
+        _carriageIds.Add(-6978462)
+        _carriageIds.Add(299608302)
+        _carriageIds.Add(-1059778192)
+        _carriageIds.Add(-1572767351)
+        _carriageIds.Add(1393636838)
+        _carriageIds.Add(-1401479836)
+        _carriageIds.Add(-994110897)
+    End Sub
+
+#Region "Clouds"
+
+    ''' <summary>
+    ''' _gloveSlot drives the effect: 0 idle, 1 start at full strength, 2 ramp up by 0.05 per call
+    ''' until above 1.0, 3 fade out.
+    ''' </summary>
+    Private Sub RedSkyEffect()
+        If _gloveSlot > 0 Then
+            If _gloveSlot = 1 Then
+                Dim timecycleName As String
+                timecycleName = TokenDecoder.RedSkyTimecycleA
+                _trackX = 1.0
+                timecycleName = TokenDecoder.RedSkyTimecycleB
+                _trackY = _trackX
+                THelper.changeTimeCycle(timecycleName, _trackY)
+                ' Starting goes straight to fading, since strength is already 1.0.
+                _gloveSlot = 3
+            ElseIf _gloveSlot = 2 Then
+                _trackY += 0.05
+                THelper.setTimeCycleForce(_trackY)
+                If _trackY > 1.0 Then
+                    _gloveSlot = 3
+                End If
+            ElseIf _gloveSlot = 3 Then
+                ' Fade-out step is 0.015 times _trackX; with _trackX at 1.0 a full strength of 1.0
+                ' reaches zero after about 67 calls.
+                _trackY -= 0.015 * (_trackX / 1.0)
+
+                ' Strength at or below zero ends the effect and resets the state to 0 instead of
+                ' applying a non-positive force.
+                If _trackY > 0.0 Then
+                    THelper.setTimeCycleForce(_trackY)
+                Else
+                    NormalSkyEffect()
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub NormalSkyEffect()
+        ' Clears the timecycle only while an effect is active, so repeated calls do nothing.
+        If _gloveSlot > 0 Then
+            _gloveSlot = 0
+            THelper.clearTimeCycle()
+        End If
+    End Sub
+
+    Private Sub StartRedSky()
+        ' Only starts from idle, so a call during a running effect does not restart it.
+        If _gloveSlot = 0 Then _gloveSlot = 1
+    End Sub
+
+#End Region
+
+#Region "Special Attacks"
+
+    Private Function GetSpecialAttackName() As String
+        If _carriageList.specialAttack = SpecialAttackType.glove_shoot Then
+            Return TokenDecoder.NameGloveShoot
+        ElseIf _carriageList.specialAttack = SpecialAttackType.meteor_rain Then
+            Return TokenDecoder.NameMeteorRain
+        ElseIf _carriageList.specialAttack = SpecialAttackType.steal_soul Then
+            Return TokenDecoder.NameStealSoul
+        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_stone Then
+            Return TokenDecoder.NameTurnIntoStone
+        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_water Then
+            Return TokenDecoder.NameTurnIntoWater
+        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_animal Then
+            Return TokenDecoder.NameTurnIntoAnimal
+        ElseIf _carriageList.specialAttack = SpecialAttackType.black_hole Then
+            Return TokenDecoder.NameBlackHole
+        ElseIf _carriageList.specialAttack = SpecialAttackType.teleport_car_crash Then
+            Return TokenDecoder.NameTeleportCarCrash
+        ElseIf _carriageList.specialAttack = SpecialAttackType.mass_kill Then
+            Return TokenDecoder.NameMassKill
+        Else
+            Return TokenDecoder.NameUnknown
+        End If
+    End Function
+
+    Private Sub NextSpecialAttack()
+        _carriageList.specialAttack += 1
+        ' Going past _gloveHolder wraps back to _gloveState, and this happens before the subtitle
+        ' so it never names an out-of-range power.
+        If _carriageList.specialAttack > _gloveHolder Then _carriageList.specialAttack = _gloveState
+        GTA.UI.ShowSubtitle(TokenDecoder.PowerPrefix & GetSpecialAttackName())
+        _glovePower = _carriageList.specialAttack
+        THelper.HUD_selectedPower = CInt(_glovePower)
+        ' Saved as the integer value, so the stored setting follows the enum's numbering.
+        SettingsFile.WriteString(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_glovePower)))
+    End Sub
+
+#End Region
+
+#End Region
+End Class

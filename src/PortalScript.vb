@@ -1,0 +1,171 @@
+Imports GTA
+Imports GTA.Math
+
+Partial Public Class PortalScript
+    Inherits Script
+
+    Private Shared _settingsPath As String
+    Private _playerName As String
+    Private _trainModelName As String
+    Private _statusText As String
+    Private Shared ReticleTextureDictionary As String
+    Private Shared _isEnabled As Boolean
+    Private Shared _random As Random
+    Public MainEntity As ControlSettings
+    Public BackupHandle As ControlSettings
+    Private _routeState As IniFile
+    Private _lastRefresh As DateTime
+    Private _nextHotkey As Keys
+    Private _menuKey As Keys
+    Private _configFile As IniFile
+    ''' <summary>
+    ''' This has the same Short limit of 32767 as _frameCounter.
+    ''' </summary>
+    Private _frameStep As Short
+    Private _isDerailed As Boolean
+    Private _lastSpawnTime As DateTime
+    Private _isPlayerInTrain As Boolean
+    Private _signalState As GameData
+    Private _trackSignal As ActorStats
+    Private _aimMenu As ControlSettings
+    Private _cacheHandle As ControlSettings
+    Private _extraEntity As ControlSettings
+    Private _logHandle As ControlSettings
+    Private Shared _derailChance As Double
+    Private Shared _trainLabel As String
+    Private Shared _derailTrain As THelper.TDerailTrain
+    Private Shared _brakeForce As Double
+    Private Shared _trainSpeedLabel As String
+    Private Shared _maxSpeed2 As Double
+    Private Shared _isFrozen As Boolean
+    Private Shared _frozenCount As Integer
+    Private Shared _trainModels As List(Of Model)
+    Private Shared _carModels As List(Of Model)
+    Private Shared _pedModels As List(Of Model)
+    Private Shared _maxCarts As Integer
+    Private Shared _cartSpacing As Double
+    Private Shared _maxTrains As Integer
+    Private Shared _showHud As Boolean
+    Private Shared _hotkeysEnabled As Boolean
+    Private Shared _autoSpawn As Boolean
+    Private Shared _throttleStep As Double
+    Private Shared _accelerationStep As Double
+    Private Shared _isReversing As Boolean
+    Private Shared _isAudioEnabled As Boolean
+    Private Shared _doorsLocked As Boolean
+    Private Shared _horn As Double
+    ''' <summary>
+    ''' Instance fields with no initializer start as Nothing, False or 0. Reference members such as
+    ''' these hotkeys must be assigned before they are dereferenced.
+    ''' </summary>
+    Private _hotkeys As THelper.THotkeySystem
+    Private _throttleUpKey As THelper.THotkeySystem.THotkey
+    Private _throttleDownKey As THelper.THotkeySystem.THotkey
+    Private _brakeKey As THelper.THotkeySystem.THotkey
+    Private _reverseKey As THelper.THotkeySystem.THotkey
+    Private _hornKey As THelper.THotkeySystem.THotkey
+    Private _lightsKey As THelper.THotkeySystem.THotkey
+    Private _aimKey As THelper.THotkeySystem.THotkey
+    Private _jumpKey As THelper.THotkeySystem.THotkey
+    Private _attackKey As THelper.THotkeySystem.THotkey
+    Private _cameraKey As THelper.THotkeySystem.THotkey
+    Private _doorsKey As THelper.THotkeySystem.THotkey
+    Private _speedKey As THelper.THotkeySystem.THotkey
+    Private _grabKey As THelper.THotkeySystem.THotkey
+    Private _pauseKey As THelper.THotkeySystem.THotkey
+    Private _resetKey As THelper.THotkeySystem.THotkey
+    Private _infoDisplay As THelper.TInfoDisplay
+    Private _activeEntities As List(Of AttackBehavior)
+    ''' <summary>
+    ''' A Short holds at most 32767, so a per-frame counter that is never reset overflows.
+    ''' </summary>
+    Private Shared _frameCounter As Short
+    Private Shared _isSpawning As Boolean
+    Private _hasDerailed As Boolean
+    Private _cameraController As CameraController
+    Private Shared _carriageIds As List(Of Integer)
+    Private _trackX As Double
+    Private _trackY As Double
+    ''' <summary>
+    ''' A Byte holds 0 to 255 only. Assigning outside that range overflows.
+    ''' </summary>
+    Private _gloveSlot As Byte
+    ''' <summary>
+    ''' This starts at SpecialAttackType's zero value until assigned.
+    ''' </summary>
+    Private _gloveState As SpecialAttackType
+    Private _gloveHolder As SpecialAttackType
+    Private _powers As List(Of THelper.TPowers)
+    Private Shared _glovePower As SpecialAttackType
+    Private _lastGloveTime As DateTime
+    Private _lastDerailTime As DateTime
+    Private _isMoving As Boolean
+    Private _selectedStone As Effects.TGlovePowerFX
+    Private _carriageCount As Integer
+    Private _isCoupled As Boolean
+    Private _carriageList As Effects
+    Private Shared _activeEntities2 As List(Of Effects)
+    Private TargetPosition As Vector3
+    Private _reticleColor As Color
+    Private _aimDistance As Double
+    Private _aimHeightScale As Double
+    Private _isBraking As Boolean
+    Private _lastBrakeTime As DateTime
+    Private _lastCheckTime As DateTime
+    Private _orbitAngle As Double
+    Private _defaultPortalPos As Vector3
+    Private _portalOpen As Boolean
+    Private _portalClosing As Boolean
+    Private _cameraSpeedTimer As Double
+    Private _trackDirection As Short
+    Private _chargeTapCount As Integer
+    Private _lastChargeTapTime As DateTime
+    Private _checkInterval As Double
+    Private _lastTapTime As DateTime
+    Private _grabPressedTime As DateTime
+    Private _grabHeld As Boolean
+    Private _entityGrabbed As Boolean
+    Private _doubleTapArmed As Boolean
+
+    ''' <summary>
+    ''' Runs once per AppDomain, before the type is first used. Shared fields therefore keep their
+    ''' values across every PortalScript instance and are not reset when a new instance is made.
+    ''' </summary>
+    Shared Sub New()
+        _settingsPath = TokenDecoder.UhiTuKiaq4OX9k8QCB7ZnfhP95oVYs0jjn6Fk38oVYs0jjn6Fk3A1xxEmXMbJqIA
+        ReticleTextureDictionary = TokenDecoder.pt
+        ' This is a shared field, so changing it switches behaviour for all instances at once.
+        _isEnabled = True
+        _derailChance = 1.2
+        _trainLabel = TokenDecoder.Gaj3HuWbTByDCKXIl7WgAIm765KXIl7WgAIm768oNZ5rIRoWMgmAkKT9iWFotwUA
+        _brakeForce = 0.25
+        _trainSpeedLabel = TokenDecoder.kKT9iWFotwU20UBPXZIyAsY1J6Y7cCito0U5oc8Y7cCito0U5ocAbb6ZOiTp44NA
+        _maxSpeed2 = 0.94
+        _isFrozen = False
+        _frozenCount = 0
+        ' The shared lists are created here so later Add or Count calls never meet Nothing. Any
+        ' instance that fills them changes what every other instance sees.
+        _trainModels = New List(Of Model)()
+        _carModels = New List(Of Model)()
+        _pedModels = New List(Of Model)()
+        _maxCarts = 3
+        _cartSpacing = 2.5
+        _maxTrains = 3
+        _showHud = True
+        _hotkeysEnabled = True
+        _autoSpawn = True
+        _throttleStep = 0.25
+        _accelerationStep = 0.25
+        _isReversing = True
+        _isAudioEnabled = True
+        _doorsLocked = True
+        _horn = 0.7
+        _frameCounter = 0
+        _isSpawning = False
+        _carriageIds = New List(Of Integer)()
+        ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder are
+        ' not initialized, so they start at the enum's zero value.
+        _glovePower = SpecialAttackType.glove_shoot
+        _activeEntities2 = New List(Of Effects)()
+    End Sub
+End Class

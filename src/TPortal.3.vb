@@ -1,0 +1,210 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+
+Partial Public Class PortalScript
+    Inherits Script
+
+    Partial Public Class Effects
+
+        Partial Public Class TPortal
+
+
+            ''' <summary>
+            ''' ByRef because a train is replaced by whatever derailTrain returns, and the caller
+            ''' must go on with that entity.
+            ''' </summary>
+            Private Sub AttachBriefly(ByRef target As Entity, portalSource As Vector3, portalOffset As Vector3)
+
+                If target.Model.IsTrain Then target = PortalScript._derailTrain.derailTrain(target, TeleportState.user, True)
+
+                ' Attaching to the helper prop at the portal offset moves the entity there; the
+                ' portal offset is added to its current rotation.
+                target.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(portalSource), target.Rotation + portalOffset)
+                ' Waits one frame so the attachment takes effect before the entity is released at
+                ' the new spot.
+                Wait(0)
+
+                target.Detach()
+
+
+            End Sub
+
+
+            Private Sub disappearRoutine()
+
+                Dim direction As Vector3
+                Dim heading, sizeMultiplier As Double
+                Dim angle As Short
+
+                ' State 1 starts the sparks once and moves to state 2; state 2 waits for the
+                ' gates.
+                If portalState = 1 Then
+
+                    direction = THelper.RotationToDirection(TeleportState.user.Rotation)
+                    ' Flattened so only the horizontal facing sets the heading.
+                    direction.Z = 0
+                    sizeMultiplier = 2.5
+                    ' Spark size is 0.7 × multiplier × coefficient, e.g. 1.75 normally or 3.5 in
+                    ' instant mode at coefficient 1.
+                    If bInstantMode Then sizeMultiplier = 5
+                    heading = THelper.directionToHeading(direction)
+
+                    ' Runs for 0, 90, 180, 270 and 360, so five spark pairs, each 0.2 out and 0.35
+                    ' × coefficient up.
+                    For angle = 0 To 360 Step 90
+
+                        _portalElements.Add(New ptfxWithSize(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.IniSparkAsset, TokenDecoder.IniSparkName, THelper.ptfxPropAuxGetOffset(iniPos + THelper.HeadingToDirection(heading + angle) * 0.2F + Vector3.WorldUp * 0.35F * CSng(getSizeCoef())), New Vector3(0, 0, 0), 0.7 * sizeMultiplier * getSizeCoef(), 50, False), 0.7 * getSizeCoef()))
+
+                        _portalElements.Add(New ptfxWithSize(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.DestSparkAsset, TokenDecoder.DestSparkName, THelper.ptfxPropAuxGetOffset(destPos + THelper.HeadingToDirection(heading + angle) * 0.2F + Vector3.WorldUp * 0.35F * CSng(getSizeCoef())), New Vector3(0, 0, 0), 0.7 * sizeMultiplier * getSizeCoef(), 50, False), 0.7 * getSizeCoef()))
+
+                    Next
+
+                    THelper.addClearFXArea(iniPos + Vector3.WorldUp * 0.35F * CSng(getSizeCoef()))
+                    THelper.addClearFXArea(destPos + Vector3.WorldUp * 0.35F * CSng(getSizeCoef()))
+
+                    portalOpenTime = Now
+                    portalState = 2
+
+                ElseIf portalState = 2 Then
+
+                    ' Gates appear after one second, or on the next tick in instant mode.
+                    If bInstantMode OrElse Now.Subtract(portalOpenTime).TotalMilliseconds > 1000 Then
+                        CreateGateEffects()
+
+                    End If
+
+                End If
+
+                If fadingElements.Count > 0 Then
+
+                    For Each fadingElement In fadingElements
+                        THelper.ptfx_setAlpha(fadingElement.id, fadeAlpha)
+                    Next
+
+                    ' Rising by 0.001 per tick from 0.1 takes about 900 ticks to reach 1.
+                    If fadeAlpha < 1 Then
+                        fadeAlpha = fadeAlpha + 0.001
+                    Else
+                        fadingElements.Clear()
+                    End If
+
+                End If
+
+            End Sub
+
+
+            Private Sub CreateGateEffects()
+
+                If portalState > 0 Then
+
+                    ' Reset first so the gates are created only once.
+                    portalState = 0
+
+                    _portalElements.Add(New ptfxWithSize(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.IniGateAsset, TokenDecoder.IniGateName, THelper.ptfxPropAuxGetOffset(iniPos + Vector3.WorldUp * 0.25F * CSng(getSizeCoef())), New Vector3(90, 0, 0), 0.7 * getSizeCoef(), 10, False), 0.7 * getSizeCoef()))
+                    THelper.ptfx_setColorValues(_portalElements(_portalElements.Count - 1).id, 0, 0, 0)
+                    ' Gates start black at 0.1 × coefficient.
+                    THelper.ptfx_setScale(_portalElements(_portalElements.Count - 1).id, 0.1 * getSizeCoef())
+
+                    _portalElements.Add(New ptfxWithSize(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.DestGateAsset, TokenDecoder.DestGateName, THelper.ptfxPropAuxGetOffset(destPos + Vector3.WorldUp * 0.25F * CSng(getSizeCoef())), New Vector3(90, 0, 0), 0.7 * getSizeCoef(), 10, False), 0.7 * getSizeCoef()))
+                    THelper.ptfx_setColorValues(_portalElements(_portalElements.Count - 1).id, 0, 0, 0)
+                    THelper.ptfx_setScale(_portalElements(_portalElements.Count - 1).id, 0.1 * getSizeCoef())
+
+                    THelper.addClearFXArea(iniPos + Vector3.WorldUp * 0.25F * CSng(getSizeCoef()))
+                    THelper.addClearFXArea(destPos + Vector3.WorldUp * 0.25F * CSng(getSizeCoef()))
+
+                    If bInstantMode Then
+
+                        ' The last two elements are the two gates just added.
+                        fadingElements.Add(_portalElements(_portalElements.Count - 1))
+                        fadingElements.Add(_portalElements(_portalElements.Count - 2))
+                        fadeAlpha = 0.1
+
+                        For Each fadingElement In fadingElements
+                            THelper.ptfx_setAlpha(fadingElement.id, fadeAlpha)
+                        Next
+
+                    End If
+
+                End If
+
+            End Sub
+
+
+            Public Function getSizeCoef() As Double
+                Return PortalScript._derailChance * sizeFactor
+            End Function
+
+            Public Sub remove()
+                ' Only an idle portal starts removing, so repeated calls do not restart the
+                ' shrink.
+                If objectState = 0 Then
+                    objectState = 1
+                End If
+
+            End Sub
+
+            Private Sub removeRoutine()
+
+                If objectState > 0 Then
+
+                    ' Shrinking waits until the gates exist.
+                    If portalState <= 0 Then
+
+                        For Each scalableFXbullet In _portalElements
+
+                            THelper.ptfx_setScale(scalableFXbullet.id, 0.7 * getSizeCoef * scaleFXtarget)
+
+
+                        Next
+
+
+                        ' From 1, about 46 ticks fall below 0.1.
+                        scaleFXtarget = scaleFXtarget - 0.02
+
+                        If scaleFXtarget < 0.1 Then
+
+                            objectState = 0
+                            bRemoved = True
+
+                            For Each scalableFXbullet In _portalElements
+                                scalableFXbullet.finish()
+                            Next
+                            ' Cleared after finishing so no removed effect id is touched again.
+                            _portalElements.Clear()
+
+                        End If
+
+
+
+                    End If
+
+
+                End If
+
+
+            End Sub
+
+
+            Partial Private Class ptfxWithSize
+
+                Public id As Integer
+                Private intensity As Double
+                Private MAXscale As Double
+
+                Public Sub setFinalSize()
+                    THelper.ptfx_setScale(id, MAXscale)
+                End Sub
+
+                Public Sub finish()
+                    THelper.ptfx_remove(id, False)
+                End Sub
+
+            End Class
+
+        End Class
+
+    End Class
+
+End Class
