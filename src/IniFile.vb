@@ -6,6 +6,11 @@ Imports System.Reflection
 
 Public Class IniFile
 
+    Public Sub New(path As String)
+        myInifile = If(path = "", GetRunningDirectory(), path)
+        FileExists()
+    End Sub
+
 #Region "Properties"
 
     Private Function GetRunningDirectory() As String
@@ -34,12 +39,10 @@ Public Class IniFile
         Dim VecDefault As Vector3 = vDefault
         ' CStr(0.1) follows the current culture, so this entry records the local decimal
         ' separator.
-        WriteRawValue("aux", "Default", CStr(0.1))
+        WriteRawValue("aux", "decimalseparator", CStr(0.1))
         ' The text "0" marks a missing key, so a stored literal "0" is also treated as missing and
         ' is overwritten with the default.
         If Not PosString = CStr(0) Then
-            ' A missing separator entry reads as "0", which holds neither mark, so the text is
-            ' left unchanged.
             If ReadRawValue("aux", "decimalseparator", "0").Contains(".") Then
                 ' CSng also parses with the current culture, so the separators are unified first.
                 ' With ".", "1,5;2;3" becomes "1.5;2;3".
@@ -118,7 +121,7 @@ Public Class IniFile
         Dim dRes As Double
         Dim sVal As String = ReadRawValue(sOption, sCategory, CStr(0))
         If Not bWriteDefault OrElse Not sVal = CStr(0) Then
-            WriteRawValue("aux", "Default", CStr(0.1))
+            WriteRawValue("aux", "decimalseparator", CStr(0.1))
             Dim sDec As String = ReadRawValue("aux", "decimalseparator", "0")
             ' Double.TryParse treats the culture's group mark as a thousands separator. Under a
             ' "." culture, "1,5" would parse as 15 without this normalisation.
@@ -224,10 +227,6 @@ Public Class IniFile
 #Region "Fields"
 
     Private myInifile As String
-
-    Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-
-    Private Declare Auto Function WritePrivateProfileString Lib "Kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
 #End Region
 End Class
