@@ -1,0 +1,206 @@
+' Stand-in for the script host's GTA.Native namespace: Function.Call on native hashes, its arguments,
+' and the Hash names that the script calls. Calls are answered by ScriptHost.Natives from the world.
+Imports GTA.Math
+
+Namespace GTA.Native
+
+    Public Partial Class [Function]
+        Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
+            ScriptHost.Natives.Invoke(hash, arguments)
+        End Sub
+        Public Shared Function [Call](Of T)(hash As Hash, ParamArray arguments As InputArgument()) As T
+            Return ScriptHost.Natives.Convert(Of T)(ScriptHost.Natives.Invoke(hash, arguments))
+        End Function
+    End Class
+
+    ' One argument of a native call: the value as given (number, text, bool, entity, player, output).
+    Public Partial Class InputArgument
+        Public ReadOnly Value As Object
+        Public Sub New(value As Object)
+            Me.Value = value
+        End Sub
+        Public Shared Widening Operator CType(v As Integer) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As UInteger) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Long) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As ULong) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Single) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Double) As InputArgument
+            Return New InputArgument(CSng(v))
+        End Operator
+        Public Shared Widening Operator CType(v As Boolean) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As String) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Entity) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Player) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Model) As InputArgument
+            Return New InputArgument(v.Hash)
+        End Operator
+        Public Shared Widening Operator CType(v As Blip) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As Camera) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Shared Widening Operator CType(v As OutputArgument) As InputArgument
+            Return New InputArgument(v)
+        End Operator
+        Public Overrides Function ToString() As String
+            Return If(Value Is Nothing, "", Value.ToString())
+        End Function
+    End Class
+
+    ' A value that a native writes back.
+    Public Partial Class OutputArgument
+        Public Value As Object
+        Public Function GetResult(Of T)() As T
+            Return ScriptHost.Natives.Convert(Of T)(Value)
+        End Function
+    End Class
+
+    ' The natives called. Where src/ writes a native's number raw and names it elsewhere, the name
+    ' carries that number, so both forms dispatch the same; the other numbers are the stand-in's own.
+    Public Enum Hash As ULong
+        ' named in src/
+        SET_ENTITY_MAX_SPEED = &HE46A3FCBDE2A1B1UL
+        _SET_ENTITY_MAX_SPEED = SET_ENTITY_MAX_SPEED
+        SET_PED_GRAVITY = &H9FF447B6B6AD960AUL
+        SET_VEHICLE_GRAVITY = &H89F149B6131E57DAUL
+        SET_VEHICLE_DAMAGE = &HA1DD317EA8FD4F29UL
+        CLEAR_PED_LAST_DAMAGE_BONE = 1
+        GET_PED_LAST_DAMAGE_BONE
+        HAS_ENTITY_COLLIDED_WITH_ANYTHING
+        SET_ENTITY_RECORDS_COLLISIONS
+        SET_PED_DESIRED_HEADING
+        SET_PLAYER_LOCKON
+        START_SCRIPT_FIRE
+        START_VEHICLE_HORN
+        ' controls
+        IS_CONTROL_PRESSED = 100
+        IS_CONTROL_RELEASED
+        IS_CONTROL_JUST_PRESSED
+        IS_CONTROL_JUST_RELEASED
+        IS_DISABLED_CONTROL_PRESSED
+        IS_DISABLED_CONTROL_JUST_PRESSED
+        IS_DISABLED_CONTROL_JUST_RELEASED
+        GET_CONTROL_NORMAL
+        GET_DISABLED_CONTROL_NORMAL
+        DISABLE_CONTROL_ACTION
+        ENABLE_CONTROL_ACTION
+        ' animations
+        REQUEST_ANIM_DICT = 200
+        HAS_ANIM_DICT_LOADED
+        TASK_PLAY_ANIM
+        IS_ENTITY_PLAYING_ANIM
+        STOP_ANIM_TASK
+        STOP_ENTITY_ANIM
+        GET_ENTITY_ANIM_CURRENT_TIME
+        SET_ENTITY_ANIM_CURRENT_TIME
+        SET_ENTITY_ANIM_SPEED
+        GET_ANIM_DURATION
+        CLEAR_PED_TASKS
+        CLEAR_PED_TASKS_IMMEDIATELY
+        SET_PED_MOVEMENT_CLIPSET
+        RESET_PED_MOVEMENT_CLIPSET
+        ' particle effects
+        REQUEST_NAMED_PTFX_ASSET = 300
+        HAS_NAMED_PTFX_ASSET_LOADED
+        USE_PARTICLE_FX_ASSET
+        START_PARTICLE_FX_NON_LOOPED_AT_COORD
+        START_PARTICLE_FX_NON_LOOPED_ON_ENTITY
+        START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE
+        START_PARTICLE_FX_LOOPED_AT_COORD
+        START_PARTICLE_FX_LOOPED_ON_ENTITY
+        START_PARTICLE_FX_LOOPED_ON_PED_BONE
+        STOP_PARTICLE_FX_LOOPED
+        REMOVE_PARTICLE_FX
+        REMOVE_PARTICLE_FX_IN_RANGE
+        DOES_PARTICLE_FX_LOOPED_EXIST
+        SET_PARTICLE_FX_LOOPED_COLOUR
+        SET_PARTICLE_FX_LOOPED_ALPHA
+        SET_PARTICLE_FX_LOOPED_SCALE
+        SET_PARTICLE_FX_LOOPED_OFFSETS
+        ' sounds
+        GET_SOUND_ID = 400
+        RELEASE_SOUND_ID
+        PLAY_SOUND_FRONTEND
+        PLAY_SOUND_FROM_ENTITY
+        PLAY_SOUND_FROM_COORD
+        STOP_SOUND
+        HAS_SOUND_FINISHED
+        ' timecycle
+        SET_TIMECYCLE_MODIFIER = 500
+        SET_TIMECYCLE_MODIFIER_STRENGTH
+        CLEAR_TIMECYCLE_MODIFIER
+        ' text and drawing
+        SET_TEXT_FONT = 600
+        SET_TEXT_SCALE
+        SET_TEXT_COLOUR
+        SET_TEXT_CENTRE
+        SET_TEXT_OUTLINE
+        SET_TEXT_DROPSHADOW
+        BEGIN_TEXT_COMMAND_DISPLAY_TEXT
+        ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME
+        END_TEXT_COMMAND_DISPLAY_TEXT
+        DRAW_RECT
+        DRAW_SPRITE
+        GET_SCREEN_COORD_FROM_WORLD_COORD
+        ' entities, peds, vehicles
+        SET_PED_TO_RAGDOLL = 700
+        ATTACH_ENTITY_TO_ENTITY
+        DETACH_ENTITY
+        SET_ENTITY_COLLISION
+        SET_ENTITY_NO_COLLISION_ENTITY
+        SET_ENTITY_COORDS
+        SET_ENTITY_ROTATION
+        SET_ENTITY_VELOCITY
+        APPLY_FORCE_TO_ENTITY
+        SET_ENTITY_HEALTH
+        SET_ENTITY_AS_NO_LONGER_NEEDED
+        SET_ENTITY_PROOFS
+        IS_ENTITY_IN_AIR
+        GET_ENTITY_HEIGHT_ABOVE_GROUND
+        GET_GROUND_Z_FOR_3D_COORD
+        GET_PED_BONE_INDEX
+        GET_PED_BONE_COORDS
+        ADD_EXPLOSION
+        SHOOT_SINGLE_BULLET_BETWEEN_COORDS
+        HAS_ENTITY_CLEAR_LOS_TO_ENTITY
+        HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY
+        CLEAR_ENTITY_LAST_DAMAGE_ENTITY
+        APPLY_DAMAGE_TO_PED
+        CREATE_PED_INSIDE_VEHICLE
+        SET_PED_INTO_VEHICLE
+        GET_VEHICLE_PED_IS_IN
+        IS_PED_IN_ANY_VEHICLE
+        REQUEST_MODEL
+        HAS_MODEL_LOADED
+        IS_MODEL_VALID
+        ' camera, game
+        SHAKE_GAMEPLAY_CAM = 800
+        STOP_GAMEPLAY_CAM_SHAKING
+        GET_GAMEPLAY_CAM_COORD
+        GET_GAMEPLAY_CAM_ROT
+        GET_GAME_TIMER
+        GET_FRAME_TIME
+        PLAYER_PED_ID
+        PLAYER_ID
+    End Enum
+
+End Namespace
