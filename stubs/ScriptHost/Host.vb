@@ -102,6 +102,8 @@ Public NotInheritable Class Host
     Friend Shared _disabled As New HashSet(Of Integer)
     Private Shared _drawing As New List(Of String)
     Private Shared _subtitle As String
+    Private Shared _shownText As String = ""
+    Private Shared _shownTextAt As Double
     Private Shared _subtitleUntil As Double
     Private Shared _clock As Diagnostics.Stopwatch
     Friend Shared _ptfxAsset As String = ""
@@ -116,7 +118,7 @@ Public NotInheritable Class Host
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
         _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _disabled.Clear()
-        _drawing.Clear() : _subtitle = Nothing : _nextHandle = 0
+        _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _nextHandle = 0
         GameTime = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing
         TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
         _clock = Diagnostics.Stopwatch.StartNew()
@@ -159,12 +161,13 @@ Public NotInheritable Class Host
 
 #Region "Models"
     Public Shared Function HashName(name As String) As Integer
-        Dim h As UInteger = 0
+        Const M As ULong = &HFFFFFFFFUL
+        Dim h As ULong = 0
         For Each c As Char In If(name, "").ToLowerInvariant()
-            h += CUInt(AscW(c)) : h += h << 10 : h = h Xor (h >> 6)
+            h = (h + CULng(AscW(c))) And M : h = (h + (h << 10)) And M : h = h Xor (h >> 6)
         Next
-        h += h << 3 : h = h Xor (h >> 11) : h += h << 15
-        Dim v As Integer = BitConverter.ToInt32(BitConverter.GetBytes(h), 0)
+        h = (h + (h << 3)) And M : h = h Xor (h >> 11) : h = (h + (h << 15)) And M
+        Dim v As Integer = BitConverter.ToInt32(BitConverter.GetBytes(CUInt(h)), 0)
         If Not ModelNames.ContainsKey(v) Then ModelNames(v) = name
         Return v
     End Function
@@ -425,6 +428,7 @@ Public NotInheritable Class Host
     ' One frame: scripts not running now get their key events and, when their interval has passed,
     ' a Tick; then entities move, animations advance, and one-frame input and drawing are cleared.
     Public Shared Sub Frame()
+        Dim frameStart As Double = _clock.Elapsed.TotalMilliseconds
         For Each s As ScriptEntry In _scripts.ToArray()
             If s.Running OrElse s.Aborted Then Continue For
             s.Running = True
@@ -454,15 +458,21 @@ Public NotInheritable Class Host
         GameTime += FrameMs
         FrameCount += 1
         _justPressed.Clear() : _justReleased.Clear() : _disabled.Clear()
-        If Not _drawing.SequenceEqual(DrawnLastFrame) Then
-            Dim texts = _drawing.Where(Function(d) d.StartsWith("text: ")).ToList()
-            Dim oldTexts = DrawnLastFrame.Where(Function(d) d.StartsWith("text: ")).ToList()
-            If Not texts.SequenceEqual(oldTexts) AndAlso texts.Count > 0 Then Say("text drawn: " & String.Join(" | ", texts.Select(Function(d) d.Substring(6))))
-            DrawnLastFrame.Clear() : DrawnLastFrame.AddRange(_drawing)
+        ' Text shown on screen is printed when it changes; a script that ticks less often than every
+        ' frame draws only on some frames, so text counts as gone after 500 ms without it.
+        Dim texts As String = String.Join(" | ", _drawing.Where(Function(d) d.StartsWith("text: ")).Select(Function(d) d.Substring(6)))
+        If texts <> "" Then
+            If texts <> _shownText Then Say("text drawn: " & texts)
+            _shownText = texts
+            _shownTextAt = GameTime
+        ElseIf _shownText <> "" AndAlso GameTime - _shownTextAt > 500 Then
+            Say("text gone")
+            _shownText = ""
         End If
+        DrawnLastFrame.Clear() : DrawnLastFrame.AddRange(_drawing)
         _drawing.Clear()
         If RealTime Then
-            Dim ahead As Double = GameTime - _clock.Elapsed.TotalMilliseconds
+            Dim ahead As Double = FrameMs - (_clock.Elapsed.TotalMilliseconds - frameStart)
             If ahead > 0 Then Threading.Thread.Sleep(CInt(ahead))
         End If
     End Sub
