@@ -19,9 +19,11 @@ Module Runner
         End If
         AddHandler Host.Line, Sub(text) Console.WriteLine(text)
         Dim app As Assembly = Assembly.LoadFrom(Path.GetFullPath(appPath))
-        For Each s In Host.StartScripts(app)
+        Dim started = Host.StartScripts(app)
+        For Each s In started
             Host.Say("started " & s.GetType().FullName)
         Next
+        If started.Count = 0 Then Host.Say("no script started from " & appPath)
         Dim line As String = Console.ReadLine()
         While line IsNot Nothing AndAlso Commands.Run(line)
             line = Console.ReadLine()

@@ -287,7 +287,7 @@ Public NotInheritable Class Host
             End If
         End If
         For Each e As Entity In Entities.Values
-            If Not e.IsVisible AndAlso e IsNot PlayerPed Then Continue For
+            If Not e.HasCollision Then Continue For
             If (ignore IsNot Nothing AndAlso e.Handle = ignore.Handle) OrElse Not Hits(e, options) Then Continue For
             Dim r As Single = e.Radius + radius
             Dim toC As Vector3 = e.Position - source
@@ -444,9 +444,8 @@ Public NotInheritable Class Host
                 End If
             Catch ex As Exception
                 s.Aborted = True
-                Say("script " & s.Script.GetType().FullName & " aborted: " & ex.GetType().Name & ": " & ex.Message)
-                Dim inner As Exception = ex
-                Diagnostics.Debug.WriteLine(inner.ToString())
+                Dim where As String = If(ex.StackTrace, "").Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+                Say("script " & s.Script.GetType().FullName & " aborted: " & ex.GetType().Name & ": " & ex.Message & If(where Is Nothing, "", " (" & where.Trim() & ")"))
             Finally
                 _running.Pop()
                 s.Running = False
