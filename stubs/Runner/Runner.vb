@@ -18,6 +18,9 @@ Module Runner
             Return 2
         End If
         AddHandler Host.Line, Sub(text) Console.WriteLine(text)
+        Host.Source = AddressOf Console.ReadLine
+        ' The script finds its files beside it, as in the host's scripts folder.
+        Directory.SetCurrentDirectory(Path.GetDirectoryName(Path.GetFullPath(appPath)))
         Dim app As Assembly = Assembly.LoadFrom(Path.GetFullPath(appPath))
         Dim started = Host.StartScripts(app)
         For Each s In started

@@ -34,7 +34,7 @@ Public NotInheritable Class Commands
                         End Select
                     End If
                 Case "wait"
-                    Host.Wait(CInt(Num(w(1))))
+                    Host.RunFor(CInt(Num(w(1))))
                 Case "ped", "vehicle", "prop"
                     ' ped|vehicle|prop <model> <x> <y> <z> [heading] [vehicle kind]
                     Dim kind As String = w(0).ToLowerInvariant()

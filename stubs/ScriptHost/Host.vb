@@ -99,6 +99,12 @@ Public NotInheritable Class Host
     Private Shared _controlsDown As New HashSet(Of Integer)
     Private Shared _justPressed As New HashSet(Of Integer)
     Private Shared _justReleased As New HashSet(Of Integer)
+    ' Presses and releases since the last frame began: "just" for the whole next frame, and until
+    ' the frame after it begins, so a script that waits inside its Tick sees them too.
+    Private Shared _newPressed As New HashSet(Of Integer)
+    Private Shared _newReleased As New HashSet(Of Integer)
+    ' Taps: released when the frame after the one they were pressed for begins.
+    Private Shared _tapReleases As New List(Of KeyValuePair(Of Integer, Action))
     Friend Shared _disabled As New HashSet(Of Integer)
     Private Shared _drawing As New List(Of String)
     Private Shared _subtitle As String
@@ -117,9 +123,9 @@ Public NotInheritable Class Host
     Public Shared Sub Reset()
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
-        _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _disabled.Clear()
+        _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _newPressed.Clear() : _newReleased.Clear() : _tapReleases.Clear() : _disabled.Clear()
         _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _nextHandle = 0
-        GameTime = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing
+        GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing
         TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
         _clock = Diagnostics.Stopwatch.StartNew()
         Player = New Player(0)
@@ -346,20 +352,24 @@ Public NotInheritable Class Host
             s.Keys.Enqueue(New KeyValuePair(Of Boolean, KeyEventArgs)(False, New KeyEventArgs(keyData)))
         Next
     End Sub
-    ' Press, one frame, release.
+    ' Press, one frame, release (inside a script's wait, the frame is the next one it waits for).
     Public Shared Sub TapKey(keyData As Keys)
-        PressKey(keyData) : RunFrames(1) : ReleaseKey(keyData)
+        PressKey(keyData) : Tap(Sub() ReleaseKey(keyData))
+    End Sub
+    Private Shared Sub Tap(release As Action)
+        _tapReleases.Add(New KeyValuePair(Of Integer, Action)(FrameCount + 1, release))
+        If _running.Count = 0 Then RunFrames(1)
     End Sub
 
     ' Game controls by number: pressed while held; "just pressed"/"just released" for one frame.
     Public Shared Sub PressControl(control As Integer)
-        If _controlsDown.Add(control) Then _justPressed.Add(control)
+        If _controlsDown.Add(control) Then _newPressed.Add(control)
     End Sub
     Public Shared Sub ReleaseControl(control As Integer)
-        If _controlsDown.Remove(control) Then _justReleased.Add(control)
+        If _controlsDown.Remove(control) Then _newReleased.Add(control)
     End Sub
     Public Shared Sub TapControl(control As Integer)
-        PressControl(control) : RunFrames(1) : ReleaseControl(control)
+        PressControl(control) : Tap(Sub() ReleaseControl(control))
     End Sub
     Public Shared Function IsControlPressed(control As Integer) As Boolean
         Return _controlsDown.Contains(control)
@@ -417,18 +427,39 @@ Public NotInheritable Class Host
         Next
     End Sub
 
-    ' Runs frames until ms of game time have passed (at least one frame).
+    ' Runs frames until ms of game time have passed (at least one frame). A script that waits inside
+    ' its own Tick (a message box, a menu loop) goes on only as far as the commands have given time:
+    ' past that, the next commands are taken from Source, and the end of input stops the script.
     Public Shared Sub Wait(ms As Integer)
         Dim until As Double = GameTime + System.Math.Max(0, ms)
         Do
+            While _running.Count > 0 AndAlso GameTime >= _granted AndAlso Source IsNot Nothing
+                Dim line As String = Source()
+                If line Is Nothing OrElse Not Commands.Run(line) Then Throw New OperationCanceledException("input ended while the script waited")
+            End While
             Frame()
         Loop While GameTime < until
     End Sub
+
+    ' The command "wait": ms of game time pass. Inside a script's own wait it only gives that time.
+    Public Shared Sub RunFor(ms As Integer)
+        _granted = System.Math.Max(_granted, GameTime) + ms
+        If _running.Count = 0 Then Wait(CInt(_granted - GameTime))
+    End Sub
+
+    ' Where the commands come from (the runner's standard input), for scripts that wait.
+    Public Shared Source As Func(Of String)
+    Private Shared _granted As Double
 
     ' One frame: scripts not running now get their key events and, when their interval has passed,
     ' a Tick; then entities move, animations advance, and one-frame input and drawing are cleared.
     Public Shared Sub Frame()
         Dim frameStart As Double = _clock.Elapsed.TotalMilliseconds
+        For Each r In _tapReleases.Where(Function(t) t.Key <= FrameCount).ToList()
+            _tapReleases.Remove(r) : r.Value.Invoke()
+        Next
+        _justPressed = _newPressed : _newPressed = New HashSet(Of Integer)
+        _justReleased = _newReleased : _newReleased = New HashSet(Of Integer)
         For Each s As ScriptEntry In _scripts.ToArray()
             If s.Running OrElse s.Aborted Then Continue For
             s.Running = True
@@ -456,7 +487,7 @@ Public NotInheritable Class Host
         AdvanceAnimations(FrameMs * TimeScale)
         GameTime += FrameMs
         FrameCount += 1
-        _justPressed.Clear() : _justReleased.Clear() : _disabled.Clear()
+        _disabled.Clear()
         ' Text shown on screen is printed when it changes; a script that ticks less often than every
         ' frame draws only on some frames, so text counts as gone after 500 ms without it.
         Dim texts As String = String.Join(" | ", _drawing.Where(Function(d) d.StartsWith("text: ")).Select(Function(d) d.Substring(6)))
