@@ -16,7 +16,7 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub ApplyHandOffset()
-            Dim ini = New IniFile(suit.suit.iniPath)
+            Dim ini = New IniFile(suit.suit.SettingsFile)
 
             ' The current values act as defaults when the key is absent.
             Me.handOffset = ini.ReadVector3(TokenDecoder.HandSection, TokenDecoder.HandOffsetKey, Me.handOffset, True)

@@ -14,7 +14,7 @@ Partial Public Class PortalScript
     ''' </summary>
     Private Sub HandleKeyPress(ByVal hkey As Keys)
 
-        Dim suitEnt As GameData.SuitData = Nothing
+        Dim suitEnt As GameData.SuitType = Nothing
 
         If hkey = Keys.None Then Return
 

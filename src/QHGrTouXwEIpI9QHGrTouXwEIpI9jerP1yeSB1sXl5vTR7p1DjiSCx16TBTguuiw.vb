@@ -35,6 +35,19 @@ Partial Public Class PortalScript
         Public AI_damageTakeCoef As Double
         Public AI_damageCauseCoef As Double
         Public victim_handAttachOffset As Vector3
+
+        Public Sub New(ByVal entry As GameData.Entry)
+            suit = entry.suit
+            maxHealth = entry.maxHealth
+            healthRegenCoef = entry.healthRegenCoef
+            damageTakeCoef = entry.damageTakeCoef
+            damageCauseCoef = entry.damageCauseCoef
+            AI_maxHealth = entry.AI_maxHealth
+            AI_healthRegenCoef = entry.AI_healthRegenCoef
+            AI_damageTakeCoef = entry.AI_damageTakeCoef
+            AI_damageCauseCoef = entry.AI_damageCauseCoef
+            victim_handAttachOffset = entry.victim_handAttachOffset
+        End Sub
     End Class
 
     ''' <summary>
