@@ -278,6 +278,9 @@ Public NotInheritable Class Natives
             Case Hash.ATTACH_ENTITY_TO_ENTITY
                 ' (entity, to, bone, x, y, z, rx, ry, rz, ...)
                 If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(2), V(3), V(6))
+            Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY
+                ' (entity, to, bone, to's bone, x, y, z, to's x, y, z, rx, ry, rz, ...)
+                If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(3), V(4), V(10))
             Case Hash.DETACH_ENTITY
                 If E(0) IsNot Nothing Then E(0).Detach()
             Case Hash.SET_ENTITY_COLLISION
@@ -313,6 +316,12 @@ Public NotInheritable Class Natives
             Case Hash.ADD_EXPLOSION
                 ' (x, y, z, type, damage scale, audible, invisible, camera shake)
                 Host.Explosion(V(0), S(4))
+            Case Hash.ADD_OWNED_EXPLOSION
+                ' (owner, x, y, z, type, damage scale, audible, invisible, camera shake)
+                Host.Explosion(V(1), S(5))
+            Case Hash.ADD_DECAL
+                ' A decal is drawn only: its handle is kept for REMOVE_DECAL.
+                Return Host.NewHandle()
             Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
                 ' (from x, y, z, to x, y, z, damage, ..., owner at 9)
                 Host.Bullet(V(0), V(3), I(6), E(9))
