@@ -47,8 +47,6 @@ Public NotInheritable Class Commands
                     If w(1).ToLowerInvariant() = "none" Then Host.CameraTarget = Nothing Else Host.CameraTarget = Vec(w, 1)
                 Case "waypoint"
                     If w(1).ToLowerInvariant() = "none" Then Host.Waypoint = Nothing Else Host.Waypoint = Vec(w, 1)
-                Case "answer"
-                    Host.MessageBoxAnswer = w(1).ToLowerInvariant() = "yes"
                 Case Else
                     Host.Say("? unknown command: " & text)
             End Select

@@ -73,8 +73,6 @@ Public NotInheritable Class Host
     Public Shared FrameCount As Integer
     Public Shared TimeCycle As String = ""
     Public Shared TimeCycleStrength As Single = 1
-    ' Answer given to a message box (True = accepted).
-    Public Shared MessageBoxAnswer As Boolean = False
 
     Public Shared ReadOnly Entities As New Dictionary(Of Integer, Entity)
     Public Shared ReadOnly ModelKinds As New Dictionary(Of Integer, String)
@@ -143,12 +141,6 @@ Public NotInheritable Class Host
         _subtitle = message
         _subtitleUntil = GameTime + duration
     End Sub
-
-    ' A message box: shown as a line, answered with MessageBoxAnswer.
-    Public Shared Function ShowMessageBox(text As String, Optional caption As String = "") As Boolean
-        Say("message box: " & If(String.IsNullOrEmpty(caption), "", caption & ": ") & text)
-        Return MessageBoxAnswer
-    End Function
 
     Public Shared Sub Drawn(what As String)
         _drawing.Add(what)
