@@ -124,11 +124,16 @@ Public Class ControlSettings
     ''' </summary>
     Public Sub Release()
         If _visible Then
-            Hide()
-            If ParentMenu IsNot Nothing Then ParentMenu.Show()
+            GoBack()
         ElseIf ParentMenu Is Nothing Then
             Show()
         End If
+    End Sub
+
+    ' Hides this menu and shows its parent, if it has one.
+    Private Sub GoBack()
+        Hide()
+        If ParentMenu IsNot Nothing Then ParentMenu.Show()
     End Sub
 
     ''' <summary>True while the number entry is open or keys are paused after LastInputTime.</summary>
@@ -158,8 +163,7 @@ Public Class ControlSettings
                 If Data.itens.Count = 0 Then Return MenuAction.none
                 Return MenuAction.selectItem
             Case Keys.Back, Keys.Escape, Keys.NumPad0
-                Hide()
-                If ParentMenu IsNot Nothing Then ParentMenu.Show()
+                GoBack()
                 Return MenuAction.back
         End Select
         Return MenuAction.none
