@@ -74,13 +74,13 @@ Public Class IniFile
     End Sub
 
     Public Function ReadBool(ByVal sOption As String, sCategory As String, bDefault As Boolean, Optional ByVal bWriteDefault As Boolean = True) As Boolean
-        Dim sVal As String = ReadRawValue(sOption, sCategory, CStr(0)).ToLower()
+        Dim sVal As String = ReadRawValue(sOption, sCategory, String.Empty).ToLower()
         ' Any text other than "true" or "1" reads as False.
         Dim bReturn As Boolean = (sVal = "true" OrElse sVal = "1")
 
-        ' A stored "0", which is what WriteBool writes for False, counts as missing here. The
-        ' default is written and returned.
-        If bWriteDefault AndAlso sVal = CStr(0) Then
+        ' A missing key is written with the default, which is returned. A stored "0", which is
+        ' what WriteBool writes for False, reads as False.
+        If bWriteDefault AndAlso sVal = String.Empty Then
             WriteRawValue(sOption, sCategory, CStr(bDefault))
             Return bDefault
         Else
@@ -119,8 +119,8 @@ Public Class IniFile
 
     Public Function ReadDouble(ByVal sOption As String, sCategory As String, dDefault As Double, Optional ByVal bWriteDefault As Boolean = True) As Double
         Dim dRes As Double
-        Dim sVal As String = ReadRawValue(sOption, sCategory, CStr(0))
-        If Not bWriteDefault OrElse Not sVal = CStr(0) Then
+        Dim sVal As String = ReadRawValue(sOption, sCategory, String.Empty)
+        If Not bWriteDefault OrElse Not sVal = String.Empty Then
             WriteRawValue("aux", "decimalseparator", CStr(0.1))
             Dim sDec As String = ReadRawValue("aux", "decimalseparator", "0")
             ' Double.TryParse treats the culture's group mark as a thousands separator. Under a
@@ -150,9 +150,9 @@ Public Class IniFile
 
     Public Function ReadInt(ByVal sOption As String, sCategory As String, iDefault As Integer, Optional ByVal bWriteDefault As Boolean = True) As Integer
         Dim iRes As Double
-        Dim sVal As String = ReadRawValue(sOption, sCategory, CStr(0))
-        ' With bWriteDefault False, a missing key yields 0.
-        If bWriteDefault AndAlso sVal = CStr(0) Then
+        Dim sVal As String = ReadRawValue(sOption, sCategory, String.Empty)
+        ' With bWriteDefault False, a missing key yields the default.
+        If bWriteDefault AndAlso sVal = String.Empty Then
             WriteRawValue(sOption, sCategory, CStr(iDefault))
             Return iDefault
         End If

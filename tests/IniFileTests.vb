@@ -27,11 +27,14 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub StoredValuesAreRead()
-        Dim ini As New IniFile(NewIni("[Main]" & vbCrLf & "Count=12" & vbCrLf & "On=1" & vbCrLf & "Key=F9" & vbCrLf & "Name=pole"))
+        Dim ini As New IniFile(NewIni("[Main]" & vbCrLf & "Count=12" & vbCrLf & "On=1" & vbCrLf & "Key=F9" & vbCrLf & "Name=pole" & vbCrLf & "Off=0" & vbCrLf & "Zero=0"))
         Assert.Equal(12, ini.ReadInt("Count", "Main", 3))
         Assert.True(ini.ReadBool("On", "Main", False))
         Assert.Equal(Keys.F9, ini.ReadKeys("Key", "Main", Keys.A))
         Assert.Equal("pole", ini.ReadString("Name", "Main", "x"))
+        Assert.False(ini.ReadBool("Off", "Main", True))
+        Assert.Equal(0, ini.ReadInt("Zero", "Main", 3))
+        Assert.Equal(0.0, ini.ReadDouble("Zero", "Main", 2.5))
     End Sub
 
     <Fact>
