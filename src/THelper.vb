@@ -361,22 +361,22 @@ Partial Public Module THelper
     End Function
 
     Public Function hasEntClearLOSToEnt(ByVal ent As Entity, ByVal target As Entity, Optional ByVal traceType As Integer = 17) As Boolean
-        Return Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, ent, target, traceType)
+        Return [Function].Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, ent, target, traceType)
     End Function
 
     Public Function hasEntityBeenDamagedByEnt(ByVal victim As Entity, ByVal attacker As Entity, Optional ByVal p As Integer = 1) As Boolean
         If Not Exists(victim) OrElse Not Exists(attacker) Then Return False
-        Return Function.Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY, victim, attacker, p)
+        Return [Function].Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY, victim, attacker, p)
     End Function
 
     Public Sub clearEntityLastDamageEntity(ByVal ent As Entity)
-        If Exists(ent) Then Function.Call(Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY, ent)
+        If Exists(ent) Then [Function].Call(Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY, ent)
     End Sub
 
     ''' <summary>The interior room ent is in (0 outdoors).</summary>
     Public Function getRoomOfEntity(ByVal ent As Entity) As Integer
         If Not Exists(ent) Then Return 0
-        Return Function.Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, ent)
+        Return [Function].Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, ent)
     End Function
 
     ''' <summary>
@@ -454,7 +454,7 @@ Partial Public Module THelper
         If Not Exists(veh) Then Return Nothing
         Dim m As New Model(modelHash)
         m.Request(1000)
-        Return Function.Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, veh, CInt(type), m.Hash, CInt(seat), True, False)
+        Return [Function].Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, veh, CInt(type), m.Hash, CInt(seat), True, False)
     End Function
 
     ''' <summary>Lets the game take ent back after ms.</summary>
@@ -466,7 +466,7 @@ Partial Public Module THelper
     ''' <summary>Makes driver do a driving action with veh for ms.</summary>
     Public Sub taskVehTempAction(ByVal driver As Ped, ByVal veh As Vehicle, ByVal action As vehTempAction, ByVal ms As Integer)
         If Not Exists(driver) OrElse Not Exists(veh) Then Exit Sub
-        Function.Call(Hash.TASK_VEHICLE_TEMP_ACTION, driver, veh, CInt(action), ms)
+        [Function].Call(Hash.TASK_VEHICLE_TEMP_ACTION, driver, veh, CInt(action), ms)
     End Sub
 
     ''' <summary>
@@ -491,32 +491,32 @@ Partial Public Module THelper
 
     ''' <summary>The game's own walking style back, blended in at blendSpeed.</summary>
     Public Sub resetPedMovementClipset(ByVal ped As Ped, ByVal blendSpeed As Double)
-        If Exists(ped) Then Function.Call(Hash.RESET_PED_MOVEMENT_CLIPSET, ped, CSng(blendSpeed))
+        If Exists(ped) Then [Function].Call(Hash.RESET_PED_MOVEMENT_CLIPSET, ped, CSng(blendSpeed))
     End Sub
 
     Public Sub setEntityProofs(ByVal ent As Entity, ByVal bBullet As Boolean, ByVal bFire As Boolean, ByVal bExplosion As Boolean, ByVal bCollision As Boolean,
                                ByVal bMelee As Boolean, ByVal bSteam As Boolean, ByVal bP7 As Boolean, ByVal bDrown As Boolean)
-        If Exists(ent) Then Function.Call(Hash.SET_ENTITY_PROOFS, ent, bBullet, bFire, bExplosion, bCollision, bMelee, bSteam, bP7, bDrown)
+        If Exists(ent) Then [Function].Call(Hash.SET_ENTITY_PROOFS, ent, bBullet, bFire, bExplosion, bCollision, bMelee, bSteam, bP7, bDrown)
     End Sub
 
     ''' <summary>Stops ped from playing the idle animations the game gives it.</summary>
     Public Sub disablePedAmbAnims(ByVal ped As Ped)
         If Not Exists(ped) Then Exit Sub
-        Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, ped, False)
-        Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, ped, False)
+        [Function].Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, ped, False)
+        [Function].Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, ped, False)
     End Sub
 
     Public Sub setPedToRagdoll(ByVal ped As Ped, ByVal minMs As Integer, ByVal maxMs As Integer, ByVal ragdollType As Integer, ByVal p4 As Boolean, ByVal p5 As Boolean, ByVal p6 As Boolean)
-        If Exists(ped) Then Function.Call(Hash.SET_PED_TO_RAGDOLL, ped, minMs, maxMs, ragdollType, p4, p5, p6)
+        If Exists(ped) Then [Function].Call(Hash.SET_PED_TO_RAGDOLL, ped, minMs, maxMs, ragdollType, p4, p5, p6)
     End Sub
 
     Public Sub damagePed(ByVal ped As Ped, ByVal damage As Integer, ByVal armorFirst As Integer)
-        If Exists(ped) Then Function.Call(Hash.APPLY_DAMAGE_TO_PED, ped, damage, armorFirst <> 0)
+        If Exists(ped) Then [Function].Call(Hash.APPLY_DAMAGE_TO_PED, ped, damage, armorFirst <> 0)
     End Sub
 
     ''' <summary>Blood of the type on ped, at the point (x, y) of its torso.</summary>
     Public Sub applyPedBloogDamage(ByVal ped As Ped, ByVal bloodType As String, ByVal x As Double, ByVal y As Double)
-        If Exists(ped) Then Function.Call(Hash.APPLY_PED_BLOOD_DAMAGE_BY_ZONE, ped, 1, CSng(x), CSng(y), bloodType)
+        If Exists(ped) Then [Function].Call(Hash.APPLY_PED_BLOOD_DAMAGE_BY_ZONE, ped, 1, CSng(x), CSng(y), bloodType)
     End Sub
 
     ''' <summary>
@@ -534,14 +534,14 @@ Partial Public Module THelper
 
     ''' <summary>One dent of damage within radius at the offset off of veh.</summary>
     Public Sub damageVehicleVisual2(ByVal veh As Vehicle, ByVal off As Vector3, ByVal damage As Double, ByVal radius As Double)
-        If Exists(veh) Then Function.Call(Hash.SET_VEHICLE_DAMAGE, veh, off.X, off.Y, off.Z, CSng(damage), CSng(radius), True)
+        If Exists(veh) Then [Function].Call(Hash.SET_VEHICLE_DAMAGE, veh, off.X, off.Y, off.Z, CSng(damage), CSng(radius), True)
     End Sub
 
     ''' <summary>A bullet of the weapon from one point to another; owner is credited when bCreditOwner.</summary>
     Public Sub fireSingleBullet(ByVal fromPos As Vector3, ByVal toPos As Vector3, ByVal owner As Ped, ByVal damage As Integer, ByVal speed As Double, ByVal weaponHash As Integer,
                                 ByVal bPerfectAccuracy As Boolean, ByVal bAudible As Boolean, ByVal bInvisible As Boolean, ByVal bCreditOwner As Boolean)
         Dim shooter As Ped = If(bCreditOwner AndAlso Exists(owner), owner, Nothing)
-        Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, fromPos.X, fromPos.Y, fromPos.Z, toPos.X, toPos.Y, toPos.Z, damage, bPerfectAccuracy, weaponHash, shooter, bAudible, bInvisible, CSng(speed))
+        [Function].Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, fromPos.X, fromPos.Y, fromPos.Z, toPos.X, toPos.Y, toPos.Z, damage, bPerfectAccuracy, weaponHash, shooter, bAudible, bInvisible, CSng(speed))
     End Sub
 
     ''' <summary>
@@ -551,7 +551,7 @@ Partial Public Module THelper
     Public Sub attachEntToEnt(ByVal ent As Entity, ByVal target As Entity, ByVal vertexIndex As Integer, ByVal boneIndex As Integer, ByVal offset As Vector3, ByVal rot As Vector3,
                               ByVal p9 As Boolean, ByVal bSoftPinning As Boolean, ByVal bCollision As Boolean, ByVal bIsPed As Boolean, ByVal bFixedRot As Boolean)
         If Not Exists(ent) OrElse Not Exists(target) Then Exit Sub
-        Function.Call(Hash.ATTACH_ENTITY_TO_ENTITY, ent, target, boneIndex, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, p9, bSoftPinning, bCollision, bIsPed, vertexIndex, bFixedRot)
+        [Function].Call(Hash.ATTACH_ENTITY_TO_ENTITY, ent, target, boneIndex, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, p9, bSoftPinning, bCollision, bIsPed, vertexIndex, bFixedRot)
     End Sub
 
     ''' <summary>Attaches ent to target so that it hangs on it by physics (it can break off by breakForce).</summary>
@@ -559,26 +559,26 @@ Partial Public Module THelper
                                         ByVal rot As Vector3, ByVal bFixedRot As Boolean, ByVal breakForce As Double, ByVal p15 As Boolean, ByVal bCollision As Boolean,
                                         ByVal bTeleport As Boolean, ByVal p18 As Integer)
         If Not Exists(ent) OrElse Not Exists(target) Then Exit Sub
-        Function.Call(Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY, ent, target, bone1, bone2, offset1.X, offset1.Y, offset1.Z, offset2.X, offset2.Y, offset2.Z,
+        [Function].Call(Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY, ent, target, bone1, bone2, offset1.X, offset1.Y, offset1.Z, offset2.X, offset2.Y, offset2.Z,
                       rot.X, rot.Y, rot.Z, CSng(breakForce), bFixedRot, p15, bCollision, bTeleport, p18)
     End Sub
 
     Public Function getPedBoneIndex(ByVal ped As Ped, ByVal boneId As Integer) As Integer
-        Return Function.Call(Of Integer)(Hash.GET_PED_BONE_INDEX, ped, boneId)
+        Return [Function].Call(Of Integer)(Hash.GET_PED_BONE_INDEX, ped, boneId)
     End Function
 
     Public Sub setCollision(ByVal ent As Entity, ByVal bCollision As Boolean, ByVal bKeepPhysics As Boolean)
-        If Exists(ent) Then Function.Call(Hash.SET_ENTITY_COLLISION, ent, bCollision, bKeepPhysics)
+        If Exists(ent) Then [Function].Call(Hash.SET_ENTITY_COLLISION, ent, bCollision, bKeepPhysics)
     End Sub
 
     ''' <summary>While bNoCollision, ent and other pass through each other.</summary>
     Public Sub setEntityNoCollisionEntity(ByVal ent As Entity, ByVal other As Entity, ByVal bNoCollision As Boolean)
         If Not Exists(ent) OrElse Not Exists(other) Then Exit Sub
-        Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, ent, other, Not bNoCollision)
+        [Function].Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, ent, other, Not bNoCollision)
     End Sub
 
     Public Sub setEntRotation(ByVal ent As Entity, ByVal rot As Vector3, ByVal rotationOrder As Integer, ByVal p As Boolean)
-        If Exists(ent) Then Function.Call(Hash.SET_ENTITY_ROTATION, ent, rot.X, rot.Y, rot.Z, rotationOrder, p)
+        If Exists(ent) Then [Function].Call(Hash.SET_ENTITY_ROTATION, ent, rot.X, rot.Y, rot.Z, rotationOrder, p)
     End Sub
 
     ''' <summary>Frees a prop from where it stands and pushes it along dir by force.</summary>
@@ -602,39 +602,39 @@ Partial Public Module THelper
                                 ByVal bLockPos As Boolean, ByVal speed As Double, ByVal startTime As Double, ByVal bLoadDict As Boolean)
         If Not Exists(ped) Then Exit Sub
         If bLoadDict Then
-            Function.Call(Hash.REQUEST_ANIM_DICT, animDict)
+            [Function].Call(Hash.REQUEST_ANIM_DICT, animDict)
             Dim t As DateTime = Now
-            While Not Function.Call(Of Boolean)(Hash.HAS_ANIM_DICT_LOADED, animDict) AndAlso Now.Subtract(t).TotalMilliseconds < 1000
+            While Not [Function].Call(Of Boolean)(Hash.HAS_ANIM_DICT_LOADED, animDict) AndAlso Now.Subtract(t).TotalMilliseconds < 1000
                 Script.Wait(0)
             End While
         End If
-        Function.Call(Hash.TASK_PLAY_ANIM, ped, animDict, animName, CSng(blendIn * animStartSpeed_coef), -8.0F, -1, CInt(flags), CSng(startTime), bLockPos, bLockPos, bLockPos)
+        [Function].Call(Hash.TASK_PLAY_ANIM, ped, animDict, animName, CSng(blendIn * animStartSpeed_coef), -8.0F, -1, CInt(flags), CSng(startTime), bLockPos, bLockPos, bLockPos)
         anim_setAnimSpeed(ped, animDict, animName, speed)
     End Sub
 
     ''' <summary>True while ped plays the clip and has not passed maxTime (0 to 1) of it.</summary>
     Public Function anim_isPlayingPedAnim(ByVal ped As Entity, ByVal animDict As String, ByVal animName As String, ByVal maxTime As Double) As Boolean
         If Not Exists(ped) Then Return False
-        If Not Function.Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, ped, animDict, animName, 3) Then Return False
+        If Not [Function].Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, ped, animDict, animName, 3) Then Return False
         Return anim_getAnimTime(ped, animDict, animName) <= maxTime
     End Function
 
     Public Function anim_getAnimTime(ByVal ped As Entity, ByVal animDict As String, ByVal animName As String) As Double
         If Not Exists(ped) Then Return 0
-        Return Function.Call(Of Single)(Hash.GET_ENTITY_ANIM_CURRENT_TIME, ped, animDict, animName)
+        Return [Function].Call(Of Single)(Hash.GET_ENTITY_ANIM_CURRENT_TIME, ped, animDict, animName)
     End Function
 
     Public Sub anim_setAnimTime(ByVal ped As Entity, ByVal animDict As String, ByVal animName As String, ByVal time As Double)
-        If Exists(ped) Then Function.Call(Hash.SET_ENTITY_ANIM_CURRENT_TIME, ped, animDict, animName, CSng(time))
+        If Exists(ped) Then [Function].Call(Hash.SET_ENTITY_ANIM_CURRENT_TIME, ped, animDict, animName, CSng(time))
     End Sub
 
     Public Sub anim_setAnimSpeed(ByVal ped As Entity, ByVal animDict As String, ByVal animName As String, ByVal speed As Double)
-        If Exists(ped) Then Function.Call(Hash.SET_ENTITY_ANIM_SPEED, ped, animDict, animName, CSng(speed * animSpeed_coef))
+        If Exists(ped) Then [Function].Call(Hash.SET_ENTITY_ANIM_SPEED, ped, animDict, animName, CSng(speed * animSpeed_coef))
     End Sub
 
     ''' <summary>Stops the clip on ped, blending out at blendOut.</summary>
     Public Sub anim_stopPedAnim(ByVal ped As Entity, ByVal animDict As String, ByVal animName As String, ByVal blendOut As Double)
-        If Exists(ped) Then Function.Call(Hash.STOP_ANIM_TASK, ped, animDict, animName, CSng(blendOut))
+        If Exists(ped) Then [Function].Call(Hash.STOP_ANIM_TASK, ped, animDict, animName, CSng(blendOut))
     End Sub
 
 #End Region
@@ -643,39 +643,39 @@ Partial Public Module THelper
 
     ''' <summary>Loads a particle asset, waiting up to a second for it.</summary>
     Public Sub ptfx_requestAsset(ByVal asset As String)
-        Function.Call(Hash.REQUEST_NAMED_PTFX_ASSET, asset)
+        [Function].Call(Hash.REQUEST_NAMED_PTFX_ASSET, asset)
         Dim t As DateTime = Now
-        While Not Function.Call(Of Boolean)(Hash.HAS_NAMED_PTFX_ASSET_LOADED, asset) AndAlso Now.Subtract(t).TotalMilliseconds < 1000
+        While Not [Function].Call(Of Boolean)(Hash.HAS_NAMED_PTFX_ASSET_LOADED, asset) AndAlso Now.Subtract(t).TotalMilliseconds < 1000
             Script.Wait(0)
         End While
     End Sub
 
     Private Sub useAsset(ByVal asset As String)
-        If Not Function.Call(Of Boolean)(Hash.HAS_NAMED_PTFX_ASSET_LOADED, asset) Then ptfx_requestAsset(asset)
-        Function.Call(Hash.USE_PARTICLE_FX_ASSET, asset)
+        If Not [Function].Call(Of Boolean)(Hash.HAS_NAMED_PTFX_ASSET_LOADED, asset) Then ptfx_requestAsset(asset)
+        [Function].Call(Hash.USE_PARTICLE_FX_ASSET, asset)
     End Sub
 
     ''' <summary>A one-off effect on ent, at offset and rot from it.</summary>
     Public Sub ptfx_triggerOnEntity(ByVal ent As Entity, ByVal asset As String, ByVal name As String, ByVal offset As Vector3, ByVal rot As Vector3, ByVal scale As Double, ByVal alpha As Double)
         If Not Exists(ent) Then Exit Sub
         useAsset(asset)
-        Function.Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
-        Function.Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, name, ent, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, CSng(scale), False, False, False)
+        [Function].Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
+        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, name, ent, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, CSng(scale), False, False, False)
     End Sub
 
     ''' <summary>A one-off effect on a bone of ped.</summary>
     Public Sub ptfx_triggerOnPedBone(ByVal ped As Ped, ByVal boneId As Integer, ByVal asset As String, ByVal name As String, ByVal offset As Vector3, ByVal rot As Vector3, ByVal scale As Double, ByVal alpha As Double)
         If Not Exists(ped) Then Exit Sub
         useAsset(asset)
-        Function.Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
-        Function.Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, boneId, CSng(scale), False, False, False)
+        [Function].Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
+        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, boneId, CSng(scale), False, False, False)
     End Sub
 
     ''' <summary>A lasting effect on ent; returns its handle (0 when none).</summary>
     Public Function ptfx_startOnEntity(ByVal ent As Entity, ByVal asset As String, ByVal name As String, ByVal offset As Vector3, ByVal rot As Vector3, ByVal scale As Double, ByVal alpha As Double, ByVal bInvertAxis As Boolean) As Integer
         If Not Exists(ent) Then Return 0
         useAsset(asset)
-        Dim h As Integer = Function.Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_ENTITY, name, ent, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, CSng(scale), bInvertAxis, bInvertAxis, bInvertAxis)
+        Dim h As Integer = [Function].Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_ENTITY, name, ent, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, CSng(scale), bInvertAxis, bInvertAxis, bInvertAxis)
         ptfx_setAlpha(h, alpha)
         Return h
     End Function
@@ -684,38 +684,38 @@ Partial Public Module THelper
     Public Function ptfx_startOnPedBone(ByVal ped As Ped, ByVal boneId As Integer, ByVal asset As String, ByVal name As String, ByVal offset As Vector3, ByVal rot As Vector3, ByVal scale As Double, ByVal alpha As Double) As Integer
         If Not Exists(ped) Then Return 0
         useAsset(asset)
-        Dim h As Integer = Function.Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, getPedBoneIndex(ped, boneId), CSng(scale), False, False, False)
+        Dim h As Integer = [Function].Call(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, getPedBoneIndex(ped, boneId), CSng(scale), False, False, False)
         ptfx_setAlpha(h, alpha)
         Return h
     End Function
 
     Public Sub ptfx_setColorValues(ByVal handle As Integer, ByVal r As Byte, ByVal g As Byte, ByVal b As Byte)
-        Function.Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, handle, r / 255.0F, g / 255.0F, b / 255.0F, False)
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, handle, r / 255.0F, g / 255.0F, b / 255.0F, False)
     End Sub
 
     Public Sub ptfx_setScale(ByVal handle As Integer, ByVal scale As Double)
-        Function.Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, handle, CSng(scale))
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, handle, CSng(scale))
     End Sub
 
     Public Sub ptfx_setAlpha(ByVal handle As Integer, ByVal alpha As Double)
-        Function.Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, handle, CSng(alpha))
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, handle, CSng(alpha))
     End Sub
 
     Public Sub ptfx_setOffset(ByVal handle As Integer, ByVal offset As Vector3, ByVal rot As Vector3)
-        Function.Call(Hash.SET_PARTICLE_FX_LOOPED_OFFSETS, handle, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z)
+        [Function].Call(Hash.SET_PARTICLE_FX_LOOPED_OFFSETS, handle, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z)
     End Sub
 
     ''' <summary>Stops emitting; the particles out already fade by themselves.</summary>
     Public Sub ptfx_stop(ByVal handle As Integer)
-        Function.Call(Hash.STOP_PARTICLE_FX_LOOPED, handle, False)
+        [Function].Call(Hash.STOP_PARTICLE_FX_LOOPED, handle, False)
     End Sub
 
     Public Sub ptfx_remove(ByVal handle As Integer, ByVal p As Boolean)
-        Function.Call(Hash.REMOVE_PARTICLE_FX, handle, p)
+        [Function].Call(Hash.REMOVE_PARTICLE_FX, handle, p)
     End Sub
 
     Public Sub ptfx_removeOnRange(ByVal pos As Vector3, ByVal radius As Double)
-        Function.Call(Hash.REMOVE_PARTICLE_FX_IN_RANGE, pos.X, pos.Y, pos.Z, CSng(radius))
+        [Function].Call(Hash.REMOVE_PARTICLE_FX_IN_RANGE, pos.X, pos.Y, pos.Z, CSng(radius))
     End Sub
 
     ''' <summary>
@@ -735,7 +735,7 @@ Partial Public Module THelper
     ''' <summary>Makes sure the aux prop is there (made at the player, hidden, frozen and without collision).</summary>
     Public Function checkPTFXPropAux() As Boolean
         If Not Exists(ptfxPropAux) Then
-            ptfxPropAux = World.CreateProp(New Model(PtfxPropAuxModel), Game.Player.Character.Position, Vector3.Zero, False, False)
+            ptfxPropAux = World.CreateProp(New Model(PtfxPropAuxModel), Game.Player.Character.Position, False, False)
             If Exists(ptfxPropAux) Then
                 ptfxPropAux.FreezePosition = True
                 ptfxPropAux.IsVisible = False
@@ -763,7 +763,7 @@ Partial Public Module THelper
     ''' </summary>
     Public Function addDecal(ByVal pos As Vector3, ByVal type As TDecalTypes, ByVal width As Double, ByVal height As Double, ByVal timeout As Double,
                              ByVal alpha As Double, ByVal r As Double, ByVal g As Double, ByVal b As Double) As Integer
-        Dim h As Integer = Function.Call(Of Integer)(Hash.ADD_DECAL, CInt(type), pos.X, pos.Y, pos.Z, 0.0F, 0.0F, -1.0F, 0.0F, 1.0F, 0.0F, CSng(width), CSng(height),
+        Dim h As Integer = [Function].Call(Of Integer)(Hash.ADD_DECAL, CInt(type), pos.X, pos.Y, pos.Z, 0.0F, 0.0F, -1.0F, 0.0F, 1.0F, 0.0F, CSng(width), CSng(height),
                                                      CSng(r), CSng(g), CSng(b), CSng(alpha), CSng(timeout), False, False, False)
         If h <> 0 Then _decals.Add(New TDecal With {.handle = h, .type = type, .pos = pos})
         Return h
@@ -778,7 +778,7 @@ Partial Public Module THelper
         Dim reach As Double = System.Math.Max(width, height) / 2
         For i As Integer = _decals.Count - 1 To 0 Step -1
             If _tempDecalTypes.Contains(_decals(i).type) AndAlso _decals(i).pos.DistanceTo(pos) <= reach Then
-                Function.Call(Hash.REMOVE_DECAL, _decals(i).handle)
+                [Function].Call(Hash.REMOVE_DECAL, _decals(i).handle)
                 _decals.RemoveAt(i)
             End If
         Next
@@ -794,9 +794,9 @@ Partial Public Module THelper
     ''' <summary>An explosion of the type at pos, owned by owner when given.</summary>
     Public Sub addExplosion(ByVal pos As Vector3, ByVal type As TExplosionType, ByVal damageScale As Double, ByVal cameraShake As Double, ByVal bAudible As Boolean, ByVal bInvisible As Boolean, ByVal owner As Entity)
         If Exists(owner) Then
-            Function.Call(Hash.ADD_OWNED_EXPLOSION, owner, pos.X, pos.Y, pos.Z, CInt(type), CSng(damageScale), bAudible, bInvisible, CSng(cameraShake))
+            [Function].Call(Hash.ADD_OWNED_EXPLOSION, owner, pos.X, pos.Y, pos.Z, CInt(type), CSng(damageScale), bAudible, bInvisible, CSng(cameraShake))
         Else
-            Function.Call(Hash.ADD_EXPLOSION, pos.X, pos.Y, pos.Z, CInt(type), CSng(damageScale), bAudible, bInvisible, CSng(cameraShake))
+            [Function].Call(Hash.ADD_EXPLOSION, pos.X, pos.Y, pos.Z, CInt(type), CSng(damageScale), bAudible, bInvisible, CSng(cameraShake))
         End If
     End Sub
 
@@ -848,21 +848,21 @@ Partial Public Module THelper
     ''' <summary>A game sound on ent; with soundId -1 the game picks the id.</summary>
     Public Sub playSoundFromEntity(ByVal soundId As Integer, ByVal audioName As String, ByVal ent As Entity, ByVal audioRef As String)
         If Not Exists(ent) Then Exit Sub
-        Function.Call(Hash.PLAY_SOUND_FROM_ENTITY, soundId, audioName, ent, audioRef, False, 0)
+        [Function].Call(Hash.PLAY_SOUND_FROM_ENTITY, soundId, audioName, ent, audioRef, False, 0)
     End Sub
 
     Public Sub stopSound(ByVal soundId As Integer)
-        Function.Call(Hash.STOP_SOUND, soundId)
+        [Function].Call(Hash.STOP_SOUND, soundId)
     End Sub
 
     ''' <summary>Gives the sound id back to the game (stopping its sound first when bStop).</summary>
     Public Sub releaseSoundID(ByVal soundId As Integer, ByVal bStop As Boolean, ByVal p As Boolean)
         If bStop Then stopSound(soundId)
-        Function.Call(Hash.RELEASE_SOUND_ID, soundId)
+        [Function].Call(Hash.RELEASE_SOUND_ID, soundId)
     End Sub
 
     Public Sub playPainSound(ByVal ped As Ped, ByVal type As TPainType)
-        If Exists(ped) Then Function.Call(Hash.PLAY_PAIN, ped, CInt(type), 0)
+        If Exists(ped) Then [Function].Call(Hash.PLAY_PAIN, ped, CInt(type), 0)
     End Sub
 
 #End Region
@@ -964,16 +964,16 @@ Partial Public Module THelper
 #Region "Time cycle"
 
     Public Sub changeTimeCycle(ByVal name As String, ByVal strength As Double)
-        Function.Call(Hash.SET_TIMECYCLE_MODIFIER, name)
+        [Function].Call(Hash.SET_TIMECYCLE_MODIFIER, name)
         setTimeCycleForce(strength)
     End Sub
 
     Public Sub setTimeCycleForce(ByVal strength As Double)
-        Function.Call(Hash.SET_TIMECYCLE_MODIFIER_STRENGTH, CSng(strength))
+        [Function].Call(Hash.SET_TIMECYCLE_MODIFIER_STRENGTH, CSng(strength))
     End Sub
 
     Public Sub clearTimeCycle()
-        Function.Call(Hash.CLEAR_TIMECYCLE_MODIFIER)
+        [Function].Call(Hash.CLEAR_TIMECYCLE_MODIFIER)
     End Sub
 
 #End Region
@@ -1010,7 +1010,7 @@ Partial Public Module THelper
     Public Function Convert3dTo2d(ByVal pos As Vector3) As Vector2
         Dim x As New OutputArgument()
         Dim y As New OutputArgument()
-        If Function.Call(Of Boolean)(Hash.GET_SCREEN_COORD_FROM_WORLD_COORD, pos.X, pos.Y, pos.Z, x, y) Then
+        If [Function].Call(Of Boolean)(Hash.GET_SCREEN_COORD_FROM_WORLD_COORD, pos.X, pos.Y, pos.Z, x, y) Then
             Return New Vector2(x.GetResult(Of Single)(), y.GetResult(Of Single)())
         End If
         Return New Vector2(-1, -1)
@@ -1051,14 +1051,14 @@ Partial Public Module THelper
 
     ''' <summary>Text at the screen point (0 to 1), of scale, font and colour.</summary>
     Private Sub drawText(ByVal text As String, ByVal x As Double, ByVal y As Double, ByVal color As Color, ByVal bCenter As Boolean, ByVal bOutline As Boolean, ByVal scale As Double, ByVal font As Integer)
-        Function.Call(Hash.SET_TEXT_FONT, font)
-        Function.Call(Hash.SET_TEXT_SCALE, CSng(scale), CSng(scale))
-        Function.Call(Hash.SET_TEXT_COLOUR, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
-        Function.Call(Hash.SET_TEXT_CENTRE, bCenter)
-        If bOutline Then Function.Call(Hash.SET_TEXT_OUTLINE)
-        Function.Call(Hash.BEGIN_TEXT_COMMAND_DISPLAY_TEXT, "STRING")
-        Function.Call(Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, text)
-        Function.Call(Hash.END_TEXT_COMMAND_DISPLAY_TEXT, CSng(x), CSng(y))
+        [Function].Call(Hash.SET_TEXT_FONT, font)
+        [Function].Call(Hash.SET_TEXT_SCALE, CSng(scale), CSng(scale))
+        [Function].Call(Hash.SET_TEXT_COLOUR, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
+        [Function].Call(Hash.SET_TEXT_CENTRE, bCenter)
+        If bOutline Then [Function].Call(Hash.SET_TEXT_OUTLINE)
+        [Function].Call(Hash.BEGIN_TEXT_COMMAND_DISPLAY_TEXT, "STRING")
+        [Function].Call(Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, text)
+        [Function].Call(Hash.END_TEXT_COMMAND_DISPLAY_TEXT, CSng(x), CSng(y))
     End Sub
 
     ''' <summary>Text shown at a world position, moved by offset on screen.</summary>
@@ -1079,22 +1079,27 @@ Partial Public Module THelper
 
     ''' <summary>True while the control is held, whether the script disabled it or not.</summary>
     Public Function isButtonPressed(ByVal control As controls) As Boolean
-        Return Function.Call(Of Boolean)(Hash.IS_CONTROL_PRESSED, 0, CInt(control)) OrElse Function.Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_PRESSED, 0, CInt(control))
+        Return [Function].Call(Of Boolean)(Hash.IS_CONTROL_PRESSED, 0, CInt(control)) OrElse [Function].Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_PRESSED, 0, CInt(control))
     End Function
 
     ''' <summary>True on the frame the control goes down; a disabled control counts unless bEnabledOnly.</summary>
     Public Function isButtonJustPressed(ByVal control As controls, Optional ByVal bEnabledOnly As Boolean = False) As Boolean
-        If Function.Call(Of Boolean)(Hash.IS_CONTROL_JUST_PRESSED, 0, CInt(control)) Then Return True
-        Return Not bEnabledOnly AndAlso Function.Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(control))
+        If [Function].Call(Of Boolean)(Hash.IS_CONTROL_JUST_PRESSED, 0, CInt(control)) Then Return True
+        Return Not bEnabledOnly AndAlso [Function].Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(control))
     End Function
 
     ''' <summary>Gives the control to the game (bEnable) or keeps it from the game for this frame.</summary>
     Public Sub toggleControl(ByVal control As controls, ByVal bEnable As Boolean)
         If bEnable Then
-            Function.Call(Hash.ENABLE_CONTROL_ACTION, 0, CInt(control), True)
+            [Function].Call(Hash.ENABLE_CONTROL_ACTION, 0, CInt(control), True)
         Else
-            Function.Call(Hash.DISABLE_CONTROL_ACTION, 0, CInt(control), True)
+            [Function].Call(Hash.DISABLE_CONTROL_ACTION, 0, CInt(control), True)
         End If
+    End Sub
+
+    ''' <summary>With b the player aims freely: the aim does not lock on to targets.</summary>
+    Public Sub lockPlayerFreeAim(ByVal b As Boolean)
+        [Function].Call(Hash.SET_PLAYER_LOCKON, Game.Player, Not b)
     End Sub
 
     ''' <summary>True while the player plays with a controller.</summary>
@@ -1123,8 +1128,8 @@ Partial Public Module THelper
 
     ''' <summary>How far the mouse moved left (-) or right (+) since the last call, in screen pixels.</summary>
     Public Function getMouseChange_X(ByVal bEnabledOnly As Boolean) As Double
-        Dim v As Double = Function.Call(Of Single)(Hash.GET_CONTROL_NORMAL, 0, INPUT_LOOK_LR)
-        If Not bEnabledOnly AndAlso v = 0 Then v = Function.Call(Of Single)(Hash.GET_DISABLED_CONTROL_NORMAL, 0, INPUT_LOOK_LR)
+        Dim v As Double = [Function].Call(Of Single)(Hash.GET_CONTROL_NORMAL, 0, INPUT_LOOK_LR)
+        If Not bEnabledOnly AndAlso v = 0 Then v = [Function].Call(Of Single)(Hash.GET_DISABLED_CONTROL_NORMAL, 0, INPUT_LOOK_LR)
         Return v * UI.WIDTH
     End Function
 
@@ -1166,7 +1171,7 @@ Partial Public Module THelper
     ''' <summary>The ground under pos, or Zero when there is none.</summary>
     Public Function getGroundPos(ByVal pos As Vector3) As Vector3
         Dim z As New OutputArgument()
-        If Function.Call(Of Boolean)(Hash.GET_GROUND_Z_FOR_3D_COORD, pos.X, pos.Y, pos.Z, z, False) Then
+        If [Function].Call(Of Boolean)(Hash.GET_GROUND_Z_FOR_3D_COORD, pos.X, pos.Y, pos.Z, z, False) Then
             Return New Vector3(pos.X, pos.Y, z.GetResult(Of Single)())
         End If
         Return Vector3.Zero
@@ -1210,7 +1215,7 @@ Partial Public Module THelper
     End Function
 
     Private Sub drawMessage(ByVal text As String, ByVal title As String, ByVal hint As String)
-        Function.Call(Hash.DRAW_RECT, 0.5F, 0.5F, 0.5F, 0.4F, 0, 0, 0, 200)
+        [Function].Call(Hash.DRAW_RECT, 0.5F, 0.5F, 0.5F, 0.4F, 0, 0, 0, 200)
         drawText(title, 0.5, 0.32, Color.White, True, True, 0.6, 1)
         drawText(text, 0.5, 0.42, Color.White, True, False, 0.4, 0)
         drawText(hint, 0.5, 0.64, Color.LightGray, True, False, 0.35, 0)
