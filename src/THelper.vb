@@ -668,7 +668,7 @@ Partial Public Module THelper
         If Not Exists(ped) Then Exit Sub
         useAsset(asset)
         [Function].Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
-        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, boneId, CSng(scale), False, False, False)
+        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, getPedBoneIndex(ped, boneId), CSng(scale), False, False, False)
     End Sub
 
     ''' <summary>A lasting effect on ent; returns its handle (0 when none).</summary>
