@@ -1206,11 +1206,16 @@ Partial Public Module THelper
             drawMessage(text, title, hint)
             Return True
         End If
+        ' The press that opened the message is let go first, so that it does not answer it.
+        Do While isButtonPressed(controls.INPUT_FRONTEND_ACCEPT) OrElse isButtonPressed(controls.INPUT_FRONTEND_CANCEL)
+            drawMessage(text, title, hint)
+            Script.Wait(5)
+        Loop
         Do
             drawMessage(text, title, hint)
             Script.Wait(5)
-            If isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then Return True
-            If isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then Return False
+            If isButtonPressed(controls.INPUT_FRONTEND_ACCEPT) OrElse isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then Return True
+            If isButtonPressed(controls.INPUT_FRONTEND_CANCEL) OrElse isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then Return False
         Loop
     End Function
 
