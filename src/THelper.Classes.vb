@@ -106,7 +106,7 @@ Partial Public Module THelper
                 End If
                 If THelper.usingController() Then
                     For Each button As controllerControls In [Enum].GetValues(GetType(controllerControls))
-                        If THotkey.isControllerButtonPressed(button) Then
+                        If isControllerButtonPressed(button) Then
                             hk.button = button
                             hk.save()
                             Exit Do
@@ -204,10 +204,6 @@ Partial Public Module THelper
                 Return bKeyboard OrElse (THelper.usingController() AndAlso isControllerButtonPressed(button))
             End Function
 
-            Friend Shared Function isControllerButtonPressed(ByVal button As controllerControls) As Boolean
-                Return THelper.isButtonPressed(CType(CInt(button), controls))
-            End Function
-
         End Class
 
     End Class
@@ -246,9 +242,9 @@ Partial Public Module THelper
             menu.Close()
         End Sub
 
-        ''' <summary>Writes the lines, one a line, to a text file named after the script.</summary>
+        ''' <summary>Writes the lines, one a line, to a text file named after the script, beside it.</summary>
         Public Sub exportInfo()
-            Dim sPath As String = TokenDecoder.ScriptsFolder & THelper.getScriptname() & ".txt"
+            Dim sPath As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), THelper.getScriptname() & ".txt")
             File.WriteAllLines(sPath, _lines)
             GTA.UI.Notify(sPath, False)
         End Sub
@@ -474,7 +470,7 @@ Partial Public Module THelper
         Public volume As Double
         Public range As Double
 
-        Private _voice As SoundVoice
+        Private _voice As ScriptHost.SoundVoice
 
         Public Sub New(ByVal file As String, ByVal ent As Entity, ByVal bLoop As Boolean, ByVal volume As Double, ByVal range As Double)
             Me.New(file, ent.Position, bLoop, volume, range)
@@ -485,7 +481,7 @@ Partial Public Module THelper
             soundPos = pos
             Me.volume = volume
             Me.range = range
-            _voice = SoundDevice.Play(file, CSng(getVolume()), bLoop)
+            _voice = ScriptHost.SoundDevice.Play(file, CSng(getVolume()), bLoop)
             _playing.Add(Me)
         End Sub
 

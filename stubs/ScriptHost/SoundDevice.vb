@@ -1,7 +1,9 @@
 ' Stand-in for the audio output device and the wave-playing library that the script's 3D sound
 ' player (THelper.T3DSoundPlayer) plays its sound files through. No sound files or sound card are
 ' here: a voice is a record of what was played (file, looping, volume as it changes, stopped or
-' faded out), and a file plays as a blank of BlankLengthMs of game time unless it loops.
+' faded out), and a file plays as a blank of BlankLengthMs of game time unless it loops. A voice
+' started is told as a line of the host's output.
+Namespace ScriptHost
 
 Public Class SoundDevice
 
@@ -16,6 +18,7 @@ Public Class SoundDevice
     Public Shared Function Play(ByVal file As String, ByVal volume As Single, ByVal bLoop As Boolean) As SoundVoice
         Dim voice As New SoundVoice(file, volume, bLoop, Now())
         Played.Add(voice)
+        Host.Say("sound file " & file & " (volume " & Host.F(volume) & If(bLoop, ", looped", "") & ")")
         Return voice
     End Function
 
@@ -73,3 +76,5 @@ Public Class SoundVoice
     End Sub
 
 End Class
+
+End Namespace
