@@ -20,6 +20,11 @@ Partial Public Module THelper
 
         Private _name As String
         Private _hotkeys As New List(Of THotkey)
+        ' The rebinding menu while it is open, the menu to go back to, and the hotkey whose new
+        ' binding is awaited.
+        Private _menu As ControlSettings
+        Private _parentMenu As ControlSettings
+        Private _rebinding As THotkey
 
         Public Sub New(ByVal name As String)
             _name = name
@@ -37,91 +42,97 @@ Partial Public Module THelper
         End Function
 
         ''' <summary>
-        ''' Reads every hotkey once a frame. While bEnabled is False the hotkeys read as released.
+        ''' Reads every hotkey once a frame and runs the rebinding menu while it is open. While
+        ''' bEnabled is False, or the menu is open, the hotkeys read as released.
         ''' </summary>
         Public Sub tick(ByVal bEnabled As Boolean)
             For Each hk As THotkey In _hotkeys
-                hk.update(bEnabled)
+                hk.update(bEnabled AndAlso _menu Is Nothing)
             Next
+            If _menu IsNot Nothing Then menuTick()
         End Sub
 
         ''' <summary>
         ''' A key that went down since the last frame counts as pressed on the next tick, even if
-        ''' it was released before the tick looked.
+        ''' it was released before the tick looked. While the rebinding menu is open the keys go
+        ''' to it instead.
         ''' </summary>
         Public Sub keyDown(ByVal key As Keys)
+            If _menu IsNot Nothing Then
+                menuKey(key)
+                Exit Sub
+            End If
             For Each hk As THotkey In _hotkeys
                 If hk.key <> Keys.None AndAlso hk.key = key Then hk.keyHit()
             Next
         End Sub
 
         ''' <summary>
-        ''' Lets the player rebind the hotkeys from a menu: accept on a hotkey waits for the new key
-        ''' (or controller button) and saves it; cancel while waiting keeps the old binding, and
-        ''' cancel in the list closes it and shows parentMenu again.
+        ''' Opens the menu that lets the player rebind the hotkeys, one item each showing its
+        ''' binding. Selecting an item waits for the new key (or controller button) and saves it;
+        ''' Escape while waiting keeps the old binding, and Escape or Back in the list closes the
+        ''' menu and shows parentMenu again.
         ''' </summary>
         Public Sub getNewHotkeys(ByVal parentMenu As ControlSettings)
-            Dim menu As New ControlSettings(_name, False)
+            _parentMenu = parentMenu
+            _rebinding = Nothing
+            _menu = New ControlSettings(_name, False)
             For Each hk As THotkey In _hotkeys
-                menu.AddItem(hk.name, hk.caption, hk.getBindingStr(), -1).obj = hk
+                _menu.AddItem(hk.name, hk.caption, hk.getBindingStr(), -1).obj = hk
             Next
-            menu.Show()
-            Do While True
-                GTA.Script.Wait(5)
-                menu.Draw()
-                If THelper.isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then
-                    Dim item = menu.GetSelectedItem()
-                    Dim hk As THotkey = CType(item.obj, THotkey)
-                    item.value = "..."
-                    readNewBinding(hk, menu)
-                    item.value = hk.getBindingStr()
-                ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then
-                    Exit Do
-                ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_DOWN, False) Then
-                    menu.ProcessKey(Keys.Down)
-                ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_UP, False) Then
-                    menu.ProcessKey(Keys.Up)
-                End If
-            Loop
-            menu.Close()
-            If parentMenu IsNot Nothing Then parentMenu.Show()
+            _menu.Show()
         End Sub
 
-        ' Waits for every key to be let go (so the key that chose the item is not taken), then
-        ' for the next key, or controller button while a controller is in use.
-        Private Sub readNewBinding(ByVal hk As THotkey, ByVal menu As ControlSettings)
-            Do While getPressedKey() <> Keys.None
-                GTA.Script.Wait(5)
-                menu.Draw()
-            Loop
-            Do While True
-                GTA.Script.Wait(5)
-                menu.Draw()
-                If THelper.isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then Exit Do
-                Dim key As Keys = getPressedKey()
-                If key <> Keys.None Then
-                    hk.key = key
-                    hk.save()
-                    Exit Do
+        Private Sub menuKey(ByVal key As Keys)
+            If _rebinding IsNot Nothing Then
+                If key <> Keys.Escape Then
+                    _rebinding.key = key
+                    _rebinding.save()
                 End If
-                If THelper.usingController() Then
-                    For Each button As controllerControls In [Enum].GetValues(GetType(controllerControls))
-                        If isControllerButtonPressed(button) Then
-                            hk.button = button
-                            hk.save()
-                            Exit Do
-                        End If
-                    Next
-                End If
-            Loop
+                endRebinding()
+            ElseIf key = Keys.Escape OrElse key = Keys.Back Then
+                closeMenu()
+            ElseIf _menu.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
+                _rebinding = CType(_menu.GetSelectedItem().obj, THotkey)
+                _menu.GetSelectedItem().value = "..."
+            End If
         End Sub
 
-        Private Shared Function getPressedKey() As Keys
-            For Each key As Keys In [Enum].GetValues(GetType(Keys))
-                If key > Keys.None AndAlso key <= Keys.OemClear AndAlso THelper._iskeyPressed(key) Then Return key
-            Next
-            Return Keys.None
-        End Function
+        ' A controller works the menu through the frontend controls; while a binding is awaited,
+        ' the first controller button pressed becomes it.
+        Private Sub menuTick()
+            _menu.Draw()
+            If Not THelper.usingController() Then Exit Sub
+            If _rebinding IsNot Nothing Then
+                For Each button As controllerControls In [Enum].GetValues(GetType(controllerControls))
+                    If isControllerButtonJustPressed(button) Then
+                        _rebinding.button = button
+                        _rebinding.save()
+                        endRebinding()
+                        Exit For
+                    End If
+                Next
+            ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then
+                menuKey(Keys.Return)
+            ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then
+                closeMenu()
+            ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_DOWN, False) Then
+                _menu.ProcessKey(Keys.Down)
+            ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_UP, False) Then
+                _menu.ProcessKey(Keys.Up)
+            End If
+        End Sub
+
+        Private Sub endRebinding()
+            _menu.GetSelectedItem().value = _rebinding.getBindingStr()
+            _rebinding = Nothing
+        End Sub
+
+        Private Sub closeMenu()
+            _menu.Close()
+            _menu = Nothing
+            If _parentMenu IsNot Nothing Then _parentMenu.Show()
+        End Sub
 
         Public Class THotkey
 
