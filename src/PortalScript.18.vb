@@ -136,17 +136,17 @@ Partial Public Class PortalScript
 
             UpdateTimeCycle()
 
-            If FleeCooldown < 1.0 AndAlso PortalScript._isActive Then
+            If FleeCooldown < 1.0 AndAlso PortalScript._massKillEnabled Then
                 [Function].Call(CType(&H95E3D6257B166CF2UL, Hash), FleeCooldown)
                 [Function].Call(CType(&H7A556143A1C03898UL, Hash), FleeCooldown)
             End If
 
-            If RecoverCooldown < 1.0 AndAlso Not PortalScript._isReversing AndAlso PortalScript._isActive Then
+            If RecoverCooldown < 1.0 AndAlso Not PortalScript._isReversing AndAlso PortalScript._massKillEnabled Then
                 [Function].Call(CType(&H245A6883D966D537UL, Hash), RecoverCooldown)
             End If
 
             If massKill_keepTasks Then
-                If FleeCooldown <= 0 AndAlso PortalScript._isActive Then
+                If FleeCooldown <= 0 AndAlso PortalScript._massKillEnabled Then
                     If bPlayer Then
                         [Function].Call(CType(&HDB172424876553F4UL, Hash), Game.Player, False)
                         Game.Player.WantedLevel = 0

@@ -3,7 +3,7 @@ Imports GTA
 Partial Public Class PortalScript
     Inherits Script
 
-    Private Shared _statusIndex As Integer
+    Private Shared _cameraMode As Integer
 
     ''' <summary>
     ''' Checks at most once a second. The timer is reset before the file is read, so a failed or
@@ -16,7 +16,7 @@ Partial Public Class PortalScript
             _lastRefresh = Now
             If _routeState.ReadString(TokenDecoder.CommandSection, TokenDecoder.CommandKey, "", True) = THelper.getScriptname() Then
                 _routeState.WriteRawValue(TokenDecoder.ResetSection, TokenDecoder.ResetKey, "")
-                If Not Initialize(True) Then
+                If Not Initialize() Then
                     Return
                 End If
                 ' BackupHandle, _aimMenu and MainEntity may be Nothing and are skipped. The next
@@ -38,26 +38,16 @@ Partial Public Class PortalScript
         End If
     End Sub
 
-    Private Shared Function Initialize(Optional ByVal enabled As Boolean = True) As Boolean
-        Dim result As Boolean
-        Try
-            result = True
-        Catch ex As Exception
-            result = True
-        End Try
-        Return result
-    End Function
-
     ''' <summary>
-    ''' _statusIndex is Shared, so all instances report one status. Values other than 0, 1 and 2,
+    ''' _cameraMode is Shared, so all instances report one status. Values other than 0, 1 and 2,
     ''' including negative ones, give StatusUnknown.
     ''' </summary>
     Private Function GetStatusText() As String
-        If _statusIndex = 0 Then
+        If _cameraMode = 0 Then
             Return TokenDecoder.StatusIdle
-        ElseIf _statusIndex = 1 Then
+        ElseIf _cameraMode = 1 Then
             Return TokenDecoder.StatusArmed
-        ElseIf _statusIndex = 2 Then
+        ElseIf _cameraMode = 2 Then
             Return TokenDecoder.StatusActive
         Else
             Return TokenDecoder.StatusUnknown

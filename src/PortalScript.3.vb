@@ -34,24 +34,24 @@ Partial Public Class PortalScript
             ' The current binding is passed as the default, so a missing entry keeps the existing
             ' hotkey.
             _nextHotkey = _routeState.ReadKeys(TokenDecoder.NextHotkeySection, TokenDecoder.NextHotkeyKey, _nextHotkey, True)
-            _previousHotkey = _routeState.ReadKeys(TokenDecoder.PreviousHotkeySection, TokenDecoder.PreviousHotkeyKey, _previousHotkey, True)
+            _hotkeyModifier = _routeState.ReadKeys(TokenDecoder.PreviousHotkeySection, TokenDecoder.PreviousHotkeyKey, _hotkeyModifier, True)
             ' This overwrites the file in the scripts folder named after this script with
             ' _settingsPath on every load.
             writer = New StreamWriter(TokenDecoder.ScriptsFolder & THelper.getScriptname() & TokenDecoder.PathFileExtension)
             writer.Write(_settingsPath)
             writer.Close()
             writer.Dispose()
-            _config = New IniFile("")
-            _config.ReadString(TokenDecoder.VersionSection, TokenDecoder.VersionKey, TokenDecoder.VersionDefault, True)
-            THelper.setScreenHeightCoef(_config.ReadDouble(TokenDecoder.ScreenHeightSection, TokenDecoder.ScreenHeightKey, THelper.getScreenHeightCoef(), True))
-            THelper.setScreenWidthCoef(_config.ReadDouble(TokenDecoder.ScreenWidthSection, TokenDecoder.ScreenWidthKey, THelper.getScreenwidthCoef(), True))
+            _configFile = New IniFile("")
+            _configFile.ReadString(TokenDecoder.VersionSection, TokenDecoder.VersionKey, TokenDecoder.VersionDefault, True)
+            THelper.setScreenHeightCoef(_configFile.ReadDouble(TokenDecoder.ScreenHeightSection, TokenDecoder.ScreenHeightKey, THelper.getScreenHeightCoef(), True))
+            THelper.setScreenWidthCoef(_configFile.ReadDouble(TokenDecoder.ScreenWidthSection, TokenDecoder.ScreenWidthKey, THelper.getScreenwidthCoef(), True))
             ' Only the exact text "1" counts as on. A missing key falls back to "0", so the custom
             ' screen coefficient stays off.
-            THelper.setbUseCustomScreenCoef(_config.ReadString(TokenDecoder.CustomScreenSection, TokenDecoder.CustomScreenKey, "0", True) = "1")
+            THelper.setbUseCustomScreenCoef(_configFile.ReadString(TokenDecoder.CustomScreenSection, TokenDecoder.CustomScreenKey, "0", True) = "1")
             ' A missing key falls back to "1", so the script is enabled. Any other text, such as
             ' "true", counts as off.
-            _isEnabled = _config.ReadString(TokenDecoder.EnabledSection, TokenDecoder.EnabledKey, "1", True) = "1"
-            _derailChance = _config.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _derailChance, True)
+            _isEnabled = _configFile.ReadString(TokenDecoder.EnabledSection, TokenDecoder.EnabledKey, "1", True) = "1"
+            _derailChance = _configFile.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _derailChance, True)
             MainEntity = New ControlSettings(_settingsPath & _playerName, False)
             ' CStr on a Boolean gives "True" or "False", and that is the text this item shows.
             MainEntity.AddItem(TokenDecoder.EnabledItemKey, TokenDecoder.EnabledItemText, CStr(_isEnabled), -1)
@@ -66,6 +66,7 @@ Partial Public Class PortalScript
             MainEntity.AddItem(TokenDecoder.MainItem5Key, TokenDecoder.MainItem5Text, "", -1)
             MainEntity.AddItem(TokenDecoder.MainItem6Key, TokenDecoder.MainItem6Text, "", -1).textColor = MainEntity.AccentColor
             MainEntity.AddItem(TokenDecoder.MainItem7Key, TokenDecoder.MainItem7Text, "", -1)
+            MainEntity.AddItem(TokenDecoder.ItemSettingsMenu, TokenDecoder.SettingsMenuSuffix, "", -1)
             flag = _isPlayerInTrain
             ' When this branch is skipped, the four submenu fields keep whatever they held before,
             ' and those values are still added to _cameraController.Menus further down.
@@ -103,20 +104,20 @@ Partial Public Class PortalScript
             ' Each option uses its current field value as the default, so a missing key keeps the
             ' field's initial value. These reads must come before the settings menu below, which
             ' copies the values into its items as text.
-            _isFrozen = _config.ReadBool(TokenDecoder.FrozenSection, TokenDecoder.FrozenKey, _isFrozen, True)
-            _spawnLimit = _config.ReadInt(TokenDecoder.SpawnLimitSection, TokenDecoder.SpawnLimitKey, _spawnLimit, True)
-            _aimDistance = _config.ReadDouble(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, _aimDistance, True)
-            _aimHeightScale = _config.ReadDouble(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, _aimHeightScale, True)
-            _showHud = _config.ReadBool(TokenDecoder.ShowHudSection, TokenDecoder.ShowHudKey, _showHud, True)
-            _hotkeysEnabled = _config.ReadBool(TokenDecoder.HotkeysEnabledSection, TokenDecoder.HotkeysEnabledKey, _hotkeysEnabled, True)
-            _autoSpawn = _config.ReadBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn, True)
-            _doubleTapArmed = _config.ReadBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed, True)
-            _throttleStep = _config.ReadDouble(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, _throttleStep, True)
-            _throttleLimit = _config.ReadDouble(TokenDecoder.ThrottleLimitSection, TokenDecoder.ThrottleLimitKey, _throttleLimit, True)
-            _isReversing = _config.ReadBool(TokenDecoder.ReversingSection, TokenDecoder.ReversingKey, _isReversing, True)
-            _autoBrake = _config.ReadBool(TokenDecoder.AutoBrakeSection, TokenDecoder.AutoBrakeKey, _autoBrake, True)
-            _doorsLocked = _config.ReadBool(TokenDecoder.DoorsLockedSection, TokenDecoder.DoorsLockedKey, _doorsLocked, True)
-            _horn = _config.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _horn, True)
+            _isFrozen = _configFile.ReadBool(TokenDecoder.FrozenSection, TokenDecoder.FrozenKey, _isFrozen, True)
+            _cameraMode = _configFile.ReadInt(TokenDecoder.SpawnLimitSection, TokenDecoder.SpawnLimitKey, _cameraMode, True)
+            _aimDistance = _configFile.ReadDouble(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, _aimDistance, True)
+            _aimHeightScale = _configFile.ReadDouble(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, _aimHeightScale, True)
+            _showHud = _configFile.ReadBool(TokenDecoder.ShowHudSection, TokenDecoder.ShowHudKey, _showHud, True)
+            _hotkeysEnabled = _configFile.ReadBool(TokenDecoder.HotkeysEnabledSection, TokenDecoder.HotkeysEnabledKey, _hotkeysEnabled, True)
+            _autoSpawn = _configFile.ReadBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn, True)
+            _doubleTapArmed = _configFile.ReadBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed, True)
+            _throttleStep = _configFile.ReadDouble(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, _throttleStep, True)
+            _recoverStep = _configFile.ReadDouble(TokenDecoder.ThrottleLimitSection, TokenDecoder.ThrottleLimitKey, _recoverStep, True)
+            _isReversing = _configFile.ReadBool(TokenDecoder.ReversingSection, TokenDecoder.ReversingKey, _isReversing, True)
+            _massKillEnabled = _configFile.ReadBool(TokenDecoder.AutoBrakeSection, TokenDecoder.AutoBrakeKey, _massKillEnabled, True)
+            _doorsLocked = _configFile.ReadBool(TokenDecoder.DoorsLockedSection, TokenDecoder.DoorsLockedKey, _doorsLocked, True)
+            _horn = _configFile.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _horn, True)
             BackupHandle = New ControlSettings(_settingsPath & TokenDecoder.SettingsMenuSuffix, False)
             BackupHandle.AddItem(TokenDecoder.SettingsItem1Key, TokenDecoder.SettingsItem1Text, "", -1)
             BackupHandle.AddItem(TokenDecoder.SoundMethodItemKey, TokenDecoder.SoundMethodItemText, THelper.getPlaysoundMethodStr(), -1)
@@ -131,24 +132,23 @@ Partial Public Class PortalScript
             BackupHandle.AddItem(TokenDecoder.AutoSpawnItemKey, TokenDecoder.AutoSpawnItemText, CStr(_autoSpawn), -1)
             BackupHandle.AddItem(TokenDecoder.DoubleTapItemKey, TokenDecoder.DoubleTapItemText, CStr(_doubleTapArmed), -1)
             BackupHandle.AddItem(TokenDecoder.ThrottleStepItemKey, TokenDecoder.ThrottleStepItemText, CStr(_throttleStep), -1)
-            BackupHandle.AddItem(TokenDecoder.ThrottleLimitItemKey, TokenDecoder.ThrottleLimitItemText, CStr(_throttleLimit), -1)
+            BackupHandle.AddItem(TokenDecoder.ThrottleLimitItemKey, TokenDecoder.ThrottleLimitItemText, CStr(_recoverStep), -1)
             BackupHandle.AddItem(TokenDecoder.ReversingItemKey, TokenDecoder.ReversingItemText, CStr(_isReversing), -1)
-            BackupHandle.AddItem(TokenDecoder.AutoBrakeItemKey, TokenDecoder.AutoBrakeItemText, CStr(_autoBrake), -1)
+            BackupHandle.AddItem(TokenDecoder.AutoBrakeItemKey, TokenDecoder.AutoBrakeItemText, CStr(_massKillEnabled), -1)
             BackupHandle.AddItem(TokenDecoder.DoorsLockedItemKey, TokenDecoder.DoorsLockedItemText, CStr(_doorsLocked), -1)
             BackupHandle.AddItem(TokenDecoder.SaveItemKey, TokenDecoder.SaveItemText, "", -1)
             BackupHandle.AddItem(TokenDecoder.ResetItemKey, TokenDecoder.ResetItemText, "", -1)
             BackupHandle.ParentMenu = MainEntity
             LoadParticleEffect()
             SyncSecondaryEntity()
-            ' ApplySettings runs before the speed label and maximum speed are read below, so it
-            ' sees the earlier values of those two fields.
-            ApplySettings()
-            _trainSpeedLabel = _config.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _trainSpeedLabel, True)
-            _maxSpeed2 = _config.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _maxSpeed2, True)
+            ' The lamp-pole models that can be used as weapons.
+            FillCarriageIds()
+            _trainSpeedLabel = _configFile.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _trainSpeedLabel, True)
+            _maxSpeed2 = _configFile.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _maxSpeed2, True)
             _derailTrain = New THelper.TDerailTrain()
             ' The integer from the file is converted to SpecialAttackType with no range check. A
             ' number that matches no named member is still stored.
-            _glovePower = CType(_config.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
+            _glovePower = CType(_configFile.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
             ' Model hashes are signed 32-bit values, which is why some of them are negative.
             _trainModels.Add(New Model(736590427))
             _carModels.Add(New Model(1835700637))
@@ -240,22 +240,22 @@ Partial Public Class PortalScript
             _infoDisplay.addInfo(TokenDecoder.InfoLine78)
             _infoDisplay.addInfo(TokenDecoder.InfoLine79)
             ' Each hotkey pairs a keyboard control with a controller button as its defaults.
-            ' Passing _config to each one lets its binding come from the settings file.
+            ' Passing _configFile to each one lets its binding come from the settings file.
             _hotkeys = New THelper.THotkeySystem(TokenDecoder.HotkeySystemName)
-            _throttleUpKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _config, "")
-            _throttleDownKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _config, "")
-            _brakeKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _config, "")
-            _reverseKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _config, "")
+            _throttleUpKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _configFile, "")
+            _throttleDownKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _configFile, "")
+            _brakeKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _configFile, "")
+            _reverseKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _configFile, "")
             ' This is the only hotkey given a non-empty final argument.
-            _aimKey = _hotkeys.addHotkey(TokenDecoder.AimHotkey, THelper.controls.INPUT_AIM, THelper.controllerControls.button_l_trigger, _config, "Aim")
-            _jumpKey = _hotkeys.addHotkey(TokenDecoder.JumpHotkey, THelper.controls.INPUT_JUMP, THelper.controllerControls.button_x, _config, "")
-            _attackKey = _hotkeys.addHotkey(TokenDecoder.AttackHotkey, THelper.controls.INPUT_RELOAD, THelper.controllerControls.button_r_shoulder, _config, "")
-            _cameraKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _config, "")
-            _contextKey = _hotkeys.addHotkey(TokenDecoder.ContextHotkey, THelper.controls.INPUT_CONTEXT, THelper.controllerControls.button_l_shoulder, _config, "")
-            _speedKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _config, "")
-            _grabKey = _hotkeys.addHotkey(TokenDecoder.GrabHotkey, THelper.controls.INPUT_COVER, THelper.controllerControls.button_b, _config, "")
-            _pauseKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _config, "")
-            _resetKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _config, "")
+            _aimKey = _hotkeys.addHotkey(TokenDecoder.AimHotkey, THelper.controls.INPUT_AIM, THelper.controllerControls.button_l_trigger, _configFile, "Aim")
+            _jumpKey = _hotkeys.addHotkey(TokenDecoder.JumpHotkey, THelper.controls.INPUT_JUMP, THelper.controllerControls.button_x, _configFile, "")
+            _attackKey = _hotkeys.addHotkey(TokenDecoder.AttackHotkey, THelper.controls.INPUT_RELOAD, THelper.controllerControls.button_r_shoulder, _configFile, "")
+            _cameraKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _configFile, "")
+            _contextKey = _hotkeys.addHotkey(TokenDecoder.ContextHotkey, THelper.controls.INPUT_CONTEXT, THelper.controllerControls.button_l_shoulder, _configFile, "")
+            _speedKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _configFile, "")
+            _grabKey = _hotkeys.addHotkey(TokenDecoder.GrabHotkey, THelper.controls.INPUT_COVER, THelper.controllerControls.button_b, _configFile, "")
+            _pauseKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _configFile, "")
+            _resetKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _configFile, "")
             _cameraController = New CameraController()
             _cameraController.Caption = _settingsPath
             _cameraController.Width = 200

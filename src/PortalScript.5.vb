@@ -67,27 +67,27 @@ Partial Public Class PortalScript
                     ' Each settings toggle writes to the ini before updating the menu text, so the
                     ' saved and shown values match.
                     _isFrozen = Not _isFrozen
-                    IniSettings.WriteBool(TokenDecoder.FreezeSection, TokenDecoder.FreezeKey, _isFrozen)
+                    _configFile.WriteBool(TokenDecoder.FreezeSection, TokenDecoder.FreezeKey, _isFrozen)
                     BackupHandle.GetSelectedItem().value = CStr(_isFrozen)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemShowHud Then
                     _showHud = Not _showHud
-                    IniSettings.WriteBool(TokenDecoder.HudSection, TokenDecoder.HudKey, _showHud)
+                    _configFile.WriteBool(TokenDecoder.HudSection, TokenDecoder.HudKey, _showHud)
                     BackupHandle.GetSelectedItem().value = CStr(_showHud)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemHotkeys Then
                     _hotkeysEnabled = Not _hotkeysEnabled
-                    IniSettings.WriteBool(TokenDecoder.HotkeysSection, TokenDecoder.HotkeysKey, _hotkeysEnabled)
+                    _configFile.WriteBool(TokenDecoder.HotkeysSection, TokenDecoder.HotkeysKey, _hotkeysEnabled)
                     BackupHandle.GetSelectedItem().value = CStr(_hotkeysEnabled)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemAutoSpawn Then
                     _autoSpawn = Not _autoSpawn
-                    IniSettings.WriteBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn)
+                    _configFile.WriteBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn)
                     BackupHandle.GetSelectedItem().value = CStr(_autoSpawn)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemDoubleTap Then
                     _doubleTapArmed = Not _doubleTapArmed
-                    IniSettings.WriteBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed)
+                    _configFile.WriteBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed)
                     BackupHandle.GetSelectedItem().value = CStr(_doubleTapArmed)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemReverse Then
                     _isReversing = Not _isReversing
-                    IniSettings.WriteBool(TokenDecoder.ReverseSection, TokenDecoder.ReverseKey, _isReversing)
+                    _configFile.WriteBool(TokenDecoder.ReverseSection, TokenDecoder.ReverseKey, _isReversing)
                     BackupHandle.GetSelectedItem().value = CStr(_isReversing)
                     If _isReversing Then
                         THelper.showMessage(TokenDecoder.ReverseOnMessage, _settingsPath, False, "Ok", True)
@@ -102,7 +102,7 @@ Partial Public Class PortalScript
                     ' True only when placement actually starts.
                     _isCoupled = Not _isCoupled
                     If _isCoupled Then
-                        If _carriageList.attackInProgress() Then
+                        If _carriageList IsNot Nothing AndAlso _carriageList.attackInProgress() Then
                             _isCoupled = False
                             UI.ShowSubtitle(TokenDecoder.AttackInProgressMessage, 2000)
                             Return
@@ -137,7 +137,7 @@ Partial Public Class PortalScript
                     End If
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemMassKill Then
                     _massKillEnabled = Not _massKillEnabled
-                    IniSettings.WriteBool(TokenDecoder.MassKillSection, TokenDecoder.MassKillKey, _massKillEnabled)
+                    _configFile.WriteBool(TokenDecoder.MassKillSection, TokenDecoder.MassKillKey, _massKillEnabled)
                     BackupHandle.GetSelectedItem().value = CStr(_massKillEnabled)
                     If _massKillEnabled Then
                         THelper.showMessage(TokenDecoder.MassKillOnMessage, _settingsPath, False, "Ok", True)
@@ -150,18 +150,18 @@ Partial Public Class PortalScript
                     BackupHandle.LastInputTime = Now
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemLockDoors Then
                     _doorsLocked = Not _doorsLocked
-                    IniSettings.WriteBool(TokenDecoder.LockDoorsSection, TokenDecoder.LockDoorsKey, _doorsLocked)
+                    _configFile.WriteBool(TokenDecoder.LockDoorsSection, TokenDecoder.LockDoorsKey, _doorsLocked)
                     BackupHandle.GetSelectedItem().value = CStr(_doorsLocked)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemThrottleStep Then
                     ' The adjusted value is saved as a string and then shown. No bounds are
                     ' applied here.
                     _throttleStep = BackupHandle.AdjustValue(_throttleStep, TokenDecoder.ThrottleStepTitle, CStr(_throttleStep), 10)
-                    IniSettings.WriteString(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, CStr(_throttleStep))
+                    _configFile.WriteRawValue(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, CStr(_throttleStep))
                     BackupHandle.GetSelectedItem().value = CStr(_throttleStep)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemSpawnRadius Then
-                    _spawnRadius = BackupHandle.AdjustValue(_spawnRadius, TokenDecoder.SpawnRadiusTitle, CStr(_spawnRadius), 10)
-                    IniSettings.WriteString(TokenDecoder.SpawnRadiusSection, TokenDecoder.SpawnRadiusKey, CStr(_spawnRadius))
-                    BackupHandle.GetSelectedItem().value = CStr(_spawnRadius)
+                    _recoverStep = BackupHandle.AdjustValue(_recoverStep, TokenDecoder.SpawnRadiusTitle, CStr(_recoverStep), 10)
+                    _configFile.WriteRawValue(TokenDecoder.SpawnRadiusSection, TokenDecoder.SpawnRadiusKey, CStr(_recoverStep))
+                    BackupHandle.GetSelectedItem().value = CStr(_recoverStep)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemHotkeysMenu Then
                     BackupHandle.Hide()
                     ' The settings menu is hidden and passed to the hotkey editor.
@@ -174,7 +174,7 @@ Partial Public Class PortalScript
                     ' Cycles through 0, 1, 2 and back to 0. For example, 2 becomes 3, which wraps
                     ' to 0.
                     If _cameraMode > 2 Then _cameraMode = 0
-                    IniSettings.WriteString(TokenDecoder.CameraModeSection, TokenDecoder.CameraModeKey, CStr(_cameraMode))
+                    _configFile.WriteRawValue(TokenDecoder.CameraModeSection, TokenDecoder.CameraModeKey, CStr(_cameraMode))
                     ' The item shows status text rather than the raw mode number.
                     BackupHandle.GetSelectedItem().value = GetStatusText()
                     ' The current camera is dropped after a mode change.
@@ -184,13 +184,13 @@ Partial Public Class PortalScript
                     ' Negative results are floored at 0 before saving. For example, 5 adjusted by
                     ' -10 is stored as 0.
                     If _aimDistance < 0 Then _aimDistance = 0
-                    IniSettings.WriteString(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, CStr(_aimDistance))
+                    _configFile.WriteRawValue(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, CStr(_aimDistance))
                     BackupHandle.GetSelectedItem().value = CStr(_aimDistance)
                 ElseIf BackupHandle.GetSelectedItem().name = TokenDecoder.ItemAimHeight Then
                     _aimHeightScale = BackupHandle.AdjustValue(_aimHeightScale, TokenDecoder.AimHeightTitle, CStr(_aimHeightScale), 10)
                     ' Same floor at 0 as the aim distance.
                     If _aimHeightScale < 0 Then _aimHeightScale = 0
-                    IniSettings.WriteString(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, CStr(_aimHeightScale))
+                    _configFile.WriteRawValue(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, CStr(_aimHeightScale))
                     BackupHandle.GetSelectedItem().value = CStr(_aimHeightScale)
                 End If
 
@@ -200,7 +200,7 @@ Partial Public Class PortalScript
                     MainEntity.Show()
                 ElseIf _aimMenu.GetSelectedItem().name.StartsWith(TokenDecoder.ActorItemPrefix) Then
                     ' CType throws if the item's obj is not an ActorStats.
-                    SelectActor(CType(_aimMenu.GetSelectedItem().obj, ActorStats))
+                    addThanos(CType(_aimMenu.GetSelectedItem().obj, ActorStats))
                 End If
 
             ElseIf _cacheHandle.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
@@ -208,8 +208,8 @@ Partial Public Class PortalScript
                     _cacheHandle.Hide()
                     MainEntity.Show()
                 ElseIf _cacheHandle.GetSelectedItem().name.StartsWith(TokenDecoder.AllyItemPrefix) Then
-                    ' The item's obj is passed to AssignActor as it is, with no cast.
-                    AssignActor(Allegiance.Ally, _cacheHandle.GetSelectedItem().obj)
+                    ' The item's obj is passed to spawnThanos as it is, with no cast.
+                    spawnThanos(Allegiance.Ally, _cacheHandle.GetSelectedItem().obj)
                 End If
 
             ElseIf _extraEntity.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
@@ -217,7 +217,7 @@ Partial Public Class PortalScript
                     _extraEntity.Hide()
                     MainEntity.Show()
                 ElseIf _extraEntity.GetSelectedItem().name.StartsWith(TokenDecoder.EnemyItemPrefix) Then
-                    AssignActor(Allegiance.Enemy, _extraEntity.GetSelectedItem().obj)
+                    spawnThanos(Allegiance.Enemy, _extraEntity.GetSelectedItem().obj)
                 End If
 
             ElseIf _logHandle.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
@@ -225,7 +225,7 @@ Partial Public Class PortalScript
                     _logHandle.Hide()
                     MainEntity.Show()
                 ElseIf _logHandle.GetSelectedItem().name.StartsWith(TokenDecoder.KillerItemPrefix) Then
-                    AssignActor(Allegiance.Killer, _logHandle.GetSelectedItem().obj)
+                    spawnThanos(Allegiance.Killer, _logHandle.GetSelectedItem().obj)
                 End If
             End If
         End If

@@ -9,8 +9,6 @@ Imports GTA.Player
 Partial Class PortalScript
     Inherits Script
 
-    Private _iniFile As IniFile
-    Private Shared aiming_mode As Integer
 
 #Region "Methods"
 
@@ -182,7 +180,7 @@ Partial Class PortalScript
 
         If Not THelper.bShowPowersSelectionWheel Then
 
-            If Not aiming_mode = 0 AndAlso Game.Player.Character.IsAlive Then
+            If Not _cameraMode = 0 AndAlso Game.Player.Character.IsAlive Then
 
                 Dim speed As Vector3 = Game.Player.Character.Velocity
 
@@ -209,7 +207,7 @@ Partial Class PortalScript
                 ' none is saved.
                 If _trackDirection = -1 Then
                     _trackDirection = 4
-                    _trackDirection = CShort(_iniFile.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
+                    _trackDirection = CShort(_configFile.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
                 End If
 
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
@@ -221,7 +219,7 @@ Partial Class PortalScript
                         _trackDirection = 0
                     End If
 
-                    _iniFile.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
+                    _configFile.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
 
                 End If
 
@@ -248,10 +246,11 @@ Partial Class PortalScript
                     THelper.camTempRightOff = 1.4 * sign
                 End If
 
-                ' Zero means the speed has not been read yet, so a saved 0 is read again on every
-                ' call.
+                ' Zero means the saved wheel distance has not been read yet; once read, it is the
+                ' camera distance coefficient the wheel changes below.
                 If _cameraSpeedTimer = 0 Then
-                    _cameraSpeedTimer = _iniFile.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
+                    _cameraSpeedTimer = _configFile.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
+                    THelper.camDistCoef = _cameraSpeedTimer
                 End If
 
                 ' Weapon switching is disabled so the scroll input only changes the camera
@@ -269,18 +268,18 @@ Partial Class PortalScript
                     ' limit.
                     If THelper.camDistCoef < 1 Then THelper.camDistCoef = 1
 
-                    _iniFile.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
+                    _configFile.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
 
                 ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_CELLPHONE_SCROLL_FORWARD, False) Then
 
                     THelper.camDistCoef += 0.125
-                    _iniFile.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
+                    _configFile.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
 
                 End If
 
                 THelper.camAttachIniZDesired = 50.0
 
-                If aiming_mode = 1 Then THelper.camTick(Game.Player.Character, 1) Else If aiming_mode = 2 Then THelper.camTickV2(Game.Player.Character, 1)
+                If _cameraMode = 1 Then THelper.camTick(Game.Player.Character, 1) Else If _cameraMode = 2 Then THelper.camTickV2(Game.Player.Character, 1)
 
             Else
 

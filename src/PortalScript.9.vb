@@ -138,6 +138,8 @@ Partial Public Class PortalScript
             ElseIf _cameraKey.justReleased Then
                 _carriageList.attack_specialAttack()
             End If
+            ' The context key, switched off for the game above, selects the next special attack.
+            If _contextKey.justPressed Then NextSpecialAttack()
 
             ' The same press that starts the charge attack also calls the ground smash.
             If _attackKey.justPressed Then

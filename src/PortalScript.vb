@@ -16,7 +16,7 @@ Partial Public Class PortalScript
     Private _routeState As IniFile
     Private _lastRefresh As DateTime
     Private _nextHotkey As Keys
-    Private _menuKey As Keys
+    Private _hotkeyModifier As Keys
     Private _configFile As IniFile
     ''' <summary>
     ''' This has the same Short limit of 32767 as _frameCounter.
@@ -49,8 +49,10 @@ Partial Public Class PortalScript
     Private Shared _hotkeysEnabled As Boolean
     Private Shared _autoSpawn As Boolean
     Private Shared _throttleStep As Double
+    Private Shared _recoverStep As Double
     Private Shared _accelerationStep As Double
     Private Shared _isReversing As Boolean
+    Private Shared _massKillEnabled As Boolean
     Private Shared _isAudioEnabled As Boolean
     Private Shared _doorsLocked As Boolean
     Private Shared _horn As Double
@@ -69,7 +71,7 @@ Partial Public Class PortalScript
     Private _jumpKey As THelper.THotkeySystem.THotkey
     Private _attackKey As THelper.THotkeySystem.THotkey
     Private _cameraKey As THelper.THotkeySystem.THotkey
-    Private _doorsKey As THelper.THotkeySystem.THotkey
+    Private _contextKey As THelper.THotkeySystem.THotkey
     Private _speedKey As THelper.THotkeySystem.THotkey
     Private _grabKey As THelper.THotkeySystem.THotkey
     Private _pauseKey As THelper.THotkeySystem.THotkey
@@ -163,9 +165,31 @@ Partial Public Class PortalScript
         _frameCounter = 0
         _isSpawning = False
         _carriageIds = New List(Of Integer)()
-        ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder are
-        ' not initialized, so they start at the enum's zero value.
+        ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder, the
+        ' first and last power that NextSpecialAttack cycles through, are set in Sub New.
         _glovePower = SpecialAttackType.glove_shoot
         _activeEntities2 = New List(Of Effects)()
+    End Sub
+
+    ''' <summary>
+    ''' The host creates the script. Tick runs OnTick and KeyDown runs ScriptKeyDown; the fields
+    ''' below are read by OnTick and Initialize before anything else sets them.
+    ''' </summary>
+    Public Sub New()
+        AddHandler Tick, AddressOf OnTick
+        AddHandler KeyDown, AddressOf ScriptKeyDown
+        ' Setup is pending; Initialize runs it once, 200 ms after the script was created.
+        _isDerailed = True
+        _lastSpawnTime = Now
+        _activeEntities = New List(Of AttackBehavior)()
+        _frameStep = 1
+        _gloveState = SpecialAttackType.glove_shoot
+        _gloveHolder = SpecialAttackType.mass_kill
+        ' -1: the camera preset has not been read from the settings file yet.
+        _trackDirection = -1
+        ' The suits and the allies, enemies and killers menus are built at setup.
+        _isPlayerInTrain = True
+        ' The menu key when the keys file names none.
+        _nextHotkey = Keys.F9
     End Sub
 End Class

@@ -11,10 +11,10 @@ Partial Public Class PortalScript
     Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs)
         If Not Initialize() Then Exit Sub
 
-        UpdatePlayerState()
+        RedSkyEffect()
         Dim bDead As Boolean = Game.Player.Character.IsDead
         If Not bDead AndAlso _isMoving Then
-            OnPlayerRespawned(True)
+            ReleaseEnemies(True)
             ReleaseKillers(True)
         End If
         ' Keep this frame's death state so that next frame the check above fires once, on the
@@ -67,7 +67,7 @@ Partial Public Class PortalScript
         THelper.meleeAttacksTick(meleeSpeed)
 
         If _carriageList IsNot Nothing Then
-            UpdatePlayerEffects()
+            UpdatePlacementMode()
             If Not THelper.getLookingBehind(200) Then
                 _carriageList.attackDir = GetAimDirection2()
                 _carriageList.attackPos = TargetPosition
@@ -83,7 +83,7 @@ Partial Public Class PortalScript
             End If
             If _carriageList.bTeleported Then
                 _carriageList.bTeleported = False
-                OnTeleported()
+                StartRedSky()
             End If
             ' The counter wraps to 0 after passing 1000. With a step of 1 this fires at 300, 600,
             ' 900 and again at 0 after the wrap.
@@ -114,6 +114,20 @@ Partial Public Class PortalScript
                 _activeEntities.RemoveAt(j)
             End Try
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The melee step of each tick, before the hotkeys. Nothing in the code shows work for it
+    ''' beyond THelper.meleeAttacksTick, which OnTick calls further down.
+    ''' </summary>
+    Private Sub UpdateMeleeSystem()
+    End Sub
+
+    ''' <summary>
+    ''' Runs before the reticle colour and lock texture are chosen. Nothing in the code shows what
+    ''' it sets: _isBraking and _aimLockCount keep their values.
+    ''' </summary>
+    Private Sub PrepareReticle()
     End Sub
 
     Private Sub DrawAimReticle()
