@@ -74,7 +74,7 @@ Partial Public Class PortalScript
                 Dim distElapsed As Double = Now.Subtract(timerNotJumping).TotalMilliseconds
                 ' The elapsed hold is clamped to 100..500 ms, e.g. 50 ms gives 100 and 800 ms
                 ' gives 500, and time freeze doubles it.
-                ThresholdMs = Math.Max(100, Math.Min(500, distElapsed))
+                ThresholdMs = System.Math.Max(100, System.Math.Min(500, distElapsed))
                 If timeFrozen() Then ThresholdMs *= 2
                 ' Holding the charge past 2500 ms launches the jump by itself and sets
                 ' bIgnoreNextJumpCall, so later calls leave at the top.
@@ -108,14 +108,14 @@ Partial Public Class PortalScript
                     TargetEntity = currentTarget
                     _hasTargetLock = True
                     pointUserToCoord(currentTarget.Position)
-                    HoldTimeLimit = CShort(Math.Max(300.0F, 300.0F * Math.Min(1.0F, currentTarget.Position.DistanceTo(user.Position) / 80.0F)))
+                    HoldTimeLimit = CShort(System.Math.Max(300.0F, 300.0F * System.Math.Min(1.0F, currentTarget.Position.DistanceTo(user.Position) / 80.0F)))
                     CanRelease = False
                 ElseIf pTargetPos <> Nothing Then
                     pointUserToCoord(pTargetPos)
                     TargetPosition = pTargetPos
                     ' The hold limit grows with distance but stays within 300..350, e.g. 60 units
                     ' gives 300 and 240 units gives 350.
-                    HoldTimeLimit = CShort(Math.Max(300.0F, 350.0F * Math.Min(1.0F, TargetPosition.DistanceTo(user.Position) / 120.0F)))
+                    HoldTimeLimit = CShort(System.Math.Max(300.0F, 350.0F * System.Math.Min(1.0F, TargetPosition.DistanceTo(user.Position) / 120.0F)))
                     CanRelease = False
                     _forceMinCharge = True
                 End If
@@ -126,7 +126,7 @@ Partial Public Class PortalScript
                 MaxDistance = 10000
                 ' Horizontal momentum is carried at 1.5 times, with its speed capped at
                 ' _maxJumpSpeed, and the vertical part dropped.
-                jumpBaseVel = Vector3.Normalize(user.Velocity) * CSng(Math.Min(_maxJumpSpeed, user.Velocity.Length())) * 1.5F
+                jumpBaseVel = Vector3.Normalize(user.Velocity) * CSng(System.Math.Min(_maxJumpSpeed, user.Velocity.Length())) * 1.5F
                 jumpBaseVel.Z = 0
                 IsLongThrow = False
                 THelper.anim_stopPedAnim(user, TokenDecoder.StopAnimDict, TokenDecoder.StopAnimName, 2)
@@ -134,14 +134,14 @@ Partial Public Class PortalScript
                 If pForcedUpCoef = Nothing Then
                     ' A pForcedUpCoef of 0 means the charge is taken from the hold time, e.g. 2000
                     ' ms gives 0.5, and never less than 0.1.
-                    ChargeLevel = Math.Max(0.1, Now.Subtract(timerNotJumping).TotalMilliseconds / 4000)
+                    ChargeLevel = System.Math.Max(0.1, Now.Subtract(timerNotJumping).TotalMilliseconds / 4000)
                 Else
                     ChargeLevel = pForcedUpCoef
                 End If
                 If timeFrozen() AndAlso ChargeLevel > 1 Then ChargeLevel = 1
                 ' Volume is the charge times 6, kept within 0.75..1, so a charge of 0.2 or more
                 ' plays at full volume.
-                THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.JumpSoundName & _trainLabel, user, False, Math.Max(0.75, Math.Min(1, ChargeLevel * 6)), 150,
+                THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.JumpSoundName & _trainLabel, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,
                     False, False)
                 If Not _chargeSound6 Is Nothing Then _chargeSound6.stopPlay(True)
                 _chargeDuration = 0

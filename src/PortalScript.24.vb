@@ -100,7 +100,7 @@ Partial Public Class PortalScript
                     End With
                     ' With PanicLevel 0.5 this gives Floor(3.5) = 3 bursts. CByte throws if the
                     ' product falls outside 0 to 255.
-                    _burstsRemaining = CByte(Math.Floor(7.0 * PanicLevel))
+                    _burstsRemaining = CByte(System.Math.Floor(7.0 * PanicLevel))
                     ShootState = 5
                 ElseIf ShootState = 5 Then
                     If Not anim_isPlayingPedAnim(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.3818) Then

@@ -12,7 +12,7 @@ Partial Public Class PortalScript
         Private Sub PushNearbyEntities(intensity As Double)
             ' Radius grows 35 m per unit of intensity and is capped at 100 m. For example,
             ' intensity 2 gives 70 m, and intensity 3 or more gives 100 m.
-            Dim radius = Math.Min(100, 35 * intensity)
+            Dim radius = System.Math.Min(100, 35 * intensity)
 
             Dim targets = New List(Of Entity)()
 
@@ -22,7 +22,7 @@ Partial Public Class PortalScript
 
             ' Props are gathered within at most 25 m, even when vehicles and peds use a larger
             ' radius.
-            For Each prop As Prop In World.GetNearbyProps(explPos, CSng(Math.Min(25, radius)))
+            For Each prop As Prop In World.GetNearbyProps(explPos, CSng(System.Math.Min(25, radius)))
                 Try
                     If (IsValidEntity(prop)) Then
                         targets.Add(prop)
@@ -68,7 +68,7 @@ Partial Public Class PortalScript
 
                         ' Falloff is linear with a floor of 0.25. With a 70 m radius, an entity 35
                         ' m away gets 0.5, and anything at or beyond the radius gets 0.25.
-                        Dim fDist As Double = Math.Max(0.25, 1 - (distance / radius))
+                        Dim fDist As Double = System.Math.Max(0.25, 1 - (distance / radius))
 
                         ' Other entities are boosted by 1.5. The player character is damped to
                         ' 0.45 in a vehicle or 0.7 on foot. The thresholds below compare against

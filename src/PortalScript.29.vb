@@ -85,7 +85,7 @@ Partial Public Class PortalScript
                 SetLiftHeld(False)
                 ' The strength never drops below 0.75. A coefficient of 0.2 gives 0.75, and 1
                 ' gives 2.
-                liftThrown.detachAndApplyVelocity(pEndPos, Math.Max(0.75, 2 * _baseDamageCoef))
+                liftThrown.detachAndApplyVelocity(pEndPos, System.Math.Max(0.75, 2 * _baseDamageCoef))
             End If
         End Sub
 

@@ -36,7 +36,7 @@ Partial Public Class PortalScript
 					v0.Z = 0.0F
 					' Horizontal speed / 20 is clamped to 1..3 and then halved, so startLevel runs
 					' 0.5..1.5. For example, 30 m/s gives 1.5, which becomes 0.75.
-					startLevel = Math.Max(1.0F, Math.Min(3.0F, v0.Length / 20.0F)) * 0.5
+					startLevel = System.Math.Max(1.0F, System.Math.Min(3.0F, v0.Length / 20.0F)) * 0.5
 					' startLevel exceeds 1 only above 40 m/s horizontal, so slow landings need a
 					' scream or more than 5 m/s total speed.
 					If startLevel > 1 OrElse bScream OrElse speed > 5 Then
@@ -76,7 +76,7 @@ Partial Public Class PortalScript
 
 			Dim res1 As RaycastResult = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, user)
 			Dim shouldJump As Boolean
-			shouldJump = user.IsInAir OrElse user.IsFalling OrElse Math.Abs(user.Velocity.Z) > 1
+			shouldJump = user.IsInAir OrElse user.IsFalling OrElse System.Math.Abs(user.Velocity.Z) > 1
 			Dim jumpedTooDifferentPlantZ As Boolean = user.Velocity.Z < -2
 
 			Dim heightTooMuch As Integer = 4
@@ -126,7 +126,7 @@ Partial Public Class PortalScript
 				Else
 					Dim adir2 As Vector3 = attackDir
 					' Z is capped at -0.75, so this push always points downward.
-					adir2.Z = CSng(Math.Min(-0.75, adir2.Z))
+					adir2.Z = CSng(System.Math.Min(-0.75, adir2.Z))
 					ApplyLaunchForce(user, adir2 * 10.0F, launchForce)
 				End If
 				LastCheckTime2 = Now

@@ -90,7 +90,7 @@ Partial Public Class PortalScript
                             ThrowDirection = Vector3.Normalize(targetPos2 - user.Position)
                             ThrowDirection.Z = 0.0F
                             ThrowDirection = user.Position + ThrowDirection * user.Position.DistanceTo(AimPoint) * 0.3F
-                            ThrowDirection.Z = CSng(Math.Max(user.Position.Z, targetPos2.Z) + Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
+                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, targetPos2.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
                         End If
 
                         JumpCooldown = 3
@@ -143,7 +143,7 @@ Partial Public Class PortalScript
 
                         ApplyLaunchForce(user, Vector3.WorldUp * 60.0F * CSng(ChargeLevel) * 0.85F, Vector3.Zero)
 
-                        newVel.Z = Math.Max(2.0F, user.Velocity.Z)
+                        newVel.Z = System.Math.Max(2.0F, user.Velocity.Z)
                         user.Velocity = newVel
                         ' With time frozen, elapsed time counts half, so the rise lasts twice as
                         ' long in real time.
@@ -202,7 +202,7 @@ Partial Public Class PortalScript
                                 If ForceScale < 1 Then ForceScale += 0.01
                             End If
                         Else
-                            If Math.Abs(user.Velocity.Z) > 1.0F Then
+                            If System.Math.Abs(user.Velocity.Z) > 1.0F Then
                                 Dim vel As Vector3 = user.Velocity
                                 vel.Z = CSng(vel.Z * 0.9)
                                 user.Velocity = vel

@@ -114,7 +114,7 @@ Partial Public Class PortalScript
 
             ' Props
 
-            For Each thing In GTA.World.GetNearbyProps(user.Position, Math.Min(25, explosionBaseForce))
+            For Each thing In GTA.World.GetNearbyProps(user.Position, System.Math.Min(25, explosionBaseForce))
                 Try
                     If CanBeAffected(thing) Then eList.Add(thing)
                 Catch : End Try
@@ -143,7 +143,7 @@ Partial Public Class PortalScript
                     If THelper.Exists(e2) Then
                         ' Linear falloff with a floor of 0.2. At 10 m with a 25 m radius this
                         ' gives 0.6.
-                        Dim modi As Double = Math.Max(0.2, 1 - e2.Position.DistanceTo(user.Position) / explosionBaseForce)
+                        Dim modi As Double = System.Math.Max(0.2, 1 - e2.Position.DistanceTo(user.Position) / explosionBaseForce)
 
                         xvec = Vector3.Normalize(e2.Position - user.Position) * em2
 
