@@ -84,7 +84,7 @@ Partial Public Class PortalScript
                         If Not sprintToTarget(_lockedTarget.Position) Then enemyListener()
                     Else
                         stopSprintToTarget()
-                        SetPowerStance(True)
+                        PlayEffortSound(True)
                         _phase = 2
                         lastInput = Now
                     End If

@@ -147,6 +147,20 @@ Partial Public Class PortalScript
 			Not IsProtectedEntity(target)
 		End Function
 
+		''' <summary>
+		''' How much of a hit the target takes: the damage-take coefficient of the suit it wears (the
+		''' AI value for a wearer other than the player), or 1 for anyone without a suit.
+		''' </summary>
+		Private Function targetDamCoef(target As Entity) As Double
+			For Each wearer As Effects In PortalScript._activeEntities2
+				If Exists(wearer.user) AndAlso entityIs(wearer.user, target) Then
+					If wearer.bPlayer Then Return wearer.suit.damageTakeCoef
+					Return wearer.suit.AI_damageTakeCoef
+				End If
+			Next
+			Return 1
+		End Function
+
 		Private Function HasClearPathTo(maxDistToTarget As Double, target As Entity) As Boolean
 			' A target within maxDistToTarget never counts as a clear path.
 			If user.Position.DistanceTo(target.Position) > maxDistToTarget Then
@@ -178,10 +192,10 @@ Partial Public Class PortalScript
 					If _isCancelled Then iniPos = user.Position + Vector3.Normalize(user.Velocity) * 5
 				End If
 				_anchorPosition = iniPos
-				_portalFacing = Vector3.Normalize(user.Position - iniPos)
-				destiPos = pPos
-				destiRot = pDir
-				_currentPortal = New TPortal(_anchorPosition, destiPos, destiRot, _portalFacing, Me, pSizeCoef)
+				_startPosition = Vector3.Normalize(user.Position - iniPos)
+				_middlePosition = pPos
+				_endPosition = pDir
+				_currentPortal = New TPortal(_anchorPosition, _middlePosition, _endPosition, _startPosition, Me, pSizeCoef)
 				portalsList.Add(_currentPortal)
 				' Once the list holds more than _maxTrains portals, the oldest one is removed.
 				If portalsList.Count > _maxTrains Then portalsList(0).remove()

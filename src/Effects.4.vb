@@ -9,9 +9,9 @@ Partial Public Class PortalScript
         Private Sub UpdateTimeCycle()
             If TimeCycleStrength > 0 Then
                 setTimeCycleForce(TimeCycleStrength)
-                If TimeCycleStrength > 0 Then
+                If TimeCycleStrength > 0.01 Then
                     ' Each call lowers the strength by 0.01, so a strength of 1.0 fades out over
-                    ' about 100 calls.
+                    ' about 100 calls; the last one clears the timecycle.
                     TimeCycleStrength -= 0.01
                 Else
                     clearTimeCycle()
@@ -91,7 +91,7 @@ Partial Public Class PortalScript
                     For Each elem As Ped In GTA.World.GetNearbyPeds(pos, annr)
                         Try
                             If Exists(elem) Then
-                                If CanAffect(elem) Then
+                                If IsValidTarget(elem) Then
                                     ManagedPeds.Add(elem)
                                     elem.BlockPermanentEvents = True
                                     elem.Task.ClearAll()
@@ -107,10 +107,10 @@ Partial Public Class PortalScript
                     For Each elem As Vehicle In GTA.World.GetNearbyVehicles(pos, annr)
                         Try
                             If Exists(elem) Then
-                                If CanAffect(elem) Then
+                                If IsValidTarget(elem) Then
                                     For Each p As Ped In getVehPassengers(elem)
                                         If Exists(p) Then
-                                            If CanAffect(p) Then
+                                            If IsValidTarget(p) Then
                                                 ManagedPeds.Add(p)
                                                 p.BlockPermanentEvents = True
                                                 p.Task.ClearAll()

@@ -36,7 +36,7 @@ Partial Public Class PortalScript
                     If (elapsed) > 250 Then
                         _liftStatus = 3
                         anim_setAnimSpeed(user, TokenDecoder.ThrowSpeedDict, TokenDecoder.ThrowSpeedName, 1.25)
-                        PrepareThrow(Not _hasLanded)
+                        PlayEffortSound(Not _hasLanded)
                     Else
                         anim_setAnimSpeed(user, TokenDecoder.HoldSpeedDict, TokenDecoder.HoldSpeedName, 0.1)
                     End If

@@ -46,14 +46,15 @@ Partial Public Class PortalScript
                     ' For a vehicle, the target becomes the first living passenger. If none
                     ' qualifies, e stays the vehicle and the check below returns without starting.
                     For Each p In THelper.getVehPassengers(e)
-                        If THelper.Exists(e) AndAlso e.IsVisible AndAlso p.Health > 0 Then
+                        If THelper.Exists(p) AndAlso p.IsVisible AndAlso p.Health > 0 Then
                             e = p
                             Exit For
                         End If
                     Next
-                    If Not THelper.isPed(e) Then
-                        Return
-                    End If
+                End If
+                ' Only a ped is drained, so any other target returns without starting.
+                If Not THelper.isPed(e) Then
+                    Return
                 End If
                 ' A victim already pushed to negative health by a previous drain cannot be picked
                 ' again.
@@ -67,8 +68,8 @@ Partial Public Class PortalScript
                     _pendingAnimStop = 1
                     _heldEntity3 = e
                     If bJumping Then user.Task.ClearAllImmediately()
-                    _lastSoulTick = Now
-                    _soulStartTime = Now
+                    _lastUpdateTime = Now
+                    _animStopTime = Now
                 End If
             End If
         End Sub
@@ -83,12 +84,12 @@ Partial Public Class PortalScript
         Private Sub UpdateSoulShots()
             ' Backwards for the same reason as the stone list. A particle whose tick throws is
             ' finished and removed.
-            For m = _soulParts.Count - 1 To 0 Step -1
+            For m = _handEffects.Count - 1 To 0 Step -1
                 Try
-                    _soulParts(m).tick()
+                    _handEffects(m).tick()
                 Catch ex As Exception
-                    _soulParts(m).finish()
-                    _soulParts.RemoveAt(m)
+                    _handEffects(m).finish()
+                    _handEffects.RemoveAt(m)
                 End Try
             Next
 
@@ -133,8 +134,8 @@ Partial Public Class PortalScript
                     Else
 
                         If _pendingAnimStop = 3 Then
-                            AlignEffectToRay(soulStone, ray)
-                            Dim endPos = GetAimHitPosition(ray)
+                            StartHandBeamFX(soulStone, ray)
+                            Dim endPos = RaycastAttack(ray)
                             If endPos <> nsCoord Then
                                 Dim cb = New TEnergyExplosion(endPos, Me, soulStone.fxColor) With {
                                     .pushForce = 0, .fxforce = 1.5, .fxAlphaCoef = 0.025, .fxLightAlphaCoef = 0.45, .radius = 0}
@@ -163,18 +164,18 @@ Partial Public Class PortalScript
 
                             ' Damage is applied at most once every 15 ms. Soul particles are
                             ' throttled further, to one per 100 ms, which is about ten per second.
-                            If (Now - _lastSoulTick).TotalMilliseconds > 15 Then
-                                _lastSoulTick = Now
+                            If (Now - _lastUpdateTime).TotalMilliseconds > 15 Then
+                                _lastUpdateTime = Now
                                 ShootPed(DirectCast(_heldEntity3, Ped), 10)
                                 ' A small upward velocity each tick keeps a free-standing victim
                                 ' lifted. It is skipped for seated or attached peds.
                                 If Not inVehicle AndAlso Not _heldEntity3.IsAttached() Then
                                     _heldEntity3.Velocity = Vector3.WorldUp
                                 End If
-                                If (Now - _lastSoulPartTime).TotalMilliseconds > 100 Then
-                                    _lastSoulPartTime = Now
+                                If (Now - _lastEffectTime).TotalMilliseconds > 100 Then
+                                    _lastEffectTime = Now
                                     Dim tmp = New HandPowerEffect(DirectCast(_heldEntity3, Ped).GetBoneCoord(Bone.IK_Head), Vector3.Zero, soulStone.fxColor, Me)
-                                    _soulParts.Add(tmp)
+                                    _handEffects.Add(tmp)
                                 End If
                             End If
                             ' Dead victims are forced to -100 so the health check in stealEntSoul
@@ -183,7 +184,7 @@ Partial Public Class PortalScript
 
                             ' The drain lasts at most 2500 ms, or ends early once IsAttackReady
                             ' fails.
-                            If (Now - _soulStartTime).TotalMilliseconds > 2500 OrElse Not IsAttackReady() Then
+                            If (Now - _animStopTime).TotalMilliseconds > 2500 OrElse Not IsAttackReady() Then
                                 _pendingAnimStop = 4
                             End If
                         Else

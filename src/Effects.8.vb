@@ -76,7 +76,7 @@ Partial Public Class PortalScript
                     THelper.anim_setAnimSpeed(user, TokenDecoder.AnimDict17, TokenDecoder.AnimName17, 0.01)
                     THelper.anim_setAnimTime(user, TokenDecoder.AnimDict18, TokenDecoder.AnimName18, 0.2679)
 
-                    ApplyStoneEffect(powerStone, emptyVector)
+                    StartHandBeamFX(powerStone, emptyVector)
                     ' A zero vector means no hit or a throttled call, so no explosion is spawned
                     ' then.
                     Dim hitPos = Me.RaycastAttack(attackDir)
@@ -111,8 +111,9 @@ Partial Public Class PortalScript
                     powerStone.StartGlow()
                 End If
 
-                ' A requested attack is held until 500 ms past _stageTime before release.
-                If _attackRequested Then
+                ' A requested attack is held until stage 5 has lasted 500 ms (_stageTime is set on
+                ' entering it) before release.
+                If _attackRequested AndAlso _chargeLevel = 5 Then
                     If (Now() - _stageTime).TotalMilliseconds > 500 Then
                         _attackRequested = False
                         Me.PlayChargeRelease()

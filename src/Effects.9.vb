@@ -103,12 +103,11 @@ Partial Public Class PortalScript
                 _hasTargetLock = False
                 HoldTimeLimit = 150
                 _forceMinCharge = False
-                pTargetEnt = Nothing
                 If THelper.Exists(pTargetEnt) Then
-                    TargetEntity = currentTarget
+                    TargetEntity = pTargetEnt
                     _hasTargetLock = True
-                    pointUserToCoord(currentTarget.Position)
-                    HoldTimeLimit = CShort(System.Math.Max(300.0F, 300.0F * System.Math.Min(1.0F, currentTarget.Position.DistanceTo(user.Position) / 80.0F)))
+                    pointUserToCoord(pTargetEnt.Position)
+                    HoldTimeLimit = CShort(System.Math.Max(300.0F, 300.0F * System.Math.Min(1.0F, pTargetEnt.Position.DistanceTo(user.Position) / 80.0F)))
                     CanRelease = False
                 ElseIf pTargetPos <> Nothing Then
                     pointUserToCoord(pTargetPos)
@@ -138,7 +137,8 @@ Partial Public Class PortalScript
                 Else
                     ChargeLevel = pForcedUpCoef
                 End If
-                If timeFrozen() AndAlso ChargeLevel > 1 Then ChargeLevel = 1
+                ' Whichever way it was set, the charge is at most 1.
+                If ChargeLevel > 1 Then ChargeLevel = 1
                 ' Volume is the charge times 6, kept within 0.75..1, so a charge of 0.2 or more
                 ' plays at full volume.
                 THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.JumpSoundName & _trainLabel, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,

@@ -285,6 +285,12 @@ Partial Public Class PortalScript
         Dim _sprintAnimSpeed As Double
         Dim _sprintAnimTime As Double
         Dim _sprintAnimFlags As animFlags
+        Dim _sprintStartDict As String
+        Dim _sprintStartAnim As String
+        ''' <summary>
+        ''' Nonzero lets the player walk by the suit's own walk clip and speed (shouldWalk).
+        ''' </summary>
+        Dim WalkMode As Byte
         Dim _stopRequested As Boolean
         Dim _stopStage As Byte
         Dim _stopStageTime As Date
@@ -360,6 +366,23 @@ Partial Public Class PortalScript
         ''' list as any added through another.
         ''' </summary>
         Private Shared _explosions As List(Of TEnergyExplosion)
+
+#Region "Names"
+        ''' <summary>
+        ''' Sounds, models and clips that the files name bare, with no TokenDecoder member and no
+        ''' declaration: like TokenDecoder's placeholders, each holds its own name.
+        ''' </summary>
+        Private Const PULE As String = "PULE"
+        Private Const VAP_EXIT_DRONE As String = "VAP_EXIT_DRONE"
+        Private Const VAP_SRC As String = "VAP_SRC"
+        Private Const VIRGO As String = "VIRGO"
+        Private Const gtaTrafficCone As String = "gtaTrafficCone"
+        Private Const gtaWeaponProps As String = "gtaWeaponProps"
+        Private Const gtaWeaponCrate As String = "gtaWeaponCrate"
+        ''' <summary>The sprint loop clip the constructor gives the user (the walk clip is in the same dict).</summary>
+        Private Const SprintAnimDict As String = "SprintAnimDict"
+        Private Const SprintAnimName As String = "SprintAnimName"
+#End Region
 
     End Class
 End Class

@@ -15,6 +15,92 @@ Partial Public Class PortalScript
             _explosions = New List(Of TEnergyExplosion)()
         End Sub
 
+        ''' <summary>
+        ''' The powers of pUser wearing pSuit. The caller sets damageCoef (and specialAttack) after this.
+        ''' The instance joins _activeEntities2, so OnTick calls its UpdateFrame every frame until
+        ''' remove takes it out again.
+        ''' </summary>
+        Public Sub New(ByVal pUser As Ped, ByVal pSuit As ActorStats)
+            user = pUser
+            suit = pSuit
+            bPlayer = THelper.entityIs(pUser, Game.Player.Character)
+
+            protectedEntities = New List(Of Entity)()
+            portalsList = New List(Of TPortal)()
+            blackHoles = New List(Of TBlackHole)()
+            _stoneTargets = New List(Of TStonePed)()
+            _handEffects = New List(Of HandPowerEffect)()
+            ManagedPeds = New List(Of Ped)()
+            FleeingPeds = New List(Of Ped)()
+            _nearbyPeds = New List(Of Ped)()
+            _ignoredPeds = New List(Of Ped)()
+            Agents = New List(Of PedAgent)()
+            TrackedEntities = New List(Of Entity)()
+            splashed = New List(Of Entity)()
+            _affectedHandles = New List(Of Integer)()
+            _effectHandles2 = New List(Of Integer)()
+            _effectHandles3 = New List(Of Integer)()
+            _particleHandles = New List(Of Integer)()
+            _preloadedModels = New List(Of Model)()
+
+            _weaponHash = CInt(WeaponHash.AdvancedRifle)
+            ' A lamp pole is held by its base (LaunchEntity attaches it at this offset).
+            _attachOffset = Vector3.Zero
+            ' Ground speed is _maxJumpSpeed per sprint level: a sprint starts at level 1 (10 m/s) and
+            ' rises by 0.0225 a frame to the top level 4 (40 m/s); the walk goes at level 0.25. The
+            ' walk level and the top level are _effectProgress and _sprintDeceleration, and the clip
+            ' speed scale is _soundFade (PortalScript.33).
+            _maxJumpSpeed = 10
+            sprintMinLevel = 1
+            _sprintAcceleration = 1
+            _sprintDeceleration = 4
+            _soundFade = 1.2
+            _effectProgress = 0.25
+            sprintLevel = sprintMinLevel
+            WalkMode = 1
+            _sprintAnimDict = SprintAnimDict
+            _sprintAnimName = SprintAnimName
+            ' An AI runs to its target with the same clip, from 15 m/s up.
+            _animDict = SprintAnimDict
+            _animName2 = SprintAnimName
+            _sprintSpeed = 15
+            _sprintJustStarted = True
+            ' A special attack is fully charged after 2 s.
+            _chargeDurationMs = 2000
+            _baseTimeScale = 1
+            _timeScaleMultiplier = 1
+            ' Full pedestrian and traffic density; each mass kill takes a step off (PrepareTarget).
+            FleeCooldown = 1
+            _fleeRadius = 1
+            timerNotJumping = Now
+
+            ' The hand offset and its coefficient come from the suit's ini (written with these
+            ' defaults where missing).
+            handOffsetCoef = 1
+            ApplyHandOffset()
+
+            ' The six stones, each with the offset and glow size last saved for it in the suit's ini
+            ' (TGlovePowerFX.saveOffset writes them under the same keys).
+            Dim ini As New IniFile(suit.suit.SettingsFile)
+            mindStone = New TGlovePowerFX(Me, "Mind", System.Drawing.Color.Yellow, New Vector3(0.26F, -0.03F, 0.03F))
+            soulStone = New TGlovePowerFX(Me, "Soul", System.Drawing.Color.Orange, New Vector3(0.26F, -0.018F, 0.03F))
+            realityStone = New TGlovePowerFX(Me, "Reality", System.Drawing.Color.Red, New Vector3(0.26F, -0.006F, 0.03F))
+            spaceStone = New TGlovePowerFX(Me, "Space", System.Drawing.Color.Blue, New Vector3(0.26F, 0.006F, 0.03F))
+            powerStone = New TGlovePowerFX(Me, "Power", System.Drawing.Color.Purple, New Vector3(0.26F, 0.018F, 0.03F))
+            timeStone = New TGlovePowerFX(Me, "Time", System.Drawing.Color.Green, New Vector3(0.26F, 0.03F, 0.03F))
+            stones = New List(Of TGlovePowerFX) From {mindStone, soulStone, realityStone, spaceStone, powerStone, timeStone}
+            For Each st As TGlovePowerFX In stones
+                st.offset = ini.ReadVector3(TokenDecoder.GloveOffsetKey & st.name, TokenDecoder.DatabaseSection, st.offset, True)
+                st.glowSizeCoef = ini.ReadDouble(TokenDecoder.GloveSizeKey & st.name, TokenDecoder.GloveSection, st.glowSizeCoef, True)
+            Next
+
+            liftThrown = New LiftController(Me)
+            InitMeleeAttacks()
+            PreloadSmashModels()
+
+            PortalScript._activeEntities2.Add(Me)
+        End Sub
+
         Private Sub ApplyHandOffset()
             Dim ini = New IniFile(suit.suit.SettingsFile)
 
@@ -141,7 +227,7 @@ Partial Public Class PortalScript
             StopGloveAnims()
             HandleJumpLanding()
             TriggerPanic()
-            ClearHandEffects()
+            StopParticleEffects()
             StopChargeEffects()
             ReleasePortal()
             ResetStoneAttack()

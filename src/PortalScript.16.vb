@@ -17,7 +17,7 @@ Partial Public Class PortalScript
 
         Public Sub UpdateFrame()
 
-            animSpeed_coef = GetAnimSpeedFactor()
+            animSpeed_coef = GetDamageFactor()
             animStartSpeed_coef = GetDelayFactor()
 
             If (timeFrozen()) Then
@@ -55,33 +55,34 @@ Partial Public Class PortalScript
             UpdateJumpAnim()
             UpdateGrabBones()
             CheckSelfCollision()
-            UpdateLiftableThrowSpeed()
+            UpdateJumpAttack()
 
             liftThrown.throwWeapons()
 
             If (liftThrown.bDeferredWCTimer) Then
-                ' The flag is cleared first so the timer starts only once per request.
+                ' The flag is cleared first so the speed is clamped only once per request.
                 liftThrown.bDeferredWCTimer = False
-                startWCTimer(8.0)
+                ClampVelocity(8.0)
             End If
 
             RunMeleeAttack()
             UpdateStoneLift()
             ReleaseEntity()
             UpdateShockWaveFX()
-            UpdateThrownEnts()
-            ProtectLifted()
+            UpdateSnap()
+            UpdateSpecialAttack()
             TickAll()
             UpdateAttack2()
             UpdateTimeStone()
             UpdateAttack()
-            UpdateTargets()
+            UpdateStonePeds()
             UpdateSoulShots()
             UpdateBlackHoles()
             GlowPowerStoneWhenCharged()
             RunGrabStep()
             UpdateLift()
             UpdateSnapSequence()
+            RefreshNearbyPeds()
 
         End Sub
 

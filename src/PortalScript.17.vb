@@ -62,7 +62,7 @@ Partial Public Class PortalScript
                 Else
                     If (_stage = 2) Then
                         spaceStone.StartGlow()
-                        If Not (_isCancelled AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.ArmRaiseAnimDict, TokenDecoder.ArmRaiseAnimName, 0.314)) Then
+                        If Not (Not _isCancelled AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.ArmRaiseAnimDict, TokenDecoder.ArmRaiseAnimName, 0.314)) Then
                             _stage = 3
                             ' Nearly freezing the animation and pinning it at 0.314 holds the
                             ' raised-arm pose while the trail plays.

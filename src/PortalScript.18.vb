@@ -21,13 +21,13 @@ Partial Public Class PortalScript
                     ' Cooldowns count down only when there is no focus ped.
                     If Not THelper.Exists(FocusPed) Then
                         FleeCooldown -= PortalScript._throttleStep
-                        RecoverCooldown -= PortalScript._recoverStep
+                        _fleeRadius -= PortalScript._recoverStep
                         ' Both cooldowns are clamped at zero. For example, 0.3 minus a step of 0.5
                         ' gives -0.2, stored as 0.
                         If FleeCooldown < 0 Then FleeCooldown = 0
-                        If RecoverCooldown < 0 Then RecoverCooldown = 0
+                        If _fleeRadius < 0 Then _fleeRadius = 0
                         ' True only once FleeCooldown has reached zero.
-                        CooldownExpired = (FleeCooldown <= 0)
+                        _timeCycleActive = (FleeCooldown <= 0)
                     End If
 
                     ' Stage 1 starts only after checkPTFXPropAux succeeds. Otherwise stage 0 is
@@ -58,7 +58,7 @@ Partial Public Class PortalScript
                         If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.SnapAnimDictCheck, TokenDecoder.SnapAnimNameCheck, 0.138036340475082) Then
                             THelper.anim_setAnimSpeed(user, TokenDecoder.SnapAnimDictPause, TokenDecoder.SnapAnimNamePause, 0.0)
                             THelper.anim_setAnimTime(user, TokenDecoder.SnapAnimDictHold, TokenDecoder.SnapAnimNameHold, 0.138036340475082)
-                            StageStartTime = Now
+                            _focusStartTime = Now
                             FleeStage = 3
                             Exit Select
                         End If
@@ -69,7 +69,7 @@ Partial Public Class PortalScript
                         ' pose holds for the 1000 ms wait.
                         THelper.anim_setAnimSpeed(user, TokenDecoder.SnapAnimDictFreeze, TokenDecoder.SnapAnimNameFreeze, 0.0)
                         THelper.anim_setAnimTime(user, TokenDecoder.SnapAnimDictFreezeTime, TokenDecoder.SnapAnimNameFreezeTime, 0.138036340475082)
-                        If Now.Subtract(StageStartTime).TotalMilliseconds > 1000.0 Then
+                        If Now.Subtract(_focusStartTime).TotalMilliseconds > 1000.0 Then
                             FleeStage = 4
                             ' Leftover black holes and portals are removed only when there is no
                             ' focus ped.
@@ -90,7 +90,7 @@ Partial Public Class PortalScript
                             startShockWaveFX(5.0, user.GetBoneCoord(Bone.IK_L_Foot), 1.0, False)
                             CollectNearbyPeds()
                             CreateAgents()
-                            StageStartTime = Now
+                            _focusStartTime = Now
                             LastCheckTime = Now
                             Exit Select
                         End If
@@ -99,13 +99,13 @@ Partial Public Class PortalScript
                         DimStones()
                         UpdateAgents()
                         If THelper.Exists(FocusPed) Then
-                            AimStoneAt(mindStone, Vector3.Normalize(FocusPed.GetBoneCoord(Bone.IK_Head) - getHandPos()))
-                            AimStoneAt(spaceStone, Vector3.Normalize(FocusPed.GetBoneCoord(Bone.IK_Head) - getHandPos()))
+                            StartHandBeamFX(mindStone, Vector3.Normalize(FocusPed.GetBoneCoord(Bone.IK_Head) - getHandPos()))
+                            StartHandBeamFX(spaceStone, Vector3.Normalize(FocusPed.GetBoneCoord(Bone.IK_Head) - getHandPos()))
                         End If
-                        If Now.Subtract(StageStartTime).TotalMilliseconds > 1000.0 Then
+                        If Now.Subtract(_focusStartTime).TotalMilliseconds > 1000.0 Then
                             THelper.anim_stopPedAnim(user, TokenDecoder.SnapAnimDictStop, TokenDecoder.SnapAnimNameStop, 2.0)
                             FleeStage = 5
-                            StageStartTime = Now
+                            _focusStartTime = Now
                             Exit Select
                         End If
                         Exit Select
@@ -113,7 +113,7 @@ Partial Public Class PortalScript
                         UpdateAgents()
                         ' FleeStage is not changed here, so TriggerPanic is called on every tick
                         ' after 2000 ms unless it changes the stage.
-                        If Now.Subtract(StageStartTime).TotalMilliseconds > 2000.0 Then
+                        If Now.Subtract(_focusStartTime).TotalMilliseconds > 2000.0 Then
                             TriggerPanic()
                         End If
                         Exit Select
@@ -141,8 +141,8 @@ Partial Public Class PortalScript
                 [Function].Call(CType(&H7A556143A1C03898UL, Hash), FleeCooldown)
             End If
 
-            If RecoverCooldown < 1.0 AndAlso Not PortalScript._isReversing AndAlso PortalScript._massKillEnabled Then
-                [Function].Call(CType(&H245A6883D966D537UL, Hash), RecoverCooldown)
+            If _fleeRadius < 1.0 AndAlso Not PortalScript._isReversing AndAlso PortalScript._massKillEnabled Then
+                [Function].Call(CType(&H245A6883D966D537UL, Hash), _fleeRadius)
             End If
 
             If massKill_keepTasks Then
@@ -152,10 +152,10 @@ Partial Public Class PortalScript
                         Game.Player.WantedLevel = 0
                     End If
 
-                    ' StageStartTime is reset first, so this sweep runs at most once per 1000 ms.
+                    ' _focusStartTime is reset first, so this sweep runs at most once per 1000 ms.
                     ' It needs stage 0 and no agents or fleeing peds left.
-                    If CooldownExpired AndAlso Now.Subtract(StageStartTime).TotalMilliseconds > 1000.0 AndAlso Agents.Count <= 0 AndAlso FleeingPeds.Count <= 0 AndAlso FleeStage = 0 Then
-                        StageStartTime = Now
+                    If _timeCycleActive AndAlso Now.Subtract(_focusStartTime).TotalMilliseconds > 1000.0 AndAlso Agents.Count <= 0 AndAlso FleeingPeds.Count <= 0 AndAlso FleeStage = 0 Then
+                        _focusStartTime = Now
                         CollectNearbyPeds()
                         For index As Integer = FleeingPeds.Count - 1 To 0 Step -1
                             ' Each ped has its own Try, so one failure does not stop the sweep.

@@ -108,7 +108,7 @@ Partial Public Class PortalScript
                                 _meleeAttack = Nothing
                                 Return
                             End If
-                            ApplySpeed(4.0)
+                            ClampVelocity(4.0)
                             ' Example: base coef 2 gives hit force 10 and temp damage 3.
                             _meleeAttack.hitForceCoef = _baseDamageCoef * 5D
                             _meleeAttack.tempDamageCoef = _baseDamageCoef + 1D
@@ -121,7 +121,7 @@ Partial Public Class PortalScript
                 'trigger start actions 
                 If _meleeAttack.start_triggered Then  'Son acciones que se ejecutan solo una vez
                     _meleeAttack.start_triggered = False
-                    SetPowerState(False)
+                    PlayEffortSound(False)
                 End If
 
                 'trigger end actions 
@@ -129,7 +129,7 @@ Partial Public Class PortalScript
                     _meleeAttack.endTrigered = False
                     ' Clearing the attack lets AcquireTarget accept the next target.
                     _meleeAttack = Nothing
-                    ApplySpeed(4.0)
+                    ClampVelocity(4.0)
                 End If
 
             End If

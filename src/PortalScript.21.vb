@@ -39,8 +39,8 @@ Partial Public Class PortalScript
                         _chargeSound2 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeLoopSoundName & _trainLabel, user, False, 1, 150, False, False)
                     End If
                 ElseIf _stoneAttackStage = 3 Then
-                    UpdatePowerEffect(realityStone, o)
-                    Dim b As Vector3 = GetAimHitPosition(attackDir)
+                    StartHandBeamFX(realityStone, o)
+                    Dim b As Vector3 = RaycastAttack(attackDir)
                     If b <> o Then
                         Dim c As New TEnergyExplosion(b, Me, realityStone.fxColor)
                         c.pushForce = 0

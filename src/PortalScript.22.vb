@@ -109,7 +109,7 @@ Partial Public Class PortalScript
                 Dim moving As Boolean = bJumping OrElse attackInProgress() OrElse shouldSprint() OrElse user.Velocity.Length() > 2
                 If timeFrozen() Then
                     ApplyTimeScale()
-                    liftThrown.th = 10
+                    liftThrown.TimeFactor = 10
                 End If
                 If _throwTimer = 1 Then
                     If Not moving AndAlso Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneRaiseCheckDict, TokenDecoder.TimeStoneRaiseCheckName, 1) Then

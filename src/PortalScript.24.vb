@@ -44,7 +44,7 @@ Partial Public Class PortalScript
                 If ShootState = 1 Then
                     ' The clip is only frozen at 0.4111 once it reports as playing. Until then it
                     ' is restarted each tick.
-                    If Not anim_isPlayingPedAnim(user, "ik_take_selfie", "take_selfie_front", 1) Then
+                    If Not anim_isPlayingPedAnim(user, "ik_take_selfie", "selfie_exit_front", 1) Then
                         anim_playPedAnim(user, "ik_take_selfie", "selfie_exit_front", 3, animFlags.unk2_air, False, 1, 0.4111, True)
                     Else
                         anim_setAnimSpeed(user, "ik_take_selfie", "selfie_exit_front", 0.01)
@@ -103,10 +103,10 @@ Partial Public Class PortalScript
                     _burstsRemaining = CByte(System.Math.Floor(7.0 * PanicLevel))
                     ShootState = 5
                 ElseIf ShootState = 5 Then
-                    If Not anim_isPlayingPedAnim(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.3818) Then
+                    If Not anim_isPlayingPedAnim(user, "fra_0_int-27", "furious_f", 0.3818) Then
                         ShootState = 6
-                        anim_setAnimSpeed(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.1)
-                        anim_setAnimTime(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.3818)
+                        anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.1)
+                        anim_setAnimTime(user, "fra_0_int-27", "furious_f", 0.3818)
                         Try
                             ' A failure to stop the sound is ignored so the sequence still
                             ' advances.
@@ -126,9 +126,9 @@ Partial Public Class PortalScript
                     If dt_snap > 650 Then
                         FinishSnap()
                     ElseIf dt_snap > 300 Then
-                        anim_setAnimSpeed(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.05)
+                        anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.05)
                     Else
-                        anim_setAnimSpeed(user, "amb@medic@standing@kneel@idle_a", "idle_a", 0.1)
+                        anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.1)
 
                     End If
 

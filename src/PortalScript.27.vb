@@ -24,7 +24,7 @@ Partial Public Class PortalScript
             ' radius.
             For Each prop As Prop In World.GetNearbyProps(explPos, CSng(System.Math.Min(25, radius)))
                 Try
-                    If (IsValidEntity(prop)) Then
+                    If (IsValidTarget(prop)) Then
                         targets.Add(prop)
                     End If
                 Catch
@@ -33,7 +33,7 @@ Partial Public Class PortalScript
 
             For Each veh As Vehicle In World.GetNearbyVehicles(explPos, CSng(radius))
                 Try
-                    If (IsValidEntity(veh)) Then
+                    If (IsValidTarget(veh)) Then
                         targets.Add(veh)
                     End If
                 Catch
@@ -42,7 +42,7 @@ Partial Public Class PortalScript
 
             For Each ped As Ped In World.GetNearbyPeds(explPos, CSng(radius))
                 Try
-                    If (IsValidEntity(ped)) Then
+                    If (IsValidTarget(ped)) Then
                         targets.Add(ped)
                     End If
                 Catch
@@ -226,7 +226,7 @@ Partial Public Class PortalScript
                 If (_chargeLevel = 0) Then
                     _chargeLevel = 1
 
-                    DisableUserAnimations()
+                    StopAnims()
 
                     ' A jump is cleared at once so the shot is not delayed by the jump task.
                     If (bJumping) Then

@@ -7,21 +7,21 @@ Partial Public Class PortalScript
     Partial Public Class Effects
 
         Private Sub PlaySprintAnim()
-            If Not THelper.anim_isPlayingPedAnim(user, _animName2, _animDict, 1.0) Then
-                THelper.anim_playPedAnim(user, _animName2, _animDict, 8.0, THelper.animFlags.repeat, False, 1.0, 0.0, True)
+            If Not THelper.anim_isPlayingPedAnim(user, _animDict, _animName2, 1.0) Then
+                THelper.anim_playPedAnim(user, _animDict, _animName2, 8.0, THelper.animFlags.repeat, False, 1.0, 0.0, True)
                 _isAnimPlaying = True
             Else
-                THelper.anim_setAnimSpeed(user, _animName2, _animDict, 1.0)
+                THelper.anim_setAnimSpeed(user, _animDict, _animName2, 1.0)
             End If
         End Sub
 
         Public Sub stopSprintToTarget()
             If _isAnimPlaying Then
                 _isAnimPlaying = False
-                THelper.anim_stopPedAnim(user, _animName2, _animDict, 2.0)
+                THelper.anim_stopPedAnim(user, _animDict, _animName2, 2.0)
                 _sprintSpeed = 15.0
                 _sprintJustStarted = True
-                ApplySprintCooldown(8.0)
+                ClampVelocity(8.0)
             End If
         End Sub
 
@@ -82,7 +82,7 @@ Partial Public Class PortalScript
             Else
                 Dim pEndPos As Vector3 = user.Position + attackDir * 50
                 If THelper.Exists(currentTarget) Then pEndPos = currentTarget.Position
-                SetLiftHeld(False)
+                PlayEffortSound(False)
                 ' The strength never drops below 0.75. A coefficient of 0.2 gives 0.75, and 1
                 ' gives 2.
                 liftThrown.detachAndApplyVelocity(pEndPos, System.Math.Max(0.75, 2 * _baseDamageCoef))

@@ -98,7 +98,7 @@ Partial Public Class PortalScript
 						grabEntWithMindTarget.ResetAlpha()
 						grabEntWithMindTarget.Velocity = throwVel
 
-						liftThrown.entThrown = grabEntWithMindTarget
+						liftThrown.thrownEntity = grabEntWithMindTarget
 						liftThrown.thrown_ts = Now
 						liftThrown.thrown_hits.Clear()
 						_stageStartTime3 = Now

@@ -13,9 +13,9 @@ Partial Public Class PortalScript
                 If (sprinting OrElse walking) AndAlso Not attackInProgress() Then
                     ' Limits the push of nearby entities to once every 500 ms, within a radius of
                     ' 20.
-                    If Now.Subtract(_lastAreaScan).TotalMilliseconds > 500 Then
-                        _lastAreaScan = Now
-                        PushNearby(user.Position, 20)
+                    If Now.Subtract(_lastSoundCheck).TotalMilliseconds > 500 Then
+                        _lastSoundCheck = Now
+                        tickFreeze(user.Position, 20)
                     End If
                     StopChargeAnim()
                     Dim moveDir As Vector3 = sprintDir
@@ -36,8 +36,8 @@ Partial Public Class PortalScript
                         ReleaseGrab()
                         Return
                     End If
-                    canPlayFallAnim = True
-                    _sprintAnimPlaying = True
+                    _stopRequested = True
+                    _sprintActive = True
                     If user.IsGettingUp Then user.Task.ClearAllImmediately()
                     Dim animDict As String = _sprintAnimDict
                     Dim animName As String = _sprintAnimName
@@ -45,7 +45,7 @@ Partial Public Class PortalScript
                     Dim animSpeed As Double = -1
                     Dim flags As THelper.animFlags = THelper.animFlags.repeat
                     If Not sprinting Then animName = TokenDecoder.WalkAnimName
-                    _wasSprinting = sprinting
+                    _effectActive = sprinting
                     If IsSprinting Then
                         ' An empty name means no start clip is chosen yet, so the choice runs once
                         ' per sprint start and is cleared on the loop path.
@@ -54,9 +54,9 @@ Partial Public Class PortalScript
                                 THelper.addExplosion(user.Position + Vector3.WorldDown * 30.0F, THelper.TExplosionType.Bullet, 1, 0, False, True, Nothing)
                                 _sprintStartDict = TokenDecoder.HeavyStartDict
                                 _sprintStartAnim = TokenDecoder.HeavyStartAnim
-                                _sprintStartPhase = 0.339
-                                _sprintStartSpeed = 1.35
-                                _sprintStartFlags = THelper.animFlags.normal
+                                _sprintAnimTime = 0.339
+                                _sprintAnimSpeed = 1.35
+                                _sprintAnimFlags = THelper.animFlags.normal
                             Else
                                 _sprintStartDict = TokenDecoder.SprintStartDict
                                 If PortalScript._random.NextDouble() < 0.5 Then
@@ -64,48 +64,48 @@ Partial Public Class PortalScript
                                 Else
                                     _sprintStartAnim = TokenDecoder.SprintStartAnimB
                                 End If
-                                _sprintStartPhase = 0.55
-                                _sprintStartSpeed = 1.1
-                                _sprintStartFlags = THelper.animFlags.normal
+                                _sprintAnimTime = 0.55
+                                _sprintAnimSpeed = 1.1
+                                _sprintAnimFlags = THelper.animFlags.normal
                             End If
                             ReleaseCharge(0.2, 0.1, 0, 1, 1)
                         End If
                         animDict = _sprintStartDict
                         animName = _sprintStartAnim
                         blendSpeed = 6
-                        animSpeed = _sprintStartSpeed
-                        flags = _sprintStartFlags
+                        animSpeed = _sprintAnimSpeed
+                        flags = _sprintAnimFlags
                     Else
                         _sprintStartAnim = ""
                         Dim heading As Double = THelper.directionToHeading(sprintDir)
-                        Dim headingDelta As Double = _lastHeading - heading
+                        Dim headingDelta As Double = _soundLevel - heading
                         ' A heading change of more than 1 stamps the turn time, and that leans the
                         ' body for 100 ms.
                         If headingDelta < -1 Then
-                            _lastTurnLeft = Now
+                            _lastTurnLeftTime = Now
                         ElseIf headingDelta > 1 Then
-                            _lastTurnRight = Now
+                            _lastTurnRightTime = Now
                         End If
-                        _lastHeading = heading
+                        _soundLevel = heading
                     End If
                     ' Movement is driven only while the clip is already playing or the play step
                     ' is skipped. The frame that starts the clip applies no velocity.
-                    If Not _skipSprintAnim AndAlso Not THelper.anim_isPlayingPedAnim(user, animDict, animName, 1) Then
+                    If Not _effectFinished AndAlso Not THelper.anim_isPlayingPedAnim(user, animDict, animName, 1) Then
                         THelper.anim_playPedAnim(user, animDict, animName, blendSpeed, flags, False, 1, 0, True)
                     Else
-                        If Not _skipSprintAnim Then
+                        If Not _effectFinished Then
                             If animSpeed <> -1 Then
                                 THelper.anim_setAnimSpeed(user, animDict, animName, animSpeed)
                             Else
                                 ' Clip speed follows sprint level but stays within 0.75 to 1.1.
                                 ' With level 3, max 4 and scale 1.2, it plays at 0.9.
-                                Dim speed As Double = System.Math.Min(1.1, System.Math.Max(0.75, sprintLevel / _sprintMaxLevel * _sprintAnimScale))
+                                Dim speed As Double = System.Math.Min(1.1, System.Math.Max(0.75, sprintLevel / _sprintDeceleration * _soundFade))
                                 If walking Then speed = 1
                                 THelper.anim_setAnimSpeed(user, animDict, animName, speed)
                             End If
-                            ' Once the start clip no longer reports playing at _sprintStartPhase,
+                            ' Once the start clip no longer reports playing at _sprintAnimTime,
                             ' IsSprinting clears and the next frame plays the loop clip.
-                            If IsSprinting AndAlso Not THelper.anim_isPlayingPedAnim(user, animDict, animName, _sprintStartPhase) Then
+                            If IsSprinting AndAlso Not THelper.anim_isPlayingPedAnim(user, animDict, animName, _sprintAnimTime) Then
                                 IsSprinting = False
                             End If
                         End If
@@ -114,27 +114,27 @@ Partial Public Class PortalScript
                         _smoothedZ += (moveDir.Z - _smoothedZ) * 0.1
                         moveDir.Z = CSng(_smoothedZ)
                         Dim lean As Double = 0
-                        If Now.Subtract(_lastTurnLeft).TotalMilliseconds < 100 Then
+                        If Now.Subtract(_lastTurnLeftTime).TotalMilliseconds < 100 Then
                             lean = -15
-                        ElseIf Now.Subtract(_lastTurnRight).TotalMilliseconds < 100 Then
+                        ElseIf Now.Subtract(_lastTurnRightTime).TotalMilliseconds < 100 Then
                             lean = 15
                         End If
                         If walking Then lean *= 0.5
-                        _smoothedRoll += (lean - _smoothedRoll) * 0.1
-                        user.Rotation = THelper.directionToRotation(sprintDir, _smoothedRoll)
-                        If walking Then sprintLevel = _walkLevel
+                        _effectIntensity += (lean - _effectIntensity) * 0.1
+                        user.Rotation = THelper.directionToRotation(sprintDir, _effectIntensity)
+                        If walking Then sprintLevel = _effectProgress
                         ' Velocity is moveDir times _maxJumpSpeed times sprintLevel, so the level
                         ' scales ground speed directly.
                         SetEntityVelocity(user, moveDir * CSng(_maxJumpSpeed) * CSng(sprintLevel), 1)
                         ' The level ramps by 0.0225 times _sprintAcceleration per frame and is
-                        ' capped below. Walking holds it at _walkLevel.
+                        ' capped below. Walking holds it at _effectProgress.
                         If Not walking Then sprintLevel += 0.0225 * _sprintAcceleration
-                        If sprintLevel > _sprintMaxLevel Then sprintLevel = _sprintMaxLevel
+                        If sprintLevel > _sprintDeceleration Then sprintLevel = _sprintDeceleration
                     End If
-                    _skipSprintAnim = False
+                    _effectFinished = False
                 Else
                     ReleaseGrab()
-                    If _wasSprinting AndAlso _stopStage > 0 Then
+                    If _effectActive AndAlso _stopStage > 0 Then
                         ' Stage 1 keeps the landing clip going until the check clip plays or a
                         ' jump charge began, and then it moves to stage 2.
                         If _stopStage = 1 Then
@@ -145,7 +145,7 @@ Partial Public Class PortalScript
                                 THelper.anim_setAnimSpeed(user, TokenDecoder.LandSpeedDict, TokenDecoder.LandSpeedAnim, 1)
                             End If
                         ElseIf _stopStage = 2 Then
-                            If Now.Subtract(lastTimeStartedSprint).TotalMilliseconds > 500 Then StopChargeAnim()
+                            If Now.Subtract(_stopStageTime).TotalMilliseconds > 500 Then StopChargeAnim()
                         End If
                     End If
                     If shouldWalk() Then FaceDirection(attackDir)
@@ -156,12 +156,12 @@ Partial Public Class PortalScript
         Private Sub ReleaseGrab()
             ' Does nothing unless the sprint clip is marked playing, so repeated calls each frame
             ' are harmless.
-            Dim isJumping As Boolean = _sprintAnimPlaying
+            Dim isJumping As Boolean = _sprintActive
             If isJumping Then
                 ' This must come before ClampVelocity, because that call returns early for the
-                ' player while canPlayFallAnim is True.
-                canPlayFallAnim = False
-                _sprintAnimPlaying = False
+                ' player while _stopRequested is True.
+                _stopRequested = False
+                _sprintActive = False
                 anim_stopPedAnim(user, _sprintAnimDict, _sprintAnimName, 2)
                 anim_stopPedAnim(user, _sprintAnimDict, TokenDecoder.SprintStopAnim, 2)
                 ClampVelocity(8)
@@ -171,7 +171,7 @@ Partial Public Class PortalScript
                         _stopStage = 1
                     End If
                     sprintLevel = sprintMinLevel
-                    lastTimeStartedSprint = Now
+                    _stopStageTime = Now
                 End If
             End If
         End Sub
@@ -199,13 +199,13 @@ Partial Public Class PortalScript
             grabEntWithMind_step > 2 OrElse
             TargetState > 0
             ' This caches the result, so the call has a side effect.
-            _lastAttackResult = ret
+            _jumpRequested = ret
             Return ret
         End Function
 
         Private Sub ClampVelocity(maxSpeed As Double)
             If Not user.IsRagdoll Then
-                If bPlayer AndAlso canPlayFallAnim Then
+                If bPlayer AndAlso _stopRequested Then
                     Exit Sub
                 End If
                 Dim v As Vector3 = user.Velocity

@@ -17,7 +17,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' Runs each tick while bJumping and advances one stage at a time through JumpCooldown.
         ''' </summary>
-        Private Sub UpdateLift()
+        Private Sub UpdateThrownLifted()
 
             If bJumping Then
                 LastCheckTime2 = Now
@@ -31,11 +31,11 @@ Partial Public Class PortalScript
                 FaceDirection(attackDir)
 
 
-                ' During the dive, a capsule cast from the body to 1 m below the right foot ends
+                ' During the dive, a capsule cast from the body to 1 m below the lower foot ends
                 ' the dive on any hit.
                 If JumpCooldown = 4 Then
                     Dim p1 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
-                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
+                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
                     If p1.Z < p2.Z Then
                         p2 = p1
                     End If
@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                 If JumpCooldown = 1 Then
 
 
-                    liftThrown.LastActiveTime = Now
+                    liftThrown.lastActionTime = Now
 
                     ' The start pose is requested again every tick until it plays or animation is
                     ' blocked, and only then does the hang begin.
@@ -63,7 +63,7 @@ Partial Public Class PortalScript
                     End If
                 ElseIf JumpCooldown = 2 Then
 
-                    liftThrown.LastActiveTime = Now
+                    liftThrown.lastActionTime = Now
                     ' Near-zero speed pins the pose at phase 0.321, the same phase the start pose
                     ' began from.
                     anim_setAnimSpeed(user, TokenDecoder.HoldSpeedDict, TokenDecoder.HoldSpeedName, 0.01)

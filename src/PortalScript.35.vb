@@ -63,7 +63,7 @@ Partial Public Class PortalScript
                 ' When IsJumpBlocked returns False, everything is reset before any animation or
                 ' velocity is applied.
                 If Not IsJumpBlocked(False, False, False, False) Then
-                    ResetJumpAttack()
+                    StopChargeAnims()
                     Return
                 End If
 
@@ -112,7 +112,7 @@ Partial Public Class PortalScript
                     End If
                 ElseIf AttackState = 3 Then
                     'End of jump
-                    If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict10, TokenDecoder.LandClip1, 0.47) Then ResetJumpAttack()
+                    If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict10, TokenDecoder.LandClip1, 0.47) Then StopChargeAnims()
                 End If
             End If
         End Sub

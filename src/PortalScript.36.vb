@@ -116,7 +116,7 @@ Partial Public Class PortalScript
 
             For Each thing In GTA.World.GetNearbyProps(user.Position, System.Math.Min(25, explosionBaseForce))
                 Try
-                    If CanBeAffected(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then eList.Add(thing)
                 Catch : End Try
             Next
 
@@ -124,7 +124,7 @@ Partial Public Class PortalScript
 
             For Each thing In GTA.World.GetNearbyVehicles(user.Position, explosionBaseForce)
                 Try
-                    If CanBeAffected(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then eList.Add(thing)
                 Catch : End Try
             Next
 
@@ -132,7 +132,7 @@ Partial Public Class PortalScript
 
             For Each thing In GTA.World.GetNearbyPeds(user.Position, explosionBaseForce)
                 Try
-                    If CanBeAffected(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then eList.Add(thing)
                 Catch : End Try
             Next
 

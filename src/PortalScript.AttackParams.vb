@@ -31,7 +31,7 @@ Partial Public Class PortalScript
                     thrownEnt()
                 Else
                     If specialAttack = SpecialAttackType.teleport_car_crash Then
-                        throwEnt_car()
+                        AcquireTarget()
                     End If
                 End If
             Else
@@ -146,7 +146,7 @@ Partial Public Class PortalScript
         Private Function LaunchEntity(ByVal ent As Entity) As Boolean
             Dim boneRot As Vector3
 
-            If Not checkProtectEntities(ent) Then
+            If Not IsValidTarget(ent) Then
                 Return False
             End If
 
