@@ -200,6 +200,10 @@ Partial Public Class PortalScript
         Dim _aimPoint As Vector3
         Dim _smashStage As Byte
         Dim _smashFx As AirborneProp
+        ''' <summary>
+        ''' Set in ms by a meteor prop's detonation (AirborneProp) for its two larger kinds.
+        ''' </summary>
+        Public ExplosionDelay As Double
 
         ''' <summary>
         ''' Shared like the other lists in this region, so removing an entry through one instance
