@@ -34,7 +34,7 @@ Partial Public Class PortalScript
                 End If
             End Sub
 
-            Dim _entityAdditionals As List(Of TEntityAdditionals)
+            Dim _entityAdditionals As List(Of EntityForce)
 
             Public Sub tick()
                 ' While a target exists, the destination is refreshed every tick, so the sphere
@@ -140,7 +140,7 @@ Partial Public Class PortalScript
 
                                 ' The first pulled tick only creates the record. Each later tick
                                 ' adds 0.03 to gForce, and objects get double that multiplier.
-                                Dim e As TEntityAdditionals = FindFirstMatch(x)
+                                Dim e As EntityForce = FindFirstMatch(x)
                                 If Not e Is Nothing Then
                                     e.gForce += 0.03
                                     gfmulti = e.gForce
@@ -148,7 +148,7 @@ Partial Public Class PortalScript
                                         gfmulti *= 2
                                     End If
                                 Else
-                                    Dim ea As New TEntityAdditionals(x)
+                                    Dim ea As New EntityForce(x)
                                     _entityAdditionals.Add(ea)
 
                                 End If

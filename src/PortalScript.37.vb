@@ -26,6 +26,16 @@ Partial Public Class PortalScript
             Public type As PortalScript.SpecialAttackType
             Private _lastUpdate As Date
 
+            ''' <summary>
+            ''' Wraps pVictim for the reality stone; pScript is the attacker, whose checks and tracked
+            ''' list the stone uses. Nothing changes on the victim until turnIntoStone.
+            ''' </summary>
+            Public Sub New(pVictim As Entity, pScript As PortalScript.Effects)
+                victim = pVictim
+                _entityChecks = pScript
+                _attachedProps = New List(Of Prop)
+            End Sub
+
         End Class
 
     End Class

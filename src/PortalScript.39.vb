@@ -18,6 +18,12 @@ Partial Public Class PortalScript
                 Public animSet As String
                 Public anim As String
                 Public animTime As Double
+
+                Public Sub New(pAnimSet As String, pAnim As String, pAnimTime As Double)
+                    animSet = pAnimSet
+                    anim = pAnim
+                    animTime = pAnimTime
+                End Sub
             End Class
 
             Private Class SpawnModelInfo
@@ -154,6 +160,32 @@ Partial Public Class PortalScript
                     Next
                 End If
             End Sub
+
+            ''' <summary>
+            ''' The end of every mode: the stone pieces are deleted and the victim goes, hidden
+            ''' through the attacker's tracked list, or, for the player, shown again and killed.
+            ''' Runs once; bExploded tells the list to drop this entry.
+            ''' </summary>
+            Public Sub explode()
+                If Not bExploded Then
+                    bExploded = True
+                    For Each prop As Prop In _attachedProps
+                        Try
+                            prop.Delete()
+                        Catch ex As Exception
+                        End Try
+                    Next
+                    _attachedProps.Clear()
+                    If THelper.Exists(victim) Then
+                        If THelper.entityIs(victim, Game.Player.Character) Then
+                            victim.IsVisible = True
+                            DirectCast(victim, Ped).Kill()
+                        Else
+                            PortalScript.HideEntity(victim, _entityChecks.TrackedEntities)
+                        End If
+                    End If
+                End If
+            End Sub
         End Class
 
         Partial Private Class PedAgent
@@ -169,6 +201,21 @@ Partial Public Class PortalScript
             Private _animDict As String
             Private _baseSpeed As Double
             Private _animPhase As Double
+
+            ''' <summary>
+            ''' Starts pPed at state 1 (held in the arrest idle). Each ped is held for its own 1 to 3
+            ''' seconds, so the snap takes them one after another before the bystanders flee. No
+            ''' name exists for the death clip of state 2, so it is left unset and the ped goes on to
+            ''' the ragdoll when state 2 gives up on it.
+            ''' </summary>
+            Public Sub New(pPed As GTA.Ped, pHost As Effects)
+                Ped = pPed
+                _host = pHost
+                _state = 1
+                _stateStartTime = Now
+                _stateTimeoutMs = PortalScript._random.Next(1000, 3000)
+                _animPhase = 1
+            End Sub
         End Class
     End Class
 End Class

@@ -144,6 +144,24 @@ Partial Public Class PortalScript
             Public fxAlphaCoef As Double
             Public fxLightAlphaCoef As Double
 
+            ''' <summary>
+            ''' A flash at pPos in pColor, listed where TickAll ticks it; the caller then sets its
+            ''' forces, alpha and radius. The push runs on the first tick, and the flash removes
+            ''' itself after maxTimeAlive ms.
+            ''' </summary>
+            Public Sub New(pPos As Vector3, pScript As Effects, pColor As Drawing.Color)
+                _origin = pPos
+                _script = pScript
+                fxColor = pColor
+                _startTime = Now
+                maxTimeAlive = 250
+                setAttackDir = True
+                ptfxs = 1
+                THelper.checkPTFXPropAux()
+                _effectOffset = THelper.ptfxPropAuxGetOffset(pPos)
+                _explosions.Add(Me)
+            End Sub
+
             Public Sub tick()
                 ' explosion
                 Dim attackdir As Vector3

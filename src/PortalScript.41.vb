@@ -12,13 +12,29 @@ Partial Public Class PortalScript
         Partial Public Class TEnergyExplosion
 
             Public Sub remove()
-                _energyExplosions.Remove(Me)
+                _explosions.Remove(Me)
                 THelper.ptfx_stop(_sparkEffectId)
                 THelper.ptfx_stop(_coreEffectId)
             End Sub
         End Class
 
         Public Class TGlovePowerFX
+            ''' <summary>
+            ''' One stone of pScript's glove, glowing in pColor. Its offset and size are read back
+            ''' from the suit's settings where saveOffset writes them, pDefaultOffset and 1 when
+            ''' none is saved; pScript.suit must be set first.
+            ''' </summary>
+            Public Sub New(pScript As Effects, pName As String, pColor As System.Drawing.Color, pDefaultOffset As GTA.Math.Vector3)
+                _script = pScript
+                name = pName
+                fxColor = pColor
+                _defaultOffset = pDefaultOffset
+                tempSizeCoef = 1
+                Dim ini As New IniFile(_script.suit.suit.SettingsFile)
+                offset = ini.ReadVector3(TokenDecoder.GloveOffsetKey & name, TokenDecoder.DatabaseSection, _defaultOffset)
+                glowSizeCoef = ini.ReadDouble(TokenDecoder.GloveSizeKey & name, TokenDecoder.GloveSection, 1)
+            End Sub
+
             Public Sub setDefaultOffset()
                 Me.offset = _defaultOffset
                 saveOffset()
@@ -197,8 +213,8 @@ Partial Public Class PortalScript
             Private _lastPullTime As DateTime
             Private _isDestroyed As Boolean
             Private _pullSound As THelper.T3DSoundPlayer
-            Private _fragments As List(Of Fragment)
-            Private _debris As List(Of DebrisPiece)
+            Private _fragments As List(Of Prop)
+            Private _debris As List(Of DebrisParticle)
 
             Function getSize() As Double
                 Return _size

@@ -137,8 +137,8 @@ Partial Public Class PortalScript
             ''' <summary>
             ''' Returns Nothing when no item matches; items whose check throws are skipped.
             ''' </summary>
-            Private Function FindFirstMatch(target As Entity) As wcf3pTOSeWcr3sZhlg1ES74d9AsZhlg1ES74d9AKPo5bTxGK3wRAPMX9l2QGkF40
-                For Each item As wcf3pTOSeWcr3sZhlg1ES74d9AsZhlg1ES74d9AKPo5bTxGK3wRAPMX9l2QGkF40 In eHePWKQRxQV11Vmr8l6IdoO3h7R4Upuj7eRypb0R4Upuj7eRypbAnaxBBWqS8aP0
+            Private Function FindFirstMatch(target As Entity) As EntityForce
+                For Each item As EntityForce In _entityAdditionals
                     Try
                         If THelper.entityIs(item.ent, target) Then Return item
                     Catch

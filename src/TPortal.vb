@@ -160,7 +160,7 @@ Partial Public Class PortalScript
         End Function
 
         Partial Public Class TPortal
-            Private _portalElements As List(Of PortalElement)
+            Private _portalElements As List(Of ptfxWithSize)
             Public iniPos As Vector3
             Private _originDirection As Vector3
             Public destPos As Vector3
@@ -176,7 +176,7 @@ Partial Public Class PortalScript
             Public bInstantMode As Boolean
             'open effect support vars
             Private _openProgress As Double
-            Private _activeElements As List(Of PortalElement)
+            Private _activeElements As List(Of ptfxWithSize)
             Public targetedEnt As Entity
             Private _closeProgress As Double
             Public bAttackMode As Boolean
