@@ -12,6 +12,12 @@ Partial Public Class Effects
 		Private Class EntityForce
 			Public ent As Entity
 			Public gForce As Double
+
+			''' <summary>Starts at 1, the pull of an entity met for the first time.</summary>
+			Public Sub New(pEnt As Entity)
+				ent = pEnt
+				gForce = 1
+			End Sub
 		End Class
 #End Region
 	End Class
@@ -41,6 +47,24 @@ Partial Public Class Effects
 		Private RampTime As Double
 		Private HoverHeight As Double
 		Private UsesAlternateFx As Boolean
+
+		''' <summary>
+		''' Throws pObj at pTargetPos, steering after pTarget while it exists; the caller sets
+		''' thanosEnt. It flies straight (no hover pull) at up to 250, the speed its spawn allows, and
+		''' lights its trail 300 ms after this.
+		''' </summary>
+		Public Sub New(pObj As Prop, pTargetPos As Vector3, pTarget As Entity)
+			obj = pObj
+			EffectOffset = pTargetPos
+			AttachedEntity = pTarget
+			MoveDirection = Vector3.Normalize(pTargetPos - pObj.Position)
+			HoverHeight = -666
+			maxSpeed = 250
+			EffectScale = 2
+			FxPending = True
+			LastCheckTime = Now
+			LastActiveTime = Now
+		End Sub
 
 #Region "Methods"
 		''' <summary>
@@ -85,8 +109,8 @@ Partial Public Class Effects
 				If THelper.Exists(obj) Then
 					' The handle is taken out of this set before the prop is released, so it is no
 					' longer tracked.
-					If (Effects.dHg0WGVwt5CBCdHg0WGVwt5CB0b8pMk2m7s4cp1g4WStGv7UGY6Ag4WStGv7UGY0.Contains(obj.Handle)) Then _
-						Effects.dHg0WGVwt5CBCdHg0WGVwt5CB0b8pMk2m7s4cp1g4WStGv7UGY6Ag4WStGv7UGY0.Remove(obj.Handle)
+					If (Effects._effectHandles.Contains(obj.Handle)) Then _
+						Effects._effectHandles.Remove(obj.Handle)
 					THelper.MarkAsNoLongerNeeded(obj, 15000)
 				End If
 			Catch : End Try

@@ -83,12 +83,12 @@ Partial Public Class PortalScript
         Private Sub UpdateSoulShots()
             ' Backwards for the same reason as the stone list. A particle whose tick throws is
             ' finished and removed.
-            For m = _soulParts.Count - 1 To 0 Step -1
+            For m = _handEffects.Count - 1 To 0 Step -1
                 Try
-                    _soulParts(m).tick()
+                    _handEffects(m).tick()
                 Catch ex As Exception
-                    _soulParts(m).finish()
-                    _soulParts.RemoveAt(m)
+                    _handEffects(m).finish()
+                    _handEffects.RemoveAt(m)
                 End Try
             Next
 
@@ -174,7 +174,7 @@ Partial Public Class PortalScript
                                 If (Now - _lastSoulPartTime).TotalMilliseconds > 100 Then
                                     _lastSoulPartTime = Now
                                     Dim tmp = New HandPowerEffect(DirectCast(_heldEntity3, Ped).GetBoneCoord(Bone.IK_Head), Vector3.Zero, soulStone.fxColor, Me)
-                                    _soulParts.Add(tmp)
+                                    _handEffects.Add(tmp)
                                 End If
                             End If
                             ' Dead victims are forced to -100 so the health check in stealEntSoul

@@ -89,7 +89,7 @@ Partial Public Class PortalScript
                 ' The effect radius is refreshed at most every 500 ms rather than every tick.
                 If (Now.Subtract(_lastUpdateTime).TotalMilliseconds > 500) Then
                     _lastUpdateTime = Now
-                    UpdateEffectRadius(_size)
+                    PullNearbyEntities(_size)
                 End If
 
                 ' A zero-length capsule acts as a sphere of radius 0.65 × _size. The user is
@@ -109,7 +109,7 @@ Partial Public Class PortalScript
                         If Exists(x) Then
                             Dim distj As Vector3 = x.Position
                             If distj.DistanceTo(pos) < _size Then
-                                hittarget = (Exists(target) AndAlso entityIs(x, target))
+                                hittarget = hittarget OrElse (Exists(target) AndAlso entityIs(x, target))
                                 ApplyEntityEffect(x)
                                 _affectedEntities.RemoveAt(i)
                             Else
@@ -165,7 +165,7 @@ Partial Public Class PortalScript
                 ' _isPulling latches, so the sweep starts 150 ms after the target was first hit.
                 If hittarget AndAlso Not _isPulling Then _isPulling = True : _lastPullTime = Now
                 If _isPulling AndAlso Now.Subtract(_lastPullTime).TotalMilliseconds > 150 Then
-                    UpdateEffectRadius(_size * 4)
+                    PullNearbyEntities(_size * 4)
                     For i = _affectedEntities.Count - 1 To 0 Step -1
                         Dim x As Entity = _affectedEntities(i)
                         Try

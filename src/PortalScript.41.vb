@@ -147,6 +147,25 @@ Partial Public Class PortalScript
             Private _effectHandle As Integer
             Private _color As System.Drawing.Color
 
+            ''' <summary>
+            ''' A soul particle leaving pFrom in pColor, drifting off at a random slant before it
+            ''' bends toward pTarget (Vector3.Zero: the user's left hand). No name of its own exists
+            ''' for its effect, so it glows with the stones' glow effect.
+            ''' </summary>
+            Public Sub New(pFrom As Vector3, pTarget As Vector3, pColor As System.Drawing.Color, pScript As Effects)
+                _initialPosition = pFrom
+                _particlePosition = pFrom
+                _targetPosition = pTarget
+                _color = pColor
+                _script = pScript
+                _startTime = Now
+                _velocity = New Vector3(CSng(PortalScript._random.NextDouble() - 0.5), CSng(PortalScript._random.NextDouble() - 0.5), CSng(PortalScript._random.NextDouble()))
+                If THelper.checkPTFXPropAux() Then
+                    _effectHandle = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.GlowAsset, TokenDecoder.GlowEffect, THelper.ptfxPropAuxGetOffset(pFrom), Vector3.Zero, 1, 1, False)
+                    THelper.ptfx_setColorValues(_effectHandle, _color.R, _color.G, _color.B)
+                End If
+            End Sub
+
             Public Sub Tick()
                 If _effectHandle > 0 Then
                     Dim handPos As Vector3
@@ -170,7 +189,8 @@ Partial Public Class PortalScript
 
                     _particlePosition += direction * 0.5
                     THelper.ptfx_setOffset(_effectHandle, THelper.ptfxPropAuxGetOffset(_particlePosition), Vector3.Zero)
-                    If _particlePosition.DistanceTo(handPos) >= 0.4 OrElse Now.Subtract(_startTime).TotalMilliseconds > 5000 Then
+                    ' Arrived within 0.4 of the hand, or gave up after 5 s.
+                    If _particlePosition.DistanceTo(handPos) < 0.4 OrElse Now.Subtract(_startTime).TotalMilliseconds > 5000 Then
                         Dim healthAmount As Byte = 10
                         If _script.bPlayer Then healthAmount = 20
                         ' Maximum health grows when a heal would pass MaxHealth - 100. With
@@ -215,6 +235,23 @@ Partial Public Class PortalScript
             Private _pullSound As THelper.T3DSoundPlayer
             Private _fragments As List(Of Prop)
             Private _debris As List(Of DebrisParticle)
+
+            ''' <summary>
+            ''' A hole at pPos, held by pScript until released; the caller grows it with setSize
+            ''' and sends it off with sendTo.
+            ''' </summary>
+            Public Sub New(pPos As GTA.Math.Vector3, pScript As Effects)
+                pos = pPos
+                _origin = pPos
+                _script = pScript
+                _spawnTime = Now
+                _isStarted = True
+                _effectIds = New List(Of Integer)
+                _affectedEntities = New List(Of GTA.Entity)
+                _debris = New List(Of DebrisParticle)
+                _entityAdditionals = New List(Of EntityForce)
+                THelper.checkPTFXPropAux()
+            End Sub
 
             Function getSize() As Double
                 Return _size

@@ -21,7 +21,7 @@ Partial Public Class PortalScript
                 ' With no pull strength the list stays empty after the release above.
                 If _pullStrength > 0.0 Then
                     For Each nearbyProp As Prop In World.GetNearbyProps(pos, CSng(range * 0.5))
-                        If _script.V5yBuylNcZPNBebXYCmWCO8p03aXoc1MhCMjIvAaXoc1MhCMjIvAeOhxm8POaJVA(nearbyProp) Then
+                        If _script.IsValidTarget(nearbyProp) Then
                             _affectedEntities.Add(nearbyProp)
                             [Function].Call(Hash.SET_ENTITY_MAX_SPEED, nearbyProp, 500.0)
                             THelper.detachProp(nearbyProp, Vector3.WorldUp, 1.0)
@@ -34,7 +34,7 @@ Partial Public Class PortalScript
                         ' An entity that throws is skipped and the scan goes on.
                         Try
                             ' Peds inside vehicles are left to the vehicle loop.
-                            If _script.V5yBuylNcZPNBebXYCmWCO8p03aXoc1MhCMjIvAaXoc1MhCMjIvAeOhxm8POaJVA(nearbyPed) AndAlso Not nearbyPed.IsInVehicle() Then
+                            If _script.IsValidTarget(nearbyPed) AndAlso Not nearbyPed.IsInVehicle() Then
                                 _affectedEntities.Add(nearbyPed)
                                 [Function].Call(Hash.SET_ENTITY_MAX_SPEED, nearbyPed, 500.0)
                                 If _affectedEntities.Count > 30 Then Exit For
@@ -44,7 +44,7 @@ Partial Public Class PortalScript
                     Next
                     For Each nearbyVehicle As Vehicle In World.GetNearbyVehicles(pos, CSng(range))
                         Try
-                            If _script.V5yBuylNcZPNBebXYCmWCO8p03aXoc1MhCMjIvAaXoc1MhCMjIvAeOhxm8POaJVA(nearbyVehicle) Then
+                            If _script.IsValidTarget(nearbyVehicle) Then
                                 _affectedEntities.Add(nearbyVehicle)
                                 [Function].Call(Hash.SET_ENTITY_MAX_SPEED, nearbyVehicle, 500.0)
                                 ' Return rather than Exit For, since this is the last loop.
@@ -89,6 +89,11 @@ Partial Public Class PortalScript
                     THelper.ptfx_remove(effectId, False)
                 Next
                 _effectIds.Clear()
+                ' The debris effects go with the hole rather than run on after it.
+                For Each debris As DebrisParticle In _debris
+                    debris.finish()
+                Next
+                _debris.Clear()
                 If _ambientSound IsNot Nothing Then
                     _ambientSound.stopPlay(True)
                     _ambientSound = Nothing
@@ -151,6 +156,16 @@ Partial Public Class PortalScript
                 Private _ptfxHandle As Integer
                 Private _remaining As Double
                 Private _baseScale As Double
+
+                Public Sub New(pPtfxHandle As Integer, pBaseScale As Double)
+                    _ptfxHandle = pPtfxHandle
+                    _baseScale = pBaseScale
+                    _remaining = 1.0
+                End Sub
+
+                Public Sub finish()
+                    THelper.ptfx_remove(_ptfxHandle, False)
+                End Sub
 
                 ''' <summary>
                 ''' Each tick shrinks the effect by 0.05 of its base scale; once used up it frees

@@ -23,19 +23,19 @@ Partial Public Class PortalScript
                         If THelper.blipExists(Marker) Then
                             Marker.Remove()
                         End If
-                        Dim guntanks As Boolean = _preloadedModelHashes.Contains(Me.propp.Model.Hash)
-                        Dim wsfx As Boolean = Me.propp.IsInWater
+                        Dim guntanks As Boolean = _preloadedModelHashes.Contains(Me.obj.Model.Hash)
+                        Dim wsfx As Boolean = Me.obj.IsInWater
                         If guntanks Then
-                            THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ExplosionSoundName & _trainLabel, Me.propp, False, 2, 2000, False, False)
+                            THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ExplosionSoundName & _trainLabel, Me.obj, False, 2, 2000, False, False)
                         End If
                         If Not guntanks Then
-                            THelper.addExplosion(Me.propp.Position, THelper.TExplosionType.Train, 0.25, 0.1, Not wsfx, True, Nothing)
+                            THelper.addExplosion(Me.obj.Position, THelper.TExplosionType.Train, 0.25, 0.1, Not wsfx, True, Nothing)
                         Else
-                            THelper.addExplosion(Me.propp.Position, THelper.TExplosionType.Train, 10, 2, Not wsfx, True, Nothing)
+                            THelper.addExplosion(Me.obj.Position, THelper.TExplosionType.Train, 10, 2, Not wsfx, True, Nothing)
                         End If
                         ' The ray only hits the map and ignores the prop. No decal is placed if
                         ' there is no ground within 25 below.
-                        Dim ray As RaycastResult = World.Raycast(Me.propp.Position, Me.propp.Position + Vector3.WorldDown * 25, IntersectOptions.Map, Me.propp)
+                        Dim ray As RaycastResult = World.Raycast(Me.obj.Position, Me.obj.Position + Vector3.WorldDown * 25, IntersectOptions.Map, Me.obj)
                         If ray.DitHitAnything Then
                             ' d is 0..5, so decals measure 35..40 for the large variant and 15..20
                             ' otherwise.
@@ -49,28 +49,28 @@ Partial Public Class PortalScript
                         ' playedPFX is always True, so this reduces to: not in water, and either
                         ' the large variant or the prop on screen or within 15 of the camera.
                         Dim playedPFX As Boolean = True
-                        If Not wsfx AndAlso (guntanks OrElse (playedPFX AndAlso (Me.propp.IsOnScreen OrElse Me.propp.Position.DistanceTo(GameplayCamera.Position) < 15))) Then
+                        If Not wsfx AndAlso (guntanks OrElse (playedPFX AndAlso (Me.obj.IsOnScreen OrElse Me.obj.Position.DistanceTo(GameplayCamera.Position) < 15))) Then
                             If THelper.checkPTFXPropAux() Then
-                                THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.ImpactAuxFxAsset, TokenDecoder.ImpactAuxFxName, THelper.ptfxPropAuxGetOffset(Me.propp.Position), Vector3.Zero, EffectScale * 0.5, 1.0)
+                                THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.ImpactAuxFxAsset, TokenDecoder.ImpactAuxFxName, THelper.ptfxPropAuxGetOffset(Me.obj.Position), Vector3.Zero, EffectScale * 0.5, 1.0)
                             Else
-                                THelper.ptfx_triggerOnEntity(Me.propp, TokenDecoder.ImpactFxAsset, TokenDecoder.ImpactFxName, Vector3.Zero, Vector3.Zero, EffectScale * 0.5, 1.0)
+                                THelper.ptfx_triggerOnEntity(Me.obj, TokenDecoder.ImpactFxAsset, TokenDecoder.ImpactFxName, Vector3.Zero, Vector3.Zero, EffectScale * 0.5, 1.0)
                             End If
                         End If
                         If wsfx Then
                             ' In water the prop is frozen, turned along MoveDirection, hidden and
                             ' stripped of collision while the splash plays in its place.
-                            Me.propp.FreezePosition = True
-                            Me.propp.Rotation = THelper.directionToRotation(MoveDirection, 0)
-                            Me.propp.IsVisible = False
-                            THelper.setCollision(Me.propp, False, True)
+                            Me.obj.FreezePosition = True
+                            Me.obj.Rotation = THelper.directionToRotation(MoveDirection, 0)
+                            Me.obj.IsVisible = False
+                            THelper.setCollision(Me.obj, False, True)
                             Dim ptfxSize As Double = 2.0
                             If guntanks Then
                                 ptfxSize = 7.0
                             End If
                             If THelper.checkPTFXPropAux() Then
-                                THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.SplashAuxFxAsset, TokenDecoder.SplashAuxFxName, THelper.ptfxPropAuxGetOffset(Me.propp.Position), Vector3.Zero, ptfxSize, 1.0)
+                                THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.SplashAuxFxAsset, TokenDecoder.SplashAuxFxName, THelper.ptfxPropAuxGetOffset(Me.obj.Position), Vector3.Zero, ptfxSize, 1.0)
                             Else
-                                THelper.ptfx_triggerOnEntity(Me.propp, TokenDecoder.SplashFxAsset, TokenDecoder.SplashFxName, Vector3.Zero, Vector3.Zero, ptfxSize, 1.0)
+                                THelper.ptfx_triggerOnEntity(Me.obj, TokenDecoder.SplashFxAsset, TokenDecoder.SplashFxName, Vector3.Zero, Vector3.Zero, ptfxSize, 1.0)
                             End If
                         End If
                         ' Large variant: 100 and 30. Models in _extraModels keep 15 and 3. All
@@ -80,14 +80,14 @@ Partial Public Class PortalScript
                         If guntanks Then
                             pushrange = 100
                             pushForce = 30.0
-                        ElseIf Not _extraModels.Contains(Me.propp.Model) Then
+                        ElseIf Not _extraModels.Contains(Me.obj.Model) Then
                             pushrange = 10
                             pushForce = 10.0
                         End If
                         Dim nearbyEntities As New List(Of Entity)
                         ' The prop search radius is capped at 25, while vehicles and peds use the
                         ' full pushrange. The large blast therefore reaches props only within 25.
-                        For Each nearbyProp As Prop In World.GetNearbyProps(Me.propp.Position, System.Math.Min(25, pushrange))
+                        For Each nearbyProp As Prop In World.GetNearbyProps(Me.obj.Position, System.Math.Min(25, pushrange))
                             ' Each candidate has its own Try, so one failing entity does not end
                             ' the collection.
                             Try
@@ -97,7 +97,7 @@ Partial Public Class PortalScript
                             Catch
                             End Try
                         Next
-                        For Each nearbyVeh As Vehicle In World.GetNearbyVehicles(Me.propp.Position, pushrange)
+                        For Each nearbyVeh As Vehicle In World.GetNearbyVehicles(Me.obj.Position, pushrange)
                             Try
                                 If thanosEnt.IsValidTarget(nearbyVeh) Then
                                     nearbyEntities.Add(nearbyVeh)
@@ -105,7 +105,7 @@ Partial Public Class PortalScript
                             Catch
                             End Try
                         Next
-                        For Each nearbyPed As Ped In World.GetNearbyPeds(Me.propp.Position, pushrange)
+                        For Each nearbyPed As Ped In World.GetNearbyPeds(Me.obj.Position, pushrange)
                             Try
                                 If thanosEnt.IsValidTarget(nearbyPed) Then
                                     nearbyEntities.Add(nearbyPed)
@@ -115,17 +115,17 @@ Partial Public Class PortalScript
                         Next
                         For Each entityz As Entity In nearbyEntities
                             Try
-                                If THelper.Exists(entityz) AndAlso entityz.Handle <> Me.propp.Handle Then
+                                If THelper.Exists(entityz) AndAlso entityz.Handle <> Me.obj.Handle Then
                                     ' Every vehicle within 15 is passed to derailTrain, whatever
                                     ' its type.
-                                    If THelper.isVehicle(entityz) AndAlso entityz.Position.DistanceTo(Me.propp.Position) < 15 Then
+                                    If THelper.isVehicle(entityz) AndAlso entityz.Position.DistanceTo(Me.obj.Position) < 15 Then
                                         _derailTrain.derailTrain(entityz, thanosEnt.user, False)
                                     End If
                                     ' The aim point is one unit above the entity, so the push
                                     ' always lifts. Z is then raised to at least 0.5 after
                                     ' normalizing, so dir can be slightly longer than one unit.
-                                    Dim dir As Vector3 = Vector3.Normalize(entityz.Position + Vector3.WorldUp - Me.propp.Position)
-                                    Dim dist As Double = entityz.Position.DistanceTo(Me.propp.Position)
+                                    Dim dir As Vector3 = Vector3.Normalize(entityz.Position + Vector3.WorldUp - Me.obj.Position)
+                                    Dim dist As Double = entityz.Position.DistanceTo(Me.obj.Position)
                                     ' Force falls off linearly with distance and never drops below
                                     ' 0.25. For example, 6 units away in a 15 range gives 1 - 6/15
                                     ' = 0.6, and anything beyond 75% of the range gets 0.25. The
@@ -160,7 +160,7 @@ Partial Public Class PortalScript
                                     ElseIf THelper.isVehicle(entityz) Then
                                         ' The damage point is the blast position in the vehicle's
                                         ' local space, with magnitude 500 * Force.
-                                        Dim Offset As Vector3 = entityz.GetOffsetFromWorldCoords(Me.propp.Position)
+                                        Dim Offset As Vector3 = entityz.GetOffsetFromWorldCoords(Me.obj.Position)
                                         Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, entityz, Offset.X, Offset.Y, Offset.Z, 500 * Force, 500 * Force, 1)
                                         If Force > 0.8 Then
                                             For i As Short = 0 To 7
@@ -221,7 +221,7 @@ Partial Public Class PortalScript
                         ' pushGroundNotGround is always True. Debris spawns for the large variant,
                         ' or for a _loadedHashes prop on screen within 100 of the camera.
                         Dim pushGroundNotGround As Boolean = True
-                        If guntanks OrElse (pushGroundNotGround AndAlso _loadedHashes.Contains(Me.propp.Model.Hash) AndAlso Me.propp.IsOnScreen AndAlso Me.propp.Position.DistanceTo(GameplayCamera.Position) < 100) Then
+                        If guntanks OrElse (pushGroundNotGround AndAlso _loadedHashes.Contains(Me.obj.Model.Hash) AndAlso Me.obj.IsOnScreen AndAlso Me.obj.Position.DistanceTo(GameplayCamera.Position) < 100) Then
                             Dim gt As Boolean = False
                             Dim ymin As Integer = 2
                             Dim ymax As Integer = 6
@@ -236,7 +236,7 @@ Partial Public Class PortalScript
                             Dim num As Integer = _random.Next(ymin, ymax)
                             Dim targetangle As Double = 0.0
                             Dim stepradon As Double = 360 / num
-                            Dim initialdir As Vector3 = THelper.RotationToDirection(Me.propp.Rotation)
+                            Dim initialdir As Vector3 = THelper.RotationToDirection(Me.obj.Rotation)
                             For i As Short = 0 To CShort(num)
                                 Try
                                     Dim fragment As Prop
@@ -252,9 +252,9 @@ Partial Public Class PortalScript
                                     End If
                                     If THelper.Exists(fragment) Then
                                         If guntanks Then
-                                            fragment.AttachTo(Me.propp, 0, Vector3.WorldUp * CSng(i) * 0.5F, Vector3.Zero)
+                                            fragment.AttachTo(Me.obj, 0, Vector3.WorldUp * CSng(i) * 0.5F, Vector3.Zero)
                                         Else
-                                            fragment.AttachTo(Me.propp, 0, Vector3.WorldUp * 0.25F, Vector3.Zero)
+                                            fragment.AttachTo(Me.obj, 0, Vector3.WorldUp * 0.25F, Vector3.Zero)
                                         End If
                                         Script.Wait(0)
                                         fragment.Detach()
@@ -287,25 +287,25 @@ Partial Public Class PortalScript
                                 End Try
                             Next
                         End If
-                        Dim point As Vector3 = THelper.getGroundPos(Me.propp.Position)
+                        Dim point As Vector3 = THelper.getGroundPos(Me.obj.Position)
                         ' Props in _extraModels and props still in the air are not snapped to the
                         ' ground. They are hidden at the end instead.
-                        Dim isGroundPush As Boolean = Not (_extraModels.Contains(Me.propp.Model) OrElse THelper.isEntInAir(Me.propp, 5, IntersectOptions.Everything, 0.5))
+                        Dim isGroundPush As Boolean = Not (_extraModels.Contains(Me.obj.Model) OrElse THelper.isEntInAir(Me.obj, 5, IntersectOptions.Everything, 0.5))
                         If isGroundPush Then
                             If guntanks Then
                                 ' Attaching through the aux prop moves the prop onto the ground
                                 ' point, sunk 5 units deeper for the large variant. The Wait(0)
                                 ' again lets the attach apply before freezing and detaching. This
                                 ' also makes a prop hidden by the water branch visible again.
-                                Me.propp.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(point + Vector3.WorldDown * 5), Me.propp.Rotation)
+                                Me.obj.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(point + Vector3.WorldDown * 5), Me.obj.Rotation)
                             Else
-                                Me.propp.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(point), Me.propp.Rotation)
+                                Me.obj.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(point), Me.obj.Rotation)
                             End If
                             Script.Wait(0)
-                            Me.propp.FreezePosition = True
-                            Me.propp.Detach()
-                            If Not Me.propp.IsVisible Then
-                                Me.propp.IsVisible = True
+                            Me.obj.FreezePosition = True
+                            Me.obj.Detach()
+                            If Not Me.obj.IsVisible Then
+                                Me.obj.IsVisible = True
                             End If
                         End If
                         ' Shock wave radius is 7 * size: 7 for the large variant, 2.1 for
@@ -317,7 +317,7 @@ Partial Public Class PortalScript
                             shockwaveSize = 1.0
                             thanosEnt.ExplosionDelay = 1500
                             ptfxSize2 = 5.0
-                        ElseIf _extraModels.Contains(Me.propp.Model) Then
+                        ElseIf _extraModels.Contains(Me.obj.Model) Then
                             shockwaveSize = 0.3
                             thanosEnt.ExplosionDelay = 1000
                             ptfxSize2 = 2.0
@@ -343,9 +343,9 @@ Partial Public Class PortalScript
                         End If
                         ' The fire starts at the ground point even after a water impact.
                         Native.Function.Call(Hash.START_SCRIPT_FIRE, point.X, point.Y, point.Z, 10, True)
-                        THelper.MarkAsNoLongerNeeded(Me.propp, 20000)
+                        THelper.MarkAsNoLongerNeeded(Me.obj, 20000)
                         If Not isGroundPush Then
-                            HideEntity(Me.propp, thanosEnt.TrackedEntities)
+                            HideEntity(Me.obj, thanosEnt.TrackedEntities)
                         End If
                         ' These are reached only when every step above succeeded.
                         DebugTimingEnabled = True

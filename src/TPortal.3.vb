@@ -40,7 +40,7 @@ Partial Public Class PortalScript
 
                 ' State 1 starts the sparks once and moves to state 2; state 2 waits for the
                 ' gates.
-                If portalState = 1 Then
+                If _openFxState = 1 Then
 
                     direction = THelper.RotationToDirection(TeleportState.user.Rotation)
                     ' Flattened so only the horizontal facing sets the heading.
@@ -64,30 +64,30 @@ Partial Public Class PortalScript
                     THelper.addClearFXArea(iniPos + Vector3.WorldUp * 0.35F * CSng(getSizeCoef()))
                     THelper.addClearFXArea(destPos + Vector3.WorldUp * 0.35F * CSng(getSizeCoef()))
 
-                    portalOpenTime = Now
-                    portalState = 2
+                    _openFxTimer = Now
+                    _openFxState = 2
 
-                ElseIf portalState = 2 Then
+                ElseIf _openFxState = 2 Then
 
                     ' Gates appear after one second, or on the next tick in instant mode.
-                    If bInstantMode OrElse Now.Subtract(portalOpenTime).TotalMilliseconds > 1000 Then
+                    If bInstantMode OrElse Now.Subtract(_openFxTimer).TotalMilliseconds > 1000 Then
                         CreateGateEffects()
 
                     End If
 
                 End If
 
-                If fadingElements.Count > 0 Then
+                If _activeElements.Count > 0 Then
 
-                    For Each fadingElement In fadingElements
-                        THelper.ptfx_setAlpha(fadingElement.id, fadeAlpha)
+                    For Each fadingElement In _activeElements
+                        THelper.ptfx_setAlpha(fadingElement.id, _openProgress)
                     Next
 
                     ' Rising by 0.001 per tick from 0.1 takes about 900 ticks to reach 1.
-                    If fadeAlpha < 1 Then
-                        fadeAlpha = fadeAlpha + 0.001
+                    If _openProgress < 1 Then
+                        _openProgress = _openProgress + 0.001
                     Else
-                        fadingElements.Clear()
+                        _activeElements.Clear()
                     End If
 
                 End If
@@ -97,10 +97,10 @@ Partial Public Class PortalScript
 
             Private Sub CreateGateEffects()
 
-                If portalState > 0 Then
+                If _openFxState > 0 Then
 
                     ' Reset first so the gates are created only once.
-                    portalState = 0
+                    _openFxState = 0
 
                     _portalElements.Add(New ptfxWithSize(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.IniGateAsset, TokenDecoder.IniGateName, THelper.ptfxPropAuxGetOffset(iniPos + Vector3.WorldUp * 0.25F * CSng(getSizeCoef())), New Vector3(90, 0, 0), 0.7 * getSizeCoef(), 10, False), 0.7 * getSizeCoef()))
                     THelper.ptfx_setColorValues(_portalElements(_portalElements.Count - 1).id, 0, 0, 0)
@@ -117,12 +117,12 @@ Partial Public Class PortalScript
                     If bInstantMode Then
 
                         ' The last two elements are the two gates just added.
-                        fadingElements.Add(_portalElements(_portalElements.Count - 1))
-                        fadingElements.Add(_portalElements(_portalElements.Count - 2))
-                        fadeAlpha = 0.1
+                        _activeElements.Add(_portalElements(_portalElements.Count - 1))
+                        _activeElements.Add(_portalElements(_portalElements.Count - 2))
+                        _openProgress = 0.1
 
-                        For Each fadingElement In fadingElements
-                            THelper.ptfx_setAlpha(fadingElement.id, fadeAlpha)
+                        For Each fadingElement In _activeElements
+                            THelper.ptfx_setAlpha(fadingElement.id, _openProgress)
                         Next
 
                     End If
@@ -133,39 +133,39 @@ Partial Public Class PortalScript
 
 
             Public Function getSizeCoef() As Double
-                Return PortalScript._derailChance * sizeFactor
+                Return PortalScript._derailChance * _damageAmount
             End Function
 
             Public Sub remove()
                 ' Only an idle portal starts removing, so repeated calls do not restart the
                 ' shrink.
-                If objectState = 0 Then
-                    objectState = 1
+                If _closingStage = 0 Then
+                    _closingStage = 1
                 End If
 
             End Sub
 
             Private Sub removeRoutine()
 
-                If objectState > 0 Then
+                If _closingStage > 0 Then
 
                     ' Shrinking waits until the gates exist.
-                    If portalState <= 0 Then
+                    If _openFxState <= 0 Then
 
                         For Each scalableFXbullet In _portalElements
 
-                            THelper.ptfx_setScale(scalableFXbullet.id, 0.7 * getSizeCoef * scaleFXtarget)
+                            THelper.ptfx_setScale(scalableFXbullet.id, 0.7 * getSizeCoef * _closeProgress)
 
 
                         Next
 
 
                         ' From 1, about 46 ticks fall below 0.1.
-                        scaleFXtarget = scaleFXtarget - 0.02
+                        _closeProgress = _closeProgress - 0.02
 
-                        If scaleFXtarget < 0.1 Then
+                        If _closeProgress < 0.1 Then
 
-                            objectState = 0
+                            _closingStage = 0
                             bRemoved = True
 
                             For Each scalableFXbullet In _portalElements
@@ -192,6 +192,11 @@ Partial Public Class PortalScript
                 Public id As Integer
                 Private intensity As Double
                 Private MAXscale As Double
+
+                Public Sub New(pId As Integer, pMaxScale As Double)
+                    id = pId
+                    MAXscale = pMaxScale
+                End Sub
 
                 Public Sub setFinalSize()
                     THelper.ptfx_setScale(id, MAXscale)

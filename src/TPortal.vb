@@ -44,7 +44,7 @@ Partial Public Class PortalScript
                                 ' snaps to 0 below 0.1. From 1 this takes about 230 ticks, since
                                 ' 0.99^229 is about 0.1.
                                 _chargeDuration *= 0.99
-                                If Math.Abs(_chargeDuration) < 0.1 Then _chargeDuration = 0
+                                If System.Math.Abs(_chargeDuration) < 0.1 Then _chargeDuration = 0
                             End If
                         End If
                     Else
@@ -187,9 +187,28 @@ Partial Public Class PortalScript
             Public bRemoved As Boolean
             Private _damageState As Byte
             Private _damageAmount As Double
+
+            ''' <summary>
+            ''' A portal from pIniPos to pDestPos: pDestDir is the way out at the destination, pFacing
+            ''' the way the start faces, and pSizeCoef scales its effects. Its effects start with
+            ''' startOpenFX; timeToDelete, when set, counts from here.
+            ''' </summary>
+            Public Sub New(pIniPos As Vector3, pDestPos As Vector3, pDestDir As Vector3, pFacing As Vector3, pScript As Effects, pSizeCoef As Double)
+                iniPos = pIniPos
+                destPos = pDestPos
+                _entryDirection = pDestDir
+                _originDirection = pFacing
+                TeleportState = pScript
+                _damageAmount = pSizeCoef
+                _closeProgress = 1
+                _portalElements = New List(Of ptfxWithSize)
+                _activeElements = New List(Of ptfxWithSize)
+                _trackedEntities = New List(Of Entity)
+                timerToDelete = Now
+            End Sub
 #Region "custom"
             Public Sub tick()
-                Call updateFX()
+                Call disappearRoutine()
 
                 If _isOpened AndAlso Not bAttackMode Then
                     Call RelocateBlockingEntities()
@@ -203,7 +222,7 @@ Partial Public Class PortalScript
                     End If
                 End If
 
-                Call setTargetFX()
+                Call removeRoutine()
             End Sub
 
             Public Sub startOpenFX()
