@@ -38,8 +38,9 @@ Partial Public Class PortalScript
 
             Public Sub tick()
                 ' While a target exists, the destination is refreshed every tick, so the sphere
-                ' keeps following it instead of stopping at one point.
-                If Exists(target) Then
+                ' keeps following it instead of stopping at one point; a target it has swallowed
+                ' (hidden far below) is followed no more.
+                If Exists(target) AndAlso Not _script.isDeleted(target) Then
 
                     _isDestroyed = True
                     _origin = target.Position
