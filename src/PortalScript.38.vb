@@ -110,7 +110,7 @@ Partial Public Class PortalScript
                                 'rag and push.
                                 For Each i As Entity In World.GetNearbyEntities(victim.Position, 15)
                                     Try
-                                        If _entityChecks.CanAffect(i) Then
+                                        If _entityChecks.IsValidTarget(i) Then
                                             ' Push is away from the victim plus upward, scaled by
                                             ' distance * 1.2 / 15. At 10 units the factor is 0.8,
                                             ' and at 15 units it is 1.2, so farther entities get

@@ -20,19 +20,17 @@ Partial Public Class PortalScript
 
         Public Class TGlovePowerFX
             ''' <summary>
-            ''' One stone of pScript's glove, glowing in pColor. Its offset and size are read back
-            ''' from the suit's settings where saveOffset writes them, pDefaultOffset and 1 when
-            ''' none is saved; pScript.suit must be set first.
+            ''' One stone of pScript's glove, glowing in pColor at pDefaultOffset and size 1 until the
+            ''' values saveOffset wrote are read back over them.
             ''' </summary>
             Public Sub New(pScript As Effects, pName As String, pColor As System.Drawing.Color, pDefaultOffset As GTA.Math.Vector3)
                 _script = pScript
                 name = pName
                 fxColor = pColor
                 _defaultOffset = pDefaultOffset
+                offset = pDefaultOffset
+                glowSizeCoef = 1
                 tempSizeCoef = 1
-                Dim ini As New IniFile(_script.suit.suit.SettingsFile)
-                offset = ini.ReadVector3(TokenDecoder.GloveOffsetKey & name, TokenDecoder.DatabaseSection, _defaultOffset)
-                glowSizeCoef = ini.ReadDouble(TokenDecoder.GloveSizeKey & name, TokenDecoder.GloveSection, 1)
             End Sub
 
             Public Sub setDefaultOffset()
