@@ -131,6 +131,24 @@ Partial Public Class PortalScript
 		Private _lastAttack As DateTime
 
 		''' <summary>
+		''' Spawns the wearer: a ped of the suit's model near the player, with the AI health of the
+		''' suit and its own Effects. _isOk stays False when no ped could be made.
+		''' </summary>
+		Public Sub New(ByVal actor As ActorStats)
+			_ped = World.CreatePed(actor.suit.GetModel(0), Game.Player.Character.Position.Around(20))
+			_isOk = THelper.Exists(_ped)
+			If Not _isOk Then Return
+			_ped.MaxHealth = actor.AI_maxHealth
+			_ped.Health = actor.AI_maxHealth
+			thanosEnt = New Effects(_ped, actor)
+			thanosEnt.damageCoef = actor.AI_damageCauseCoef
+			_excludedAttacks = New List(Of SpecialAttackType)
+			' No attack is pending until UpdateAttack picks one, and it picks one only while ready.
+			_targetInfo = SpecialAttackType.none
+			_isReady = True
+		End Sub
+
+		''' <summary>
 		''' Killers only get a yellow blip. Allies and enemies are also snapped to a street and
 		''' given a move target.
 		''' </summary>

@@ -50,11 +50,11 @@ Partial Public Class PortalScript
             ' Every 200 frames, re-point at most one role at the player; the first matching branch
             ' wins.
             If PortalScript._frameCounter Mod 200 = 0 Then
-                If _isActive AndAlso Not THelper.entityIs(_vipEntity, GTA.Game.Player.Character) Then
+                If _isActive AndAlso Not THelper.entityIs(_ownerEntity, GTA.Game.Player.Character) Then
                     setVip(GTA.Game.Player.Character)
                 ElseIf _isDead AndAlso Not THelper.entityIs(_enemyEntity, GTA.Game.Player.Character) Then
                     setPrimaryTarget(GTA.Game.Player.Character)
-                ElseIf _allyEnabled AndAlso Not THelper.entityIs(_allyEntity, GTA.Game.Player.Character) Then
+                ElseIf _isTempTargetPlayer AndAlso Not THelper.entityIs(_allyEntity, GTA.Game.Player.Character) Then
                     setTempTarget(GTA.Game.Player.Character)
                 End If
             End If
@@ -134,7 +134,7 @@ Partial Public Class PortalScript
 
             ' Only one portal sequence at a time; requests made while one is running are dropped.
             If _alertLevel = 0 Then
-                _moveTarget = segHuman
+                _targetPos = segHuman
                 _alertLevel = 1
             End If
         End Sub
@@ -154,7 +154,9 @@ Partial Public Class PortalScript
                 ' Portal steps: 1 opens the portal, 2 teleports after more than 1000 ms, 3 returns
                 ' to idle after another 500 ms.
                 If _alertLevel = 1 Then
-                    _portal = thanosEnt.createPortal(_moveTarget, Vector3.Zero, True, portalDest, 1)
+                    _portal = thanosEnt.createPortal(_targetPos, Vector3.Zero, True, portalDest, 1)
+                    ' Nothing while another portal is being made: step 1 is tried on the next tick.
+                    If _portal Is Nothing Then Return True
                     _portal.bAttackMode = True
                     _alertLevel = 2
                     _lastAlert = Now
@@ -228,7 +230,7 @@ Partial Public Class PortalScript
             End If
 
             If Not (THelper.Exists(targetEnt)) Then
-                targetEnt = _vipEntity
+                targetEnt = _ownerEntity
             End If
 
             If THelper.Exists(targetEnt) AndAlso thanosEnt.isDeleted(targetEnt) Then
@@ -245,7 +247,7 @@ Partial Public Class PortalScript
                 Dim velo As Vector3 = targetEnt.Velocity
                 targetSpeed = velo.Length()
 
-                If THelper.entityIs(targetEnt, _vipEntity) Then
+                If THelper.entityIs(targetEnt, _ownerEntity) Then
                     ' The VIP is kept at 5 units; other targets use the attack weight.
                     tempTargetDistance = 5
                 Else
@@ -271,7 +273,7 @@ Partial Public Class PortalScript
             ' standoff of 5, it chases beyond 5.5, runs beyond 6, and aims 4.5 units from the
             ' target on its own side.
             If distance > tempTargetDistance * 1.1 Then
-                _isCircling = False
+                _hasOwner = False
 
                 _lastSpawnTime = Now - New TimeSpan(0, 0, 10)
                 If distance > 200 Then
@@ -328,7 +330,7 @@ Partial Public Class PortalScript
                         _ped.Task.TurnTo(positionHuman)
                     End If
                 End If
-                _isCircling = True
+                _hasOwner = True
                 If THelper.Exists(thanosEnt.currentTarget) Then
                     timeSpan = Now
                     Dim totMSec As Double = timeSpan.Subtract(_nextUpdate).TotalMilliseconds

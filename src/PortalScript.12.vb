@@ -5,9 +5,6 @@ Partial Public Class PortalScript
 
     Partial Public Class AttackBehavior
 
-        'Particular to each AI instance
-        Private cooldown As Integer
-
         ''' <summary>
         ''' The value is the cooldown in seconds for the current special attack. Any type not listed
         ''' gets 5.
@@ -44,16 +41,16 @@ Partial Public Class PortalScript
 
         Private Function CanStartAttack() As Boolean
 
-            If NeedsToLift() Then
+            If IsPermanentlyDead() Then
                 Return False
             Else
-                ' When the alert level is zero, the alert is reset and a new target is chosen
-                ' before the attack is allowed.
+                ' When the alert level is zero (no portal sequence running), the attack is updated
+                ' and then the temp target is chosen again.
                 If _alertLevel > 0 Then
                     Return True
                 Else
-                    ResetAlert()
-                    SelectTarget()
+                    UpdateAttack()
+                    UpdateTempTarget()
                     Return True
                 End If
             End If
@@ -65,8 +62,8 @@ Partial Public Class PortalScript
 
             ' The cooldown counts up to the current interval, and a new attack is picked only when
             ' it gets there.
-            If Me.cooldown >= Me._attackInterval Then
-                Me.cooldown = 0
+            If Me._spawnIndex >= Me._attackInterval Then
+                Me._spawnIndex = 0
 
                 specialAttacks = New List(Of SpecialAttackType)
 

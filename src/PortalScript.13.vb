@@ -30,13 +30,13 @@ Partial Public Class PortalScript
                     End If
 
                     thanosEnt.jump(jumpTo, Nothing, 0)
-                    _jumpStartTime = Now
+                    _lastStanceChange = Now
                     _stance = 2
                 ElseIf _stance = 2 Then
                     Dim vel As Vector3 = _ped.Velocity
                     ' The 1000 ms floor keeps the takeoff frame, still near the ground, from
                     ' counting as a landing.
-                    If (vel.Z < -1 OrElse Not THelper.isEntInAir(_ped, 5, IntersectOptions.Everything, 0.5)) AndAlso Now.Subtract(_jumpStartTime).TotalMilliseconds > 1000 Then
+                    If (vel.Z < -1 OrElse Not THelper.isEntInAir(_ped, 5, IntersectOptions.Everything, 0.5)) AndAlso Now.Subtract(_lastStanceChange).TotalMilliseconds > 1000 Then
                         _stance = 0
                         thanosEnt.groundSmashAttack()
                     End If
@@ -69,7 +69,7 @@ Partial Public Class PortalScript
                     ' and jump attacks, the special cost otherwise. Charging continues inside it
                     ' while the target lives or the attack duration has not run out; after that
                     ' the attack is released.
-                    If das < _attemptCount AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackDuration(_targetInfo)) Then
+                    If das < _attemptCount AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackCooldown(_targetInfo)) Then
 
                         If Not THelper.Exists(thanosEnt.currentTarget) AndAlso _targetInfo = SpecialAttackType.turn_into_stone Then
                             'no target found.
@@ -113,7 +113,7 @@ Partial Public Class PortalScript
                     If att1 Then
                         _spawnIndex += 1
 
-                        _totalCastCount += 1
+                        _hitCount += 1
                         ChooseAttack()
 
                         _nextUpdate = Now
@@ -126,7 +126,7 @@ Partial Public Class PortalScript
                 If thanosEnt.attackInProgress() OrElse thanosEnt.bJumping OrElse (THelper.Exists(thanosEnt.currentTarget) AndAlso THelper.isPed(thanosEnt.currentTarget) AndAlso CType(thanosEnt.currentTarget, Ped).IsRagdoll AndAlso thanosEnt.currentTarget.IsAlive) Then
 
                     _lastSpawnTime = Now
-                    _miscAttackTimer = Now
+                    _lastAttack = Now
 
                 End If
 
@@ -134,7 +134,7 @@ Partial Public Class PortalScript
 
 
                 'select any available attack
-                If _autoAttackEnabled Then
+                If _isReady Then
                     If thanosEnt.attackInProgress() OrElse _targetInfo <> SpecialAttackType.none Then
                         'already attacking. Don't retarget until current attack is finished.
                     Else

@@ -4,8 +4,6 @@ Partial Public Class PortalScript
     Inherits Script
 
     Partial Public Class AttackBehavior
-        Private vipEnt As Entity
-
         Private _isTempTargetPlayer As Boolean
 
         Private _lastUpdate As Date
@@ -78,23 +76,23 @@ Partial Public Class PortalScript
                     If (
                         THelper.Exists(ent) AndAlso
                         ent.IsAlive AndAlso
-                        Not THelper.entityIs(ent, vipEnt) AndAlso
+                        Not THelper.entityIs(ent, _ownerEntity) AndAlso
                         Not THelper.entityIs(ent, _ped) AndAlso
                         THelper.getRoomOfEntity(ent) = rmid
                     ) Then
                         ' check if ent has damaged the vip
                         If (
-                            (THelper.Exists(vipEnt) AndAlso
+                            (THelper.Exists(_ownerEntity) AndAlso
                              (
-                                THelper.hasEntityBeenDamagedByEnt(vipEnt, ent, 1) OrElse
+                                THelper.hasEntityBeenDamagedByEnt(_ownerEntity, ent, 1) OrElse
                                 (
                                     THelper.isPed(ent) AndAlso
-                                    THelper.entityIs(vipEnt, Game.Player.Character) AndAlso
+                                    THelper.entityIs(_ownerEntity, Game.Player.Character) AndAlso
                                     THelper.isCop(ent) AndAlso
                                     Game.Player.WantedLevel > 0)))) Then
                             ' This is cleared before the stone check, so a stoned attacker's hit
                             ' is used up without being chosen.
-                            THelper.clearEntityLastDamageEntity(vipEnt)
+                            THelper.clearEntityLastDamageEntity(_ownerEntity)
                             If Not thanosEnt.isStone(ent) Then
                                 _allyEntity = ent
                                 Exit For
@@ -152,11 +150,11 @@ Partial Public Class PortalScript
         End Sub
 
         Sub setVip(e As Entity)
-            vipEnt = e
-            _isActive = THelper.entityIs(vipEnt, Game.Player.Character)
+            _ownerEntity = e
+            _isActive = THelper.entityIs(_ownerEntity, Game.Player.Character)
             ' Checked by handle so the same vip is added once.
-            If (Not THelper.entityListContains(thanosEnt.protectedEntities, vipEnt.Handle)) Then
-                thanosEnt.protectedEntities.Add(vipEnt)
+            If (Not THelper.entityListContains(thanosEnt.protectedEntities, _ownerEntity.Handle)) Then
+                thanosEnt.protectedEntities.Add(_ownerEntity)
             End If
         End Sub
 
@@ -169,7 +167,7 @@ Partial Public Class PortalScript
         End Function
 
         Public Function getVip(e As Entity) As Entity
-            Return vipEnt
+            Return _ownerEntity
         End Function
     End Class
 End Class
