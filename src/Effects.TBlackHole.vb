@@ -34,12 +34,13 @@ Partial Public Class PortalScript
                 End If
             End Sub
 
-            Dim _entityAdditionals As List(Of TEntityAdditionals)
+            Dim _entityAdditionals As List(Of EntityForce)
 
             Public Sub tick()
                 ' While a target exists, the destination is refreshed every tick, so the sphere
-                ' keeps following it instead of stopping at one point.
-                If Exists(target) Then
+                ' keeps following it instead of stopping at one point; a target it has swallowed
+                ' (hidden far below) is followed no more.
+                If Exists(target) AndAlso Not _script.isDeleted(target) Then
 
                     _isDestroyed = True
                     _origin = target.Position
@@ -89,7 +90,7 @@ Partial Public Class PortalScript
                 ' The effect radius is refreshed at most every 500 ms rather than every tick.
                 If (Now.Subtract(_lastUpdateTime).TotalMilliseconds > 500) Then
                     _lastUpdateTime = Now
-                    UpdateEffectRadius(_size)
+                    PullNearbyEntities(_size)
                 End If
 
                 ' A zero-length capsule acts as a sphere of radius 0.65 × _size. The user is
@@ -109,7 +110,7 @@ Partial Public Class PortalScript
                         If Exists(x) Then
                             Dim distj As Vector3 = x.Position
                             If distj.DistanceTo(pos) < _size Then
-                                hittarget = (Exists(target) AndAlso entityIs(x, target))
+                                hittarget = hittarget OrElse (Exists(target) AndAlso entityIs(x, target))
                                 ApplyEntityEffect(x)
                                 _affectedEntities.RemoveAt(i)
                             Else
@@ -140,7 +141,7 @@ Partial Public Class PortalScript
 
                                 ' The first pulled tick only creates the record. Each later tick
                                 ' adds 0.03 to gForce, and objects get double that multiplier.
-                                Dim e As TEntityAdditionals = FindFirstMatch(x)
+                                Dim e As EntityForce = FindFirstMatch(x)
                                 If Not e Is Nothing Then
                                     e.gForce += 0.03
                                     gfmulti = e.gForce
@@ -148,7 +149,7 @@ Partial Public Class PortalScript
                                         gfmulti *= 2
                                     End If
                                 Else
-                                    Dim ea As New TEntityAdditionals(x)
+                                    Dim ea As New EntityForce(x)
                                     _entityAdditionals.Add(ea)
 
                                 End If
@@ -165,7 +166,7 @@ Partial Public Class PortalScript
                 ' _isPulling latches, so the sweep starts 150 ms after the target was first hit.
                 If hittarget AndAlso Not _isPulling Then _isPulling = True : _lastPullTime = Now
                 If _isPulling AndAlso Now.Subtract(_lastPullTime).TotalMilliseconds > 150 Then
-                    UpdateEffectRadius(_size * 4)
+                    PullNearbyEntities(_size * 4)
                     For i = _affectedEntities.Count - 1 To 0 Step -1
                         Dim x As Entity = _affectedEntities(i)
                         Try

@@ -17,7 +17,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' Runs each tick while bJumping and advances one stage at a time through JumpCooldown.
         ''' </summary>
-        Private Sub UpdateLift()
+        Private Sub UpdateThrownLifted()
 
             If bJumping Then
                 LastCheckTime2 = Now
@@ -31,11 +31,11 @@ Partial Public Class PortalScript
                 FaceDirection(attackDir)
 
 
-                ' During the dive, a capsule cast from the body to 1 m below the right foot ends
+                ' During the dive, a capsule cast from the body to 1 m below the lower foot ends
                 ' the dive on any hit.
                 If JumpCooldown = 4 Then
                     Dim p1 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
-                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
+                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
                     If p1.Z < p2.Z Then
                         p2 = p1
                     End If
@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                 If JumpCooldown = 1 Then
 
 
-                    liftThrown.LastActiveTime = Now
+                    liftThrown.lastActionTime = Now
 
                     ' The start pose is requested again every tick until it plays or animation is
                     ' blocked, and only then does the hang begin.
@@ -63,7 +63,7 @@ Partial Public Class PortalScript
                     End If
                 ElseIf JumpCooldown = 2 Then
 
-                    liftThrown.LastActiveTime = Now
+                    liftThrown.lastActionTime = Now
                     ' Near-zero speed pins the pose at phase 0.321, the same phase the start pose
                     ' began from.
                     anim_setAnimSpeed(user, TokenDecoder.HoldSpeedDict, TokenDecoder.HoldSpeedName, 0.01)
@@ -90,7 +90,7 @@ Partial Public Class PortalScript
                             ThrowDirection = Vector3.Normalize(targetPos2 - user.Position)
                             ThrowDirection.Z = 0.0F
                             ThrowDirection = user.Position + ThrowDirection * user.Position.DistanceTo(AimPoint) * 0.3F
-                            ThrowDirection.Z = CSng(Math.Max(user.Position.Z, targetPos2.Z) + Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
+                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, targetPos2.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
                         End If
 
                         JumpCooldown = 3
@@ -143,7 +143,7 @@ Partial Public Class PortalScript
 
                         ApplyLaunchForce(user, Vector3.WorldUp * 60.0F * CSng(ChargeLevel) * 0.85F, Vector3.Zero)
 
-                        newVel.Z = Math.Max(2.0F, user.Velocity.Z)
+                        newVel.Z = System.Math.Max(2.0F, user.Velocity.Z)
                         user.Velocity = newVel
                         ' With time frozen, elapsed time counts half, so the rise lasts twice as
                         ' long in real time.
@@ -202,7 +202,7 @@ Partial Public Class PortalScript
                                 If ForceScale < 1 Then ForceScale += 0.01
                             End If
                         Else
-                            If Math.Abs(user.Velocity.Z) > 1.0F Then
+                            If System.Math.Abs(user.Velocity.Z) > 1.0F Then
                                 Dim vel As Vector3 = user.Velocity
                                 vel.Z = CSng(vel.Z * 0.9)
                                 user.Velocity = vel
