@@ -292,9 +292,11 @@ Public Class LiftController
         Next
     End Sub
 
+    ''' <summary>What rides in or on the striker (its driver, say) is carried along, not struck.</summary>
     Private Function canStrike(ByVal e As Entity, ByVal striker As Entity, ByVal hits As List(Of Integer)) As Boolean
         Return THelper.Exists(e) AndAlso Not THelper.entityIs(e, striker) AndAlso Not THelper.entityIs(e, _script.user) AndAlso
-            Not hits.Contains(e.Handle) AndAlso Not THelper.entityListContains(_script.protectedEntities, e.Handle)
+            Not hits.Contains(e.Handle) AndAlso Not THelper.entityListContains(_script.protectedEntities, e.Handle) AndAlso
+            Not e.IsAttachedTo(striker) AndAlso Not (THelper.isPed(e) AndAlso THelper.entityIs(DirectCast(e, Ped).CurrentVehicle, striker))
     End Function
 
     ''' <summary>
