@@ -19,7 +19,7 @@ Partial Public Class PortalScript
                 Disable_controls(20)
                 b = user
                 b.Velocity = b.Velocity + Vector3.WorldDown * 1.0F
-                If Not IsAttackPending Then disableCam(False)
+                If Not IsAttackPending Then THelper.deactivateCam()
                 TargetEntity = Nothing
                 TargetPosition = Vector3.Zero
                 If bPlayer AndAlso Not CameraShakeDone Then THelper.stopShakePlayerCam()
@@ -86,7 +86,7 @@ Partial Public Class PortalScript
                         ' sound, charge release and shockwave fire once per attack.
                         AttackState = 2
                         THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SlamSoundPrefix & CStr(PortalScript._random.Next(1, 4)) & "" & PortalScript._trainLabel, user, False, 0.8, 150, False, False)
-                        SetMovementLock(False)
+                        lockPlayerFreeAim(False)
                         b = 1
                         If IsLongThrow Then b = 3
                         ' Fall distance is clamped to 0.1–1 by dividing by 125. A 50 fall gives

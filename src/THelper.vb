@@ -229,6 +229,19 @@ Partial Public Module THelper
             End If
         Next
         If isButtonPressed(CType(INPUT_LOOK_BEHIND, controls)) Then _lookBehindTime = Now
+        If _moveControlsOffFrames > 0 Then
+            _moveControlsOffFrames -= 1
+            For Each c As controls In {controls.INPUT_MOVE_UP_ONLY, controls.INPUT_MOVE_DOWN_ONLY, controls.INPUT_MOVE_LEFT_ONLY, controls.INPUT_MOVE_RIGHT_ONLY}
+                toggleControl(c, False)
+            Next
+        End If
+    End Sub
+
+    Private _moveControlsOffFrames As Integer
+
+    ''' <summary>Keeps the player's movement controls off for the next frames.</summary>
+    Public Sub Disable_controls(ByVal frames As Integer)
+        _moveControlsOffFrames = frames
     End Sub
 
     ''' <summary>Moves every melee attack on by one frame, at speed times its own speed.</summary>
