@@ -19,9 +19,10 @@ Module Runner
         End If
         AddHandler Host.Line, Sub(text) Console.WriteLine(text)
         Host.Source = AddressOf Console.ReadLine
+        appPath = Path.GetFullPath(appPath)
         ' The script finds its files beside it, as in the host's scripts folder.
-        Directory.SetCurrentDirectory(Path.GetDirectoryName(Path.GetFullPath(appPath)))
-        Dim app As Assembly = Assembly.LoadFrom(Path.GetFullPath(appPath))
+        Directory.SetCurrentDirectory(Path.GetDirectoryName(appPath))
+        Dim app As Assembly = Assembly.LoadFrom(appPath)
         Dim started = Host.StartScripts(app)
         For Each s In started
             Host.Say("started " & s.GetType().FullName)
