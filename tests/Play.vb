@@ -1,0 +1,61 @@
+Imports System.IO
+Imports ScriptHost
+
+''' <summary>
+''' Plays the script as the runner does: a fresh world, PortalScript created by the host, and the
+''' runner's commands, one a line. A script that waits inside its Tick takes the next lines.
+''' </summary>
+Public Module Play
+
+    Private ReadOnly _lines As New Queue(Of String)
+
+    ''' <summary>The folder of App.dll, where the script keeps its files.</summary>
+    Public ReadOnly Property Folder As String
+        Get
+            Return Path.GetDirectoryName(GetType(PortalScript).Assembly.Location)
+        End Get
+    End Property
+
+    ''' <summary>Starts PortalScript in a fresh world and lets its one-time setup run. Without
+    ''' keepFiles, the files that an earlier run wrote are removed first.</summary>
+    Public Function Start(Optional keepFiles As Boolean = False) As PortalScript
+        Directory.SetCurrentDirectory(Folder)
+        If Not keepFiles Then
+            For Each f As String In Directory.GetFiles(Folder)
+                Select Case Path.GetExtension(f).ToLowerInvariant()
+                    Case ".dll", ".pdb", ".config", ".json", ".exe"
+                    Case Else
+                        If Path.GetFileName(f) <> "ptDataFileSuffix" Then File.Delete(f)
+                End Select
+            Next
+        End If
+        _lines.Clear()
+        Host.Reset()
+        Host.Source = Function() If(_lines.Count > 0, _lines.Dequeue(), Nothing)
+        Dim script As PortalScript = DirectCast(Host.StartScript(GetType(PortalScript)), PortalScript)
+        Run("wait 1000")
+        Return script
+    End Function
+
+    ''' <summary>Runs the commands; those a waiting script takes are run as it waits.</summary>
+    Public Sub Run(ParamArray lines As String())
+        For Each l As String In lines
+            _lines.Enqueue(l)
+        Next
+        While _lines.Count > 0
+            Commands.Run(_lines.Dequeue())
+        End While
+    End Sub
+
+    ''' <summary>The lines printed since the start that contain the text.</summary>
+    Public Function Said(text As String) As List(Of String)
+        Return Host.Output.Where(Function(l) l.Contains(text)).ToList()
+    End Function
+
+    ''' <summary>The menu text last drawn.</summary>
+    Public Function Menu() As String
+        Dim shown As String = Host.Output.LastOrDefault(Function(l) l.StartsWith("text drawn: "))
+        Return If(shown, "")
+    End Function
+
+End Module
