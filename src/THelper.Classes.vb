@@ -128,10 +128,14 @@ Partial Public Module THelper
             _rebinding = Nothing
         End Sub
 
+        ' The parent's input time is stamped, so the key that closed this menu is not taken by it.
         Private Sub closeMenu()
             _menu.Close()
             _menu = Nothing
-            If _parentMenu IsNot Nothing Then _parentMenu.Show()
+            If _parentMenu IsNot Nothing Then
+                _parentMenu.LastInputTime = Now
+                _parentMenu.Show()
+            End If
         End Sub
 
         Public Class THotkey
@@ -232,26 +236,42 @@ Partial Public Module THelper
             _lines.Add(line)
         End Sub
 
-        ''' <summary>Shows the lines under the title until the player cancels or accepts.</summary>
+        ''' <summary>
+        ''' Shows the lines under the title until the player accepts or cancels; up and down move
+        ''' through them. A control counts when it goes down while the lines are shown, so the
+        ''' press that opened them is not taken.
+        ''' </summary>
         Public Sub showInfo(ByVal title As String)
             Dim menu As New ControlSettings(title, False)
             For i As Integer = 0 To _lines.Count - 1
                 menu.AddItem(CStr(i), _lines(i), "", -1)
             Next
+            Dim down As New Dictionary(Of controls, Boolean)
+            For Each c As controls In {controls.INPUT_FRONTEND_ACCEPT, controls.INPUT_FRONTEND_CANCEL, controls.INPUT_FRONTEND_DOWN, controls.INPUT_FRONTEND_UP}
+                down(c) = THelper.isButtonPressed(c)
+            Next
             menu.Show()
             Do While True
                 GTA.Script.Wait(5)
                 menu.Draw()
-                If THelper.isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) OrElse THelper.isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then
+                If wentDown(controls.INPUT_FRONTEND_ACCEPT, down) Or wentDown(controls.INPUT_FRONTEND_CANCEL, down) Then
                     Exit Do
-                ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_DOWN, False) Then
+                ElseIf wentDown(controls.INPUT_FRONTEND_DOWN, down) Then
                     menu.ProcessKey(Keys.Down)
-                ElseIf THelper.isButtonJustPressed(controls.INPUT_FRONTEND_UP, False) Then
+                ElseIf wentDown(controls.INPUT_FRONTEND_UP, down) Then
                     menu.ProcessKey(Keys.Up)
                 End If
             Loop
             menu.Close()
         End Sub
+
+        ' True when c is down now and was not at the last look; down keeps the last look.
+        Private Shared Function wentDown(ByVal c As controls, ByVal down As Dictionary(Of controls, Boolean)) As Boolean
+            Dim bNow As Boolean = THelper.isButtonPressed(c) OrElse THelper.isButtonJustPressed(c, False)
+            Dim bWent As Boolean = bNow AndAlso Not down(c)
+            down(c) = bNow
+            Return bWent
+        End Function
 
         ''' <summary>Writes the lines, one a line, to a text file named after the script, beside it.</summary>
         Public Sub exportInfo()
