@@ -34,6 +34,18 @@ Public Class NewsScript
 
 #End Region
 
+#Region "Constructor"
+
+    ''' <summary>Load the saved news and the menu setting.</summary>
+    Public Sub New()
+        oldNews = New List(Of String)
+        _loadOldNews()
+        Dim ini As New IniFile(GetNewsFilePath())
+        ToggleFlag = ini.ReadBool(TokenDecoder.ToggleSection, TokenDecoder.ToggleKey, ToggleFlag)
+    End Sub
+
+#End Region
+
 #Region "FUNCTION"
 
     ''' <summary>
@@ -465,17 +477,16 @@ Public Class NewsScript
                         ' 60-character title with "|" at index 20 shows 20 characters plus "...".
                         If sTitle.Contains("|") Then sTitle = sTitle.Substring(0, sTitle.IndexOf("|"))
                         menu.AddItem(sId, sTitle.Substring(0, Math.Min(50, sTitle.Length)) & sSuffix, "", -1)
-                        ' The loop runs from the end, so the value kept here is the id of
-                        ' oldNews(0).
-                        lastSeenId = CInt(sId)
+                        ' The newest id in the history is kept, whatever the order of the loop.
+                        lastSeenId = Math.Max(lastSeenId, CInt(sId))
                     End If
                 Next
-                menu.AddItem(TokenDecoder.ToggleItemName, TokenDecoder.ToggleItemText, CStr(ToggleFlag), -1).textColor = System.Drawing.Color.FromArgb(255, 154, 232, 255)
                 SaveLastSeenId()
                 If menu.Data.itens.Count = 0 Then
                     THelper.showMessage(TokenDecoder.NoNewsText, TokenDecoder.NoNewsTitle, False, "Ok", True)
                     Return
                 End If
+                menu.AddItem(TokenDecoder.ToggleItemName, TokenDecoder.ToggleItemText, CStr(ToggleFlag), -1).textColor = System.Drawing.Color.FromArgb(255, 154, 232, 255)
                 menu.AddItem(TokenDecoder.CloseItemName, TokenDecoder.CloseItemText, "", -1).textColor = System.Drawing.Color.FromArgb(255, 154, 232, 255)
                 menu.Show()
                 ' Wait(5) yields to the game on each pass; the loop ends on the close item, on
