@@ -668,7 +668,7 @@ Partial Public Module THelper
         If Not Exists(ped) Then Exit Sub
         useAsset(asset)
         [Function].Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, CSng(alpha))
-        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, boneId, CSng(scale), False, False, False)
+        [Function].Call(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, name, ped, offset.X, offset.Y, offset.Z, rot.X, rot.Y, rot.Z, getPedBoneIndex(ped, boneId), CSng(scale), False, False, False)
     End Sub
 
     ''' <summary>A lasting effect on ent; returns its handle (0 when none).</summary>
@@ -1206,11 +1206,16 @@ Partial Public Module THelper
             drawMessage(text, title, hint)
             Return True
         End If
+        ' The press that opened the message is let go first, so that it does not answer it.
+        Do While isButtonPressed(controls.INPUT_FRONTEND_ACCEPT) OrElse isButtonPressed(controls.INPUT_FRONTEND_CANCEL)
+            drawMessage(text, title, hint)
+            Script.Wait(5)
+        Loop
         Do
             drawMessage(text, title, hint)
             Script.Wait(5)
-            If isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then Return True
-            If isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then Return False
+            If isButtonPressed(controls.INPUT_FRONTEND_ACCEPT) OrElse isButtonJustPressed(controls.INPUT_FRONTEND_ACCEPT, False) Then Return True
+            If isButtonPressed(controls.INPUT_FRONTEND_CANCEL) OrElse isButtonJustPressed(controls.INPUT_FRONTEND_CANCEL, False) Then Return False
         Loop
     End Function
 
