@@ -34,7 +34,7 @@ Public NotInheritable Class Commands
                         End Select
                     End If
                 Case "wait"
-                    Host.Wait(CInt(Num(w(1))))
+                    Host.RunFor(CInt(Num(w(1))))
                 Case "ped", "vehicle", "prop"
                     ' ped|vehicle|prop <model> <x> <y> <z> [heading] [vehicle kind]
                     Dim kind As String = w(0).ToLowerInvariant()
@@ -47,8 +47,6 @@ Public NotInheritable Class Commands
                     If w(1).ToLowerInvariant() = "none" Then Host.CameraTarget = Nothing Else Host.CameraTarget = Vec(w, 1)
                 Case "waypoint"
                     If w(1).ToLowerInvariant() = "none" Then Host.Waypoint = Nothing Else Host.Waypoint = Vec(w, 1)
-                Case "answer"
-                    Host.MessageBoxAnswer = w(1).ToLowerInvariant() = "yes"
                 Case Else
                     Host.Say("? unknown command: " & text)
             End Select
