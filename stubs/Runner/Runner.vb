@@ -27,8 +27,10 @@ Module Runner
             Host.Say("started " & s.GetType().FullName)
         Next
         If started.Count = 0 Then Host.Say("no script started from " & appPath)
+        Dim news As New NewsCaller(app)
+        Host.AddScript(news)
         Dim line As String = Console.ReadLine()
-        While line IsNot Nothing AndAlso Commands.Run(line)
+        While line IsNot Nothing AndAlso (news.Run(line) OrElse Commands.Run(line))
             line = Console.ReadLine()
         End While
         Return 0
