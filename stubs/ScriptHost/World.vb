@@ -15,7 +15,8 @@ Namespace GTA
         Public Shared Function CreateProp(model As Model, position As Vector3, dynamic As Boolean, placeOnGround As Boolean) As Prop
             If placeOnGround Then position.Z = Host.GroundZ + 0.5F
             Dim p As Prop = DirectCast(Host.CreateEntity("prop", model, position, 0), Prop)
-            p.FreezePosition = Not dynamic
+            ' A prop that is not dynamic stays where it is put (no gravity) but moves when pushed.
+            p.HasGravity = dynamic
             Return p
         End Function
 
