@@ -153,6 +153,11 @@ Partial Public Class PortalScript
         ' at the far end of the ray.
         If hit.DitHitAnything Then endPos = hit.HitCoords + camDir
         TargetPosition = endPos
+        ' The aimed surface for the portal key and the black hole: where the aim meets it (zero when
+        ' it meets nothing), its normal, and whether it is a wall (a normal less than half upright).
+        _carriageList.targetedGroundPos = If(hit.DitHitAnything, hit.HitCoords, Vector3.Zero)
+        _carriageList.targetedGroundDir = hit.SurfaceNormal
+        _carriageList.targetedGround_isWall = System.Math.Abs(hit.SurfaceNormal.Z) < 0.5
 
         If Not THelper.getLookingBehind(200) Then
             Dim size As New Vector2(0.0266F, 0.0449F)
