@@ -350,7 +350,7 @@ Public NotInheritable Class Host
     End Sub
     Private Shared Sub Tap(release As Action)
         _tapReleases.Add(New KeyValuePair(Of Integer, Action)(FrameCount + 1, release))
-        If _running.Count = 0 Then RunFrames(1)
+        If _running.Count = 0 Then Wait(0)
     End Sub
 
     ' Game controls by number: pressed while held; "just pressed"/"just released" for one frame.
@@ -421,7 +421,8 @@ Public NotInheritable Class Host
 
     ' Runs frames until ms of game time have passed (at least one frame). A script that waits inside
     ' its own Tick (a message box, a menu loop) goes on only as far as the commands have given time:
-    ' past that, the next commands are taken from Source, and the end of input stops the script.
+    ' past that, the next commands are taken from Source, and the end of input stops the script. Time
+    ' so given and left over when the script stops waiting passes before the next command.
     Public Shared Sub Wait(ms As Integer)
         Dim until As Double = GameTime + System.Math.Max(0, ms)
         Do
@@ -430,7 +431,7 @@ Public NotInheritable Class Host
                 If line Is Nothing OrElse Not Commands.Run(line) Then Throw New OperationCanceledException("input ended while the script waited")
             End While
             Frame()
-        Loop While GameTime < until
+        Loop While GameTime < until OrElse (_running.Count = 0 AndAlso GameTime < _granted)
     End Sub
 
     ' The command "wait": ms of game time pass. Inside a script's own wait it only gives that time.
