@@ -75,11 +75,13 @@ Public Module TokenDecoder
     Public Const PowerKey As String = GlovePowerKey
 
     ' Camera ini (PortalScript.8): the camera preset written and read; the wheel distance saved under one key
-    ' whichever way the wheel turns.
+    ' whichever way the wheel turns, and read back under the speed's name.
     Public Const CamModeWriteSection As String = CamModeReadSection
     Public Const CamModeWriteKey As String = CamModeReadKey
     Public Const CamDistIncSection As String = CamDistDecSection
     Public Const CamDistIncKey As String = CamDistDecKey
+    Public Const CamSpeedSection As String = CamDistDecSection
+    Public Const CamSpeedKey As String = CamDistDecKey
 
     ' Keys ini (PortalScript.2): the open command is cleared where it is read.
     Public Const ResetSection As String = CommandSection
@@ -616,8 +618,6 @@ Public Module TokenDecoder
     Public Const CameraHotkey As String = "CameraHotkey"
     Public Const CamModeReadKey As String = "CamModeReadKey"
     Public Const CamModeReadSection As String = "CamModeReadSection"
-    Public Const CamSpeedKey As String = "CamSpeedKey"
-    Public Const CamSpeedSection As String = "CamSpeedSection"
     Public Const ChargeAnimDictB As String = "ChargeAnimDictB"
     Public Const ChargeAnimNameB As String = "ChargeAnimNameB"
     Public Const ChargeLoopSoundName As String = "ChargeLoopSoundName"
