@@ -33,6 +33,9 @@ Public NotInheritable Class Commands
                             Case Else : Host.TapKey(k)
                         End Select
                     End If
+                Case "pad"
+                    ' pad on|off: play with a controller (the game's input mode) or with mouse and keyboard
+                    Game.CurrentInputMode = If(w(1).ToLowerInvariant() = "on", InputMode.GamePad, InputMode.MouseAndKeyboard)
                 Case "wait"
                     Host.RunFor(CInt(Num(w(1))))
                 Case "ped", "vehicle", "prop"

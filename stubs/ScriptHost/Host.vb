@@ -125,6 +125,7 @@ Public NotInheritable Class Host
         _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _nextHandle = 0
         GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing
         TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
+        Game.CurrentInputMode = InputMode.MouseAndKeyboard
         _clock = Diagnostics.Stopwatch.StartNew()
         Player = New Player(0)
         PlayerPed = DirectCast(CreateEntity("ped", New Model("player"), New Vector3(0, 0, GroundZ + 1), 0, False), Ped)
