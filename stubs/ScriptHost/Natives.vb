@@ -299,6 +299,10 @@ Public NotInheritable Class Natives
                 End If
             Case Hash.SET_ENTITY_HEALTH
                 If E(0) IsNot Nothing Then E(0).Health = I(1)
+            Case CType(&HB6FBFD079B8D0596UL, Hash)
+                ' (entity, 1): the lamp-pole check (PortalScript.AttackParams) takes a pole above 0.5 as
+                ' whole; the share of the entity's health left.
+                Return If(E(0) Is Nothing OrElse E(0).MaxHealth <= 0, 0.0, E(0).Health / E(0).MaxHealth)
             Case Hash.IS_ENTITY_IN_AIR
                 Return E(0) IsNot Nothing AndAlso E(0).IsInAir
             Case Hash.GET_ENTITY_HEIGHT_ABOVE_GROUND
