@@ -14,7 +14,7 @@ Partial Public Class PortalScript
         RedSkyEffect()
         Dim bDead As Boolean = Game.Player.Character.IsDead
         If Not bDead AndAlso _isMoving Then
-            ReleaseEnemies(True)
+            OnPlayerRespawned(True)
             ReleaseKillers(True)
         End If
         ' Keep this frame's death state so that next frame the check above fires once, on the
@@ -121,6 +121,13 @@ Partial Public Class PortalScript
     ''' beyond THelper.meleeAttacksTick, which OnTick calls further down.
     ''' </summary>
     Private Sub UpdateMeleeSystem()
+    End Sub
+
+    ''' <summary>
+    ''' Runs once when the player is alive again after dying, before the killers are released.
+    ''' Nothing in the code shows more work for it: allies and enemies stay.
+    ''' </summary>
+    Private Sub OnPlayerRespawned(ByVal bRespawned As Boolean)
     End Sub
 
     ''' <summary>
