@@ -125,12 +125,12 @@ Namespace GTA
             Return Position
         End Function
 
-        ' A force changes the velocity at once (every entity weighs one unit).
+        ' A force acts for one frame of game time (every entity weighs one unit).
         Public Sub ApplyForce(direction As Vector3, Optional rotation As Vector3 = Nothing)
-            Velocity += direction
+            Velocity += direction * (Host.FrameMs / 1000.0F * Host.TimeScale)
         End Sub
         Public Sub ApplyForceRelative(direction As Vector3, Optional rotation As Vector3 = Nothing)
-            Velocity += GetOffsetInWorldCoords(direction) - Position
+            Velocity += (GetOffsetInWorldCoords(direction) - Position) * (Host.FrameMs / 1000.0F * Host.TimeScale)
         End Sub
 
         Public Sub AttachTo(entity As Entity, boneIndex As Integer, Optional position As Vector3 = Nothing, Optional rotation As Vector3 = Nothing)
