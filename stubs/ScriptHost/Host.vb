@@ -521,7 +521,8 @@ Public NotInheritable Class Host
             If e._maxSpeed >= 0 AndAlso vel.Length() > e._maxSpeed Then vel = Vector3.Normalize(vel) * e._maxSpeed
             Dim pos As Vector3 = e.Position + vel * dt
             Dim rest As Single = GroundZ + e.Model.GetDimensions().Z / 2
-            If pos.Z < rest Then
+            ' Peds and props that stand on the ground lose their speed to friction too.
+            If pos.Z < rest OrElse (pos.Z = rest AndAlso Not TypeOf e Is Vehicle) Then
                 If vel.Z < -2 Then e._collided = True
                 pos.Z = rest
                 vel.Z = 0
