@@ -15,6 +15,8 @@ Namespace GTA
         Friend _attachedTo As Entity
         Friend _attachOffset As Vector3
         Friend _attachRotation As Vector3
+        ' Attached without collision: casts pass through it while it stays attached.
+        Friend _attachNoCollision As Boolean
         Friend _maxSpeed As Single = -1
         Friend _collided As Boolean
         Friend _lastDamager As Entity
@@ -139,6 +141,7 @@ Namespace GTA
             _attachedTo = entity
             _attachOffset = offset
             _attachRotation = rotation
+            _attachNoCollision = False
         End Sub
         Public Sub Detach()
             If _attachedTo IsNot Nothing Then

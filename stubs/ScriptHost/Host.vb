@@ -285,7 +285,7 @@ Public NotInheritable Class Host
             End If
         End If
         For Each e As Entity In Entities.Values
-            If Not e.HasCollision Then Continue For
+            If Not e.HasCollision OrElse (e._attachedTo IsNot Nothing AndAlso e._attachNoCollision) Then Continue For
             If (ignore IsNot Nothing AndAlso e.Handle = ignore.Handle) OrElse Not Hits(e, options) Then Continue For
             Dim r As Single = e.Radius + radius
             Dim toC As Vector3 = e.Position - source

@@ -276,8 +276,8 @@ Public NotInheritable Class Natives
                 If P(0) IsNot Nothing Then P(0)._ragdollUntil = Host.GameTime + System.Math.Max(I(1), I(2))
                 Return True
             Case Hash.ATTACH_ENTITY_TO_ENTITY
-                ' (entity, to, bone, x, y, z, rx, ry, rz, ...)
-                If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(2), V(3), V(6))
+                ' (entity, to, bone, x, y, z, rx, ry, rz, p9, soft pinning, collision, ...)
+                If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(2), V(3), V(6)) : E(0)._attachNoCollision = Not B(11)
             Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY
                 ' (entity, to, bone, to's bone, x, y, z, to's x, y, z, rx, ry, rz, ...)
                 If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(3), V(4), V(10))
