@@ -142,6 +142,7 @@ Partial Public Class PortalScript
                         THelper.anim_setAnimSpeed(user, TokenDecoder.TimeStoneReleaseDict, TokenDecoder.TimeStoneReleaseName, 1)
                         StopAnimations()
                         _throwTimer = 4
+                        StartFreeze()
                     End If
                 ElseIf _throwTimer = 4 Then
                     ' The screen filter is reapplied once a second for as long as time stays
