@@ -299,6 +299,11 @@ Public NotInheritable Class Natives
                 End If
             Case Hash.SET_ENTITY_HEALTH
                 If E(0) IsNot Nothing Then E(0).Health = I(1)
+            Case CType(&HB6FBFD079B8D0596UL, Hash)
+                ' (entity, p1), written raw in src/: how whole the entity still is, its health over its
+                ' max health (1 unharmed); src/ lifts a lamp pole only above 0.5.
+                If E(0) Is Nothing OrElse E(0).MaxHealth <= 0 Then Return 0.0F
+                Return CSng(E(0).Health / E(0).MaxHealth)
             Case Hash.IS_ENTITY_IN_AIR
                 Return E(0) IsNot Nothing AndAlso E(0).IsInAir
             Case Hash.GET_ENTITY_HEIGHT_ABOVE_GROUND
