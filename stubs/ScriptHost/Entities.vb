@@ -292,7 +292,7 @@ Namespace GTA
                 Case Bone.SKEL_L_Forearm : Return New Vector3(-0.3F, 0, 0.15F)
                 Case Bone.SKEL_R_Forearm : Return New Vector3(0.3F, 0, 0.15F)
                 Case Bone.IK_L_Hand : Return New Vector3(-0.35F, 0.1F, -0.05F)
-                Case Bone.IK_R_Hand : Return New Vector3(0.35F, 0.1F, -0.05F)
+                Case Bone.IK_R_Hand, Bone.SKEL_R_Hand : Return New Vector3(0.35F, 0.1F, -0.05F)
                 Case Bone.SKEL_L_Thigh : Return New Vector3(-0.1F, 0, -0.1F)
                 Case Bone.SKEL_R_Thigh : Return New Vector3(0.1F, 0, -0.1F)
                 Case Bone.SKEL_L_Calf : Return New Vector3(-0.1F, 0, -0.5F)
@@ -552,6 +552,8 @@ Namespace GTA
         IK_L_Hand
         ' src/ writes 36029 raw for the bone its hand offset goes on, and names that bone IK_R_Hand.
         IK_R_Hand = 36029
+        ' src/ writes 57005 raw for the hand that holds what is grabbed (a ped, a lamp pole).
+        SKEL_R_Hand = 57005
         ' src/ writes 12844 raw beside the hand for a ped's other effect point.
         IK_Head = 12844
     End Enum

@@ -294,7 +294,8 @@ Public NotInheritable Class Host
             Dim miss As Single = (e.Position - closest).Length()
             If miss > r Then Continue For
             Dim t As Single = System.Math.Max(0, along - CSng(System.Math.Sqrt(r * r - miss * miss)))
-            If t < bestT Then
+            If TypeOf e Is Ped Then t = PedHit(e.Position, source, dir, len, radius)
+            If t >= 0 AndAlso t < bestT Then
                 bestT = t : bestEntity = e
                 bestNormal = Vector3.Normalize(source + dir * t - e.Position)
             End If
@@ -316,6 +317,32 @@ Public NotInheritable Class Host
     Private Shared Function LookDirection(eye As Vector3) As Vector3
         If CameraTarget.HasValue AndAlso (CameraTarget.Value - eye).Length() > 0.01 Then Return Vector3.Normalize(CameraTarget.Value - eye)
         Return PlayerPed.GetOffsetInWorldCoords(Vector3.RelativeFront) - PlayerPed.Position
+    End Function
+
+    ' A ped's body for casts: a standing capsule, 0.3 around the line from 0.7 below to 0.7 above its
+    ' centre. The distance along the cast to the first point within reach of it, or -1.
+    Private Shared Function PedHit(centre As Vector3, source As Vector3, dir As Vector3, len As Single, radius As Single) As Single
+        Dim reach As Func(Of Single, Single) =
+            Function(t As Single)
+                Dim d As Vector3 = source + dir * t - centre
+                Dim dz As Single = System.Math.Max(0, System.Math.Abs(d.Z) - 0.7F)
+                Return CSng(System.Math.Sqrt(d.X * d.X + d.Y * d.Y + dz * dz)) - 0.3F - radius
+            End Function
+        ' The distance to the body is convex along the cast: narrow in on its least, then on the
+        ' first point within reach before it.
+        Dim lo As Single = 0, hi As Single = len
+        For i As Integer = 1 To 40
+            Dim a As Single = lo + (hi - lo) / 3, b As Single = hi - (hi - lo) / 3
+            If reach(a) < reach(b) Then hi = b Else lo = a
+        Next
+        If reach(lo) > 0 Then Return -1
+        If reach(0) <= 0 Then Return 0
+        Dim inside As Single = lo : lo = 0
+        For i As Integer = 1 To 30
+            Dim m As Single = (lo + inside) / 2
+            If reach(m) <= 0 Then inside = m Else lo = m
+        Next
+        Return inside
     End Function
 #End Region
 
