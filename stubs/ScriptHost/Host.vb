@@ -548,12 +548,15 @@ Public NotInheritable Class Host
             If e._maxSpeed >= 0 AndAlso vel.Length() > e._maxSpeed Then vel = Vector3.Normalize(vel) * e._maxSpeed
             Dim pos As Vector3 = e.Position + vel * dt
             Dim rest As Single = GroundZ + e.Model.GetDimensions().Z / 2
-            ' Peds and props that stand on the ground lose their speed to friction too.
-            If pos.Z < rest OrElse (pos.Z = rest AndAlso Not TypeOf e Is Vehicle) Then
+            If pos.Z < rest Then
                 If vel.Z < -2 Then e._collided = True
                 pos.Z = rest
                 vel.Z = 0
                 If Not (TypeOf e Is Ped AndAlso DirectCast(e, Ped)._taskTarget.HasValue) Then vel *= System.Math.Max(0, 1 - 5 * dt)
+            ElseIf pos.Z = rest AndAlso Not TypeOf e Is Vehicle Then
+                ' Peds and props that stand or slide on the ground lose 10 m/s a second to friction.
+                Dim flat As New Vector3(vel.X, vel.Y, 0)
+                If flat.Length() > 0 Then vel -= Vector3.Normalize(flat) * System.Math.Min(flat.Length(), 10 * dt)
             End If
             e.Velocity = vel
             e.Position = pos
