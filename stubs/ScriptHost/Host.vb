@@ -119,6 +119,7 @@ Public NotInheritable Class Host
 
     ' A fresh world: only the player's ped, standing at the origin facing north.
     Public Shared Sub Reset()
+        For Each e As Entity In Entities.Values : e._exists = False : Next
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
         _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _newPressed.Clear() : _newReleased.Clear() : _tapReleases.Clear() : _disabled.Clear()
