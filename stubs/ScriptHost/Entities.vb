@@ -15,6 +15,8 @@ Namespace GTA
         Friend _attachedTo As Entity
         Friend _attachOffset As Vector3
         Friend _attachRotation As Vector3
+        ' Attached without collision: casts pass through it while it stays attached.
+        Friend _attachNoCollision As Boolean
         Friend _maxSpeed As Single = -1
         Friend _collided As Boolean
         Friend _lastDamager As Entity
@@ -125,12 +127,12 @@ Namespace GTA
             Return Position
         End Function
 
-        ' A force changes the velocity at once (every entity weighs one unit).
+        ' A force acts for one frame of game time (every entity weighs one unit).
         Public Sub ApplyForce(direction As Vector3, Optional rotation As Vector3 = Nothing)
-            Velocity += direction
+            Velocity += direction * (Host.FrameMs / 1000.0F * Host.TimeScale)
         End Sub
         Public Sub ApplyForceRelative(direction As Vector3, Optional rotation As Vector3 = Nothing)
-            Velocity += GetOffsetInWorldCoords(direction) - Position
+            Velocity += (GetOffsetInWorldCoords(direction) - Position) * (Host.FrameMs / 1000.0F * Host.TimeScale)
         End Sub
 
         Public Sub AttachTo(entity As Entity, boneIndex As Integer, Optional position As Vector3 = Nothing, Optional rotation As Vector3 = Nothing)
@@ -139,6 +141,7 @@ Namespace GTA
             _attachedTo = entity
             _attachOffset = offset
             _attachRotation = rotation
+            _attachNoCollision = False
         End Sub
         Public Sub Detach()
             If _attachedTo IsNot Nothing Then
@@ -289,7 +292,7 @@ Namespace GTA
                 Case Bone.SKEL_L_Forearm : Return New Vector3(-0.3F, 0, 0.15F)
                 Case Bone.SKEL_R_Forearm : Return New Vector3(0.3F, 0, 0.15F)
                 Case Bone.IK_L_Hand : Return New Vector3(-0.35F, 0.1F, -0.05F)
-                Case Bone.IK_R_Hand : Return New Vector3(0.35F, 0.1F, -0.05F)
+                Case Bone.IK_R_Hand, Bone.SKEL_R_Hand : Return New Vector3(0.35F, 0.1F, -0.05F)
                 Case Bone.SKEL_L_Thigh : Return New Vector3(-0.1F, 0, -0.1F)
                 Case Bone.SKEL_R_Thigh : Return New Vector3(0.1F, 0, -0.1F)
                 Case Bone.SKEL_L_Calf : Return New Vector3(-0.1F, 0, -0.5F)
@@ -549,6 +552,8 @@ Namespace GTA
         IK_L_Hand
         ' src/ writes 36029 raw for the bone its hand offset goes on, and names that bone IK_R_Hand.
         IK_R_Hand = 36029
+        ' src/ writes 57005 raw for the hand that holds what is grabbed (a ped, a lamp pole).
+        SKEL_R_Hand = 57005
         ' src/ writes 12844 raw beside the hand for a ped's other effect point.
         IK_Head = 12844
     End Enum

@@ -119,6 +119,7 @@ Public NotInheritable Class Host
 
     ' A fresh world: only the player's ped, standing at the origin facing north.
     Public Shared Sub Reset()
+        For Each e As Entity In Entities.Values : e._exists = False : Next
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
         _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _newPressed.Clear() : _newReleased.Clear() : _tapReleases.Clear() : _disabled.Clear()
@@ -286,7 +287,7 @@ Public NotInheritable Class Host
             End If
         End If
         For Each e As Entity In Entities.Values
-            If Not e.HasCollision Then Continue For
+            If Not e.HasCollision OrElse (e._attachedTo IsNot Nothing AndAlso e._attachNoCollision) Then Continue For
             If (ignore IsNot Nothing AndAlso e.Handle = ignore.Handle) OrElse Not Hits(e, options) Then Continue For
             Dim r As Single = e.Radius + radius
             Dim toC As Vector3 = e.Position - source
@@ -295,7 +296,8 @@ Public NotInheritable Class Host
             Dim miss As Single = (e.Position - closest).Length()
             If miss > r Then Continue For
             Dim t As Single = System.Math.Max(0, along - CSng(System.Math.Sqrt(r * r - miss * miss)))
-            If t < bestT Then
+            If TypeOf e Is Ped Then t = PedHit(e.Position, source, dir, len, radius)
+            If t >= 0 AndAlso t < bestT Then
                 bestT = t : bestEntity = e
                 bestNormal = Vector3.Normalize(source + dir * t - e.Position)
             End If
@@ -317,6 +319,32 @@ Public NotInheritable Class Host
     Private Shared Function LookDirection(eye As Vector3) As Vector3
         If CameraTarget.HasValue AndAlso (CameraTarget.Value - eye).Length() > 0.01 Then Return Vector3.Normalize(CameraTarget.Value - eye)
         Return PlayerPed.GetOffsetInWorldCoords(Vector3.RelativeFront) - PlayerPed.Position
+    End Function
+
+    ' A ped's body for casts: a standing capsule, 0.3 around the line from 0.7 below to 0.7 above its
+    ' centre. The distance along the cast to the first point within reach of it, or -1.
+    Private Shared Function PedHit(centre As Vector3, source As Vector3, dir As Vector3, len As Single, radius As Single) As Single
+        Dim reach As Func(Of Single, Single) =
+            Function(t As Single)
+                Dim d As Vector3 = source + dir * t - centre
+                Dim dz As Single = System.Math.Max(0, System.Math.Abs(d.Z) - 0.7F)
+                Return CSng(System.Math.Sqrt(d.X * d.X + d.Y * d.Y + dz * dz)) - 0.3F - radius
+            End Function
+        ' The distance to the body is convex along the cast: narrow in on its least, then on the
+        ' first point within reach before it.
+        Dim lo As Single = 0, hi As Single = len
+        For i As Integer = 1 To 40
+            Dim a As Single = lo + (hi - lo) / 3, b As Single = hi - (hi - lo) / 3
+            If reach(a) < reach(b) Then hi = b Else lo = a
+        Next
+        If reach(lo) > 0 Then Return -1
+        If reach(0) <= 0 Then Return 0
+        Dim inside As Single = lo : lo = 0
+        For i As Integer = 1 To 30
+            Dim m As Single = (lo + inside) / 2
+            If reach(m) <= 0 Then inside = m Else lo = m
+        Next
+        Return inside
     End Function
 #End Region
 
@@ -528,6 +556,10 @@ Public NotInheritable Class Host
                 pos.Z = rest
                 vel.Z = 0
                 If Not (TypeOf e Is Ped AndAlso DirectCast(e, Ped)._taskTarget.HasValue) Then vel *= System.Math.Max(0, 1 - 5 * dt)
+            ElseIf pos.Z = rest AndAlso Not TypeOf e Is Vehicle Then
+                ' Peds and props that stand or slide on the ground lose 10 m/s a second to friction.
+                Dim flat As New Vector3(vel.X, vel.Y, 0)
+                If flat.Length() > 0 Then vel -= Vector3.Normalize(flat) * System.Math.Min(flat.Length(), 10 * dt)
             End If
             e.Velocity = vel
             e.Position = pos

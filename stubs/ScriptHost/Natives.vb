@@ -276,8 +276,8 @@ Public NotInheritable Class Natives
                 If P(0) IsNot Nothing Then P(0)._ragdollUntil = Host.GameTime + System.Math.Max(I(1), I(2))
                 Return True
             Case Hash.ATTACH_ENTITY_TO_ENTITY
-                ' (entity, to, bone, x, y, z, rx, ry, rz, ...)
-                If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(2), V(3), V(6))
+                ' (entity, to, bone, x, y, z, rx, ry, rz, p9, soft pinning, collision, ...)
+                If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(2), V(3), V(6)) : E(0)._attachNoCollision = Not B(11)
             Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY
                 ' (entity, to, bone, to's bone, x, y, z, to's x, y, z, rx, ry, rz, ...)
                 If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(3), V(4), V(10))
@@ -300,9 +300,10 @@ Public NotInheritable Class Natives
             Case Hash.SET_ENTITY_HEALTH
                 If E(0) IsNot Nothing Then E(0).Health = I(1)
             Case CType(&HB6FBFD079B8D0596UL, Hash)
-                ' (entity, 1): the lamp-pole check (PortalScript.AttackParams) takes a pole above 0.5 as
-                ' whole; the share of the entity's health left.
-                Return If(E(0) Is Nothing OrElse E(0).MaxHealth <= 0, 0.0, E(0).Health / E(0).MaxHealth)
+                ' (entity, p1), written raw in src/: how whole the entity still is, its health over its
+                ' max health (1 unharmed); src/ lifts a lamp pole only above 0.5.
+                If E(0) Is Nothing OrElse E(0).MaxHealth <= 0 Then Return 0.0F
+                Return CSng(E(0).Health / E(0).MaxHealth)
             Case Hash.IS_ENTITY_IN_AIR
                 Return E(0) IsNot Nothing AndAlso E(0).IsInAir
             Case Hash.GET_ENTITY_HEIGHT_ABOVE_GROUND
