@@ -1,0 +1,142 @@
+Imports System.IO
+Imports GTA
+Imports GTA.Math
+Imports ScriptHost
+
+''' <summary>
+''' Jobs 10 and 11: suit wearers spawned from the allies, enemies and killers menus (their suit's key
+''' check fails and its prompt is accepted), what each goes for, and their release.
+''' </summary>
+Public Class AttackBehaviorTests
+    Implements IDisposable
+
+    Private Const AlliesItem As Integer = 2
+    Private Const EnemiesItem As Integer = 3
+    Private Const KillersItem As Integer = 4
+    Private Const ReleaseAlliesItem As Integer = 5
+    Private Const ReleaseEnemiesItem As Integer = 6
+    Private Const ReleaseKillersItem As Integer = 7
+
+    Private ReadOnly _commands As New Queue(Of String)
+    Private _mainIndex As Integer
+
+    Public Sub New()
+        ' The script's files are beside App.dll where it was built (the runner may load a shadow copy).
+        Directory.SetCurrentDirectory(Path.GetDirectoryName(New Uri(GetType(PortalScript).Assembly.CodeBase).LocalPath))
+        Host.Reset()
+        Host.Source = Function() If(_commands.Count > 0, _commands.Dequeue(), Nothing)
+        Host.StartScript(GetType(PortalScript))
+        Run("wait 1000", "tap F9", "wait 100")
+    End Sub
+
+    ' What a test spawned is released before the next test's world, so that no wearer's powers go on
+    ' running there.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SelectMain(ReleaseAlliesItem)
+        SelectMain(ReleaseEnemiesItem)
+        SelectMain(ReleaseKillersItem)
+        Host.Source = Nothing
+    End Sub
+
+    Private Sub Run(ParamArray lines As String())
+        For Each l As String In lines
+            _commands.Enqueue(l)
+        Next
+        While _commands.Count > 0
+            Commands.Run(_commands.Dequeue())
+        End While
+    End Sub
+
+    Private Function WaitFor(condition As Func(Of Boolean), ms As Integer) As Boolean
+        For t As Integer = 0 To ms Step 100
+            If condition() Then Return True
+            Run("wait 100")
+        Next
+        Return condition()
+    End Function
+
+    ' Selects an item of the main menu, which keeps its place between selections.
+    Private Sub SelectMain(index As Integer)
+        While _mainIndex < index
+            Run("tap Down", "wait 60") : _mainIndex += 1
+        End While
+        While _mainIndex > index
+            Run("tap Up", "wait 60") : _mainIndex -= 1
+        End While
+        Run("tap Return", "wait 100")
+    End Sub
+
+    ' The first suit from a spawn menu; the key prompt is accepted, and once the spawn menus take keys
+    ' again, back goes to the main menu. Returns the wearer's ped.
+    Private Function Spawn(menuItem As Integer) As Ped
+        SelectMain(menuItem)
+        ' The prompt waits inside the script's tick and takes these commands as it waits.
+        Run("tap Return", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 100")
+        Run("wait 400", "tap Back", "wait 100")
+        Return Host.Entities.Values.OfType(Of Ped)().Where(Function(p) Host.ModelName(p.Model.Hash) = "suit_gold").OrderBy(Function(p) p.Handle).Last()
+    End Function
+
+    Private Function AddPed(x As Single, y As Single) As Ped
+        Return DirectCast(Host.CreateEntity("ped", New Model("thug"), New Vector3(x, y, 1), 0), Ped)
+    End Function
+
+    Private Function HasBlip(e As Entity) As Boolean
+        Return Host.Blips.Any(Function(b) b.Entity Is e)
+    End Function
+
+    <Fact>
+    Public Sub AnEnemyDropsInFromAPortalAboveAndGoesForThePlayer()
+        Dim enemy As Ped = Spawn(EnemiesItem)
+        Assert.True(HasBlip(enemy))
+        Assert.Equal(1500, enemy.MaxHealth)
+        Assert.True(WaitFor(Function() enemy.Position.Z > 50, 3000), "the enemy did not come out of its portal above")
+        Assert.True(WaitFor(Function() enemy.Position.Z < 2 AndAlso enemy.Position.DistanceTo(Host.PlayerPed.Position) < 25, 15000), "the enemy did not come down to the player")
+    End Sub
+
+    <Fact>
+    Public Sub AnAllyComesToThePlayerAndAttacksWhoeverHurtIt()
+        Dim ally As Ped = Spawn(AlliesItem)
+        Assert.True(WaitFor(Function() ally.Position.DistanceTo(Host.PlayerPed.Position) < 6, 3000), "the ally did not come to the player")
+        Dim thug As Ped = AddPed(10, 10)
+        Host.Bullet(thug.Position, Host.PlayerPed.Position, 10, thug)
+        Assert.True(WaitFor(Function() thug.Health < 200, 10000), "the ally did not attack the one who hurt the player")
+    End Sub
+
+    <Fact>
+    Public Sub AKillerAttacksWhoeverIsNearThePlayer()
+        Dim thug As Ped = AddPed(3, 0)
+        Dim killer As Ped = Spawn(KillersItem)
+        Assert.True(HasBlip(killer))
+        Assert.True(WaitFor(Function() thug.Health < 200, 10000), "the killer did not attack the one nearest the player")
+    End Sub
+
+    <Fact>
+    Public Sub EachReleaseRemovesOnlyItsOwnKind()
+        Dim ally As Ped = Spawn(AlliesItem)
+        Dim enemy As Ped = Spawn(EnemiesItem)
+        Dim killer As Ped = Spawn(KillersItem)
+        SelectMain(ReleaseAlliesItem)
+        Assert.False(ally.Exists())
+        Assert.False(HasBlip(ally))
+        Assert.True(enemy.Exists() AndAlso killer.Exists())
+        SelectMain(ReleaseEnemiesItem)
+        Assert.False(enemy.Exists())
+        Assert.True(killer.Exists())
+        SelectMain(ReleaseKillersItem)
+        Assert.False(killer.Exists())
+        Assert.False(HasBlip(killer))
+    End Sub
+
+    <Fact>
+    Public Sub KillersGoWhenThePlayerRespawnsButAlliesStay()
+        Dim ally As Ped = Spawn(AlliesItem)
+        Dim killer As Ped = Spawn(KillersItem)
+        Host.PlayerPed.Health = 0
+        Run("wait 200")
+        Host.PlayerPed.Health = 200
+        Run("wait 200")
+        Assert.False(killer.Exists())
+        Assert.True(ally.Exists())
+    End Sub
+
+End Class
