@@ -139,4 +139,18 @@ Public Class AttackBehaviorTests
         Assert.True(ally.Exists())
     End Sub
 
+    <Fact>
+    Public Sub AWearerKilledFromAboveFiveHundredHealthGetsUpButNotFromBelow()
+        Dim ally As Ped = Spawn(AlliesItem)
+        ally.Health = 0
+        Run("wait 200")
+        Assert.Equal(1500, ally.Health)
+        ally.Health = 400
+        Run("wait 200")
+        ally.Health = 0
+        Run("wait 200")
+        Assert.True(ally.IsDead)
+        Assert.False(HasBlip(ally))
+    End Sub
+
 End Class
