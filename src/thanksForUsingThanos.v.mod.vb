@@ -14,7 +14,7 @@ Partial Public Class PortalScript
         RedSkyEffect()
         Dim bDead As Boolean = Game.Player.Character.IsDead
         If Not bDead AndAlso _isMoving Then
-            ReleaseEnemies(True)
+            OnPlayerRespawned(True)
             ReleaseKillers(True)
         End If
         ' Keep this frame's death state so that next frame the check above fires once, on the
@@ -124,6 +124,13 @@ Partial Public Class PortalScript
     End Sub
 
     ''' <summary>
+    ''' Runs once when the player is alive again after dying, before the killers are released.
+    ''' Nothing in the code shows more work for it: allies and enemies stay.
+    ''' </summary>
+    Private Sub OnPlayerRespawned(ByVal bRespawned As Boolean)
+    End Sub
+
+    ''' <summary>
     ''' Runs before the reticle colour and lock texture are chosen. Nothing in the code shows what
     ''' it sets: _isBraking and _aimLockCount keep their values.
     ''' </summary>
@@ -153,6 +160,11 @@ Partial Public Class PortalScript
         ' at the far end of the ray.
         If hit.DitHitAnything Then endPos = hit.HitCoords + camDir
         TargetPosition = endPos
+        ' The aimed surface for the portal key and the black hole: where the aim meets it (zero when
+        ' it meets nothing), its normal, and whether it is a wall (a normal less than half upright).
+        _carriageList.targetedGroundPos = If(hit.DitHitAnything, hit.HitCoords, Vector3.Zero)
+        _carriageList.targetedGroundDir = hit.SurfaceNormal
+        _carriageList.targetedGround_isWall = System.Math.Abs(hit.SurfaceNormal.Z) < 0.5
 
         If Not THelper.getLookingBehind(200) Then
             Dim size As New Vector2(0.0266F, 0.0449F)
