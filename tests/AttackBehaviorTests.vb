@@ -1,4 +1,3 @@
-Imports System.IO
 Imports GTA
 Imports GTA.Math
 Imports ScriptHost
@@ -8,7 +7,6 @@ Imports ScriptHost
 ''' check fails and its prompt is accepted), what each goes for, and their release.
 ''' </summary>
 Public Class AttackBehaviorTests
-    Implements IDisposable
 
     Private Const AlliesItem As Integer = 2
     Private Const EnemiesItem As Integer = 3
@@ -17,40 +15,17 @@ Public Class AttackBehaviorTests
     Private Const ReleaseEnemiesItem As Integer = 6
     Private Const ReleaseKillersItem As Integer = 7
 
-    Private ReadOnly _commands As New Queue(Of String)
     Private _mainIndex As Integer
 
     Public Sub New()
-        ' The script's files are beside App.dll where it was built (the runner may load a shadow copy).
-        Directory.SetCurrentDirectory(Path.GetDirectoryName(New Uri(GetType(PortalScript).Assembly.CodeBase).LocalPath))
-        Host.Reset()
-        Host.Source = Function() If(_commands.Count > 0, _commands.Dequeue(), Nothing)
-        Host.StartScript(GetType(PortalScript))
-        Run("wait 1000", "tap F9", "wait 100")
-    End Sub
-
-    ' What a test spawned is released before the next test's world, so that no wearer's powers go on
-    ' running there.
-    Public Sub Dispose() Implements IDisposable.Dispose
-        SelectMain(ReleaseAlliesItem)
-        SelectMain(ReleaseEnemiesItem)
-        SelectMain(ReleaseKillersItem)
-        Host.Source = Nothing
-    End Sub
-
-    Private Sub Run(ParamArray lines As String())
-        For Each l As String In lines
-            _commands.Enqueue(l)
-        Next
-        While _commands.Count > 0
-            Commands.Run(_commands.Dequeue())
-        End While
+        Load()
+        Play.Run("tap F9", "wait 100")
     End Sub
 
     Private Function WaitFor(condition As Func(Of Boolean), ms As Integer) As Boolean
         For t As Integer = 0 To ms Step 100
             If condition() Then Return True
-            Run("wait 100")
+            Play.Run("wait 100")
         Next
         Return condition()
     End Function
@@ -58,21 +33,19 @@ Public Class AttackBehaviorTests
     ' Selects an item of the main menu, which keeps its place between selections.
     Private Sub SelectMain(index As Integer)
         While _mainIndex < index
-            Run("tap Down", "wait 60") : _mainIndex += 1
+            Play.Run("tap Down", "wait 60") : _mainIndex += 1
         End While
         While _mainIndex > index
-            Run("tap Up", "wait 60") : _mainIndex -= 1
+            Play.Run("tap Up", "wait 60") : _mainIndex -= 1
         End While
-        Run("tap Return", "wait 100")
+        Play.Run("tap Return", "wait 100")
     End Sub
 
     ' The first suit from a spawn menu; the key prompt is accepted, and once the spawn menus take keys
     ' again, back goes to the main menu. Returns the wearer's ped.
     Private Function Spawn(menuItem As Integer) As Ped
         SelectMain(menuItem)
-        ' The prompt waits inside the script's tick and takes these commands as it waits.
-        Run("tap Return", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 100")
-        Run("wait 400", "tap Back", "wait 100")
+        Play.Run("tap Return", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 400", "tap Back", "wait 100")
         Return Host.Entities.Values.OfType(Of Ped)().Where(Function(p) Host.ModelName(p.Model.Hash) = "suit_gold").OrderBy(Function(p) p.Handle).Last()
     End Function
 
@@ -132,9 +105,9 @@ Public Class AttackBehaviorTests
         Dim ally As Ped = Spawn(AlliesItem)
         Dim killer As Ped = Spawn(KillersItem)
         Host.PlayerPed.Health = 0
-        Run("wait 200")
+        Play.Run("wait 200")
         Host.PlayerPed.Health = 200
-        Run("wait 200")
+        Play.Run("wait 200")
         Assert.False(killer.Exists())
         Assert.True(ally.Exists())
     End Sub
@@ -143,12 +116,12 @@ Public Class AttackBehaviorTests
     Public Sub AWearerKilledFromAboveFiveHundredHealthGetsUpButNotFromBelow()
         Dim ally As Ped = Spawn(AlliesItem)
         ally.Health = 0
-        Run("wait 200")
+        Play.Run("wait 200")
         Assert.Equal(1500, ally.Health)
         ally.Health = 400
-        Run("wait 200")
+        Play.Run("wait 200")
         ally.Health = 0
-        Run("wait 200")
+        Play.Run("wait 200")
         Assert.True(ally.IsDead)
         Assert.False(HasBlip(ally))
     End Sub
