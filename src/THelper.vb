@@ -156,7 +156,8 @@ Partial Public Module THelper
     Private _screenHeightCoef As Double = 1
     Private _screenWidthCoef As Double = 1
     Private _bUseCustomScreenCoef As Boolean
-    Private _bSecondaryPlaySoundMethod As Boolean
+    ''' <summary>The sound method, kept in the script's settings file.</summary>
+    Private _bSecondaryPlaySoundMethod As Boolean = New IniFile("").ReadBool("SecondaryPlaySoundMethod", "THelper", False)
 
     Private _entitiesAround As New List(Of Entity)
     Private _tempFX As New List(Of TTempFX)
@@ -851,6 +852,7 @@ Partial Public Module THelper
 
     Public Sub toggleSecondaryPlaySoundMethod()
         _bSecondaryPlaySoundMethod = Not _bSecondaryPlaySoundMethod
+        Call New IniFile("").WriteBool("SecondaryPlaySoundMethod", "THelper", _bSecondaryPlaySoundMethod)
     End Sub
 
     ''' <summary>The sound method in use, as the settings menu shows it.</summary>

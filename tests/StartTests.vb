@@ -125,7 +125,7 @@ Public Class StartTests
     Public Sub SettingsNumbersAreAdjustedSavedShownAndReadBack()
         Load()
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
-        ' The sound method toggles and shows.
+        ' The sound method toggles, shows and is read back.
         Play.Run("tap Down", "wait 100", "tap Return", "wait 100")
         Assert.Contains("> SoundMethodItemText: 2", Play.Menu())
         ' The aim distance does not go below 0.
@@ -143,7 +143,7 @@ Public Class StartTests
         Assert.Contains("ThrottleStepItemText: 10.25 | > ThrottleLimitItemText: -10 |", Play.Menu())
         Load(keepFiles:=True)
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
-        For Each e As String In {"AimDistanceItemText: 0 |", "AimHeightItemText: 20 |", "ThrottleStepItemText: 10.25 |", "ThrottleLimitItemText: -10"}
+        For Each e As String In {"SoundMethodItemText: 2 |", "AimDistanceItemText: 0 |", "AimHeightItemText: 20 |", "ThrottleStepItemText: 10.25 |", "ThrottleLimitItemText: -10"}
             Assert.Contains(e, Play.Menu())
         Next
     End Sub
