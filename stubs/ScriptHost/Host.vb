@@ -531,7 +531,9 @@ Public NotInheritable Class Host
 
     Private Shared Sub MoveEntities(dt As Single)
         For Each e As Entity In Entities.Values.ToArray()
-            If e.FreezePosition OrElse e._attachedTo IsNot Nothing Then Continue For
+            ' A frozen entity stands still: forces and speeds given it while frozen are lost.
+            If e.FreezePosition Then e.Velocity = Vector3.Zero : Continue For
+            If e._attachedTo IsNot Nothing Then Continue For
             If TypeOf e Is Ped Then
                 Dim p As Ped = DirectCast(e, Ped)
                 If p._vehicle IsNot Nothing AndAlso p._vehicle._exists Then p.Position = p._vehicle.Position : Continue For
