@@ -204,7 +204,8 @@ Public Class StartTests
         Play.Run("tap control INPUT_RELOAD", "wait 100")
         Assert.Contains("SoulOffsetLabel(0.26, -0.02, 0.03)", Play.Menu())
         Assert.Contains("GloveOffsetKeySoul=0.26;-0.018;0.03", File.ReadAllLines(suitIni))
-        Play.Run("tap control INPUT_FRONTEND_CANCEL", "wait 600")
+        ' The portal the editor opened may still be closing at the player's spot; its prompt goes with it.
+        Play.Run("tap control INPUT_FRONTEND_CANCEL", "wait 1000")
         Assert.Equal("text gone", Host.Output.Last(Function(l) l.StartsWith("text ")))
         Assert.False(Host.PlayerPed.FreezePosition)
     End Sub
