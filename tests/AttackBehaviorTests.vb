@@ -18,7 +18,7 @@ Public Class AttackBehaviorTests
     Private _mainIndex As Integer
 
     Public Sub New()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100")
     End Sub
 

@@ -17,8 +17,20 @@ Public Module Play
     End Property
 
     ''' <summary>Starts PortalScript in a fresh world and lets its one-time setup run. Without
-    ''' keepFiles, the files that an earlier run wrote are removed first.</summary>
+    ''' keepFiles, the files that an earlier run wrote are removed first. A load as the host makes
+    ''' it starts the script in a new domain, so the Shared state of the script's types (PortalScript,
+    ''' THelper...) starts afresh: every Shared field back to its default, then their Shared
+    ''' constructors run again.</summary>
     Public Function Start(Optional keepFiles As Boolean = False) As PortalScript
+        Dim types As Type() = GetType(PortalScript).Assembly.GetTypes()
+        For Each t As Type In types
+            For Each f As Reflection.FieldInfo In t.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.DeclaredOnly)
+                If Not f.IsLiteral AndAlso Not t.ContainsGenericParameters Then f.SetValue(Nothing, If(f.FieldType.IsValueType, Activator.CreateInstance(f.FieldType), Nothing))
+            Next
+        Next
+        For Each t As Type In types
+            If t.TypeInitializer IsNot Nothing AndAlso Not t.ContainsGenericParameters Then t.TypeInitializer.Invoke(Nothing, Nothing)
+        Next
         Directory.SetCurrentDirectory(Folder)
         If Not keepFiles Then
             For Each f As String In Directory.GetFiles(Folder)

@@ -8,7 +8,6 @@ Imports ScriptHost
 ''' degraded suit that the failed key check leaves (job 9's refusal path).
 ''' </summary>
 Public Class PowerTests
-    Implements IDisposable
 
 #Region "Playing"
     ' Starts the script, puts the suit on (Ctrl+1, the key check prompts, accepted) and lets the wait
@@ -23,12 +22,6 @@ Public Class PowerTests
         Play.Run("tap ctrl+D1", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
         Play.Run("wait 0")
         Assert.Contains("player model: ", Play.Said("player model").Single())
-    End Sub
-
-    ' Takes the suit off, so that its powers do not tick on in the next test's world.
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Play.Run("tap ctrl+D1", "wait 1500")
-        Play.Run("wait 0")
     End Sub
 
     ' The context key picks the next power until the one named is shown.

@@ -5,12 +5,6 @@ Imports GTA.Math
 ' Jobs 16 and 17: portals and the special attacks of the player's suit, played from their keys.
 Public Class SpecialAttackTests
 
-    ' Each test is a fresh load, as in the host's new process: the script's shared state (the
-    ' suits worn, the power chosen) is set anew, so no suit of an earlier test acts on this one.
-    Public Sub New()
-        GetType(PortalScript).TypeInitializer.Invoke(Nothing, Nothing)
-    End Sub
-
     ' A fresh load, then the suit is put on from its key: its key check fails, the prompt is
     ' accepted and the degraded suit is worn.
     Private Shared Sub WearSuit()

@@ -9,7 +9,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub LoadReadsTheInisAndBuildsTheMenus()
-        Load()
+        Play.Start()
         Assert.Empty(Play.Said("aborted"))
         ' Missing values are written with their defaults: the settings, the hotkeys, the menu key.
         Dim settings As String = File.ReadAllText(Ini)
@@ -25,7 +25,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub MenuKeyOpensAndClosesAndTheItemsMoveThroughTheSubmenus()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100")
         ' Each submenu opens from its item; its back item (or Escape) returns to the main menu.
         For Each m As String() In {New String() {"TrainItemText", "AimMenuTitle", "tap Up;wait 100;tap Return"},
@@ -54,9 +54,9 @@ Public Class StartTests
 
     <Fact>
     Public Sub MenuKeyWaitsForItsModifierAndTheControllerHasItsButtons()
-        Load()
+        Play.Start()
         File.WriteAllText(KeysIni, "[PreviousHotkeyKey]" & vbCrLf & "PreviousHotkeySection=ControlKey" & vbCrLf)
-        Load(keepFiles:=True)
+        Play.Start(True)
         Play.Run("tap F9", "wait 600")
         Assert.Empty(Play.Said("text drawn"))
         Play.Run("tap ctrl+F9", "wait 100")
@@ -70,7 +70,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub OpenCommandInTheKeysIniOpensTheMenuWithinASecond()
-        Load()
+        Play.Start()
         File.WriteAllText(KeysIni, File.ReadAllText(KeysIni).Replace("CommandSection=", "CommandSection=App"))
         Play.Run("wait 1100")
         Assert.Contains("> EnabledItemText: True", Play.Menu())
@@ -79,10 +79,10 @@ Public Class StartTests
 
     <Fact>
     Public Sub EnabledIsSavedShownAndReadBack()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100", "tap Return", "wait 100")
         Assert.Contains("> EnabledItemText: False", Play.Menu())
-        Load(keepFiles:=True)
+        Play.Start(True)
         Play.Run("tap F9", "wait 100")
         Assert.Contains("> EnabledItemText: False", Play.Menu())
         ' While disabled, Ctrl and a suit's key do nothing.
@@ -92,7 +92,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub SettingsTogglesAreSavedShownAndReadBack()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
         Play.Run("tap Down", "tap Down", "wait 100", "tap Return", "wait 100")
         For Each i As Integer In {3, 1, 1, 1, 1}
@@ -112,7 +112,7 @@ Public Class StartTests
         For Each e As String In expected
             Assert.Contains(e, Play.Menu())
         Next
-        Load(keepFiles:=True)
+        Play.Start(True)
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
         Assert.Contains("StatusItemText: StatusArmed", Play.Menu())
         Play.Run("tap Up", "wait 100")
@@ -123,7 +123,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub SettingsNumbersAreAdjustedSavedShownAndReadBack()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
         ' The sound method toggles and shows.
         Play.Run("tap Down", "wait 100", "tap Return", "wait 100")
@@ -141,7 +141,7 @@ Public Class StartTests
         ' Escape leaves a number as it was.
         Play.Run("tap Return", "wait 100", "tap Left", "wait 100", "tap Escape", "wait 300")
         Assert.Contains("ThrottleStepItemText: 10.25 | > ThrottleLimitItemText: -10 |", Play.Menu())
-        Load(keepFiles:=True)
+        Play.Start(True)
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100")
         For Each e As String In {"AimDistanceItemText: 0 |", "AimHeightItemText: 20 |", "ThrottleStepItemText: 10.25 |", "ThrottleLimitItemText: -10"}
             Assert.Contains(e, Play.Menu())
@@ -150,7 +150,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub HotkeyEditorRebindsAndSaves()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Return", "wait 100")
         Play.Run("tap Down", "wait 100", "tap Return", "wait 100")
         Assert.Contains("> ThrottleDownHotkey: ...", Play.Menu())
@@ -167,7 +167,7 @@ Public Class StartTests
     <Fact>
     Public Sub InfoShowsTheLinesAndHoldingLExportsThemFirst()
         Dim export As String = Path.Combine(Play.Folder, "App.txt")
-        Load()
+        Play.Start()
         ' The lines are shown until the player leaves them: the commands go in as he reads.
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100",
                  "tap control INPUT_FRONTEND_DOWN", "wait 100", "tap control INPUT_FRONTEND_CANCEL", "wait 300")
@@ -183,7 +183,7 @@ Public Class StartTests
     <Fact>
     Public Sub StoneEditorMovesSizesPicksSavesResetsAndLeaves()
         Dim suitIni As String = Path.Combine(Play.Folder, "suit1.ini")
-        Load()
+        Play.Start()
         ' Without a suit on, the editor does not open.
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Up", "wait 100", "tap Up", "wait 100", "tap Return", "wait 200",
                  "tap control INPUT_FRONTEND_ACCEPT", "wait 300", "tap F9", "wait 100")
@@ -211,23 +211,3 @@ Public Class StartTests
     End Sub
 
 End Class
-
-' A load as the host makes it: the script starts in a new domain, so the Shared state of the script's
-' types (PortalScript, THelper...) starts afresh: every Shared field back to its default, then their Shared
-' constructors run again, before each start.
-Friend Module Loads
-
-    Public Sub Load(Optional keepFiles As Boolean = False)
-        Dim types As Type() = GetType(PortalScript).Assembly.GetTypes()
-        For Each t As Type In types
-            For Each f As Reflection.FieldInfo In t.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.DeclaredOnly)
-                If Not f.IsLiteral AndAlso Not t.ContainsGenericParameters Then f.SetValue(Nothing, If(f.FieldType.IsValueType, Activator.CreateInstance(f.FieldType), Nothing))
-            Next
-        Next
-        For Each t As Type In types
-            If t.TypeInitializer IsNot Nothing AndAlso Not t.ContainsGenericParameters Then t.TypeInitializer.Invoke(Nothing, Nothing)
-        Next
-        Play.Start(keepFiles)
-    End Sub
-
-End Module

@@ -12,7 +12,7 @@ Public Class SuitTests
 
     <Fact>
     Public Sub SuitGoesOnFromTheMenuAfterTheKeyPromptAndOffWithCtrlAndItsKey()
-        Load()
+        Play.Start()
         Play.Run("tap F9", "wait 100", "tap Down", "wait 100", "tap Return", "wait 100", "tap Return", "wait 200", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
         Assert.Single(Play.Said("SuitPromptStartSuitPromptEnd | [Ok]   [X]"))
         Assert.Equal("suit_gold", Host.ModelName(Host.PlayerPed.Model.Hash))
@@ -24,9 +24,9 @@ Public Class SuitTests
 
     <Fact>
     Public Sub SuitKeyCheckFailsOnAWrongKeyAndADeclinedPromptLeavesThePlayerAsHeIs()
-        Load()
+        Play.Start()
         File.WriteAllText(Path.Combine(Play.Folder, "suit2.ini"), "[suit]" & vbCrLf & "senhasuit=wrong" & vbCrLf)
-        Load(keepFiles:=True)
+        Play.Start(True)
         Play.Run("tap ctrl+D2", "wait 200", "tap control INPUT_FRONTEND_CANCEL", "wait 300")
         Assert.Single(Play.Said("SuitPromptStartwrongSuitPromptEnd"))
         Assert.Equal("player", Host.ModelName(Host.PlayerPed.Model.Hash))
@@ -35,11 +35,11 @@ Public Class SuitTests
 
     <Fact>
     Public Sub NextPowerIsSelectedShownSavedAndReadBack()
-        Load()
+        Play.Start()
         PutOnGoldSuit()
         Play.Run("tap control INPUT_CONTEXT", "wait 100")
         Assert.Single(Play.Said("subtitle: PowerPrefixNameMeteorRain"))
-        Load(keepFiles:=True)
+        Play.Start(True)
         PutOnGoldSuit()
         Play.Run("tap control INPUT_CONTEXT", "wait 100")
         Assert.Single(Play.Said("subtitle: PowerPrefixNameStealSoul"))
@@ -47,7 +47,7 @@ Public Class SuitTests
 
     <Fact>
     Public Sub AimCameraPresetsAndWheelDistanceAreSavedAndReadBack()
-        Load()
+        Play.Start()
         ' Camera mode 1 (settings), then the suit.
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Down", "tap Down", "wait 100", "tap Return", "wait 100", "tap F9", "wait 100")
         PutOnGoldSuit()
@@ -58,7 +58,7 @@ Public Class SuitTests
         Play.Run("tap control INPUT_CELLPHONE_SCROLL_FORWARD", "wait 100")
         Dim wheeled As Single = CameraDistance()
         Assert.True(preset4 < preset5 AndAlso preset5 < wheeled)
-        Load(keepFiles:=True)
+        Play.Start(True)
         PutOnGoldSuit()
         Assert.Equal(wheeled, CameraDistance(), 2)
         ' Camera mode 0: back to the gameplay camera.
@@ -68,7 +68,7 @@ Public Class SuitTests
 
     <Fact>
     Public Sub ReticleTurnsToATargetAWaypointAndALampPole()
-        Load()
+        Play.Start()
         PutOnGoldSuit()
         Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("texture ptReticleTexture"))
         Assert.DoesNotContain(Host.DrawnLastFrame, Function(d) d.StartsWith("marker") OrElse d.StartsWith("texture ptReticleLabelTexture"))
