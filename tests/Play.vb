@@ -59,6 +59,21 @@ Public Module Play
         End While
     End Sub
 
+    ''' <summary>Ctrl and the first suit's key, then the key prompt accepted: the suit goes on in its
+    ''' degraded form (the key check fails, as no key ships).</summary>
+    Public Sub WearSuit()
+        Run("tap ctrl+D1", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
+    End Sub
+
+    ''' <summary>The context control picks the next power until the one named is shown.</summary>
+    Public Sub ChoosePower(name As String)
+        For i As Integer = 1 To 10
+            Run("tap control INPUT_CONTEXT", "wait 50")
+            If Said("subtitle: ").Last().EndsWith(name) Then Return
+        Next
+        Assert.Fail("power not offered: " & name)
+    End Sub
+
     ''' <summary>The lines printed since the start that contain the text.</summary>
     Public Function Said(text As String) As List(Of String)
         Return Host.Output.Where(Function(l) l.Contains(text)).ToList()

@@ -19,18 +19,9 @@ Public Class PowerTests
             File.WriteAllText(ini, File.ReadAllText(ini).Replace(TokenDecoder.DoubleTapSection & "=False", TokenDecoder.DoubleTapSection & "=True"))
             Play.Start(True)
         End If
-        Play.Run("tap ctrl+D1", "wait 300", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
+        Play.WearSuit()
         Play.Run("wait 0")
         Assert.Contains("player model: ", Play.Said("player model").Single())
-    End Sub
-
-    ' The context key picks the next power until the one named is shown.
-    Private Sub Choose(name As String)
-        For i As Integer = 1 To 10
-            Play.Run("tap control INPUT_CONTEXT", "wait 50")
-            If Host.Output.Last(Function(l) l.StartsWith("subtitle: ")).EndsWith(name) Then Return
-        Next
-        Assert.Fail("power not offered: " & name)
     End Sub
 
     Private Function Add(command As String) As Entity
@@ -122,7 +113,7 @@ Public Class PowerTests
     <Fact>
     Public Sub GloveShootChargesThenFiresTheBeamAtTheAim()
         SuitOn()
-        Choose(TokenDecoder.NameGloveShoot)
+        Play.ChoosePower(TokenDecoder.NameGloveShoot)
         Play.Run("camera 0 15 1", "press control INPUT_ATTACK", "wait 1000")
         Assert.NotEmpty(Play.Said("particle effect HandFxAsset/HandFxName"))
         Assert.NotEmpty(Play.Said("particle effect ExplosionVfx/ExplosionSound"))
@@ -136,7 +127,7 @@ Public Class PowerTests
     <Fact>
     Public Sub TeleportCarCrashSendsACarThroughAPortalIntoTheTarget()
         SuitOn()
-        Choose(TokenDecoder.NameTeleportCarCrash)
+        Play.ChoosePower(TokenDecoder.NameTeleportCarCrash)
         Dim target As Entity = Add("ped a_m_y_ped 0 15 1 180")
         Play.Run("camera 0 15 1", "wait 300", "press control INPUT_ATTACK", "wait 600", "release control INPUT_ATTACK", "wait 2500")
         Assert.NotEmpty(Play.Said("particle effect IniGateAsset/IniGateName"))
@@ -247,7 +238,7 @@ Public Class PowerTests
     <Fact>
     Public Sub TeleportCarCrashWithNoTargetSendsNothing()
         SuitOn()
-        Choose(TokenDecoder.NameTeleportCarCrash)
+        Play.ChoosePower(TokenDecoder.NameTeleportCarCrash)
         Play.Run("press control INPUT_ATTACK", "wait 600", "release control INPUT_ATTACK", "wait 1000")
         Assert.Empty(Play.Said("created vehicle"))
     End Sub

@@ -9,16 +9,7 @@ Public Class SpecialAttackTests
     ' accepted and the degraded suit is worn.
     Private Shared Sub WearSuit()
         Play.Start()
-        Play.Run("tap ctrl+D1", "wait 100", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
-    End Sub
-
-    ' The context control picks the next power and names it; it is pressed until the power named
-    ' is the one wanted.
-    Private Shared Sub ChoosePower(name As String)
-        For i As Integer = 1 To 10
-            Play.Run("tap control INPUT_CONTEXT", "wait 50")
-            If Play.Said("subtitle: ").Last() = "subtitle: PowerPrefix" & name Then Exit Sub
-        Next
+        Play.WearSuit()
     End Sub
 
     ' The special attack (the attack control) charged for ms, then released.
@@ -58,7 +49,7 @@ Public Class SpecialAttackTests
     Public Sub MeteorRainFallsOnTheTargetAndKillsIt()
         WearSuit()
         Play.Run("ped a_m_y_1 0 15 0")
-        ChoosePower("NameMeteorRain")
+        Play.ChoosePower("NameMeteorRain")
         ChargeAndRelease(1500)
         Play.Run("wait 2500")
         Assert.NotEmpty(Play.Said("explosion at"))
@@ -69,7 +60,7 @@ Public Class SpecialAttackTests
     Public Sub StealSoulDrainsTheTargetWhileItsSoulHealsThePlayer()
         WearSuit()
         Play.Run("ped a_m_y_1 0 8 0")
-        ChoosePower("NameStealSoul")
+        Play.ChoosePower("NameStealSoul")
         ChargeAndRelease(2500)
         Assert.True(Named("a_m_y_1").IsDead)
         Assert.True(Host.PlayerPed.Health > 300)
@@ -79,7 +70,7 @@ Public Class SpecialAttackTests
     Public Sub TurnIntoStoneCoversTheTargetInRockThenShattersIt()
         WearSuit()
         Play.Run("ped a_m_y_1 0 8 0")
-        ChoosePower("NameTurnIntoStone")
+        Play.ChoosePower("NameTurnIntoStone")
         ChargeAndRelease(1500)
         Assert.Equal(19, Play.Said("created prop").Where(Function(l) l.Contains("(736590427)")).Count())
         Play.Run("wait 1000")
@@ -92,7 +83,7 @@ Public Class SpecialAttackTests
     Public Sub TurnIntoWaterBurstsTheTarget()
         WearSuit()
         Play.Run("ped a_m_y_1 0 8 0")
-        ChoosePower("NameTurnIntoWater")
+        Play.ChoosePower("NameTurnIntoWater")
         ChargeAndRelease(1000)
         Assert.True(Named("a_m_y_1").IsDead)
         Assert.False(Named("a_m_y_1").IsVisible)
@@ -103,7 +94,7 @@ Public Class SpecialAttackTests
     Public Sub TurnIntoAnimalBurstsTheTarget()
         WearSuit()
         Play.Run("ped a_m_y_1 0 8 0")
-        ChoosePower("NameTurnIntoAnimal")
+        Play.ChoosePower("NameTurnIntoAnimal")
         ChargeAndRelease(1000)
         Assert.True(Named("a_m_y_1").IsDead)
         Assert.False(Named("a_m_y_1").IsVisible)
@@ -113,7 +104,7 @@ Public Class SpecialAttackTests
     Public Sub BlackHoleSitsOnTheAimedGroundUntilAimAndResetRemoveIt()
         WearSuit()
         Play.Run("camera 0 5 0")
-        ChoosePower("NameBlackHole")
+        Play.ChoosePower("NameBlackHole")
         ChargeAndRelease(1000)
         Play.Run("wait 500", "camera 0 5 1.3", "wait 100")
         Assert.True(Marker())
@@ -126,7 +117,7 @@ Public Class SpecialAttackTests
     Public Sub MassKillSnapTakesHalfOfThePeds()
         WearSuit()
         Play.Run("ped a_m_y_1 10 0 0", "ped a_m_y_2 -10 0 0")
-        ChoosePower("NameMassKill")
+        Play.ChoosePower("NameMassKill")
         ChargeAndRelease(500)
         Play.Run("wait 5500")
         Dim peds As Entity() = {Named("a_m_y_1"), Named("a_m_y_2")}
@@ -172,7 +163,7 @@ Public Class SpecialAttackTests
     Public Sub MeteorRainWithNoTargetFallsOnTheAimedGround()
         WearSuit()
         Play.Run("camera 0 30 0")
-        ChoosePower("NameMeteorRain")
+        Play.ChoosePower("NameMeteorRain")
         ChargeAndRelease(1000)
         Play.Run("wait 2000")
         Assert.True(At(Play.Said("explosion at ").First()).DistanceTo(New Vector3(0, 30, 0)) < 10)
@@ -182,7 +173,7 @@ Public Class SpecialAttackTests
     Public Sub BlackHoleFollowsItsTargetSwallowsItAndCollapses()
         WearSuit()
         Play.Run("ped a_m_y_1 0 15 0")
-        ChoosePower("NameBlackHole")
+        Play.ChoosePower("NameBlackHole")
         ChargeAndRelease(1000)
         Play.Run("wait 1000")
         Assert.True(Named("a_m_y_1").IsDead)
@@ -194,7 +185,7 @@ Public Class SpecialAttackTests
     Public Sub MassKillAimedAtAPedTakesThatPedAlone()
         WearSuit()
         Play.Run("ped a_m_y_1 0 10 0", "ped a_m_y_2 -10 0 0", "camera 0 10 1")
-        ChoosePower("NameMassKill")
+        Play.ChoosePower("NameMassKill")
         ChargeAndRelease(500)
         Play.Run("wait 5500")
         Assert.False(Named("a_m_y_1").IsVisible)
@@ -206,10 +197,10 @@ Public Class SpecialAttackTests
     Public Sub OnlyWaterTakesAPropAimedAtStoneLeavesIt()
         WearSuit()
         Play.Run("prop prop_box 0 8 1", "camera 0 8 1")
-        ChoosePower("NameTurnIntoStone")
+        Play.ChoosePower("NameTurnIntoStone")
         ChargeAndRelease(1000)
         Assert.True(Named("prop_box").IsVisible)
-        ChoosePower("NameTurnIntoWater")
+        Play.ChoosePower("NameTurnIntoWater")
         ChargeAndRelease(1000)
         Assert.False(Named("prop_box").IsVisible)
     End Sub

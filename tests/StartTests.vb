@@ -188,7 +188,7 @@ Public Class StartTests
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Up", "wait 100", "tap Up", "wait 100", "tap Return", "wait 200",
                  "tap control INPUT_FRONTEND_ACCEPT", "wait 300", "tap F9", "wait 100")
         Assert.Single(Play.Said("NoCarriageMessage"))
-        Play.Run("tap ctrl+D1", "wait 200", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
+        Play.WearSuit()
         Play.Run("tap F9", "wait 100", "tap Return", "wait 100", "tap Return", "wait 300")
         Assert.Contains("MindOffsetLabel(0.26, -0.03, 0.03) | MindGlowSizeLabel1 | HelpLine1", Play.Menu())
         Play.Run("press NumPad7", "press Add", "wait 100", "release NumPad7", "release Add", "wait 100")

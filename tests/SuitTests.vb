@@ -5,11 +5,6 @@ Imports ScriptHost
 ' Jobs 9, 19 and 20: the player's suit on and off, the choice of power, the aim camera and reticle.
 Public Class SuitTests
 
-    ' Ctrl and the first suit's key, then the key prompt accepted: the suit goes on in its degraded form.
-    Private Shared Sub PutOnGoldSuit()
-        Play.Run("tap ctrl+D1", "wait 200", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
-    End Sub
-
     <Fact>
     Public Sub SuitGoesOnFromTheMenuAfterTheKeyPromptAndOffWithCtrlAndItsKey()
         Play.Start()
@@ -36,11 +31,11 @@ Public Class SuitTests
     <Fact>
     Public Sub NextPowerIsSelectedShownSavedAndReadBack()
         Play.Start()
-        PutOnGoldSuit()
+        Play.WearSuit()
         Play.Run("tap control INPUT_CONTEXT", "wait 100")
         Assert.Single(Play.Said("subtitle: PowerPrefixNameMeteorRain"))
         Play.Start(True)
-        PutOnGoldSuit()
+        Play.WearSuit()
         Play.Run("tap control INPUT_CONTEXT", "wait 100")
         Assert.Single(Play.Said("subtitle: PowerPrefixNameStealSoul"))
     End Sub
@@ -50,7 +45,7 @@ Public Class SuitTests
         Play.Start()
         ' Camera mode 1 (settings), then the suit.
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Down", "tap Down", "wait 100", "tap Return", "wait 100", "tap F9", "wait 100")
-        PutOnGoldSuit()
+        Play.WearSuit()
         Assert.NotEmpty(Play.Said("scripted camera"))
         Dim preset4 As Single = CameraDistance()
         Play.Run("tap control INPUT_NEXT_CAMERA", "wait 100")
@@ -59,7 +54,7 @@ Public Class SuitTests
         Dim wheeled As Single = CameraDistance()
         Assert.True(preset4 < preset5 AndAlso preset5 < wheeled)
         Play.Start(True)
-        PutOnGoldSuit()
+        Play.WearSuit()
         Assert.Equal(wheeled, CameraDistance(), 2)
         ' Camera mode 0: back to the gameplay camera.
         Play.Run("tap F9", "wait 100", "tap Up", "wait 100", "tap Return", "wait 100", "tap Down", "tap Down", "wait 100", "tap Return", "tap Return", "wait 100", "tap F9", "wait 100")
@@ -69,7 +64,7 @@ Public Class SuitTests
     <Fact>
     Public Sub ReticleTurnsToATargetAWaypointAndALampPole()
         Play.Start()
-        PutOnGoldSuit()
+        Play.WearSuit()
         Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("texture ptReticleTexture"))
         Assert.DoesNotContain(Host.DrawnLastFrame, Function(d) d.StartsWith("marker") OrElse d.StartsWith("texture ptReticleLabelTexture"))
         Play.Run("waypoint 0 300 0", "wait 200")
