@@ -905,12 +905,19 @@ Partial Public Module THelper
         Return ped.Position - dir * CSng(camDist * camDistCoef) + Vector3.WorldUp * CSng(camZOff) + right * CSng(camTempRightOff)
     End Function
 
-    Private Sub ensureCam()
+    ''' <summary>
+    ''' Eases the scripted camera (made when missing) toward its place behind ped at speedCoef
+    ''' (1 = at once); returns the gameplay camera's direction that the place is taken from.
+    ''' </summary>
+    Private Function moveCam(ByVal ped As Ped, ByVal speedCoef As Double) As Vector3
         If _cam Is Nothing Then
             _cam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, GameplayCamera.FieldOfView)
             World.RenderingCamera = _cam
         End If
-    End Sub
+        Dim dir As Vector3 = GameplayCamera.Direction
+        _cam.Position = _cam.Position + (camDesiredPos(ped, dir) - _cam.Position) * CSng(System.Math.Min(1, speedCoef))
+        Return dir
+    End Function
 
     ''' <summary>
     ''' The scripted camera behind ped, turned as the gameplay camera is (the mouse still aims);
@@ -918,10 +925,7 @@ Partial Public Module THelper
     ''' </summary>
     Public Sub camTick(ByVal ped As Ped, ByVal speedCoef As Double)
         If Not Exists(ped) Then Exit Sub
-        ensureCam()
-        Dim dir As Vector3 = GameplayCamera.Direction
-        Dim target As Vector3 = camDesiredPos(ped, dir)
-        _cam.Position = _cam.Position + (target - _cam.Position) * CSng(System.Math.Min(1, speedCoef))
+        moveCam(ped, speedCoef)
         _cam.Rotation = GameplayCamera.Rotation
     End Sub
 
@@ -931,10 +935,7 @@ Partial Public Module THelper
     ''' </summary>
     Public Sub camTickV2(ByVal ped As Ped, ByVal speedCoef As Double)
         If Not Exists(ped) Then Exit Sub
-        ensureCam()
-        Dim dir As Vector3 = GameplayCamera.Direction
-        Dim target As Vector3 = camDesiredPos(ped, dir)
-        _cam.Position = _cam.Position + (target - _cam.Position) * CSng(System.Math.Min(1, speedCoef))
+        Dim dir As Vector3 = moveCam(ped, speedCoef)
         Dim lookAt As Vector3 = ped.Position + Vector3.WorldUp * CSng(camZOff) + dir * CSng(camAttachIniZDesired)
         _cam.Rotation = directionToRotation(Vector3.Normalize(lookAt - _cam.Position), 0)
     End Sub
