@@ -146,7 +146,8 @@ Partial Public Class PortalScript
 
             ''' <summary>
             ''' A flash at pPos in pColor, listed where TickAll ticks it; the caller then sets its
-            ''' forces, alpha and radius. The push runs on the first tick, and the flash removes
+            ''' forces, and its own alphas and radius where the defaults (radius 10, as the falloff
+            ''' in tick reckons) do not fit. The push runs on the first tick, and the flash removes
             ''' itself after maxTimeAlive ms.
             ''' </summary>
             Public Sub New(pPos As Vector3, pScript As Effects, pColor As Drawing.Color)
@@ -155,6 +156,9 @@ Partial Public Class PortalScript
                 fxColor = pColor
                 _startTime = Now
                 maxTimeAlive = 250
+                radius = 10
+                fxAlphaCoef = 0.025
+                fxLightAlphaCoef = 0.45
                 setAttackDir = True
                 ptfxs = 1
                 THelper.checkPTFXPropAux()

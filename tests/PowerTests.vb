@@ -114,6 +114,8 @@ Public Class PowerTests
     Public Sub GloveShootChargesThenFiresTheBeamAtTheAim()
         SuitOn()
         Play.ChoosePower(TokenDecoder.NameGloveShoot)
+        Dim hit As Entity = Add("ped a_m_y_ped 0 15 1 180")
+        Dim far As Entity = Add("ped a_m_y_ped2 25 15 1 180")
         Play.Run("camera 0 15 1", "press control INPUT_ATTACK", "wait 1000")
         Assert.NotEmpty(Play.Said("particle effect HandFxAsset/HandFxName"))
         Assert.NotEmpty(Play.Said("particle effect ExplosionVfx/ExplosionSound"))
@@ -122,6 +124,9 @@ Public Class PowerTests
         Dim beams As Integer = Play.Said("HandFxName").Count
         Play.Run("wait 300")
         Assert.Equal(beams, Play.Said("HandFxName").Count)
+        ' The hit hurts what is within its radius of 10 and nothing beyond.
+        Assert.True(hit.Health < 200)
+        Assert.Equal(200, far.Health)
     End Sub
 
     <Fact>
