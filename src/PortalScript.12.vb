@@ -41,7 +41,7 @@ Partial Public Class PortalScript
 
         Private Function CanStartAttack() As Boolean
 
-            If IsPermanentlyDead() Then
+            If _phase > 0 Then
                 Return False
             Else
                 ' When the alert level is zero (no portal sequence running), the attack is updated

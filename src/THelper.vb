@@ -395,7 +395,9 @@ Partial Public Module THelper
 
     ''' <summary>
     ''' Caches the entities around center within radius, nearest first, at most maxCount: peds,
-    ''' and vehicles and props when asked. getEntitiesAround and getTargetedEntity read the cache.
+    ''' and vehicles and props when asked, none attached to another entity (a wearer's hand prop, a
+    ''' held victim: the callers pass what is held themselves). getEntitiesAround and
+    ''' getTargetedEntity read the cache.
     ''' </summary>
     Public Sub reloadEntitiesAround(ByVal center As Entity, ByVal radius As Double, ByVal bVehicles As Boolean, ByVal bProps As Boolean, ByVal maxCount As Integer)
         _entitiesAround.Clear()
@@ -406,7 +408,7 @@ Partial Public Module THelper
         Next
         If bVehicles Then _entitiesAround.AddRange(World.GetNearbyVehicles(pos, CSng(radius)))
         If bProps Then _entitiesAround.AddRange(World.GetNearbyProps(pos, CSng(radius)))
-        _entitiesAround.RemoveAll(Function(e) Not Exists(e))
+        _entitiesAround.RemoveAll(Function(e) Not Exists(e) OrElse e.IsAttached())
         _entitiesAround.Sort(Function(a, b) a.Position.DistanceTo(pos).CompareTo(b.Position.DistanceTo(pos)))
         If _entitiesAround.Count > maxCount Then _entitiesAround.RemoveRange(maxCount, _entitiesAround.Count - maxCount)
     End Sub

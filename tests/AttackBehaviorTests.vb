@@ -58,11 +58,13 @@ Public Class AttackBehaviorTests
     End Function
 
     <Fact>
-    Public Sub AnEnemyDropsInFromAPortalAboveAndGoesForThePlayer()
+    Public Sub AnEnemyJumpsAndSmashesThenDropsInFromAPortalAboveAndGoesForThePlayer()
         Dim enemy As Ped = Spawn(EnemiesItem)
         Assert.True(HasBlip(enemy))
         Assert.Equal(1500, enemy.MaxHealth)
-        Assert.True(WaitFor(Function() enemy.Position.Z > 50, 3000), "the enemy did not come out of its portal above")
+        Assert.True(WaitFor(Function() Play.Said("(suit_gold): SmashAnimDictB/SmashAnimNameB").Any(), 5000), "the enemy did not jump and smash where it arrived")
+        Assert.Equal(200, Host.PlayerPed.Health)
+        Assert.True(WaitFor(Function() enemy.Position.Z > 50, 6000), "the enemy did not come out of its portal above")
         Assert.True(WaitFor(Function() enemy.Position.Z < 2 AndAlso enemy.Position.DistanceTo(Host.PlayerPed.Position) < 25, 15000), "the enemy did not come down to the player")
     End Sub
 
@@ -76,11 +78,13 @@ Public Class AttackBehaviorTests
     End Sub
 
     <Fact>
-    Public Sub AKillerAttacksWhoeverIsNearThePlayer()
-        Dim thug As Ped = AddPed(3, 0)
+    Public Sub AKillerAttacksThoseNearInTurn()
+        ' Two peds where the killer comes (20 m from the player), far enough that its blasts keep
+        ' off the player.
+        Dim thugs As Ped() = {AddPed(0, 25), AddPed(0, 33)}
         Dim killer As Ped = Spawn(KillersItem)
         Assert.True(HasBlip(killer))
-        Assert.True(WaitFor(Function() thug.Health < 200, 10000), "the killer did not attack the one nearest the player")
+        Assert.True(WaitFor(Function() thugs.All(Function(t) t.Health < 200), 20000), "the killer did not attack both")
     End Sub
 
     <Fact>
