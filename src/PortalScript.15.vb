@@ -24,6 +24,8 @@ Partial Public Class PortalScript
             user = pUser
             suit = pSuit
             bPlayer = THelper.entityIs(pUser, Game.Player.Character)
+            ' The player wearing the suit gets its health, as a spawned wearer gets the AI's.
+            If bPlayer Then user.MaxHealth = suit.maxHealth : user.Health = suit.maxHealth
 
             protectedEntities = New List(Of Entity)()
             portalsList = New List(Of TPortal)()

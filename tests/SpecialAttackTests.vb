@@ -63,7 +63,7 @@ Public Class SpecialAttackTests
         Play.ChoosePower("NameStealSoul")
         ChargeAndRelease(2500)
         Assert.True(Named("a_m_y_1").IsDead)
-        Assert.True(Host.PlayerPed.Health > 300)
+        Assert.True(Host.PlayerPed.Health > 2000)
     End Sub
 
     <Fact>

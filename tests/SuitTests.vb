@@ -11,6 +11,8 @@ Public Class SuitTests
         Play.Run("tap F9", "wait 100", "tap Down", "wait 100", "tap Return", "wait 100", "tap Return", "wait 200", "tap control INPUT_FRONTEND_ACCEPT", "wait 1500")
         Assert.Single(Play.Said("SuitPromptStartSuitPromptEnd | [Ok]   [X]"))
         Assert.Equal("suit_gold", Host.ModelName(Host.PlayerPed.Model.Hash))
+        ' The suit's own health (the gold suit's maxHealth).
+        Assert.Equal({2000, 2000}, {Host.PlayerPed.MaxHealth, Host.PlayerPed.Health})
         Play.Run("tap F9", "wait 100", "tap ctrl+D1", "wait 1500")
         Assert.Equal("player", Host.ModelName(Host.PlayerPed.Model.Hash))
         Assert.Equal(200, Host.PlayerPed.MaxHealth)

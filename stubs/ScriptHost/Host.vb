@@ -219,7 +219,9 @@ Public NotInheritable Class Host
         Say("deleted " & Describe(e))
     End Sub
 
+    ' Health never passes the entity's maximum (it may go below zero).
     Public Shared Sub SetHealth(e As Entity, value As Integer)
+        value = System.Math.Min(value, e.MaxHealth)
         Dim old As Integer = e._health
         If value = old Then Return
         e._health = value
