@@ -109,8 +109,7 @@ Public Class AttackBehaviorTests
         Dim ally As Ped = Spawn(AlliesItem)
         Dim killer As Ped = Spawn(KillersItem)
         Host.PlayerPed.Health = 0
-        Play.Run("wait 200")
-        Host.PlayerPed.Health = 200
+        Assert.True(WaitFor(Function() Play.Said("player respawned").Any(), 5000), "the player did not respawn")
         Play.Run("wait 200")
         Assert.False(killer.Exists())
         Assert.True(ally.Exists())

@@ -176,13 +176,14 @@ Public Class PowerTests
     End Sub
 
     <Fact>
-    Public Sub AimingAtAPedLocksItWithTheMarkerOverIt()
+    Public Sub AimingAtAPedShowsTheReticleRedWithTheMarkerOverIt()
         SuitOn()
         Dim target As Entity = Add("ped a_m_y_ped 0 15 1 180")
         Play.Run("camera 0 15 1", "wait 300")
-        Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("marker UpsideDownCone (0, 15, "))
+        Assert.Contains("texture ptReticleTexture at 623,344 colour 255,0,0,255 | marker UpsideDownCone (0, 15, 2)", Play.Said("shapes drawn: ").Last())
         Play.Run("camera 20 -15 1", "wait 300")
-        Assert.DoesNotContain(Host.DrawnLastFrame, Function(d) d.StartsWith("marker UpsideDownCone"))
+        Assert.DoesNotContain("marker", Play.Said("shapes drawn: ").Last())
+        Assert.DoesNotContain("255,0,0", Play.Said("shapes drawn: ").Last())
     End Sub
 #End Region
 

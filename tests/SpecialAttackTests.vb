@@ -131,12 +131,13 @@ Public Class SpecialAttackTests
 
     <Fact>
     Public Sub PortalKeyAimedAtTheWaypointOpensThePortalThere()
-        WearSuit()
-        Play.Run("waypoint 60 0 0", "camera 60 0 0", "wait 100", "tap control INPUT_REPLAY_TOOLS", "wait 2500")
-        Play.Run("prop prop_box 0 3 1", "wait 300")
-        ' Only the spot is asserted: the stand-in's ground lies at height 0, which the portal's
-        ' ground search takes for no ground, so it lifts the destination in search of one.
-        Assert.True(Named("prop_box").Position.DistanceTo2D(New Vector3(60, 0, 0)) < 1)
+        ' The ground at height 5: the portal's ground search takes height 0 for no ground.
+        Play.Start()
+        Play.Run("ground 5")
+        Play.WearSuit()
+        Play.Run("waypoint 60 0 5", "camera 60 0 5", "wait 100", "tap control INPUT_REPLAY_TOOLS", "wait 2500")
+        Play.Run("prop prop_box 0 3 6", "wait 1000")
+        Assert.True(Named("prop_box").Position.DistanceTo(New Vector3(60, 0, 5.5)) < 1, Named("prop_box").Position.ToString())
     End Sub
 
     <Fact>

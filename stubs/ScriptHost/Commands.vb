@@ -48,6 +48,8 @@ Public NotInheritable Class Commands
                     If w.Length > 4 Then Host.PlayerPed.Heading = Num(w(4))
                 Case "camera"
                     If w(1).ToLowerInvariant() = "none" Then Host.CameraTarget = Nothing Else Host.CameraTarget = Vec(w, 1)
+                Case "ground"
+                    Host.GroundZ = Num(w(1))
                 Case "waypoint"
                     If w(1).ToLowerInvariant() = "none" Then Host.Waypoint = Nothing Else Host.Waypoint = Vec(w, 1)
                 Case Else

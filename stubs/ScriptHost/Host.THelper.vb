@@ -35,7 +35,7 @@ Namespace GTA
 
         ' A texture file drawn for this frame; a missing file draws a blank placeholder.
         Public Shared Sub DrawTexture(filename As String, index As Integer, level As Integer, time As Integer, pos As Point, center As PointF, size As Size, rotation As Single, color As Color)
-            Host.Drawn("texture " & filename & " at " & pos.X & "," & pos.Y)
+            Host.Drawn("texture " & filename & " at " & pos.X & "," & pos.Y & " " & Host.Colour(color))
         End Sub
     End Class
 
@@ -59,6 +59,13 @@ Namespace GTA
 
     Partial Public Class Camera
         Public Property FieldOfView As Single
+        ' The way it looks, from its rotation (pitch X, yaw Z, in degrees).
+        Friend ReadOnly Property Direction As Vector3
+            Get
+                Dim x As Double = Rotation.X * System.Math.PI / 180, z As Double = Rotation.Z * System.Math.PI / 180
+                Return New Vector3(CSng(-System.Math.Sin(z) * System.Math.Cos(x)), CSng(System.Math.Cos(z) * System.Math.Cos(x)), CSng(System.Math.Sin(x)))
+            End Get
+        End Property
         Public Sub Destroy()
             If World.RenderingCamera Is Me Then World.RenderingCamera = Nothing
         End Sub

@@ -108,6 +108,11 @@ Public NotInheritable Class Host
     Private Shared _subtitle As String
     Private Shared _shownText As String = ""
     Private Shared _shownTextAt As Double
+    Private Shared _shownShapes As String = ""
+    Private Shared _shownShapesAt As Double
+    ' When the player died (-1 while alive): he respawns RespawnMs later.
+    Private Const RespawnMs As Integer = 3000
+    Private Shared _playerDiedAt As Double
     Private Shared _subtitleUntil As Double
     Private Shared _clock As Diagnostics.Stopwatch
     Friend Shared _ptfxAsset As String = ""
@@ -123,8 +128,8 @@ Public NotInheritable Class Host
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
         _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _newPressed.Clear() : _newReleased.Clear() : _tapReleases.Clear() : _disabled.Clear()
-        _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _nextHandle = 0
-        GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing
+        _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _shownShapes = "" : _nextHandle = 0 : _playerDiedAt = -1
+        GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing : GroundZ = 0
         TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
         Game.CurrentInputMode = InputMode.MouseAndKeyboard
         _clock = Diagnostics.Stopwatch.StartNew()
@@ -156,6 +161,14 @@ Public NotInheritable Class Host
 
     Public Shared Function F(v As Single) As String
         Return v.ToString("0.##", CultureInfo.InvariantCulture)
+    End Function
+
+    ' A position to the whole metre and a colour as R,G,B,A, for what is drawn.
+    Public Shared Function Rounded(v As Vector3) As String
+        Return "(" & CInt(v.X).ToString() & ", " & CInt(v.Y).ToString() & ", " & CInt(v.Z).ToString() & ")"
+    End Function
+    Public Shared Function Colour(c As Color) As String
+        Return "colour " & c.R.ToString() & "," & c.G.ToString() & "," & c.B.ToString() & "," & c.A.ToString()
     End Function
 #End Region
 
@@ -272,7 +285,7 @@ Public NotInheritable Class Host
     End Function
 
     ' A ray (radius 0) or capsule from source to target: the first of the ground (Map) and the
-    ' entities' bounding spheres that it meets.
+    ' entities (a ped's body, the bounding sphere of others) that it meets.
     Public Shared Function Cast(source As Vector3, target As Vector3, radius As Single, options As IntersectOptions, ignore As Entity) As RaycastResult
         Dim seg As Vector3 = target - source
         Dim len As Single = seg.Length()
@@ -476,7 +489,8 @@ Public NotInheritable Class Host
     Private Shared _granted As Double
 
     ' One frame: scripts not running now get their key events and, when their interval has passed,
-    ' a Tick; then entities move, animations advance, and one-frame input and drawing are cleared.
+    ' a Tick; then entities move, animations advance, a player dead long enough respawns, and
+    ' one-frame input and drawing are cleared.
     Public Shared Sub Frame()
         Dim frameStart As Double = _clock.Elapsed.TotalMilliseconds
         For Each r In _tapReleases.Where(Function(t) t.Key <= FrameCount).ToList()
@@ -512,22 +526,35 @@ Public NotInheritable Class Host
         GameTime += FrameMs
         FrameCount += 1
         _disabled.Clear()
-        ' Text shown on screen is printed when it changes; a script that ticks less often than every
-        ' frame draws only on some frames, so text counts as gone after 500 ms without it.
-        Dim texts As String = String.Join(" | ", _drawing.Where(Function(d) d.StartsWith("text: ")).Select(Function(d) d.Substring(6)))
-        If texts <> "" Then
-            If texts <> _shownText Then Say("text drawn: " & texts)
-            _shownText = texts
-            _shownTextAt = GameTime
-        ElseIf _shownText <> "" AndAlso GameTime - _shownTextAt > 500 Then
-            Say("text gone")
-            _shownText = ""
+        If PlayerPed.IsAlive Then
+            _playerDiedAt = -1
+        ElseIf _playerDiedAt < 0 Then
+            _playerDiedAt = GameTime
+        ElseIf GameTime - _playerDiedAt >= RespawnMs Then
+            PlayerPed.Health = PlayerPed.MaxHealth
+            Say("player respawned")
         End If
+        ShowDrawn("text", String.Join(" | ", _drawing.Where(Function(d) d.StartsWith("text: ")).Select(Function(d) d.Substring(6))), _shownText, _shownTextAt)
+        ShowDrawn("shapes", String.Join(" | ", _drawing.Where(Function(d) d.StartsWith("texture ") OrElse d.StartsWith("marker "))), _shownShapes, _shownShapesAt)
         DrawnLastFrame.Clear() : DrawnLastFrame.AddRange(_drawing)
         _drawing.Clear()
         If RealTime Then
             Dim ahead As Double = FrameMs - (_clock.Elapsed.TotalMilliseconds - frameStart)
             If ahead > 0 Then Threading.Thread.Sleep(CInt(ahead))
+        End If
+    End Sub
+
+    ' What is drawn on screen (text; textures and markers) is printed when it changes; a script that
+    ' ticks less often than every frame draws only on some frames, so it counts as gone after 500 ms
+    ' without it.
+    Private Shared Sub ShowDrawn(what As String, drawn As String, ByRef shown As String, ByRef shownAt As Double)
+        If drawn <> "" Then
+            If drawn <> shown Then Say(what & " drawn: " & drawn)
+            shown = drawn
+            shownAt = GameTime
+        ElseIf shown <> "" AndAlso GameTime - shownAt > 500 Then
+            Say(what & " gone")
+            shown = ""
         End If
     End Sub
 

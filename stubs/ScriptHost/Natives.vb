@@ -258,9 +258,10 @@ Public NotInheritable Class Natives
             Case Hash.DRAW_SPRITE
                 Host.Drawn("sprite " & T(0) & "/" & T(1))
             Case Hash.GET_SCREEN_COORD_FROM_WORLD_COORD
-                ' (x, y, z, out screenX, out screenY): a plain perspective from the gameplay camera.
-                Dim d As Vector3 = V(0) - GameplayCamera.Position
-                Dim fwd As Vector3 = GameplayCamera.Direction
+                ' (x, y, z, out screenX, out screenY): a plain perspective from the camera that renders.
+                Dim cam As Camera = World.RenderingCamera
+                Dim d As Vector3 = V(0) - If(cam Is Nothing, GameplayCamera.Position, cam.Position)
+                Dim fwd As Vector3 = If(cam Is Nothing, GameplayCamera.Direction, cam.Direction)
                 Dim depth As Single = Vector3.Dot(d, fwd)
                 If depth <= 0.1 Then Return False
                 Dim right As Vector3 = Vector3.Normalize(Vector3.Cross(fwd, Vector3.WorldUp))

@@ -51,7 +51,7 @@ Namespace GTA
         End Function
 
         Public Shared Sub DrawMarker(type As MarkerType, pos As Vector3, dir As Vector3, rot As Vector3, scale As Vector3, color As Color)
-            Host.Drawn("marker " & type.ToString() & " " & pos.ToString())
+            Host.Drawn("marker " & type.ToString() & " " & Host.Rounded(pos) & " " & Host.Colour(color))
         End Sub
         Public Shared Sub DrawLightWithRange(position As Vector3, color As Color, range As Single, intensity As Single)
             Host.Drawn("light " & position.ToString())
