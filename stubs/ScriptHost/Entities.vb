@@ -436,16 +436,6 @@ Namespace GTA
         Public Function Request(timeout As Integer) As Boolean
             Return True
         End Function
-        Public ReadOnly Property IsLoaded As Boolean
-            Get
-                Return True
-            End Get
-        End Property
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return True
-            End Get
-        End Property
         Public ReadOnly Property Kind As String
             Get
                 Return Host.ModelKind(Hash)
@@ -454,11 +444,6 @@ Namespace GTA
         Public ReadOnly Property IsPed As Boolean
             Get
                 Return Kind = "ped"
-            End Get
-        End Property
-        Public ReadOnly Property IsVehicle As Boolean
-            Get
-                Return Kind <> "ped" AndAlso Kind <> "prop"
             End Get
         End Property
         Public ReadOnly Property IsCar As Boolean
@@ -573,14 +558,11 @@ Namespace GTA
     End Enum
     Public Enum VehicleSeat
         Driver = -1
-        Passenger = 0
     End Enum
     Public Enum WeaponHash As UInteger
-        Unarmed = 1
         AdvancedRifle = 2
     End Enum
     Public Enum BlipColor
-        White = 0
         Red = 1
         Blue = 3
         Yellow = 5

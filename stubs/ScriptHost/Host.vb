@@ -96,11 +96,9 @@ Public NotInheritable Class Host
     Private Shared _keysDown As New HashSet(Of Keys)
     Private Shared _controlsDown As New HashSet(Of Integer)
     Private Shared _justPressed As New HashSet(Of Integer)
-    Private Shared _justReleased As New HashSet(Of Integer)
-    ' Presses and releases since the last frame began: "just" for the whole next frame, and until
-    ' the frame after it begins, so a script that waits inside its Tick sees them too.
+    ' Presses since the last frame began: "just" for the whole next frame, and until the frame
+    ' after it begins, so a script that waits inside its Tick sees them too.
     Private Shared _newPressed As New HashSet(Of Integer)
-    Private Shared _newReleased As New HashSet(Of Integer)
     ' Taps: released when the frame after the one they were pressed for begins.
     Private Shared _tapReleases As New List(Of KeyValuePair(Of Integer, Action))
     Friend Shared _disabled As New HashSet(Of Integer)
@@ -127,7 +125,7 @@ Public NotInheritable Class Host
         For Each e As Entity In Entities.Values : e._exists = False : Next
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
         DrawnLastFrame.Clear() : Output.Clear() : _scripts.Clear() : _running.Clear()
-        _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _justReleased.Clear() : _newPressed.Clear() : _newReleased.Clear() : _tapReleases.Clear() : _disabled.Clear()
+        _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _newPressed.Clear() : _tapReleases.Clear() : _disabled.Clear()
         _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _shownShapes = "" : _nextHandle = 0 : _playerDiedAt = -1
         GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing : GroundZ = 0
         TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
@@ -397,12 +395,12 @@ Public NotInheritable Class Host
         If _running.Count = 0 Then Wait(0)
     End Sub
 
-    ' Game controls by number: pressed while held; "just pressed"/"just released" for one frame.
+    ' Game controls by number: pressed while held; "just pressed" for one frame.
     Public Shared Sub PressControl(control As Integer)
         If _controlsDown.Add(control) Then _newPressed.Add(control)
     End Sub
     Public Shared Sub ReleaseControl(control As Integer)
-        If _controlsDown.Remove(control) Then _newReleased.Add(control)
+        _controlsDown.Remove(control)
     End Sub
     Public Shared Sub TapControl(control As Integer)
         PressControl(control) : Tap(Sub() ReleaseControl(control))
@@ -412,9 +410,6 @@ Public NotInheritable Class Host
     End Function
     Public Shared Function IsControlJustPressed(control As Integer) As Boolean
         Return _justPressed.Contains(control)
-    End Function
-    Public Shared Function IsControlJustReleased(control As Integer) As Boolean
-        Return _justReleased.Contains(control)
     End Function
     Public Shared Function IsControlDisabled(control As Integer) As Boolean
         Return _disabled.Contains(control)
@@ -497,7 +492,6 @@ Public NotInheritable Class Host
             _tapReleases.Remove(r) : r.Value.Invoke()
         Next
         _justPressed = _newPressed : _newPressed = New HashSet(Of Integer)
-        _justReleased = _newReleased : _newReleased = New HashSet(Of Integer)
         For Each s As ScriptEntry In _scripts.ToArray()
             If s.Running OrElse s.Aborted Then Continue For
             s.Running = True

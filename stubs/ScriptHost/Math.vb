@@ -77,9 +77,6 @@ Namespace GTA.Math
         Public Function Length() As Single
             Return CSng(System.Math.Sqrt(X * X + Y * Y + Z * Z))
         End Function
-        Public Function LengthSquared() As Single
-            Return X * X + Y * Y + Z * Z
-        End Function
         Public Sub Normalize()
             Dim l As Single = Length()
             If l > 0 Then X /= l : Y /= l : Z /= l
@@ -98,9 +95,6 @@ Namespace GTA.Math
         End Function
         Public Function DistanceTo2D(v As Vector3) As Single
             Return CSng(System.Math.Sqrt((X - v.X) ^ 2 + (Y - v.Y) ^ 2))
-        End Function
-        Public Function DistanceToSquared(v As Vector3) As Single
-            Return (Me - v).LengthSquared()
         End Function
         Public Shared Function Distance(a As Vector3, b As Vector3) As Single
             Return (a - b).Length()

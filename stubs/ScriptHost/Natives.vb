@@ -110,26 +110,18 @@ Public NotInheritable Class Natives
 #Region "Controls: (group, control)"
             Case Hash.IS_CONTROL_PRESSED
                 Return Not Host.IsControlDisabled(I(1)) AndAlso Host.IsControlPressed(I(1))
-            Case Hash.IS_CONTROL_RELEASED
-                Return Not Host.IsControlDisabled(I(1)) AndAlso Not Host.IsControlPressed(I(1))
             Case Hash.IS_CONTROL_JUST_PRESSED
                 Return Not Host.IsControlDisabled(I(1)) AndAlso Host.IsControlJustPressed(I(1))
-            Case Hash.IS_CONTROL_JUST_RELEASED
-                Return Not Host.IsControlDisabled(I(1)) AndAlso Host.IsControlJustReleased(I(1))
             Case Hash.IS_DISABLED_CONTROL_PRESSED
                 Return Host.IsControlPressed(I(1))
             Case Hash.IS_DISABLED_CONTROL_JUST_PRESSED
                 Return Host.IsControlJustPressed(I(1))
-            Case Hash.IS_DISABLED_CONTROL_JUST_RELEASED
-                Return Host.IsControlJustReleased(I(1))
             Case Hash.GET_CONTROL_NORMAL
                 Return If(Not Host.IsControlDisabled(I(1)) AndAlso Host.IsControlPressed(I(1)), 1.0F, 0.0F)
             Case Hash.GET_DISABLED_CONTROL_NORMAL
                 Return If(Host.IsControlPressed(I(1)), 1.0F, 0.0F)
             Case Hash.DISABLE_CONTROL_ACTION
                 Host._disabled.Add(I(1))
-            Case Hash.ENABLE_CONTROL_ACTION
-                Host._disabled.Remove(I(1))
 #End Region
 #Region "Animations"
             Case Hash.REQUEST_ANIM_DICT
@@ -143,10 +135,6 @@ Public NotInheritable Class Natives
             Case Hash.STOP_ANIM_TASK
                 Dim a = Host.FindAnim(E(0), T(1), T(2))
                 If a IsNot Nothing Then a.Playing = False
-            Case Hash.STOP_ENTITY_ANIM
-                ' (entity, name, dict, ...)
-                Dim a = Host.FindAnim(E(0), T(2), T(1))
-                If a IsNot Nothing Then a.Playing = False
             Case Hash.GET_ENTITY_ANIM_CURRENT_TIME
                 Dim a = Host.FindAnim(E(0), T(1), T(2))
                 Return If(a Is Nothing, 0.0F, a.Time)
@@ -156,11 +144,7 @@ Public NotInheritable Class Natives
             Case Hash.SET_ENTITY_ANIM_SPEED
                 Dim a = Host.FindAnim(E(0), T(1), T(2))
                 If a IsNot Nothing Then a.Speed = S(3)
-            Case Hash.GET_ANIM_DURATION
-                Return CSng(Host.AnimDurationMs / 1000)
-            Case Hash.CLEAR_PED_TASKS, Hash.CLEAR_PED_TASKS_IMMEDIATELY
-                If P(0) IsNot Nothing Then Host.ClearTasks(P(0))
-            Case Hash.SET_PED_MOVEMENT_CLIPSET, Hash.RESET_PED_MOVEMENT_CLIPSET
+            Case Hash.RESET_PED_MOVEMENT_CLIPSET
 #End Region
 #Region "Particle effects"
             Case Hash.REQUEST_NAMED_PTFX_ASSET
@@ -168,10 +152,6 @@ Public NotInheritable Class Natives
                 Return True
             Case Hash.USE_PARTICLE_FX_ASSET
                 Host._ptfxAsset = T(0)
-            Case Hash.START_PARTICLE_FX_NON_LOOPED_AT_COORD
-                ' (name, x, y, z, rx, ry, rz, scale, ...)
-                Host.StartParticles(Host._ptfxAsset, T(0), Nothing, V(1), 0, S(7), False)
-                Return True
             Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY
                 ' (name, entity, ox, oy, oz, rx, ry, rz, scale, ...)
                 If E(1) Is Nothing Then Return False
@@ -182,8 +162,6 @@ Public NotInheritable Class Natives
                 If E(1) Is Nothing Then Return False
                 Host.StartParticles(Host._ptfxAsset, T(0), E(1), V(2), I(8), S(9), False)
                 Return True
-            Case Hash.START_PARTICLE_FX_LOOPED_AT_COORD
-                Return Host.StartParticles(Host._ptfxAsset, T(0), Nothing, V(1), 0, S(7), True)
             Case Hash.START_PARTICLE_FX_LOOPED_ON_ENTITY
                 If E(1) Is Nothing Then Return 0
                 Return Host.StartParticles(Host._ptfxAsset, T(0), E(1), V(2), 0, S(8), True)
@@ -198,9 +176,6 @@ Public NotInheritable Class Natives
                     Dim at As Vector3 = If(fx.Entity IsNot Nothing, fx.Entity.Position, fx.Position)
                     If at.DistanceTo(V(0)) <= S(3) Then fx.Active = False
                 Next
-            Case Hash.DOES_PARTICLE_FX_LOOPED_EXIST
-                Dim fx = Host.FindParticles(I(0))
-                Return fx IsNot Nothing AndAlso fx.Active
             Case Hash.SET_PARTICLE_FX_LOOPED_COLOUR
                 Dim fx = Host.FindParticles(I(0))
                 If fx IsNot Nothing Then fx.Color = V(1)
@@ -215,24 +190,14 @@ Public NotInheritable Class Natives
                 If fx IsNot Nothing Then fx.Position = V(1)
 #End Region
 #Region "Sounds"
-            Case Hash.GET_SOUND_ID
-                Return Host.NewHandle()
             Case Hash.RELEASE_SOUND_ID
-            Case Hash.PLAY_SOUND_FRONTEND
-                ' (id, name, set, ...)
-                Host.PlaySound(I(0), T(1), T(2), Nothing, Host.PlayerPed.Position)
             Case Hash.PLAY_SOUND_FROM_ENTITY
                 ' (id, name, entity, set, ...)
                 Host.PlaySound(I(0), T(1), T(3), E(2), If(E(2) Is Nothing, Vector3.Zero, E(2).Position))
-            Case Hash.PLAY_SOUND_FROM_COORD
-                ' (id, name, x, y, z, set, ...)
-                Host.PlaySound(I(0), T(1), T(5), Nothing, V(2))
             Case Hash.STOP_SOUND
                 For Each snd In Host.Sounds
                     If snd.Id = I(0) Then snd.Playing = False
                 Next
-            Case Hash.HAS_SOUND_FINISHED
-                Return Not Host.Sounds.Exists(Function(snd) snd.Id = I(0) AndAlso snd.Playing)
 #End Region
 #Region "Timecycle"
             Case Hash.SET_TIMECYCLE_MODIFIER
@@ -255,8 +220,6 @@ Public NotInheritable Class Natives
                 _text.Clear()
             Case Hash.DRAW_RECT
                 Host.Drawn("rect " & Host.F(S(0)) & "," & Host.F(S(1)))
-            Case Hash.DRAW_SPRITE
-                Host.Drawn("sprite " & T(0) & "/" & T(1))
             Case Hash.GET_SCREEN_COORD_FROM_WORLD_COORD
                 ' (x, y, z, out screenX, out screenY): a plain perspective from the camera that renders.
                 Dim cam As Camera = World.RenderingCamera
@@ -282,33 +245,16 @@ Public NotInheritable Class Natives
             Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY
                 ' (entity, to, bone, to's bone, x, y, z, to's x, y, z, rx, ry, rz, ...)
                 If E(0) IsNot Nothing AndAlso E(1) IsNot Nothing Then E(0).AttachTo(E(1), I(3), V(4), V(10))
-            Case Hash.DETACH_ENTITY
-                If E(0) IsNot Nothing Then E(0).Detach()
             Case Hash.SET_ENTITY_COLLISION
                 If E(0) IsNot Nothing Then E(0).HasCollision = B(1)
-            Case Hash.SET_ENTITY_NO_COLLISION_ENTITY, Hash.SET_ENTITY_AS_NO_LONGER_NEEDED, Hash.SET_ENTITY_PROOFS
-            Case Hash.SET_ENTITY_COORDS
-                If E(0) IsNot Nothing Then E(0).Position = V(1)
+            Case Hash.SET_ENTITY_NO_COLLISION_ENTITY, Hash.SET_ENTITY_PROOFS
             Case Hash.SET_ENTITY_ROTATION
                 If E(0) IsNot Nothing Then E(0).Rotation = V(1)
-            Case Hash.SET_ENTITY_VELOCITY
-                If E(0) IsNot Nothing Then E(0).Velocity = V(1)
-            Case Hash.APPLY_FORCE_TO_ENTITY
-                ' (entity, type, x, y, z, ox, oy, oz, bone, isDirectionRelative, ...)
-                If E(0) IsNot Nothing Then
-                    If B(9) Then E(0).ApplyForceRelative(V(2)) Else E(0).ApplyForce(V(2))
-                End If
-            Case Hash.SET_ENTITY_HEALTH
-                If E(0) IsNot Nothing Then E(0).Health = I(1)
             Case CType(&HB6FBFD079B8D0596UL, Hash)
                 ' (entity, p1), written raw in src/: how whole the entity still is, its health over its
                 ' max health (1 unharmed); src/ lifts a lamp pole only above 0.5.
                 If E(0) Is Nothing OrElse E(0).MaxHealth <= 0 Then Return 0.0F
                 Return CSng(E(0).Health / E(0).MaxHealth)
-            Case Hash.IS_ENTITY_IN_AIR
-                Return E(0) IsNot Nothing AndAlso E(0).IsInAir
-            Case Hash.GET_ENTITY_HEIGHT_ABOVE_GROUND
-                Return If(E(0) Is Nothing, 0.0F, E(0).HeightAboveGround)
             Case Hash.GET_GROUND_Z_FOR_3D_COORD
                 ' (x, y, z, out groundZ, ...)
                 If S(2) < Host.GroundZ Then Return False
@@ -316,9 +262,6 @@ Public NotInheritable Class Natives
                 Return True
             Case Hash.GET_PED_BONE_INDEX
                 Return I(1)
-            Case Hash.GET_PED_BONE_COORDS
-                If P(0) Is Nothing Then Return Vector3.Zero
-                Return P(0).GetOffsetInWorldCoords(Ped.BoneOffset(I(1)) + V(2))
             Case Hash.ADD_EXPLOSION
                 ' (x, y, z, type, damage scale, audible, invisible, camera shake)
                 Host.Explosion(V(0), S(4))
@@ -347,32 +290,6 @@ Public NotInheritable Class Natives
                 Dim created As Ped = DirectCast(Host.CreateEntity("ped", New Model(I(2)), veh.Position, veh.Heading), Ped)
                 created._vehicle = veh
                 Return created
-            Case Hash.SET_PED_INTO_VEHICLE
-                If P(0) IsNot Nothing Then P(0)._vehicle = TryCast(E(1), Vehicle)
-            Case Hash.GET_VEHICLE_PED_IS_IN
-                Return If(P(0) Is Nothing, Nothing, P(0).CurrentVehicle)
-            Case Hash.IS_PED_IN_ANY_VEHICLE
-                Return P(0) IsNot Nothing AndAlso P(0).IsInVehicle()
-            Case Hash.REQUEST_MODEL
-            Case Hash.HAS_MODEL_LOADED, Hash.IS_MODEL_VALID
-                Return True
-#End Region
-#Region "Camera and game"
-            Case Hash.SHAKE_GAMEPLAY_CAM
-                Host.Say("camera shake " & T(0))
-            Case Hash.STOP_GAMEPLAY_CAM_SHAKING
-            Case Hash.GET_GAMEPLAY_CAM_COORD
-                Return GameplayCamera.Position
-            Case Hash.GET_GAMEPLAY_CAM_ROT
-                Return GameplayCamera.Rotation
-            Case Hash.GET_GAME_TIMER
-                Return CInt(Host.GameTime)
-            Case Hash.GET_FRAME_TIME
-                Return Host.FrameMs / 1000.0F
-            Case Hash.PLAYER_PED_ID
-                Return Host.PlayerPed
-            Case Hash.PLAYER_ID
-                Return Host.Player.Handle
 #End Region
         End Select
         Return Nothing
