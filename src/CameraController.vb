@@ -38,12 +38,12 @@ Public Class CameraController
     End Function
 
     ''' <summary>
-    ''' True when the menus take this frame: one is on screen, no world effects are active (unless
-    ''' bIgnoreEffects) and no view change is pending (unless bIgnoreView); never with bKeepFrame.
-    ''' A pending view change is used up here.
+    ''' True when the menus take this frame: one is on screen, no world effects are active and no
+    ''' view change is pending (its one caller passes the three flags False). A pending view change
+    ''' is used up here.
     ''' </summary>
     Public Function Process(ByVal bKeepFrame As Boolean, ByVal bIgnoreEffects As Boolean, ByVal bIgnoreView As Boolean) As Boolean
-        Dim take As Boolean = Not bKeepFrame AndAlso Update() AndAlso (bIgnoreEffects OrElse Not EffectsActive) AndAlso (bIgnoreView OrElse Not uv)
+        Dim take As Boolean = Update() AndAlso Not EffectsActive AndAlso Not uv
         uv = False
         Return take
     End Function

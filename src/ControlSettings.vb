@@ -68,14 +68,10 @@ Public Class ControlSettings
     End Sub
 
 #Region "Items"
-    ''' <summary>Adds an item at index (-1: at the end) and returns it.</summary>
+    ''' <summary>Adds an item at the end (every caller passes index -1) and returns it.</summary>
     Public Function AddItem(ByVal name As String, ByVal caption As String, ByVal value As String, ByVal index As Integer) As ListItem
         Dim item As New ListItem(name, caption, value)
-        If index < 0 OrElse index >= Data.itens.Count Then
-            Data.itens.Add(item)
-        Else
-            Data.itens.Insert(index, item)
-        End If
+        Data.itens.Add(item)
         Return item
     End Function
 
@@ -100,10 +96,9 @@ Public Class ControlSettings
         _visible = False
     End Sub
 
-    ''' <summary>Hides this menu and the menus above it.</summary>
+    ''' <summary>Hides this menu (those closed have no menu above them).</summary>
     Public Sub Close()
         Hide()
-        If ParentMenu IsNot Nothing Then ParentMenu.Close()
     End Sub
 
     ''' <summary>Back to how it was built: hidden, the first item selected.</summary>

@@ -130,43 +130,33 @@ Public Class GameData
         End Function
 
         ''' <summary>
-        ''' The player's ped (ped) becomes the suit's model; the model it had is kept for Detach. The
-        ''' flags carry the old ped's health, alpha and visibility over to the suited one.
+        ''' The player's ped (ped) becomes the suit's model; the model it had is kept for Detach. Its
+        ''' one caller keeps nothing of the old ped (the flags are False).
         ''' </summary>
         Public Sub PutOn(ByVal ped As Ped, ByVal bKeepHealth As Boolean, ByVal bKeepAlpha As Boolean, ByVal bKeepVisible As Boolean)
-            Dim health As Integer = ped.Health
-            Dim alpha As Integer = ped.Alpha
-            Dim visible As Boolean = ped.IsVisible
             _previousModel = ped.Model
             Game.Player.ChangeModel(GetModel(0))
-            If bKeepHealth Then Game.Player.Character.Health = health
-            If bKeepAlpha Then Game.Player.Character.Alpha = alpha
-            If bKeepVisible Then Game.Player.Character.IsVisible = visible
         End Sub
 
         ''' <summary>
-        ''' Takes the suit off: the player gets back the model it had before PutOn.
+        ''' Takes the suit off: the player gets back the model it had before PutOn (its callers keep
+        ''' nothing of the suited ped).
         ''' </summary>
         Public Sub Detach(ByVal bKeepHealth As Boolean, ByVal bKeepAlpha As Boolean)
-            Dim health As Integer = Game.Player.Character.Health
-            Dim alpha As Integer = Game.Player.Character.Alpha
             Game.Player.ChangeModel(_previousModel)
-            If bKeepHealth Then Game.Player.Character.Health = health
-            If bKeepAlpha Then Game.Player.Character.Alpha = alpha
         End Sub
 
         ''' <summary>
-        ''' Kills the wearer and leaves the suit's parts (its models after the first) where it stood.
+        ''' Kills the wearer and leaves the suit's parts (its models after the first) where it stood;
+        ''' its one caller neither hides nor deletes the wearer, nor keeps the parts.
         ''' </summary>
         Public Sub breakPedInHalf(ByVal ped As Ped, ByVal bDelete As Boolean, ByVal bHide As Boolean, ByVal bKeepParts As Boolean)
             ped.Kill()
             For i As Integer = 1 To _models.Count - 1
                 Dim part As Prop = World.CreateProp(GetModel(i), ped.Position, True, False)
                 part.Velocity = ped.Velocity
-                If Not bKeepParts Then part.MarkAsNoLongerNeeded()
+                part.MarkAsNoLongerNeeded()
             Next
-            If bHide Then ped.IsVisible = False
-            If bDelete Then ped.Delete()
         End Sub
     End Class
 #End Region

@@ -106,8 +106,8 @@ Public Class LiftController
 
 #Region "Grab and release"
     ''' <summary>
-    ''' Takes ent into the hand: it is pulled to the hand and attached there, or attached at once with
-    ''' bInstant. Nothing happens while something is held, or for the wearer itself.
+    ''' Takes ent into the hand: it is pulled to the hand and attached there (its callers pass
+    ''' bInstant False). Nothing happens while something is held, or for the wearer itself.
     ''' </summary>
     Public Sub grabEntity(ByVal ent As Entity, ByVal bInstant As Boolean)
         If Not canPickUpVehicle() OrElse Not THelper.Exists(ent) OrElse THelper.entityIs(ent, _script.user) Then Return
@@ -117,16 +117,11 @@ Public Class LiftController
         _isRising = True
         _liftStart = Now
         THelper.setEntityNoCollisionEntity(ent, _script.user, True)
-        If bInstant Then attachHeld()
     End Sub
 
-    ''' <summary>The grab toggle: True grabs the wearer's current target, False drops what is held.</summary>
+    ''' <summary>The grab toggle: its one caller passes bGrab False, which drops what is held.</summary>
     Public Sub goGrabEnt(ByVal bGrab As Boolean)
-        If bGrab Then
-            grabEntity(_script.currentTarget, False)
-        Else
-            ReleaseHold(True)
-        End If
+        ReleaseHold(True)
     End Sub
 
     ''' <summary>Lets go of the held entity where it is, keeping its velocity, and ends a spin.</summary>
@@ -173,8 +168,8 @@ Public Class LiftController
     End Sub
 
     ''' <summary>
-    ''' Adds the entity under control (the lamp pole, else the held entity) to the wearer's protected
-    ''' entities, which its own attacks never hit, or takes it out of them.
+    ''' Takes the entity under control (the lamp pole, else the held entity) out of the wearer's
+    ''' protected entities, which its own attacks never hit (its one caller passes bProtect False).
     ''' </summary>
     Public Sub setMindControl_protectEnt(ByVal bProtect As Boolean)
         Dim ent As Entity = TargetProp
@@ -183,7 +178,6 @@ Public Class LiftController
         For i As Integer = _script.protectedEntities.Count - 1 To 0 Step -1
             If THelper.entityIs(_script.protectedEntities(i), ent) Then _script.protectedEntities.RemoveAt(i)
         Next
-        If bProtect Then _script.protectedEntities.Add(ent)
     End Sub
 #End Region
 

@@ -132,10 +132,8 @@ Partial Public Module THelper
         Private Sub closeMenu()
             _menu.Close()
             _menu = Nothing
-            If _parentMenu IsNot Nothing Then
-                _parentMenu.LastInputTime = Now
-                _parentMenu.Show()
-            End If
+            _parentMenu.LastInputTime = Now
+            _parentMenu.Show()
         End Sub
 
         Public Class THotkey
@@ -181,12 +179,11 @@ Partial Public Module THelper
             End Function
 
             Public Sub save()
-                If _ini IsNot Nothing Then _ini.WriteRawValue(name, _section, getBindingStr())
+                _ini.WriteRawValue(name, _section, getBindingStr())
             End Sub
 
             ' A part that names no key, control or button keeps the default.
             Private Sub load()
-                If _ini Is Nothing Then Exit Sub
                 Dim parts As String() = _ini.ReadString(name, _section, getBindingStr(), True).Split(";"c)
                 If [Enum].IsDefined(GetType(controls), parts(0)) Then
                     control = CType([Enum].Parse(GetType(controls), parts(0)), controls)
@@ -302,9 +299,9 @@ Partial Public Module THelper
         ' Clip phases (0 to 1) of the hit and of the end of the attack.
         Public hitTime As Double = 0.5
         Public endTime As Double = 1.0
-        ' Milliseconds the user faces the target before the animation starts.
+        ' Set by the callers, to no wait and no turning: the animation starts at once.
         Public chargeTime As Double
-        Public bChangeUserHeading As Boolean = True
+        Public bChangeUserHeading As Boolean
         Public hitForceCoef As Double = 1.0
         ' Multiplies the damage of the next hit only; it is back to 1 after it.
         Public tempDamageCoef As Double = 1.0
@@ -312,7 +309,8 @@ Partial Public Module THelper
         Public distToKeep As Double = 1.0
         ' The bone the blow is struck with (a hand, or a foot for a kick).
         Public fxBone As Bone = Bone.IK_R_Hand
-        Public clearTasks As Boolean = True
+        ' Set False by the callers: the user's tasks stay when the attack ends.
+        Public clearTasks As Boolean
 
         Public bPerformingMeleeAttack As Boolean
         ' Set once when the animation starts and once when the attack ends; the caller resets them.
@@ -322,7 +320,6 @@ Partial Public Module THelper
         Private _target As Entity
         Private _targetPos As Vector3
         Private _speedCoef As Double = 1.0
-        Private _startTime As DateTime
         Private _bAnimStarted As Boolean
         Private _bHit As Boolean
 
@@ -345,11 +342,9 @@ Partial Public Module THelper
             _target = target
             _targetPos = targetPos
             _speedCoef = speedCoef
-            _startTime = Now
             _bAnimStarted = False
             _bHit = False
             bPerformingMeleeAttack = True
-            faceTarget()
         End Sub
 
         ''' <summary>Moves the attack on by one frame; tickSpeed multiplies the animation speed.</summary>
@@ -360,8 +355,6 @@ Partial Public Module THelper
                 Exit Sub
             End If
             If Not _bAnimStarted Then
-                faceTarget()
-                If Now.Subtract(_startTime).TotalMilliseconds < chargeTime Then Exit Sub
                 keepDistance()
                 THelper.anim_playPedAnim(user, animSet, anim, 8, animFlags.normal, False, playSpeed * _speedCoef * tickSpeed, 0, True)
                 _bAnimStarted = True
@@ -389,13 +382,6 @@ Partial Public Module THelper
             Return _targetPos
         End Function
 
-        Private Sub faceTarget()
-            If Not bChangeUserHeading Then Exit Sub
-            Dim dir As Vector3 = getTargetPos() - user.Position
-            dir.Z = 0
-            If dir.Length() > 0 Then user.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(dir)))
-        End Sub
-
         Private Sub keepDistance()
             Dim dir As Vector3 = user.Position - getTargetPos()
             dir.Z = 0
@@ -420,7 +406,6 @@ Partial Public Module THelper
         Private Sub finish()
             bPerformingMeleeAttack = False
             endTrigered = True
-            If clearTasks AndAlso THelper.Exists(user) Then user.Task.ClearAll()
         End Sub
 
     End Class
@@ -520,9 +505,9 @@ Partial Public Module THelper
             Return _voice.IsPlaying
         End Function
 
-        ''' <summary>Stops the sound; with bFadeOut it fades out instead of cutting off.</summary>
+        ''' <summary>Fades the sound out (every caller passes bFadeOut).</summary>
         Public Sub stopPlay(ByVal bFadeOut As Boolean)
-            If bFadeOut Then _voice.FadeOut() Else _voice.Stop()
+            _voice.FadeOut()
             _playing.Remove(Me)
         End Sub
 

@@ -166,7 +166,6 @@ Partial Public Module THelper
     Private _avoidRagdollPeds As New List(Of TAvoidRagdoll)
     Private _decals As New List(Of TDecal)
     Private _tempDecalTypes As New List(Of TDecalTypes)
-    Private _lastMouseX As Double = Double.NaN
     Private _lookBehindTime As DateTime
 
     ' Game controls that the files do not name themselves, read by the helpers below.
@@ -179,17 +178,12 @@ Partial Public Module THelper
         Public ent As Entity
         Public startTime As DateTime
         Public durationMs As Integer
-        Public scaleFrom As Double
-        Public scaleTo As Double
-        Public bRemove As Boolean
     End Class
 
     ' A ped whose ragdoll is cut short (avoidRagdoll).
     Private Class TAvoidRagdoll
         Public ped As Ped
         Public maxMs As Integer
-        Public bNoRagdoll As Boolean
-        Public bGetUp As Boolean
         Public ragdollStart As DateTime
         Public bWasRagdoll As Boolean
     End Class
@@ -211,10 +205,8 @@ Partial Public Module THelper
             Dim fx As TTempFX = _tempFX(i)
             Dim elapsed As Double = Now.Subtract(fx.startTime).TotalMilliseconds
             If elapsed > fx.durationMs OrElse (fx.ent IsNot Nothing AndAlso Not Exists(fx.ent)) Then
-                If fx.bRemove Then ptfx_remove(fx.handle, False) Else ptfx_stop(fx.handle)
+                ptfx_remove(fx.handle, False)
                 _tempFX.RemoveAt(i)
-            ElseIf fx.scaleFrom >= 0 AndAlso fx.scaleTo >= 0 Then
-                ptfx_setScale(fx.handle, fx.scaleFrom + (fx.scaleTo - fx.scaleFrom) * elapsed / fx.durationMs)
             End If
         Next
         For i As Integer = _clearFXAreas.Count - 1 To 0 Step -1
@@ -260,11 +252,10 @@ Partial Public Module THelper
                 _avoidRagdollPeds.RemoveAt(i)
                 Continue For
             End If
-            If a.bNoRagdoll Then a.ped.CanRagdoll = False
             If a.ped.IsRagdoll Then
                 If Not a.bWasRagdoll Then a.ragdollStart = Now
                 a.bWasRagdoll = True
-                If a.bGetUp AndAlso Now.Subtract(a.ragdollStart).TotalMilliseconds > a.maxMs Then
+                If Now.Subtract(a.ragdollStart).TotalMilliseconds > a.maxMs Then
                     a.ped.Task.ClearAllImmediately()
                     a.bWasRagdoll = False
                 End If
@@ -286,9 +277,7 @@ Partial Public Module THelper
             _avoidRagdollPeds.Add(a)
         End If
         a.maxMs = maxMs
-        a.bNoRagdoll = bNoRagdoll
-        a.bGetUp = bGetUp
-        If Not bNoRagdoll Then ped.CanRagdoll = True
+        ped.CanRagdoll = True
     End Sub
 
     ''' <summary>While ped is in the air it cannot go into the fall (ragdoll); on the ground it can again.</summary>
@@ -430,15 +419,13 @@ Partial Public Module THelper
         For Each e As Entity In _entitiesAround
             If (bPeds AndAlso isPed(e)) OrElse (bVehicles AndAlso isVehicle(e)) OrElse (bProps AndAlso isObject(e)) Then candidates.Add(e)
         Next
-        If extraHandles IsNot Nothing Then
-            For Each h As Integer In extraHandles
-                Dim e As Entity = Entity.FromHandle(h)
-                If Exists(e) Then candidates.Add(e)
-            Next
-        End If
+        For Each h As Integer In extraHandles
+            Dim e As Entity = Entity.FromHandle(h)
+            If Exists(e) Then candidates.Add(e)
+        Next
         dir = Vector3.Normalize(dir)
         For Each e As Entity In candidates
-            If Not Exists(e) OrElse entityIs(e, ignoreEnt) Then Continue For
+            If Not Exists(e) Then Continue For
             If bSkipPlayer AndAlso entityIs(e, Game.Player.Character) Then Continue For
             If bAliveOnly AndAlso e.IsDead Then Continue For
             If bOnScreenOnly AndAlso Not e.IsOnScreen Then Continue For
@@ -447,7 +434,6 @@ Partial Public Module THelper
             If along <= 0 Then Continue For
             Dim distToRay As Double = (toEnt - dir * CSng(along)).Length()
             If distToRay > maxDistToRay OrElse distToRay >= bestDist Then Continue For
-            If bNeedClearLOS AndAlso Not hasEntClearLOSToEnt(Game.Player.Character, e, 17) Then Continue For
             best = e
             bestDist = distToRay
         Next
@@ -537,7 +523,7 @@ Partial Public Module THelper
 
     ''' <summary>
     ''' Dents veh at the world position pos: count dents of damage within radius, spread around
-    ''' pos, and healthLoss off its health.
+    ''' pos (its callers take no health off: healthLoss is 0).
     ''' </summary>
     Public Sub damageVehicleVisual(ByVal veh As Vehicle, ByVal pos As Vector3, ByVal damage As Double, ByVal radius As Double, ByVal healthLoss As Double, ByVal count As Integer, ByVal spread As Double)
         If Not Exists(veh) Then Exit Sub
@@ -545,7 +531,6 @@ Partial Public Module THelper
         For i As Integer = 1 To count
             damageVehicleVisual2(veh, off.Around(CSng(spread)), damage, radius)
         Next
-        If healthLoss > 0 Then veh.Health = CInt(veh.Health - healthLoss)
     End Sub
 
     ''' <summary>One dent of damage within radius at the offset off of veh.</summary>
@@ -740,7 +725,7 @@ Partial Public Module THelper
     ''' </summary>
     Public Sub addTempFX(ByVal handle As Integer, ByVal ent As Entity, ByVal durationMs As Integer, ByVal scaleFrom As Double, ByVal scaleTo As Double, ByVal bRemove As Boolean)
         If handle = 0 Then Exit Sub
-        _tempFX.Add(New TTempFX With {.handle = handle, .ent = ent, .startTime = Now, .durationMs = durationMs, .scaleFrom = scaleFrom, .scaleTo = scaleTo, .bRemove = bRemove})
+        _tempFX.Add(New TTempFX With {.handle = handle, .ent = ent, .startTime = Now, .durationMs = durationMs})
     End Sub
 
     ''' <summary>The particle effects left around pos are cleared 10 s later.</summary>
@@ -821,31 +806,18 @@ Partial Public Module THelper
 #Region "Sounds"
 
     ''' <summary>
-    ''' Plays a sound file at ent, following it, at volume down to silence at range. bWaitEnd waits
-    ''' until it has played; bSkipIfOutOfRange plays nothing when the camera is beyond range.
+    ''' Plays a sound file at ent, following it, at volume down to silence at range (every caller
+    ''' passes bWaitEnd and bSkipIfOutOfRange False: it plays at once, and out of range too).
     ''' </summary>
     Public Function play3DSound(ByVal file As String, ByVal ent As Entity, ByVal bLoop As Boolean, ByVal volume As Double, ByVal range As Double, ByVal bWaitEnd As Boolean, ByVal bSkipIfOutOfRange As Boolean) As T3DSoundPlayer
         If Not Exists(ent) Then Return Nothing
-        If bSkipIfOutOfRange AndAlso getPlayerCamPos().DistanceTo(ent.Position) > range Then Return Nothing
-        Dim s As New T3DSoundPlayer(file, ent, bLoop, volume, range)
-        If bWaitEnd Then waitSound(s)
-        Return s
+        Return New T3DSoundPlayer(file, ent, bLoop, volume, range)
     End Function
 
     ''' <summary>As play3DSound, at a place.</summary>
     Public Function play3DSound(ByVal file As String, ByVal pos As Vector3, ByVal bLoop As Boolean, ByVal volume As Double, ByVal range As Double, ByVal bWaitEnd As Boolean, ByVal bSkipIfOutOfRange As Boolean) As T3DSoundPlayer
-        If bSkipIfOutOfRange AndAlso getPlayerCamPos().DistanceTo(pos) > range Then Return Nothing
-        Dim s As New T3DSoundPlayer(file, pos, bLoop, volume, range)
-        If bWaitEnd Then waitSound(s)
-        Return s
+        Return New T3DSoundPlayer(file, pos, bLoop, volume, range)
     End Function
-
-    Private Sub waitSound(ByVal s As T3DSoundPlayer)
-        While s.isPlaying()
-            s.updatePos()
-            Script.Wait(0)
-        End While
-    End Sub
 
     ''' <summary>Moves every playing 3D sound on: place and volume.</summary>
     Public Sub update3DSoundPos()
@@ -1100,19 +1072,15 @@ Partial Public Module THelper
         Return [Function].Call(Of Boolean)(Hash.IS_CONTROL_PRESSED, 0, CInt(control)) OrElse [Function].Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_PRESSED, 0, CInt(control))
     End Function
 
-    ''' <summary>True on the frame the control goes down; a disabled control counts unless bEnabledOnly.</summary>
+    ''' <summary>True on the frame the control goes down, disabled or not (every caller passes bEnabledOnly False).</summary>
     Public Function isButtonJustPressed(ByVal control As controls, Optional ByVal bEnabledOnly As Boolean = False) As Boolean
         If [Function].Call(Of Boolean)(Hash.IS_CONTROL_JUST_PRESSED, 0, CInt(control)) Then Return True
-        Return Not bEnabledOnly AndAlso [Function].Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(control))
+        Return [Function].Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(control))
     End Function
 
-    ''' <summary>Gives the control to the game (bEnable) or keeps it from the game for this frame.</summary>
+    ''' <summary>Keeps the control from the game for this frame (every caller passes bEnable False).</summary>
     Public Sub toggleControl(ByVal control As controls, ByVal bEnable As Boolean)
-        If bEnable Then
-            [Function].Call(Hash.ENABLE_CONTROL_ACTION, 0, CInt(control), True)
-        Else
-            [Function].Call(Hash.DISABLE_CONTROL_ACTION, 0, CInt(control), True)
-        End If
+        [Function].Call(Hash.DISABLE_CONTROL_ACTION, 0, CInt(control), True)
     End Sub
 
     ''' <summary>With b the player aims freely: the aim does not lock on to targets.</summary>
@@ -1195,13 +1163,9 @@ Partial Public Module THelper
         Return Vector3.Zero
     End Function
 
-    ''' <summary>The street position nearest pos; nth picks a farther one, zOffset lifts it.</summary>
+    ''' <summary>The street position nearest pos (its one caller asks for the nearest, not lifted).</summary>
     Public Function getNextPositionOnStreet(ByVal pos As Vector3, ByVal type As streetType, ByVal nth As Integer, ByVal zOffset As Double) As Vector3
-        Dim res As Vector3 = World.GetNextPositionOnStreet(pos)
-        For i As Integer = 1 To nth
-            res = World.GetNextPositionOnStreet(res + Vector3.Normalize(res - pos) * 10.0F)
-        Next
-        Return res + Vector3.WorldUp * CSng(zOffset)
+        Return World.GetNextPositionOnStreet(pos)
     End Function
 
 #End Region
@@ -1214,16 +1178,12 @@ Partial Public Module THelper
     End Function
 
     ''' <summary>
-    ''' Shows text under title and waits for accept (True) or cancel (False); bShowCancel shows the
-    ''' cancel choice beside acceptText. Without bWait it is drawn for this frame only (True).
+    ''' Shows text under title and waits (every caller passes bWait) for accept (True) or cancel
+    ''' (False); bShowCancel shows the cancel choice beside acceptText.
     ''' </summary>
     Public Function showMessage(ByVal text As String, ByVal title As String, Optional ByVal bShowCancel As Boolean = False, Optional ByVal acceptText As String = "Ok", Optional ByVal bWait As Boolean = True) As Boolean
         Dim hint As String = "[" & acceptText & "]"
         If bShowCancel Then hint &= "   [X]"
-        If Not bWait Then
-            drawMessage(text, title, hint)
-            Return True
-        End If
         ' The press that opened the message is let go first, so that it does not answer it.
         Do While isButtonPressed(controls.INPUT_FRONTEND_ACCEPT) OrElse isButtonPressed(controls.INPUT_FRONTEND_CANCEL)
             drawMessage(text, title, hint)
@@ -1245,18 +1205,13 @@ Partial Public Module THelper
     End Sub
 
     ''' <summary>
-    ''' Writes msg to the log (sPath, or the script's log beside it when empty): with the time
-    ''' first (bTime), ending the line (bNewLine), after what is there (bAppend, else it starts
-    ''' the file over). A log past maxKB (0: no limit) starts over.
+    ''' Adds msg as a line, the time first, to the script's log beside it: every caller passes the
+    ''' same options (time, new line, append, the default log, no size limit).
     ''' </summary>
     Public Sub logMsg(ByVal msg As String, ByVal bTime As Boolean, ByVal bNewLine As Boolean, ByVal bAppend As Boolean, ByVal sPath As String, ByVal maxKB As Integer)
         Try
-            If sPath = "" Then sPath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), getScriptname() & ".log")
-            If maxKB > 0 AndAlso File.Exists(sPath) AndAlso New FileInfo(sPath).Length > maxKB * 1024L Then bAppend = False
-            Dim line As String = msg
-            If bTime Then line = Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & line
-            If bNewLine Then line &= Environment.NewLine
-            If bAppend Then File.AppendAllText(sPath, line) Else File.WriteAllText(sPath, line)
+            File.AppendAllText(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), getScriptname() & ".log"),
+                               Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & msg & Environment.NewLine)
         Catch
         End Try
     End Sub
