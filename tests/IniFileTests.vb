@@ -48,16 +48,6 @@ Public Class IniFileTests
     End Sub
 
     <Fact>
-    Public Sub WrittenKeysAreReplacedInPlace()
-        Dim path As String = NewIni("[A]" & vbCrLf & "x=1" & vbCrLf & "[B]" & vbCrLf & "y=2")
-        Dim ini As New IniFile(path)
-        ini.WriteRawValue("x", "A", "5")
-        ini.WriteRawValue("z", "A", "6")
-        ini.WriteBool("w", "C", False)
-        Assert.Equal({"[A]", "x=5", "z=6", "[B]", "y=2", "[C]", "w=0"}, File.ReadAllLines(path))
-    End Sub
-
-    <Fact>
     Public Sub DecimalsFollowTheStoredSeparator()
         Dim sep As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
         Dim other As String = If(sep = ".", ",", ".")

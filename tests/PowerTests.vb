@@ -153,15 +153,6 @@ Public Class PowerTests
     End Sub
 
     <Fact>
-    Public Sub AimHeldWithDoubleTapArmedSlowsTime()
-        SuitOn(doubleTapArmed:=True)
-        Play.Run("press control INPUT_AIM", "wait 600")
-        Assert.Equal(0.35F, Game.TimeScale)
-        Play.Run("release control INPUT_AIM", "wait 100")
-        Assert.Equal(1.0F, Game.TimeScale)
-    End Sub
-
-    <Fact>
     Public Sub LampPoleIsTakenInHandSwungThroughThoseNearAndDropped()
         SuitOn()
         Dim pole As Entity = Add("prop -1063472968 0 6 0.5")

@@ -71,11 +71,9 @@ Public Class SuitTests
         Assert.DoesNotContain(Host.DrawnLastFrame, Function(d) d.StartsWith("marker") OrElse d.StartsWith("texture ptReticleLabelTexture"))
         Play.Run("waypoint 0 300 0", "wait 200")
         Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("texture ptReticleLabelTexture"))
-        ' A target aimed at (a lamp pole, a ped) is marked.
+        ' A lamp pole aimed at is marked (a ped: PowerTests).
         Play.Run("prop -1063472968 0 8 1", "camera 0 8 1", "wait 300")
         Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("marker UpsideDownCone (0, 8,"))
-        Play.Run("ped a_m_y_1 6 12 1", "camera 6 12 1", "wait 300")
-        Assert.Contains(Host.DrawnLastFrame, Function(d) d.StartsWith("marker UpsideDownCone (6, 12,"))
     End Sub
 
     ' How far the scripted camera stands from the player.
