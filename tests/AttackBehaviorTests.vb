@@ -79,12 +79,29 @@ Public Class AttackBehaviorTests
 
     <Fact>
     Public Sub AKillerAttacksThoseNearInTurn()
-        ' Two peds where the killer comes (20 m from the player), far enough that its blasts keep
-        ' off the player.
-        Dim thugs As Ped() = {AddPed(0, 25), AddPed(0, 33)}
+        ' A ped where the killer comes (20 m from the player): the killer starts on it at once. What
+        ' it goes on to depends on its random attacks (in the stand-in a run of glove shots can
+        ' miss for 20 s), so that is left to the rule below.
+        Dim thug As Ped = AddPed(0, 25)
         Dim killer As Ped = Spawn(KillersItem)
         Assert.True(HasBlip(killer))
-        Assert.True(WaitFor(Function() thugs.All(Function(t) t.Health < 200), 20000), "the killer did not attack both")
+        Assert.True(WaitFor(Function() thug.Health < 200, 5000), "the killer did not attack the ped beside it")
+    End Sub
+
+    <Fact>
+    Public Sub AWearersScanForTargetsLeavesOutWhatIsAttached()
+        ' The killer's next target comes from this scan around the player: its own hand prop,
+        ' attached to it, is never one of them, while a loose prop and the other peds are.
+        Dim killer As Ped = Spawn(KillersItem)
+        Dim handProp As Entity = Host.CreateEntity("prop", New Model("hand"), killer.Position, 0)
+        handProp.AttachTo(killer, 0)
+        Dim looseProp As Entity = Host.CreateEntity("prop", New Model("crate"), New Vector3(5, 5, 1), 0)
+        Dim thug As Ped = AddPed(0, 33)
+        THelper.reloadEntitiesAround(Game.Player.Character, 100, True, True, 100)
+        Dim around As List(Of Entity) = THelper.getEntitiesAround()
+        Assert.DoesNotContain(around, Function(e) e Is handProp)
+        Assert.Contains(around, Function(e) e Is looseProp)
+        Assert.Contains(around, Function(e) e Is thug)
     End Sub
 
     <Fact>

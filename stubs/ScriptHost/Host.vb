@@ -120,7 +120,8 @@ Public NotInheritable Class Host
         Reset()
     End Sub
 
-    ' A fresh world: only the player's ped, standing at the origin facing north.
+    ' A fresh world: only the player's ped, standing at the origin facing north, and the same
+    ' spread of random places (Vector3.Around) as at the start of a run.
     Public Shared Sub Reset()
         For Each e As Entity In Entities.Values : e._exists = False : Next
         Entities.Clear() : Animations.Clear() : Particles.Clear() : Sounds.Clear() : Blips.Clear()
@@ -128,7 +129,7 @@ Public NotInheritable Class Host
         _keysDown.Clear() : _controlsDown.Clear() : _justPressed.Clear() : _newPressed.Clear() : _tapReleases.Clear() : _disabled.Clear()
         _drawing.Clear() : _subtitle = Nothing : _shownText = "" : _shownShapes = "" : _nextHandle = 0 : _playerDiedAt = -1
         GameTime = 0 : _granted = 0 : FrameCount = 0 : TimeScale = 1 : Waypoint = Nothing : CameraTarget = Nothing : GroundZ = 0
-        TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = ""
+        TimeCycle = "" : TimeCycleStrength = 1 : _ptfxAsset = "" : Vector3.Rng = New Random(1)
         Game.CurrentInputMode = InputMode.MouseAndKeyboard
         _clock = Diagnostics.Stopwatch.StartNew()
         Player = New Player(0)
