@@ -78,7 +78,7 @@ Public Class AttackBehaviorTests
     End Sub
 
     <Fact>
-    Public Sub AKillerAttacksThoseNearInTurn()
+    Public Sub AKillerAttacksThePedBesideIt()
         ' A ped where the killer comes (20 m from the player): the killer starts on it at once. What
         ' it goes on to depends on its random attacks (in the stand-in a run of glove shots can
         ' miss for 20 s), so that is left to the rule below.
