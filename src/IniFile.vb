@@ -17,7 +17,7 @@ Public Class IniFile
         Dim rootPath As String
         Dim curDir As String
         Try
-            rootPath = Path.GetFileName(Assembly.GetExecutingAssembly().GetName().Name)
+            rootPath = Path.GetFileName(Assembly.GetExecutingAssembly().Location)
             If rootPath.Length > 4 Then rootPath = rootPath.Substring(0, rootPath.Length - 4)
             rootPath += Settings.GetLanguage & ".ini"
             curDir = ScriptSettings.ActiveScriptsPath & rootPath
