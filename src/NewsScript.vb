@@ -32,6 +32,9 @@ Public Class NewsScript
     ''' <summary>News of last request.</summary>
     Private sLastNews As String
 
+    ''' <summary>Request whose reply is awaited.</summary>
+    Private _currentRequest As WebClient
+
 #End Region
 
 #Region "Constructor"
@@ -533,10 +536,13 @@ Public Class NewsScript
     Private Sub downloadNews(ByVal psLink As String, ByVal pHeader As WebHeaderCollection)
         ' Reset first so an unanswered request leaves this default instead of the previous reply.
         sLastNews = TokenDecoder.DownloadingDefault
+        UpdateOk = False
 
         Dim request As WebClient = New WebClient()
-        ' The handler sets UpdateOk only on success, so a failed or cancelled download leaves the
-        ' default text and loadNews waits the full 5 s.
+        _currentRequest = request
+        ' The handler sets UpdateOk only on this request's success, so a failed or cancelled
+        ' download leaves the default text and loadNews waits the full 5 s, and a late reply to an
+        ' earlier request is dropped.
         AddHandler request.DownloadStringCompleted, AddressOf DownloadCompleted
         request.Headers = pHeader
         request.DownloadStringAsync(New Uri(psLink))
@@ -544,7 +550,7 @@ Public Class NewsScript
     End Sub
 
     Private Sub DownloadCompleted(sender As Object, e As DownloadStringCompletedEventArgs)
-        If Not e.Cancelled AndAlso e.Error Is Nothing Then
+        If sender Is _currentRequest AndAlso Not e.Cancelled AndAlso e.Error Is Nothing Then
             Dim result As String = e.Result
             UpdateOk = True
             sLastNews = result
