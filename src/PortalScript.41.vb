@@ -103,7 +103,7 @@ Partial Public Class PortalScript
                         _flashActive = timeerr.TotalMilliseconds < 200
 
                         World.DrawLightWithRange(
-                            _script.user.GetBoneCoord(Bone.IK_L_Hand, offset),
+                            getPosition(),
                             fxColor,
                             1,
                             250 * tempSizeCoef)
