@@ -230,14 +230,13 @@ Partial Public Class PortalScript
                                 ymax = 8
                             End If
                             ' Random.Next excludes its upper bound, so num is 2..5, or 4..7 for
-                            ' the large variant. The loop runs 0 To num inclusive and spawns num+1
-                            ' fragments. For example, num 4 gives a step of 90 and headings 0, 90,
-                            ' 180, 270 and 360, so the last fragment repeats the first direction.
+                            ' the large variant. The loop spawns num fragments. For example, num 4
+                            ' gives a step of 90 and headings 0, 90, 180 and 270.
                             Dim num As Integer = _random.Next(ymin, ymax)
                             Dim targetangle As Double = 0.0
                             Dim stepradon As Double = 360 / num
                             Dim initialdir As Vector3 = THelper.RotationToDirection(Me.obj.Rotation)
-                            For i As Short = 0 To CShort(num)
+                            For i As Short = 0 To CShort(num - 1)
                                 Try
                                     Dim fragment As Prop
                                     If guntanks Then
