@@ -112,10 +112,10 @@ Partial Public Class PortalScript
                                     Try
                                         If _entityChecks.IsValidTarget(i) Then
                                             ' Push is away from the victim plus upward, scaled by
-                                            ' distance * 1.2 / 15. At 10 units the factor is 0.8,
-                                            ' and at 15 units it is 1.2, so farther entities get
+                                            ' (15 - distance) * 1.2 / 15. At 5 units the factor is
+                                            ' 0.8, and at 15 units it is 0, so nearer entities get
                                             ' the stronger push.
-                                            i.ApplyForce((Vector3.Normalize(i.Position - victim.Position) + Vector3.WorldUp) * CSng(i.Position.DistanceTo(victim.Position) * 1.2) / 15)
+                                            i.ApplyForce((Vector3.Normalize(i.Position - victim.Position) + Vector3.WorldUp) * CSng((15 - i.Position.DistanceTo(victim.Position)) * 1.2) / 15)
                                             If THelper.isPed(i) Then
                                                 THelper.setPedToRagdoll(CType(i, Ped), 1000, 1000, 0, True, True, False)
 
