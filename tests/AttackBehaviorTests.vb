@@ -127,8 +127,7 @@ Public Class AttackBehaviorTests
         Dim killer As Ped = Spawn(KillersItem)
         Host.PlayerPed.Health = 0
         Assert.True(WaitFor(Function() Play.Said("player respawned").Any(), 5000), "the player did not respawn")
-        Play.Run("wait 200")
-        Assert.False(killer.Exists())
+        Assert.True(WaitFor(Function() Not killer.Exists(), 2000), "the killer stayed")
         Assert.True(ally.Exists())
     End Sub
 
