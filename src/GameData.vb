@@ -35,7 +35,7 @@ Public Class GameData
     ''' <summary>
     ''' The suit bound to this key (Ctrl with the key puts it on or takes it off), or Nothing.
     ''' </summary>
-    Public Function setSuitBySuitGround(ByVal hkey As Keys) As SuitType
+    Public Function getSuitByHotkey(ByVal hkey As Keys) As SuitType
         For Each e As Entry In Entries
             If e.suit._hotkey = hkey Then Return e.suit
         Next

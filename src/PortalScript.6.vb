@@ -24,7 +24,7 @@ Partial Public Class PortalScript
 
             If THelper._iskeyPressed(Keys.ControlKey) Then
 
-                suitEnt = _signalState.setSuitBySuitGround(hkey)
+                suitEnt = _signalState.getSuitByHotkey(hkey)
 
                 ' Each listed actor whose suit is this exact instance (reference compare) is
                 ' passed to addThanos, which toggles it on or off.
