@@ -7,25 +7,25 @@ Imports System.Reflection
 Public Class IniFile
 
     Public Sub New(path As String)
-        myInifile = If(path = "", GetRunningDirectory(), path)
-        FileExists()
+        _iniPath = If(path = "", GetDefaultIniPath(), path)
+        EnsureFileExists()
     End Sub
 
 #Region "Properties"
 
-    Private Function GetRunningDirectory() As String
-        Dim rootPath As String
-        Dim curDir As String
+    Private Function GetDefaultIniPath() As String
+        Dim fileName As String
+        Dim iniPath As String
         Try
-            rootPath = Path.GetFileName(Assembly.GetExecutingAssembly().Location)
-            If rootPath.Length > 4 Then rootPath = rootPath.Substring(0, rootPath.Length - 4)
-            rootPath += Settings.GetLanguage & ".ini"
-            curDir = ScriptSettings.ActiveScriptsPath & rootPath
+            fileName = Path.GetFileName(Assembly.GetExecutingAssembly().Location)
+            If fileName.Length > 4 Then fileName = fileName.Substring(0, fileName.Length - 4)
+            fileName += Settings.GetLanguage & ".ini"
+            iniPath = ScriptSettings.ActiveScriptsPath & fileName
         Catch
-            curDir = Directory.GetCurrentDirectory & "\ScriptHookVDotNet\ScriptSettings\" & rootPath
+            iniPath = Directory.GetCurrentDirectory & "\ScriptHookVDotNet\ScriptSettings\" & fileName
         End Try
 
-        Return curDir
+        Return iniPath
 
     End Function
 
@@ -36,7 +36,7 @@ Public Class IniFile
 
     Public Function ReadVector3(ByVal sOption As String, sCategory As String, vDefault As Vector3, Optional ByVal bWriteDefault As Boolean = True) As Vector3
         Dim PosString As String = ReadRawValue(sOption, sCategory, CStr(0)).ToLower()
-        Dim VecDefault As Vector3 = vDefault
+        Dim vRes As Vector3 = vDefault
         ' CStr(0.1) follows the current culture, so this entry records the local decimal
         ' separator.
         WriteRawValue("aux", "decimalseparator", CStr(0.1))
@@ -51,12 +51,12 @@ Public Class IniFile
                 PosString = PosString.Replace(".", ",")
             End If
 
-            Dim sin As String() = PosString.Split(";"c)
+            Dim parts As String() = PosString.Split(";"c)
             ' Only exactly three ";"-separated parts are used. A part that fails to parse keeps
             ' the default for the whole vector.
-            If sin.Count = 3 Then
+            If parts.Count = 3 Then
                 Try
-                    VecDefault = New Vector3(CSng(sin(0)), CSng(sin(1)), CSng(sin(2)))
+                    vRes = New Vector3(CSng(parts(0)), CSng(parts(1)), CSng(parts(2)))
                 Catch
                 End Try
             End If
@@ -65,7 +65,7 @@ Public Class IniFile
                 WriteVector3(sOption, sCategory, vDefault)
             End If
         End If
-        Return VecDefault
+        Return vRes
     End Function
 
     Public Sub WriteVector3(ByVal key_name As String, ByVal section_name As String, ByVal value As Vector3)
@@ -166,23 +166,23 @@ Public Class IniFile
         Return CInt(iRes)
     End Function
 
-    Public Function ReadColor(ByVal sOption As String, sCategory As String, iDefault As System.Drawing.Color, Optional ByVal bWriteDefault As Boolean = True) As System.Drawing.Color
-        Dim iRes As System.Drawing.Color
+    Public Function ReadColor(ByVal sOption As String, sCategory As String, cDefault As System.Drawing.Color, Optional ByVal bWriteDefault As Boolean = True) As System.Drawing.Color
+        Dim cRes As System.Drawing.Color
         Dim sVal As String = ReadRawValue(sOption, sCategory, CStr(0))
         If bWriteDefault AndAlso sVal = CStr(0) Then
-            WriteColor(sOption, sCategory, iDefault)
+            WriteColor(sOption, sCategory, cDefault)
         End If
-        iRes = iDefault
-        Dim sin As String() = sVal.Split(";"c)
+        cRes = cDefault
+        Dim parts As String() = sVal.Split(";"c)
         ' The order is A;R;G;B, matching WriteColor. Values outside 0 to 255 make FromArgb throw,
         ' so the default is kept.
-        If sin.Count = 4 Then
+        If parts.Count = 4 Then
             Try
-                iRes = System.Drawing.Color.FromArgb(CInt(sin(0)), CInt(sin(1)), CInt(sin(2)), CInt(sin(3)))
+                cRes = System.Drawing.Color.FromArgb(CInt(parts(0)), CInt(parts(1)), CInt(parts(2)), CInt(parts(3)))
             Catch
             End Try
         End If
-        Return iRes
+        Return cRes
     End Function
 
     Public Function ReadRawValue(ByVal key_name As String, ByVal section_name As String, ByVal default_value As String) As String
@@ -190,43 +190,43 @@ Public Class IniFile
         StrBuilder.Clear()
         ' The buffer holds 500 characters, so longer values come back cut short. A missing key
         ' returns default_value.
-        Dim i As Integer = GetPrivateProfileString(section_name, key_name, default_value, StrBuilder, 500, myInifile)
+        GetPrivateProfileString(section_name, key_name, default_value, StrBuilder, 500, _iniPath)
         Return StrBuilder.ToString()
     End Function
 
     Public Sub WriteRawValue(ByVal key_name As String, ByVal section_name As String, ByVal value As String)
-        WritePrivateProfileString(section_name, key_name, value, myInifile)
+        WritePrivateProfileString(section_name, key_name, value, _iniPath)
     End Sub
 
     Public Sub WriteBool(ByVal key_name As String, ByVal section_name As String, ByVal value As Boolean)
         Dim sValue As String
         If value Then
             sValue = "1"
-            WritePrivateProfileString(section_name, key_name, sValue, myInifile)
+            WritePrivateProfileString(section_name, key_name, sValue, _iniPath)
         Else
             sValue = "0"
-            WritePrivateProfileString(section_name, key_name, sValue, myInifile)
+            WritePrivateProfileString(section_name, key_name, sValue, _iniPath)
         End If
     End Sub
 
 
     Public Sub WriteColor(ByVal key_name As String, ByVal section_name As String, ByVal value As System.Drawing.Color)
         Dim sValue As String = CStr(value.A) & ";" & CStr(value.R) & ";" & CStr(value.G) & ";" & CStr(value.B)
-        WritePrivateProfileString(section_name, key_name, sValue, myInifile)
+        WritePrivateProfileString(section_name, key_name, sValue, _iniPath)
     End Sub
 
-    Private Function FileExists() As Boolean
-        If Not File.Exists(myInifile) Then
-            File.CreateText(myInifile).Dispose()
+    Private Function EnsureFileExists() As Boolean
+        If Not File.Exists(_iniPath) Then
+            File.CreateText(_iniPath).Dispose()
         End If
-        Return File.Exists(myInifile)
+        Return File.Exists(_iniPath)
     End Function
 
 #End Region
 
 #Region "Fields"
 
-    Private myInifile As String
+    Private _iniPath As String
 
 #End Region
 End Class
