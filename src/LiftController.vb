@@ -5,14 +5,14 @@ Imports GTA.Native
 ''' <summary>
 ''' The lifting hand of one suit wearer (PortalScript.Effects.liftThrown). It takes the entity the wearer
 ''' grabs into the hand (grabEntity), lets it go (Release, ReleaseHold, goGrabEnt, CancelLift) or throws it
-''' (detachAndApplyVelocity), spins the lamp pole held in the hand (TargetProp, isThrown, ThrowTimer), and
-''' for a while after a throw or a launch lets the flying entity strike what it touches. throwWeapons runs
+''' (detachAndApplyVelocity), spins the lamp pole held in the hand (TargetProp, bSpinRequested, ThrowTimer), and
+''' for a while after a throw or a launch lets the flying entity strike what it touches. frameTick runs
 ''' all of this once a frame, from Effects.UpdateFrame.
 ''' </summary>
 Public Class LiftController
 
 #Region "Fields"
-    Private _script As PortalScript.Effects
+    Private _effects As PortalScript.Effects
 
     ''' <summary>
     ''' The entity in the hand. The teleport car crash hands its vehicle over here with a launch time:
@@ -21,9 +21,9 @@ Public Class LiftController
     Public liftedEntity As Entity
     Public launchedTime As Date = Date.MinValue
     ''' <summary>Seconds a launched liftedEntity keeps striking what it touches.</summary>
-    Public launchTime As Double
+    Public launchStrikeSeconds As Double
     ''' <summary>Handles of what the launched liftedEntity has struck, each once.</summary>
-    Public sAsyncVars As New List(Of Integer)
+    Public launched_hits As New List(Of Integer)
 
     ''' <summary>The entity thrown last (by detachAndApplyVelocity or the mind grab), when, and what it struck.</summary>
     Public thrownEntity As Entity
@@ -35,13 +35,13 @@ Public Class LiftController
     ''' <summary>Stretches how long a throw strikes and a lift may take; 10 while time is frozen, else 1.</summary>
     Public TimeFactor As Double = 1.0
     ''' <summary>Set by a throw; UpdateFrame clears it and slows the wearer down.</summary>
-    Public bDeferredWCTimer As Boolean
+    Public bPendingSpeedClamp As Boolean
     ''' <summary>Stamped while the wearer jumps or is in the air pose; a grab then reaches the hand at once.</summary>
     Public lastActionTime As Date
 
-    ''' <summary>The lamp pole in the hand. isThrown asks for a spin; ThrowTimer counts its frames down to 0.</summary>
+    ''' <summary>The lamp pole in the hand. bSpinRequested asks for a spin; ThrowTimer counts its frames down to 0.</summary>
     Public TargetProp As Prop
-    Public isThrown As Boolean
+    Public bSpinRequested As Boolean
     Public ThrowTimer As Integer
 
     ' A grabbed entity is on its way to the hand until it is attached there.
@@ -61,8 +61,8 @@ Public Class LiftController
     Private Const ThrowingMs As Double = 250
 #End Region
 
-    Public Sub New(ByVal pScript As PortalScript.Effects)
-        _script = pScript
+    Public Sub New(ByVal pEffects As PortalScript.Effects)
+        _effects = pEffects
     End Sub
 
     ''' <summary>
@@ -94,12 +94,12 @@ Public Class LiftController
 
     ''' <summary>True while the lamp pole spins, and for a moment after a throw.</summary>
     Public Function IsThrowing() As Boolean
-        Return isThrown OrElse ThrowTimer > 0 OrElse
+        Return bSpinRequested OrElse ThrowTimer > 0 OrElse
             (THelper.Exists(thrownEntity) AndAlso Now.Subtract(thrown_ts).TotalMilliseconds < ThrowingMs)
     End Function
 
     ''' <summary>True when the last throw struck something.</summary>
-    Public Function handledByLastHit() As Boolean
+    Public Function lastThrowStruck() As Boolean
         Return thrown_hits.Count > 0
     End Function
 #End Region
@@ -110,13 +110,13 @@ Public Class LiftController
     ''' bInstant False). Nothing happens while something is held, or for the wearer itself.
     ''' </summary>
     Public Sub grabEntity(ByVal ent As Entity, ByVal bInstant As Boolean)
-        If Not canPickUpVehicle() OrElse Not THelper.Exists(ent) OrElse THelper.entityIs(ent, _script.user) Then Return
+        If Not canPickUpVehicle() OrElse Not THelper.Exists(ent) OrElse THelper.entityIs(ent, _effects.user) Then Return
         If ent.IsAttached() Then ent.Detach()
         liftedEntity = ent
         launchedTime = Date.MinValue
         _isRising = True
         _liftStart = Now
-        THelper.setEntityNoCollisionEntity(ent, _script.user, True)
+        THelper.setEntityNoCollisionEntity(ent, _effects.user, True)
     End Sub
 
     ''' <summary>The grab toggle: its one caller passes bGrab False, which drops what is held.</summary>
@@ -127,12 +127,12 @@ Public Class LiftController
     ''' <summary>Lets go of the held entity where it is, keeping its velocity, and ends a spin.</summary>
     Public Sub Release()
         If isHeld() Then
-            If liftedEntity.IsAttachedTo(_script.user) Then liftedEntity.Detach()
-            THelper.setEntityNoCollisionEntity(liftedEntity, _script.user, False)
+            If liftedEntity.IsAttachedTo(_effects.user) Then liftedEntity.Detach()
+            THelper.setEntityNoCollisionEntity(liftedEntity, _effects.user, False)
             liftedEntity = Nothing
         End If
         _isRising = False
-        isThrown = False
+        bSpinRequested = False
         ThrowTimer = 0
     End Sub
 
@@ -164,7 +164,7 @@ Public Class LiftController
         thrownEntity = ent
         thrown_ts = Now
         thrown_hits.Clear()
-        bDeferredWCTimer = True
+        bPendingSpeedClamp = True
     End Sub
 
     ''' <summary>
@@ -175,8 +175,8 @@ Public Class LiftController
         Dim ent As Entity = TargetProp
         If Not THelper.Exists(ent) Then ent = liftedEntity
         If Not THelper.Exists(ent) Then Return
-        For i As Integer = _script.protectedEntities.Count - 1 To 0 Step -1
-            If THelper.entityIs(_script.protectedEntities(i), ent) Then _script.protectedEntities.RemoveAt(i)
+        For i As Integer = _effects.protectedEntities.Count - 1 To 0 Step -1
+            If THelper.entityIs(_effects.protectedEntities(i), ent) Then _effects.protectedEntities.RemoveAt(i)
         Next
     End Sub
 #End Region
@@ -189,9 +189,9 @@ Public Class LiftController
     Private Sub attachHeld()
         _isRising = False
         If THelper.isPed(liftedEntity) Then
-            THelper.attachEntToEnt(liftedEntity, _script.user, 0, THelper.getPedBoneIndex(_script.user, HandBoneId), _script.suit.victim_handAttachOffset, Vector3.Zero, False, False, False, False, True)
+            THelper.attachEntToEnt(liftedEntity, _effects.user, 0, THelper.getPedBoneIndex(_effects.user, HandBoneId), _effects.suit.victim_handAttachOffset, Vector3.Zero, False, False, False, False, True)
         Else
-            THelper.attachEntToEnt(liftedEntity, _script.user, 0, 0, New Vector3(0, 0.6F, 2.2F), Vector3.Zero, False, False, False, False, True)
+            THelper.attachEntToEnt(liftedEntity, _effects.user, 0, 0, New Vector3(0, 0.6F, 2.2F), Vector3.Zero, False, False, False, False, True)
         End If
     End Sub
 
@@ -204,15 +204,15 @@ Public Class LiftController
     Public Sub FollowTarget()
         If Not isHeld() Then Return
         If _isRising Then
-            Dim handPos As Vector3 = _script.user.GetBoneCoord(Bone.IK_R_Hand)
+            Dim handPos As Vector3 = _effects.user.GetBoneCoord(Bone.IK_R_Hand)
             If liftedEntity.Position.DistanceTo(handPos) < 1.5F OrElse Now.Subtract(_liftStart).TotalMilliseconds > LiftMs * TimeFactor OrElse
                 Now.Subtract(lastActionTime).TotalMilliseconds < 200 Then
                 attachHeld()
             Else
                 If THelper.isPed(liftedEntity) Then THelper.setPedToRagdoll(DirectCast(liftedEntity, Ped), 1000, 1000, 0, True, True, False)
-                liftedEntity.Velocity = _script.user.Velocity + (handPos - liftedEntity.Position) * 5.0F
+                liftedEntity.Velocity = _effects.user.Velocity + (handPos - liftedEntity.Position) * 5.0F
             End If
-        ElseIf Not liftedEntity.IsAttachedTo(_script.user) Then
+        ElseIf Not liftedEntity.IsAttachedTo(_effects.user) Then
             attachHeld()
         End If
     End Sub
@@ -221,7 +221,7 @@ Public Class LiftController
     ''' Runs once a frame: keeps the held entity in the hand, runs the lamp-pole spin, and lets the thrown
     ''' and the launched entity strike what they touch until their time is up.
     ''' </summary>
-    Public Sub throwWeapons()
+    Public Sub frameTick()
         FollowTarget()
         spinTick()
 
@@ -234,8 +234,8 @@ Public Class LiftController
         End If
 
         If isLaunched() Then
-            If THelper.Exists(liftedEntity) AndAlso Now.Subtract(launchedTime).TotalMilliseconds < launchTime * 1000 * TimeFactor Then
-                strikeTouched(liftedEntity, sAsyncVars)
+            If THelper.Exists(liftedEntity) AndAlso Now.Subtract(launchedTime).TotalMilliseconds < launchStrikeSeconds * 1000 * TimeFactor Then
+                strikeTouched(liftedEntity, launched_hits)
             Else
                 liftedEntity = Nothing
                 launchedTime = Date.MinValue
@@ -244,12 +244,12 @@ Public Class LiftController
     End Sub
 
     ''' <summary>
-    ''' A spin asked for by isThrown turns the wearer two full turns, and whatever comes within 2.5 m of the
+    ''' A spin asked for by bSpinRequested turns the wearer two full turns, and whatever comes within 2.5 m of the
     ''' pole is struck outward, each once.
     ''' </summary>
     Private Sub spinTick()
-        If isThrown Then
-            isThrown = False
+        If bSpinRequested Then
+            bSpinRequested = False
             ThrowTimer = SpinFrames
             _spinHits.Clear()
         End If
@@ -259,11 +259,11 @@ Public Class LiftController
                 ThrowTimer = 0
                 Return
             End If
-            _script.user.Heading += SpinStepDegrees
+            _effects.user.Heading += SpinStepDegrees
             For Each e As Entity In World.GetNearbyEntities(TargetProp.Position, 2.5F)
                 Try
                     If canStrike(e, TargetProp, _spinHits) Then
-                        strike(e, Vector3.Normalize(e.Position - _script.user.Position) * 20.0F + Vector3.WorldUp * 5.0F)
+                        strike(e, Vector3.Normalize(e.Position - _effects.user.Position) * 20.0F + Vector3.WorldUp * 5.0F)
                         _spinHits.Add(e.Handle)
                     End If
                 Catch
@@ -288,8 +288,8 @@ Public Class LiftController
 
     ''' <summary>What rides in or on the striker (its driver, say) is carried along, not struck.</summary>
     Private Function canStrike(ByVal e As Entity, ByVal striker As Entity, ByVal hits As List(Of Integer)) As Boolean
-        Return THelper.Exists(e) AndAlso Not THelper.entityIs(e, striker) AndAlso Not THelper.entityIs(e, _script.user) AndAlso
-            Not hits.Contains(e.Handle) AndAlso Not THelper.entityListContains(_script.protectedEntities, e.Handle) AndAlso
+        Return THelper.Exists(e) AndAlso Not THelper.entityIs(e, striker) AndAlso Not THelper.entityIs(e, _effects.user) AndAlso
+            Not hits.Contains(e.Handle) AndAlso Not THelper.entityListContains(_effects.protectedEntities, e.Handle) AndAlso
             Not e.IsAttachedTo(striker) AndAlso Not (THelper.isPed(e) AndAlso THelper.entityIs(DirectCast(e, Ped).CurrentVehicle, striker))
     End Function
 
@@ -300,7 +300,7 @@ Public Class LiftController
     Private Sub strike(ByVal e As Entity, ByVal push As Vector3)
         If THelper.isPed(e) Then
             THelper.setPedToRagdoll(DirectCast(e, Ped), 1000, 1000, 0, True, True, False)
-            THelper.damagePed(DirectCast(e, Ped), CInt(push.Length() * 4 * _script.damageCoef), 1)
+            THelper.damagePed(DirectCast(e, Ped), CInt(push.Length() * 4 * _effects.damageCoef), 1)
         ElseIf THelper.isVehicle(e) Then
             THelper.damageVehicleVisual(DirectCast(e, Vehicle), e.Position - Vector3.Normalize(push), 200, 200, 0, 1, 0.2)
         End If

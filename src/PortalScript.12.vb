@@ -21,7 +21,7 @@ Partial Public Class PortalScript
             ElseIf thanosEnt.specialAttack = SpecialAttackType.melee Then
                 Return 3 '3 Seconds
             ElseIf thanosEnt.specialAttack = SpecialAttackType.thrownEnt Then
-                If thanosEnt.liftThrown.handledByLastHit() Then
+                If thanosEnt.liftThrown.lastThrowStruck() Then
                     Return 3
                 Else
                     Return 15 '15 Seconds

@@ -57,11 +57,11 @@ Partial Public Class PortalScript
             CheckSelfCollision()
             UpdateJumpAttack()
 
-            liftThrown.throwWeapons()
+            liftThrown.frameTick()
 
-            If (liftThrown.bDeferredWCTimer) Then
+            If (liftThrown.bPendingSpeedClamp) Then
                 ' The flag is cleared first so the speed is clamped only once per request.
-                liftThrown.bDeferredWCTimer = False
+                liftThrown.bPendingSpeedClamp = False
                 ClampVelocity(8.0)
             End If
 

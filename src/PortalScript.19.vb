@@ -86,8 +86,8 @@ Partial Public Class PortalScript
                         With liftThrown
                             .liftedEntity = _liftVehicle
                             .launchedTime = Now
-                            .launchTime = 5.0
-                            .sAsyncVars.Clear()
+                            .launchStrikeSeconds = 5.0
+                            .launched_hits.Clear()
                         End With
 
                         _stageStartTime = Now
@@ -112,8 +112,8 @@ Partial Public Class PortalScript
                         With liftThrown
                             .liftedEntity = _liftVehicle
                             .launchedTime = Now
-                            .launchTime = 5.0
-                            .sAsyncVars.Clear()
+                            .launchStrikeSeconds = 5.0
+                            .launched_hits.Clear()
                         End With
                         TargetState = 3
                         _stageStartTime = Now

@@ -225,7 +225,7 @@ Partial Public Class PortalScript
         Private Sub StartLift()
             ' The lift controller takes over the held prop from here on.
             liftThrown.TargetProp = Me._grabbedProp2
-            liftThrown.isThrown = True
+            liftThrown.bSpinRequested = True
             liftThrown.setMindControl_protectEnt(False)
             _isLifting = True
 
