@@ -191,7 +191,7 @@ Public Class NewsScript
             _lastUpdateRequest = Now
             LoadLastSeenId()
             downloadNews(GetNewsUrl() & TokenDecoder.LatestNewsQuery & CStr(lastSeenId), Nothing)
-            loadNews()
+            waitForReply()
             ' Both error replies become "-1", and that value is cached too, so a failure is
             ' returned for the next 10 minutes unless forced.
             If sLastNews.StartsWith(TokenDecoder.LatestErrorPrefix) Then sLastNews = "-1"
@@ -208,16 +208,16 @@ Public Class NewsScript
 
     ''' <summary>Get list of news.</summary>
     Private Function getNewsList() As List(Of String)
-        Dim _lastPostRequest As Date = Now
+        Dim requestStart As Date = Now
         LoadLastNewsId()
         downloadNews(GetNewsUrl() & TokenDecoder.NewsListQuery & CStr(lastNewsId), Nothing)
-        loadNews()
+        waitForReply()
         GTA.UI.ShowSubtitle(TokenDecoder.LoadingNewsText)
 
         ' The loading subtitle stays up for at least 1.5 s, counted from before the download, so a
-        ' fast reply still shows it; a slow reply adds no extra wait because loadNews has already
+        ' fast reply still shows it; a slow reply adds no extra wait because waitForReply has already
         ' blocked.
-        While (Now.Subtract(_lastPostRequest).TotalMilliseconds < 1500)
+        While (Now.Subtract(requestStart).TotalMilliseconds < 1500)
             GTA.Script.Wait(5)
         End While
         GTA.UI.ShowSubtitle(TokenDecoder.NewsLoadedText, 100)
@@ -244,39 +244,39 @@ Public Class NewsScript
     End Function
 
     ''' <summary>Show a news item, downloading it if it is not saved yet.</summary>
-    Private Function ShowNews(ByVal nIndex As Integer) As Boolean
+    Private Function ShowNews(ByVal nNewsId As Integer) As Boolean
         Dim arr As String()
         Try
             'Read saved news.
-            Dim sIndex As String = ""
+            Dim sSavedLine As String = ""
             For Each ln As String In oldNews
                 ' Matching on the id followed by ";" keeps id 1 from matching 12. Only six-field
                 ' lines count as complete; shorter saved lines fall through to a download.
-                If ln.StartsWith(CStr(nIndex) & ";") Then
+                If ln.StartsWith(CStr(nNewsId) & ";") Then
                     Dim parts As String() = ln.Split(";"c)
                     If parts.Count = 6 Then
-                        sIndex = ln
+                        sSavedLine = ln
                         Exit For
                     End If
                 End If
             Next
 
             'Takes the reference of the news.
-            If sIndex <> "" Then
-                arr = sIndex.Split(";"c)
+            If sSavedLine <> "" Then
+                arr = sSavedLine.Split(";"c)
             Else
-                downloadNews(GetNewsUrl() & TokenDecoder.NewsItemQuery & CStr(nIndex), Nothing)
-                loadNews()
+                downloadNews(GetNewsUrl() & TokenDecoder.NewsItemQuery & CStr(nNewsId), Nothing)
+                waitForReply()
                 If sLastNews.StartsWith(TokenDecoder.NewsErrorPrefix) Then
                     THelper.showMessage(sLastNews, TokenDecoder.NewsErrorTitle, False, "Ok", True)
                     Return True
                 End If
                 If sLastNews = "nf" OrElse sLastNews = "" Then
-                    If CBool(THelper.showMessage(TokenDecoder.NewsNotFoundText, TokenDecoder.NewsNotFoundTitle, True, "Ok", True)) Then
+                    If THelper.showMessage(TokenDecoder.NewsNotFoundText, TokenDecoder.NewsNotFoundTitle, True, "Ok", True) Then
                         ' Searches from the end, so only the newest saved entry with this id is
                         ' removed.
                         For n As Integer = oldNews.Count - 1 To 0 Step -1
-                            If oldNews(n).StartsWith(CStr(nIndex) & ";") Then
+                            If oldNews(n).StartsWith(CStr(nNewsId) & ";") Then
                                 oldNews.RemoveAt(n)
                                 Exit For
                             End If
@@ -293,7 +293,7 @@ Public Class NewsScript
                 ' matches, the reply is not added to the history.
                 If arr.Count = 6 Then
                     For n As Integer = 0 To oldNews.Count - 1
-                        If oldNews(n).StartsWith(CStr(nIndex) & ";") Then
+                        If oldNews(n).StartsWith(CStr(nNewsId) & ";") Then
                             oldNews(n) = sLastNews.Trim
                             Exit For
                         End If
@@ -319,7 +319,7 @@ Public Class NewsScript
                 ' marker leaves that text empty.
                 If link <> "" Then sButton = buttonText
 
-                If CBool(THelper.showMessage(sMessage, title, link <> "", sButton, True)) Then 'Show a button to view the full news if it exists.
+                If THelper.showMessage(sMessage, title, link <> "", sButton, True) Then 'Show a button to view the full news if it exists.
                     If link <> "" Then
                         Dim sWebLink As String = GetWebLink(link)
                         If sWebLink <> "" Then
@@ -502,7 +502,7 @@ Public Class NewsScript
                         If menu.GetSelectedItem().name = TokenDecoder.ToggleItemKey Then
                             ToggleFlag = Not ToggleFlag
                             menu.GetSelectedItem().value = CStr(ToggleFlag)
-                            RefreshNewsDisplay()
+                            SaveToggleFlag()
                         Else
                             ' CInt throws if an item name is not numeric, which ends the menu
                             ' through the outer Catch.
@@ -528,7 +528,7 @@ Public Class NewsScript
     End Sub
 
     ''' <summary>Save the menu setting.</summary>
-    Public Sub RefreshNewsDisplay()
+    Public Sub SaveToggleFlag()
         Dim ini As New IniFile(GetNewsFilePath())
         ini.WriteBool(TokenDecoder.ToggleSection, TokenDecoder.ToggleKey, ToggleFlag)
     End Sub
@@ -541,7 +541,7 @@ Public Class NewsScript
         Dim request As WebClient = New WebClient()
         _currentRequest = request
         ' The handler sets UpdateOk only on this request's success, so a failed or cancelled
-        ' download leaves the default text and loadNews waits the full 5 s, and a late reply to an
+        ' download leaves the default text and waitForReply waits the full 5 s, and a late reply to an
         ' earlier request is dropped.
         AddHandler request.DownloadStringCompleted, AddressOf DownloadCompleted
         request.Headers = pHeader
@@ -557,11 +557,11 @@ Public Class NewsScript
         End If
     End Sub
 
-    Private Function loadNews() As String
+    Private Function waitForReply() As String
         'Waiting for update.
-        Dim dt As Date = Now
+        Dim waitStart As Date = Now
         ' Polls for up to 5000 ms in 5 ms steps while the game keeps running.
-        While Not UpdateOk AndAlso Now.Subtract(dt).TotalMilliseconds < 5000
+        While Not UpdateOk AndAlso Now.Subtract(waitStart).TotalMilliseconds < 5000
             GTA.Script.Wait(5)
         End While
         ' Reset so the next call waits for its own reply rather than returning at once.
