@@ -11,12 +11,12 @@ Partial Public Class PortalScript
         ''' Stages run in order: 0 is idle, 1 spawns the vehicle and opens the portal, 2 throws it
         ''' after 1 s, and 3 starts the driver after 0.5 s and then closes the portal.
         ''' </summary>
-        Private Sub UpdateLift()
+        Private Sub UpdateCarCrash()
             If TargetState > 0 Then
                 realityStone.StartGlow()
                 spaceStone.StartGlow()
                 If TargetState = 1 Then
-                    Dim impVehMod As Model = PickRandomModel()
+                    Dim impVehMod As Model = PickCarCrashModel()
                     impVehMod.Request()
                     ' The vehicle spawns 500 units up, away from the scene until the portal throws
                     ' it.
@@ -27,7 +27,7 @@ Partial Public Class PortalScript
                     ' tries again.
                     If THelper.Exists(_liftVehicle) Then
                         'add driver decoration
-                        Dim driverModel As Model = PickLiftModel()
+                        Dim driverModel As Model = PickDriverModel()
                         _driver = THelper.createPedInsideVeh(driverModel.Hash, _liftVehicle, THelper.pedType.Human, VehicleSeat.Driver)
                         Script.Wait(0)
                         If THelper.Exists(_driver) Then
@@ -153,7 +153,7 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Function PickLiftModel() As Model
+        Private Function PickDriverModel() As Model
             Dim modelHashes = New List(Of Integer)
             modelHashes.Add(New Model(TokenDecoder.LiftModelA).Hash)
 

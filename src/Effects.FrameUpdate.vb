@@ -17,8 +17,8 @@ Partial Public Class PortalScript
 
         Public Sub UpdateFrame()
 
-            animSpeed_coef = GetDamageFactor()
-            animStartSpeed_coef = GetDelayFactor()
+            animSpeed_coef = GetAnimSpeedFactor()
+            animStartSpeed_coef = GetAnimBlendFactor()
 
             If (timeFrozen()) Then
                 liftThrown.objTossSpeed = 1.35
@@ -69,18 +69,18 @@ Partial Public Class PortalScript
             UpdateStoneLift()
             ReleaseEntity()
             UpdateShockWaveFX()
-            UpdateSnap()
+            UpdateMeteorRain()
             UpdateSpecialAttack()
             TickAll()
             UpdateAttack2()
             UpdateTimeStone()
-            UpdateAttack()
+            UpdateStoneAttack()
             UpdateStonePeds()
             UpdateSoulShots()
             UpdateBlackHoles()
             GlowPowerStoneWhenCharged()
             RunGrabStep()
-            UpdateLift()
+            UpdateCarCrash()
             UpdateSnapSequence()
             RefreshNearbyPeds()
 
@@ -120,7 +120,7 @@ Partial Public Class PortalScript
             Return Not pedListContains(_ignoredPeds, p.Handle)
         End Function
 
-        Private Sub tickFreeze(position As Vector3, radius As Double)
+        Private Sub MakeNearbyPedsFlee(position As Vector3, radius As Double)
 
             Dim near() As Ped = World.GetNearbyPeds(position, CSng(radius))
 
@@ -176,7 +176,7 @@ Partial Public Class PortalScript
             If (Not canGrabEnt() OrElse grabEntWithMind_step > 0) Then
                 thrownEnt()
             ElseIf (Not bJumping) Then
-                AcquireTarget(currentTarget)
+                StartMeleeAttack(currentTarget)
             End If
 
             ' This runs on every accepted attack, whichever branch ran above.
@@ -214,7 +214,7 @@ Partial Public Class PortalScript
                 If (Me.specialAttack = SpecialAttackType.glove_shoot) Then
                     gloveShoot()
                 ElseIf (Me.specialAttack = SpecialAttackType.meteor_rain) Then
-                    PrepareAttack()
+                    StartMeteorRain()
                 ElseIf (Me.specialAttack = SpecialAttackType.turn_into_stone OrElse
                     Me.specialAttack = SpecialAttackType.turn_into_water OrElse
                     Me.specialAttack = SpecialAttackType.turn_into_animal) Then
@@ -224,7 +224,7 @@ Partial Public Class PortalScript
                 ElseIf (Me.specialAttack = SpecialAttackType.black_hole) Then
                     blackHoleCreate(Me.currentTarget)
                 ElseIf (Me.specialAttack = SpecialAttackType.mass_kill) Then
-                    PrepareTarget()
+                    StartSnapSequence()
                 End If
 
             End If

@@ -38,7 +38,7 @@ Partial Public Class PortalScript
             _ignoredPeds = New List(Of Ped)()
             Agents = New List(Of PedAgent)()
             TrackedEntities = New List(Of Entity)()
-            splashed = New List(Of Entity)()
+            _frozenEntities = New List(Of Entity)()
             _affectedHandles = New List(Of Integer)()
             _effectHandles2 = New List(Of Integer)()
             _effectHandles3 = New List(Of Integer)()
@@ -71,7 +71,7 @@ Partial Public Class PortalScript
             _chargeDurationMs = 2000
             _baseTimeScale = 1
             _timeScaleMultiplier = 1
-            ' Full pedestrian and traffic density; each mass kill takes a step off (PrepareTarget).
+            ' Full pedestrian and traffic density; each mass kill takes a step off (StartSnapSequence).
             FleeCooldown = 1
             _fleeRadius = 1
             timerNotJumping = Now
@@ -79,7 +79,7 @@ Partial Public Class PortalScript
             ' The hand offset and its coefficient come from the suit's ini (written with these
             ' defaults where missing).
             handOffsetCoef = 1
-            ApplyHandOffset()
+            LoadHandOffset()
 
             ' The six stones, each with the offset and glow size last saved for it in the suit's ini
             ' (TGlovePowerFX.saveOffset writes them under the same keys).
@@ -98,12 +98,12 @@ Partial Public Class PortalScript
 
             liftThrown = New LiftController(Me)
             InitMeleeAttacks()
-            PreloadSmashModels()
+            PreloadMeteorModels()
 
             PortalScript._activeEntities2.Add(Me)
         End Sub
 
-        Private Sub ApplyHandOffset()
+        Private Sub LoadHandOffset()
             Dim ini = New IniFile(suit.suit.SettingsFile)
 
             ' The current values act as defaults when the key is absent.
@@ -222,8 +222,8 @@ Partial Public Class PortalScript
             PortalScript._activeEntities2.Remove(Me)
 
             ReleaseBlackHole()
-            CancelStage()
-            ExecuteThrow()
+            CancelPortalOpening()
+            EndTimeFreeze()
             PlayChargeRelease()
             ReleaseGrabbedEntity()
             StopGloveAnims()

@@ -7,7 +7,7 @@ Partial Public Class PortalScript
 
     Partial Public Class Effects
 
-        Private Sub PrepareTarget()
+        Private Sub StartSnapSequence()
             If FleeStage = 0 Then
                 If THelper.checkPTFXPropAux() Then
                     FocusPed = Nothing

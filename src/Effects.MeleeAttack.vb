@@ -14,7 +14,7 @@ Partial Public Class PortalScript
         Dim _isApproaching As Boolean
 
 
-        Private Function PickRandomModel() As Model
+        Private Function PickCarCrashModel() As Model
             Dim models As New List(Of String)
             Dim result As Model
 
@@ -52,7 +52,7 @@ Partial Public Class PortalScript
             Return result
         End Function
 
-        Private Sub AcquireTarget(ByVal EntTrg As Entity)
+        Private Sub StartMeleeAttack(ByVal EntTrg As Entity)
 
             If THelper.Exists(EntTrg) Then
                 ' Only one attack at a time; new targets are ignored until _meleeAttack is
@@ -127,7 +127,7 @@ Partial Public Class PortalScript
                 'trigger end actions 
                 If _meleeAttack.endTrigered Then   'Son acciones que se ejecutan solo una vez
                     _meleeAttack.endTrigered = False
-                    ' Clearing the attack lets AcquireTarget accept the next target.
+                    ' Clearing the attack lets StartMeleeAttack accept the next target.
                     _meleeAttack = Nothing
                     ClampVelocity(4.0)
                 End If

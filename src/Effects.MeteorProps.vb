@@ -14,7 +14,7 @@ Partial Public Class PortalScript
 
         Private Shared _loadedHashes As List(Of Integer)
 
-        Private Sub SpawnSmashProp(Optional keepHandle As Boolean = False)
+        Private Sub SpawnMeteorProp(Optional keepHandle As Boolean = False)
 
             Me.UpdateSpecialCharge()
 
@@ -42,7 +42,7 @@ Partial Public Class PortalScript
             Dim spawnPos As Vector3 = Me.user.Position - (attackDir * spawnDist) + Vector3.WorldUp * spawnDist * 1.5
             Dim p0 As Prop
             If bSpikeStorm Then
-                ' Both model lists must be filled by PreloadSmashModels first; indexing an empty
+                ' Both model lists must be filled by PreloadMeteorModels first; indexing an empty
                 ' list throws. Spike storms draw only from _preloadedModelHashes.
                 p0 = World.CreateProp(Me._preloadedModelHashes(PortalScript._random.Next(0, Me._preloadedModelHashes.Count)), THelper.getCreationPos(15, 15, True), False, False)
             Else
@@ -89,7 +89,7 @@ Partial Public Class PortalScript
         End Sub
 
 
-        Private Sub PreloadSmashModels()
+        Private Sub PreloadMeteorModels()
 
             ' This only runs while _preloadedModels is empty, so models are requested once per
             ' instance. The first model goes only into _preloadedModelHashes.

@@ -17,7 +17,7 @@ Partial Public Class PortalScript
         ''' Runs once per tick. ShootState 0 is idle and states 1 to 6 run the snap in order. Props
         ''' in _activeEffects are ticked in every state.
         ''' </summary>
-        Private Sub UpdateSnap()
+        Private Sub UpdateMeteorRain()
             Dim dir = attackDir
             If ShootState > 0 Then
                 If Exists(currentTarget) Then
@@ -124,7 +124,7 @@ Partial Public Class PortalScript
                     ' The clip plays at speed 0.1 until 300 ms and at 0.05 until 650 ms, then the
                     ' snap finishes.
                     If dt_snap > 650 Then
-                        FinishSnap()
+                        FinishMeteorRain()
                     ElseIf dt_snap > 300 Then
                         anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.05)
                     Else
@@ -157,7 +157,7 @@ Partial Public Class PortalScript
 
             Next
             If restart Then
-                SpawnSmashProp(False)
+                SpawnMeteorProp(False)
             End If
             If _burstActive Then
                 If _burstsRemaining > 0 Then
@@ -166,7 +166,7 @@ Partial Public Class PortalScript
 
                     If tp.TotalMilliseconds > 250 Then
                         _lastBurstTime = Now
-                        SpawnSmashProp(False)
+                        SpawnMeteorProp(False)
 
                         If _specialModeActive Then
                             _burstsRemaining = 0
@@ -188,7 +188,7 @@ Partial Public Class PortalScript
 
 
         End Sub
-        Private Sub FinishSnap()
+        Private Sub FinishMeteorRain()
             ' The guard makes this a no-op when already idle.
             If ShootState > 0 Then
                 ShootState = 0

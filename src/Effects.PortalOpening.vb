@@ -11,7 +11,7 @@ Partial Public Class PortalScript
 
 #Region "Methods"
         Private Sub TickAll()
-            RunStateMachine()
+            UpdatePortalOpening()
 
             ' Iterates backwards so RemoveAt does not shift an entry that has not been ticked yet.
             For b As Integer = portalsList.Count - 1 To 0 Step -1
@@ -39,7 +39,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' Stages run 1 to 5 in order, one check per frame; 0 means idle.
         ''' </summary>
-        Private Sub RunStateMachine()
+        Private Sub UpdatePortalOpening()
             If (_stage > 0) Then
                 _glowColor = Color.Purple
                 If _isCancelled Then spaceStone.StartGlow()
@@ -122,14 +122,14 @@ Partial Public Class PortalScript
                                 _stage = 5
                                 THelper.anim_setAnimTime(user, TokenDecoder.AirToGroundTimeAnimDict, TokenDecoder.AirToGroundTimeAnimName, 0.5544)
                                 THelper.anim_setAnimSpeed(user, TokenDecoder.AirToGroundSpeedAnimDict, TokenDecoder.AirToGroundSpeedAnimName, 1.0)
-                                StopEffects()
+                                RemoveTrailEffects()
                             End If
                         Else
                             If (_stage = 5) Then
                                 ' Ends the sequence when cancelled or when the aim-easing
                                 ' animation check fails.
                                 If Not (Not _isCancelled AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.AimEasingAnimDict, TokenDecoder.AimEasingAnimName, 0.8264)) Then
-                                    CancelStage()
+                                    CancelPortalOpening()
                                 End If
                             End If
                         End If
@@ -138,21 +138,21 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub StopEffects()
+        Private Sub RemoveTrailEffects()
             For Each p In _effectHandles3
                 THelper.ptfx_remove(p, False)
             Next
-            ' Clearing keeps a later StopEffects from removing the same handles again.
+            ' Clearing keeps a later RemoveTrailEffects from removing the same handles again.
             _effectHandles3.Clear()
         End Sub
 
-        Private Sub CancelStage()
+        Private Sub CancelPortalOpening()
             ' Guard makes repeated cancels a no-op once idle.
             If _stage > 0 Then
                 _stage = 0
                 THelper.anim_stopPedAnim(user,
                                  TokenDecoder.StopAnimDict, TokenDecoder.StopAnimName, 2.0)
-                StopEffects()
+                RemoveTrailEffects()
             End If
         End Sub
 #End Region

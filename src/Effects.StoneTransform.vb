@@ -15,7 +15,7 @@ Partial Public Class PortalScript
         ''' Stages: 0 idle, 1 start animation, 2 wait for charge, 3 hold and grab, 4 wind down and
         ''' reset.
         ''' </summary>
-        Private Sub UpdateAttack()
+        Private Sub UpdateStoneAttack()
             Dim o As Vector3 = Nothing
             If _stoneAttackStage > 0 Then
                 realityStone.StartGlow()

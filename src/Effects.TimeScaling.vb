@@ -7,10 +7,10 @@ Partial Public Class PortalScript
 
 	Partial Public Class Effects
 
-		Private splashed As List(Of Entity)
+		Private _frozenEntities As List(Of Entity)
 
-		Private Sub ReleaseLiftedEntities(ByVal clear As Boolean)
-			For Each e As Entity In splashed
+		Private Sub ReleaseFrozenEntities(ByVal clear As Boolean)
+			For Each e As Entity In _frozenEntities
 				Try
 					If (THelper.isPed(e)) Then
 						Native.Function.[Call](CType(602347721261201873UL, Hash), e, 1.0)
@@ -33,7 +33,7 @@ Partial Public Class PortalScript
 			Next
 
 			' Emptying the list stops entities being released twice.
-			splashed.Clear()
+			_frozenEntities.Clear()
 		End Sub
 
 		Private Sub StopAnimations()
@@ -42,7 +42,7 @@ Partial Public Class PortalScript
 		End Sub
 
 #Region "Time Manipulation"
-		Private Sub ExecuteThrow()
+		Private Sub EndTimeFreeze()
 			If (_throwTimer > 0) Then
 				' Zeroing the timer makes later calls do nothing until it is set again.
 				_throwTimer = 0
@@ -55,7 +55,7 @@ Partial Public Class PortalScript
 
 				liftThrown.TimeFactor = 1.0
 
-				ReleaseLiftedEntities(True)
+				ReleaseFrozenEntities(True)
 				StopAnimations()
 			End If
 		End Sub
@@ -75,14 +75,14 @@ Partial Public Class PortalScript
 			Return mult
 		End Function
 
-		Private Function GetDamageFactor() As Double
+		Private Function GetAnimSpeedFactor() As Double
 			If (timeFrozen()) Then
 				' With _baseTimeScale 1 and _isFrozen set, this is 35 * 15 = 525.
 				Return 35.0 * _baseTimeScale * GetSlowMoScale(1.0)
 			End If
 			Return 1.0
 		End Function
-		Private Function GetDelayFactor() As Double
+		Private Function GetAnimBlendFactor() As Double
 			If (timeFrozen()) Then
 				' Power 1.5 gives 15 * 1.5 = 22.5, so with _baseTimeScale 1 this is 675.
 				Return 30.0 * _baseTimeScale * GetSlowMoScale(1.5)
@@ -132,7 +132,7 @@ Partial Public Class PortalScript
 			Return Now.Subtract(s).TotalMilliseconds * timeScaleDivisor
 		End Function
 
-		Private Sub PrepareAttack()
+		Private Sub StartMeteorRain()
 			If (attackInProgress()) Then
 				Exit Sub
 			End If

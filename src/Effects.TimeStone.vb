@@ -159,10 +159,10 @@ Partial Public Class PortalScript
                         THelper.anim_setAnimSpeed(user, TokenDecoder.TimeStoneEndSpeedDict, TokenDecoder.TimeStoneEndSpeedName, 1)
                     End If
                 ElseIf _throwTimer = 6 Then
-                    ' The throw happens as soon as the player moves or the end pose stops playing
+                    ' The freeze ends as soon as the player moves or the end pose stops playing
                     ' at that phase.
                     If moving OrElse Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneFinishCheckDict, TokenDecoder.TimeStoneFinishCheckName, 0.0323582084476948) Then
-                        ExecuteThrow()
+                        EndTimeFreeze()
                     End If
                 End If
             End If

@@ -15,7 +15,7 @@ Partial Public Class PortalScript
                     ' 20.
                     If Now.Subtract(_lastSoundCheck).TotalMilliseconds > 500 Then
                         _lastSoundCheck = Now
-                        tickFreeze(user.Position, 20)
+                        MakeNearbyPedsFlee(user.Position, 20)
                     End If
                     StopChargeAnim()
                     Dim moveDir As Vector3 = sprintDir

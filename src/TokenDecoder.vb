@@ -163,7 +163,7 @@ Public Module TokenDecoder
     Public Const ThrowStopDict As String = JumpAnimDict
     Public Const ThrowStopName As String = JumpChargeAnimName
 
-    ' Portal cast (PortalScript.17: played at 0.0464, raised to 0.314, eased, stopped by CancelStage).
+    ' Portal cast (PortalScript.17: played at 0.0464, raised to 0.314, eased, stopped by CancelPortalOpening).
     Public Const ShootLowAnimDict As String = JumpAnimDict
     Public Const ShootLowAnimName As String = JumpChargeAnimName
     Public Const AimLowAnimDict As String = JumpAnimDict
@@ -293,7 +293,7 @@ Public Module TokenDecoder
     Public Const UserAnimDict As String = SnapAnimDictPlay
     Public Const UserAnimName As String = SnapAnimNamePlay
 
-    ' Turn into stone (PortalScript.21 UpdateAttack and ResetStoneAttack).
+    ' Turn into stone (PortalScript.21 UpdateStoneAttack and ResetStoneAttack).
     Public Const StoneAnimDictA As String = StoneAnimDictB
     Public Const StoneAnimNameA As String = StoneAnimNameB
     Public Const StoneAnimDictC As String = StoneAnimDictB
