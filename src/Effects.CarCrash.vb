@@ -16,11 +16,11 @@ Partial Public Class PortalScript
                 realityStone.StartGlow()
                 spaceStone.StartGlow()
                 If TargetState = 1 Then
-                    Dim impVehMod As Model = PickCarCrashModel()
-                    impVehMod.Request()
+                    Dim vehicleModel As Model = PickCarCrashModel()
+                    vehicleModel.Request()
                     ' The vehicle spawns 500 units up, away from the scene until the portal throws
                     ' it.
-                    _liftVehicle = World.CreateVehicle(impVehMod, THelper.getCreationPos(150.0, 15.0, True) + Vector3.WorldUp * 500.0F, 0.0F)
+                    _liftVehicle = World.CreateVehicle(vehicleModel, THelper.getCreationPos(150.0, 15.0, True) + Vector3.WorldUp * 500.0F, 0.0F)
                     ' Yields one frame so the new entity can be checked.
                     Script.Wait(0)
                     ' If the vehicle failed to appear, the state stays at 1, so the next update
@@ -44,38 +44,38 @@ Partial Public Class PortalScript
                         If _random.NextDouble() < 0.5 Then portalOffHeading += 180.0 * _random.NextDouble()
 
                         Dim spawnOffsetDist As Double = 10.0
-                        Dim offsetSeparation As Double = 10.0
+                        Dim liftHeight As Double = 10.0
                         ' Portal size and lift height scale with the model's size. For example, a
                         ' length of 5 gives a scale of 0.75 and a lift of 9.25.
-                        Dim portalScale As Double = impVehMod.GetDimensions().Length() * 0.15
-                        offsetSeparation = impVehMod.GetDimensions().Length() * 1.85
-                        targCoords += Vector3.WorldUp * CSng(offsetSeparation)
+                        Dim portalScale As Double = vehicleModel.GetDimensions().Length() * 0.15
+                        liftHeight = vehicleModel.GetDimensions().Length() * 1.85
+                        targCoords += Vector3.WorldUp * CSng(liftHeight)
                         If _liftVehicle.Model.IsPlane Then spawnOffsetDist = 30.0
-                        Dim spawnLift As Vector3 = targCoords + (THelper.HeadingToDirection(portalOffHeading) * CSng(spawnOffsetDist))
-                        Dim rayRes As RaycastResult = World.Raycast(Me.CheckedTarget.Position, spawnLift, IntersectOptions.Map, Me.CheckedTarget)
-                        Dim res As Byte = 0
+                        Dim portalPos As Vector3 = targCoords + (THelper.HeadingToDirection(portalOffHeading) * CSng(spawnOffsetDist))
+                        Dim rayRes As RaycastResult = World.Raycast(Me.CheckedTarget.Position, portalPos, IntersectOptions.Map, Me.CheckedTarget)
+                        Dim tries As Byte = 0
                         ' Turns 45 degrees per retry until the path from the target is clear of
                         ' map geometry. After nine misses the spawn falls back to the point
                         ' directly above the target.
                         While rayRes.DitHitAnything
                             portalOffHeading += 45.0
-                            spawnLift = targCoords + (THelper.HeadingToDirection(portalOffHeading) * CSng(spawnOffsetDist))
-                            res += CByte(1)
-                            If res > 8 Then spawnLift = targCoords : Exit While
-                            rayRes = World.Raycast(Me.CheckedTarget.Position, spawnLift, IntersectOptions.Map, Me.CheckedTarget)
+                            portalPos = targCoords + (THelper.HeadingToDirection(portalOffHeading) * CSng(spawnOffsetDist))
+                            tries += CByte(1)
+                            If tries > 8 Then portalPos = targCoords : Exit While
+                            rayRes = World.Raycast(Me.CheckedTarget.Position, portalPos, IntersectOptions.Map, Me.CheckedTarget)
                         End While
 
                         If _liftVehicle.Model.IsCar AndAlso _random.NextDouble() < 0.5 AndAlso Not THelper.isEntInAir(Me.CheckedTarget) Then
-                            Dim nPos As Vector3 = World.GetNextPositionOnStreet(spawnLift)
+                            Dim streetPos As Vector3 = World.GetNextPositionOnStreet(portalPos)
                             ' Only uses a street point more than 5 m away with a clear line to the
                             ' target.
-                            If nPos.DistanceTo(CheckedTarget.Position) > 5.0F Then
-                                rayRes = World.Raycast(nPos + Vector3.WorldUp, CheckedTarget.Position, IntersectOptions.Map, Me.CheckedTarget)
-                                If Not rayRes.DitHitAnything Then spawnLift = nPos + (Vector3.WorldUp * 3.0F)
+                            If streetPos.DistanceTo(CheckedTarget.Position) > 5.0F Then
+                                rayRes = World.Raycast(streetPos + Vector3.WorldUp, CheckedTarget.Position, IntersectOptions.Map, Me.CheckedTarget)
+                                If Not rayRes.DitHitAnything Then portalPos = streetPos + (Vector3.WorldUp * 3.0F)
                             End If
                         End If
 
-                        targCoords = spawnLift
+                        targCoords = portalPos
 
                         _portal = createPortal(targCoords, Vector3.Normalize(CheckedTarget.Position - targCoords), False, targCoords, portalScale)
                         _portal.bAttackMode = True
@@ -100,11 +100,11 @@ Partial Public Class PortalScript
                         Dim vel As Vector3 = Vector3.Normalize((Me.CheckedTarget.Position + (CheckedTarget.Velocity * 0.35F)) - _portal.destPos)
                         Native.Function.Call(CType(1028689870813569457L, Hash), _liftVehicle, 200.0)
                         _liftVehicle.StartAlarm()
-                        Dim firSpd As Double = 1.0
-                        If TargetPhase = 2 Then firSpd = 1.5
+                        Dim speedCoef As Double = 1.0
+                        If TargetPhase = 2 Then speedCoef = 1.5
                         ' The launch speed is at least 45, or twice the target's speed, times 1.5
                         ' in phase 2. For example, a target at 30 gives 60, or 90 in phase 2.
-                        _portal.teleportToDest(Me._liftVehicle, vel * System.Math.Max(45.0F, Me.CheckedTarget.Velocity.Length() * 2.0F) * CSng(firSpd), vel)
+                        _portal.teleportToDest(Me._liftVehicle, vel * System.Math.Max(45.0F, Me.CheckedTarget.Velocity.Length() * 2.0F) * CSng(speedCoef), vel)
                         _liftVehicle.Rotation = THelper.directionToRotation(vel, 0.0)
                         _liftVehicle.ApplyForce(vel * 1.0F, Vector3.WorldEast + Vector3.WorldNorth)
                         Native.Function.Call(Hash.START_VEHICLE_HORN, _liftVehicle, 3000, 0, False)
@@ -158,13 +158,13 @@ Partial Public Class PortalScript
             modelHashes.Add(New Model(TokenDecoder.LiftModelA).Hash)
 
             modelHashes.Add(New Model(TokenDecoder.LiftModelB).Hash)
-            Dim targMod As Model
+            Dim driverModel As Model
             ' The upper bound is exclusive, so either of the two models can be picked.
-            targMod = New Model(modelHashes(_random.Next(0, modelHashes.Count)))
+            driverModel = New Model(modelHashes(_random.Next(0, modelHashes.Count)))
 
-            targMod.Request()
+            driverModel.Request()
 
-            Return targMod
+            Return driverModel
         End Function
 
     End Class

@@ -297,10 +297,10 @@ Partial Public Class PortalScript
 
             user.ClearBloodDamage()
 
-            Dim obb = New OutputArgument
-            If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, obb) Then
+            Dim boneArg = New OutputArgument
+            If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, boneArg) Then
                 Native.Function.Call(CType(&HB8FEAEEBCC127425UL, Hash), user)
-                Dim leftDamage = CType(obb.GetResult(Of Integer)(), Bone)
+                Dim damagedBone = CType(boneArg.GetResult(Of Integer)(), Bone)
 
                 ' Each hit picks one of the two effects with equal chance.
                 If _random.NextDouble < 0.5 Then
@@ -309,10 +309,10 @@ Partial Public Class PortalScript
                     THelper.ptfx_triggerOnEntity(user, TokenDecoder.HitFxAsset2, TokenDecoder.HitFxName2, Vector3.Zero, Vector3.Zero, 0.0001, 1.0)
                 End If
 
-                THelper.ptfx_triggerOnPedBone(user, leftDamage, TokenDecoder.BoneFxAsset1, TokenDecoder.BoneFxName1, New Vector3(0.0F, 0.0F, 0.0F), New Vector3(-90.0F, 180.0F, 0.0F), 0.00001, 1.0)
+                THelper.ptfx_triggerOnPedBone(user, damagedBone, TokenDecoder.BoneFxAsset1, TokenDecoder.BoneFxName1, New Vector3(0.0F, 0.0F, 0.0F), New Vector3(-90.0F, 180.0F, 0.0F), 0.00001, 1.0)
                 ' Rotation uses 0 to 89 degrees on X and Z, since Next excludes the upper bound.
                 ' Scale ranges from 1.0 to 1.5.
-                THelper.ptfx_triggerOnPedBone(user, leftDamage, TokenDecoder.BoneFxAsset2, TokenDecoder.BoneFxName2, Vector3.Zero, New Vector3(_random.Next(0, 90), 0.0F, _random.Next(0, 90)), 1.0 + _random.NextDouble * 0.5, 1.0)
+                THelper.ptfx_triggerOnPedBone(user, damagedBone, TokenDecoder.BoneFxAsset2, TokenDecoder.BoneFxName2, Vector3.Zero, New Vector3(_random.Next(0, 90), 0.0F, _random.Next(0, 90)), 1.0 + _random.NextDouble * 0.5, 1.0)
 
                 ' Clearing the recorded bone stops one hit from retriggering these effects on
                 ' later frames.

@@ -52,13 +52,13 @@ Partial Public Class PortalScript
             Return result
         End Function
 
-        Private Sub StartMeleeAttack(ByVal EntTrg As Entity)
+        Private Sub StartMeleeAttack(ByVal targetEnt As Entity)
 
-            If THelper.Exists(EntTrg) Then
+            If THelper.Exists(targetEnt) Then
                 ' Only one attack at a time; new targets are ignored until _meleeAttack is
                 ' cleared.
                 If _meleeAttack Is Nothing Then
-                    LastTarget = EntTrg
+                    LastTarget = targetEnt
                     _meleeAttack = THelper.meleeAttacks(_random.Next(0, THelper.meleeAttacks.Count))
                     _isApproaching = True
                     _targetJustAcquired = True
@@ -66,7 +66,7 @@ Partial Public Class PortalScript
                 End If
 
             ElseIf CanLiftTarget() Then
-                _liftedEntity = EntTrg
+                _liftedEntity = targetEnt
                 TryLiftTarget()
             End If
 
@@ -74,15 +74,15 @@ Partial Public Class PortalScript
 
         'check if is doing the attack animation and attack
         Private Sub RunMeleeAttack()
-            Dim inRange As Boolean, Distance As Double
+            Dim inRange As Boolean, approachDist As Double
 
             If Not _meleeAttack Is Nothing Then
 
                 If _isApproaching Then              'start attack aproximation 
-                    Distance = 6D           'Distancia que busca aproximarse a las entidad de golpeo
+                    approachDist = 6D           'Distancia que busca aproximarse a las entidad de golpeo
                     ' Approach distance is 6, or 5 when a lift is possible.
-                    If CanLiftTarget() Then Distance = 5D
-                    inRange = Not HasClearPathTo(Distance, LastTarget)
+                    If CanLiftTarget() Then approachDist = 5D
+                    inRange = Not HasClearPathTo(approachDist, LastTarget)
                     If Not inRange Then 'close to objective?
                         pointUserToCoord(LastTarget.Position)
                         ' If the sprint cannot start, drop the attack so a new target can be

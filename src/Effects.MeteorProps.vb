@@ -18,7 +18,7 @@ Partial Public Class PortalScript
 
             Me.UpdateSpecialCharge()
 
-            Dim attackDir As New Vector3
+            Dim flatDir As New Vector3
             Dim bSpikeStorm As Boolean = False
             Dim nSpikeWavesCnt As Integer = 1 + System.Math.Floor(6 * Me.PanicLevel)
 
@@ -27,36 +27,36 @@ Partial Public Class PortalScript
                 nSpikeWavesCnt = 1
             End If
 
-            attackDir = Me.attackDir
+            flatDir = Me.attackDir
             ' Zeroing Z keeps the horizontal offset flat, so height comes only from the WorldUp
             ' term.
-            attackDir.Z = 0
+            flatDir.Z = 0
 
             Dim spawnDist As Double = 150
             If bSpikeStorm Then
                 spawnDist = 350
             End If
-            ' The spawn point sits behind the user, opposite attackDir, and 1.5 times as high as
-            ' it is far. For 150 that is 225 up; for 350 it is 525 up. attackDir is not
+            ' The spawn point sits behind the user, opposite flatDir, and 1.5 times as high as
+            ' it is far. For 150 that is 225 up; for 350 it is 525 up. flatDir is not
             ' normalised, so its length scales the horizontal offset.
-            Dim spawnPos As Vector3 = Me.user.Position - (attackDir * spawnDist) + Vector3.WorldUp * spawnDist * 1.5
-            Dim p0 As Prop
+            Dim spawnPos As Vector3 = Me.user.Position - (flatDir * spawnDist) + Vector3.WorldUp * spawnDist * 1.5
+            Dim meteor As Prop
             If bSpikeStorm Then
                 ' Both model lists must be filled by PreloadMeteorModels first; indexing an empty
                 ' list throws. Spike storms draw only from _preloadedModelHashes.
-                p0 = World.CreateProp(Me._preloadedModelHashes(PortalScript._random.Next(0, Me._preloadedModelHashes.Count)), THelper.getCreationPos(15, 15, True), False, False)
+                meteor = World.CreateProp(Me._preloadedModelHashes(PortalScript._random.Next(0, Me._preloadedModelHashes.Count)), THelper.getCreationPos(15, 15, True), False, False)
             Else
                 Dim randomModel As Model = Me._preloadedModels(PortalScript._random.Next(0, Me._preloadedModels.Count))
-                p0 = World.CreateProp(randomModel.Hash, THelper.getCreationPos(15, 15, True), False, False)
+                meteor = World.CreateProp(randomModel.Hash, THelper.getCreationPos(15, 15, True), False, False)
             End If
             ' Yields one tick before the prop is checked and moved off its creation position.
             Script.Wait(0)
-            If THelper.Exists(p0) Then
-                p0.Position = spawnPos.Around(20)
-                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, p0, 250.0)
+            If THelper.Exists(meteor) Then
+                meteor.Position = spawnPos.Around(20)
+                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, meteor, 250.0)
                 ' The value is 1.05 times the camera distance, but never below 200. A prop 300
                 ' away gives 315.
-                Native.Function.Call(CType(&H5927F96A78577363L, Hash), p0, CInt(System.Math.Max(200, p0.Position.DistanceTo(GameplayCamera.Position) * 1.05)))
+                Native.Function.Call(CType(&H5927F96A78577363L, Hash), meteor, CInt(System.Math.Max(200, meteor.Position.DistanceTo(GameplayCamera.Position) * 1.05)))
 
                 Dim groundZone As Vector3 = Me._aimPoint
 
@@ -75,7 +75,7 @@ Partial Public Class PortalScript
                 If Not bSpikeStorm AndAlso Me._smashFx IsNot Nothing Then
                     Me._smashFx.removeFX()
                 End If
-                Me._smashFx = New AirborneProp(p0, groundZone, Me._lastTarget)
+                Me._smashFx = New AirborneProp(meteor, groundZone, Me._lastTarget)
                 Me._activeEffects.Add(Me._smashFx)
 
                 If keepHandle Then
@@ -83,7 +83,7 @@ Partial Public Class PortalScript
                 End If
 
                 Me._activeEffects(Me._activeEffects.Count - 1).thanosEnt = Me
-                THelper.playSoundFromEntity(-1, "Stock_Explosions_SoundSet", p0, "Rocket_Pod_Land")
+                THelper.playSoundFromEntity(-1, "Stock_Explosions_SoundSet", meteor, "Rocket_Pod_Land")
             End If
 
         End Sub
@@ -95,64 +95,64 @@ Partial Public Class PortalScript
             ' instance. The first model goes only into _preloadedModelHashes.
             If Me._preloadedModels.Count = 0 Then
 
-                Dim newModeletWeaponProp As New Model(gtaTrafficCone)
-                newModeletWeaponProp.Request()
-                Me._preloadedModelHashes.Add(newModeletWeaponProp.Hash)
+                Dim meteorModel As New Model(gtaTrafficCone)
+                meteorModel.Request()
+                Me._preloadedModelHashes.Add(meteorModel.Hash)
 
-                newModeletWeaponProp = New Model(gtaWeaponProps)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._loadedHashes.Add(newModeletWeaponProp.Hash)
+                meteorModel = New Model(gtaWeaponProps)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._loadedHashes.Add(meteorModel.Hash)
 
-                newModeletWeaponProp = New Model(gtaWeaponCrate)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._loadedHashes.Add(newModeletWeaponProp.Hash)
+                meteorModel = New Model(gtaWeaponCrate)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._loadedHashes.Add(meteorModel.Hash)
 
-                newModeletWeaponProp = New Model(TokenDecoder.SmashPropModel4)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._loadedHashes.Add(newModeletWeaponProp.Hash)
+                meteorModel = New Model(TokenDecoder.SmashPropModel4)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._loadedHashes.Add(meteorModel.Hash)
 
-                newModeletWeaponProp = New Model(TokenDecoder.SmashPropModel5)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._loadedHashes.Add(newModeletWeaponProp.Hash)
+                meteorModel = New Model(TokenDecoder.SmashPropModel5)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._loadedHashes.Add(meteorModel.Hash)
 
-                newModeletWeaponProp = New Model(-1714089399)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-1714089399)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(-432178804)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-432178804)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(-1204312266)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-1204312266)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(-1625949270)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-1625949270)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(-1053433850)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-1053433850)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(-1119102666)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(-1119102666)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
-                newModeletWeaponProp = New Model(2139496847)
-                newModeletWeaponProp.Request()
-                Me._preloadedModels.Add(newModeletWeaponProp)
-                Me._extraModels.Add(newModeletWeaponProp)
+                meteorModel = New Model(2139496847)
+                meteorModel.Request()
+                Me._preloadedModels.Add(meteorModel)
+                Me._extraModels.Add(meteorModel)
 
             End If
 

@@ -32,8 +32,8 @@ Partial Public Class PortalScript
                     head += 15
                     user.Heading = head
                 Else
-                    Dim c = user.Position + dir * 50
-                    pointUserToCoord(c)
+                    Dim facePoint = user.Position + dir * 50
+                    pointUserToCoord(facePoint)
 
                 End If
 
@@ -60,24 +60,20 @@ Partial Public Class PortalScript
                     ' A tiny random time jitter keeps the frozen pose from looking static.
                     anim_setAnimTime(user, "ik_take_selfie", "selfie_exit_front", 0.4111 + _random.NextDouble * 0.005)
 
-                    Dim ct = Now
-                    Dim tp = ct.Subtract(_stateTimer)
-                    Dim dv = tp.TotalMilliseconds
+                    Dim elapsedMs = Now.Subtract(_stateTimer).TotalMilliseconds
                     ' The charge ends after _chargeDurationMs + 1000 ms, or after 300 ms while
                     ' aiming. For example, 2000 gives 3000 ms.
-                    If dv > _chargeDurationMs + 1000 OrElse (_isAiming AndAlso dv > 300) Then
+                    If elapsedMs > _chargeDurationMs + 1000 OrElse (_isAiming AndAlso elapsedMs > 300) Then
                         ShootState = 3
                         play3DSound(ReticleTextureDictionary & "_snap_end" & _trainLabel, user, False, 1, 150, False, False)
                         ' True only when the charge ran to the full timeout. That mode later fires
                         ' a single burst.
-                        _specialModeActive = dv > _chargeDurationMs + 1000
+                        _specialModeActive = elapsedMs > _chargeDurationMs + 1000
                         _stateTimer = Now
                     End If
                 ElseIf ShootState = 3 Then
-                    Dim ct = Now
-                    Dim tp = ct.Subtract(_stateTimer)
-                    Dim dv = tp.TotalMilliseconds
-                    If dv > 250 Then
+                    Dim elapsedMs = Now.Subtract(_stateTimer).TotalMilliseconds
+                    If elapsedMs > 250 Then
                         anim_setAnimSpeed(user, "ik_take_selfie", "selfie_exit_front", 1)
                         If Not anim_isPlayingPedAnim(user, "fra_0_int-27", "furious_f", 1) Then
                             anim_playPedAnim(user, "fra_0_int-27", "furious_f", 8, animFlags.unk2_air, False, 1, 0.2898, True)
@@ -118,14 +114,12 @@ Partial Public Class PortalScript
 
                     End If
                 ElseIf ShootState = 6 Then
-                    Dim ct = Now
-                    Dim tp = ct.Subtract(_stateTimer)
-                    Dim dt_snap = tp.TotalMilliseconds
+                    Dim elapsedMs = Now.Subtract(_stateTimer).TotalMilliseconds
                     ' The clip plays at speed 0.1 until 300 ms and at 0.05 until 650 ms, then the
                     ' snap finishes.
-                    If dt_snap > 650 Then
+                    If elapsedMs > 650 Then
                         FinishMeteorRain()
-                    ElseIf dt_snap > 300 Then
+                    ElseIf elapsedMs > 300 Then
                         anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.05)
                     Else
                         anim_setAnimSpeed(user, "fra_0_int-27", "furious_f", 0.1)
@@ -161,10 +155,7 @@ Partial Public Class PortalScript
             End If
             If _burstActive Then
                 If _burstsRemaining > 0 Then
-                    Dim ct = Now
-                    Dim tp = ct.Subtract(_lastBurstTime)
-
-                    If tp.TotalMilliseconds > 250 Then
+                    If Now.Subtract(_lastBurstTime).TotalMilliseconds > 250 Then
                         _lastBurstTime = Now
                         SpawnMeteorProp(False)
 

@@ -68,15 +68,15 @@ Partial Public Class PortalScript
                             ' raised-arm pose while the trail plays.
                             THelper.anim_setAnimSpeed(user, TokenDecoder.ArmRaiseSpeedAnimDict, TokenDecoder.ArmRaiseSpeedAnimName, 0.01)
                             THelper.anim_setAnimTime(user, TokenDecoder.ArmRaiseTimeAnimDict, TokenDecoder.ArmRaiseTimeAnimName, 0.314)
-                            Dim aimPlaneCoord As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
+                            Dim handPos As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
                             ' Unit direction from the left hand to a point 0.35 times the portal
                             ' size coefficient above the anchor.
-                            Dim originSegPt As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
+                            Dim trailDir As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - handPos)
                             ' Makes four particles at linedist 0.1, 0.5, 0.9 and 1.3, placed 0.15,
                             ' 0.75, 1.35 and 1.95 along the direction, with scales 0.25, 0.5, 0.9
                             ' and 1.3.
                             For linedist As Double = 0.1 To 1.4 Step 0.4
-                                _effectHandles3.Add(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.TrailFxAsset, TokenDecoder.TrailFxName, THelper.ptfxPropAuxGetOffset(aimPlaneCoord + originSegPt * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F), System.Math.Max(0.25, linedist), 1.0, False))
+                                _effectHandles3.Add(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.TrailFxAsset, TokenDecoder.TrailFxName, THelper.ptfxPropAuxGetOffset(handPos + trailDir * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F), System.Math.Max(0.25, linedist), 1.0, False))
                                 THelper.ptfx_setColorValues(_effectHandles3(_effectHandles3.Count - 1), 0, 0, 0)
                             Next
                             ' Only set here, so the stage 4 timeouts also count from the start of
@@ -85,13 +85,13 @@ Partial Public Class PortalScript
                         End If
                     ElseIf (_stage = 3) Then
                         spaceStone.StartGlow()
-                        Dim aimPlaneCoord As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
-                        Dim originSegPt As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
+                        Dim handPos As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
+                        Dim trailDir As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - handPos)
                         ' Repeats the 0.1 plus 0.4 sequence, so each handle keeps the slot it was
                         ' created at; list order must match creation order.
                         Dim linedist As Double = 0.1
                         For Each p In _effectHandles3
-                            THelper.ptfx_setOffset(p, THelper.ptfxPropAuxGetOffset(aimPlaneCoord + originSegPt * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F))
+                            THelper.ptfx_setOffset(p, THelper.ptfxPropAuxGetOffset(handPos + trailDir * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F))
                             linedist += 0.4
                         Next
                         Dim diffMil As Double = Now.Subtract(_stageStartTime4).TotalMilliseconds

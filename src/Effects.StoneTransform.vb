@@ -16,7 +16,7 @@ Partial Public Class PortalScript
         ''' reset.
         ''' </summary>
         Private Sub UpdateStoneAttack()
-            Dim o As Vector3 = Nothing
+            Dim zeroVec As Vector3 = Nothing
             If _stoneAttackStage > 0 Then
                 realityStone.StartGlow()
                 FaceDirection(attackDir)
@@ -39,15 +39,15 @@ Partial Public Class PortalScript
                         _chargeSound2 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeLoopSoundName & _trainLabel, user, False, 1, 150, False, False)
                     End If
                 ElseIf _stoneAttackStage = 3 Then
-                    StartHandBeamFX(realityStone, o)
-                    Dim b As Vector3 = RaycastAttack(attackDir)
-                    If b <> o Then
-                        Dim c As New TEnergyExplosion(b, Me, realityStone.fxColor)
-                        c.pushForce = 0
-                        c.fxforce = 1.5
-                        c.fxAlphaCoef = 0.025
-                        c.fxLightAlphaCoef = 0.45
-                        c.radius = 0
+                    StartHandBeamFX(realityStone, zeroVec)
+                    Dim hitPos As Vector3 = RaycastAttack(attackDir)
+                    If hitPos <> zeroVec Then
+                        Dim hitFlash As New TEnergyExplosion(hitPos, Me, realityStone.fxColor)
+                        hitFlash.pushForce = 0
+                        hitFlash.fxforce = 1.5
+                        hitFlash.fxAlphaCoef = 0.025
+                        hitFlash.fxLightAlphaCoef = 0.45
+                        hitFlash.radius = 0
                     End If
                     ' Pins the animation at 0.3203, the same point that ends stage 2, and nearly
                     ' stops it so the pose holds while grabbing.
@@ -58,18 +58,18 @@ Partial Public Class PortalScript
                         ' only by ResetStoneAttack.
                         If Not _affectedHandles.Contains(_heldEntity2.Handle) AndAlso TryAttachStone(_heldEntity2) Then
                             _affectedHandles.Add(_heldEntity2.Handle)
-                            Dim e As New TEnergyExplosion(user.GetBoneCoord(Bone.IK_L_Hand) + THelper.RotationToDirection(user.Rotation) * 0.5F + Vector3.WorldUp * 0.1F, Me, realityStone.fxColor)
-                            e.pushForce = 0
-                            e.fxforce = 1.5
-                            e.fxAlphaCoef = 0.005
-                            e.fxLightAlphaCoef = 0.25
-                            e.radius = 0
-                            e = New TEnergyExplosion(_heldEntity2.GetOffsetInWorldCoords(Vector3.Zero) + Vector3.WorldUp * 0.2F, Me, realityStone.fxColor)
-                            e.pushForce = 0
-                            e.fxforce = 2
-                            e.fxAlphaCoef = 0.005
-                            e.fxLightAlphaCoef = 0.01
-                            e.radius = 0
+                            Dim flash As New TEnergyExplosion(user.GetBoneCoord(Bone.IK_L_Hand) + THelper.RotationToDirection(user.Rotation) * 0.5F + Vector3.WorldUp * 0.1F, Me, realityStone.fxColor)
+                            flash.pushForce = 0
+                            flash.fxforce = 1.5
+                            flash.fxAlphaCoef = 0.005
+                            flash.fxLightAlphaCoef = 0.25
+                            flash.radius = 0
+                            flash = New TEnergyExplosion(_heldEntity2.GetOffsetInWorldCoords(Vector3.Zero) + Vector3.WorldUp * 0.2F, Me, realityStone.fxColor)
+                            flash.pushForce = 0
+                            flash.fxforce = 2
+                            flash.fxAlphaCoef = 0.005
+                            flash.fxLightAlphaCoef = 0.01
+                            flash.radius = 0
                             ReleaseStone()
                         End If
                         ' Cleared after every attempt, so the next frame picks up currentTarget
@@ -82,9 +82,9 @@ Partial Public Class PortalScript
                         ' unattached object hit between 0.5 and 150 units along the aim, ignoring
                         ' the user.
                         If specialAttack = SpecialAttackType.turn_into_water AndAlso Not THelper.Exists(_heldEntity2) Then
-                            Dim l As Vector3 = getHandPos()
-                            Dim h As RaycastResult = World.Raycast(l + attackDir * 0.5F, l + attackDir * 150.0F, IntersectOptions.Objects, user)
-                            If h.DitHitEntity AndAlso h.HitEntity.IsVisible AndAlso Not h.HitEntity.IsAttached() Then _heldEntity2 = h.HitEntity
+                            Dim handPos As Vector3 = getHandPos()
+                            Dim ray As RaycastResult = World.Raycast(handPos + attackDir * 0.5F, handPos + attackDir * 150.0F, IntersectOptions.Objects, user)
+                            If ray.DitHitEntity AndAlso ray.HitEntity.IsVisible AndAlso Not ray.HitEntity.IsAttached() Then _heldEntity2 = ray.HitEntity
                         End If
                     End If
                     ' Stage 3 ends 2500 ms after _lastAttackTime, or as soon as IsAttackReady

@@ -9,7 +9,7 @@ Partial Public Class PortalScript
 
 		Private _frozenEntities As List(Of Entity)
 
-		Private Sub ReleaseFrozenEntities(ByVal clear As Boolean)
+		Private Sub ReleaseFrozenEntities(ByVal pushDown As Boolean)
 			For Each e As Entity In _frozenEntities
 				Try
 					If (THelper.isPed(e)) Then
@@ -24,7 +24,7 @@ Partial Public Class PortalScript
 						e.HasGravity = True
 					End If
 
-					If clear Then
+					If pushDown Then
 						e.Velocity = e.Velocity + Vector3.WorldDown
 					End If
 				Catch
@@ -98,38 +98,37 @@ Partial Public Class PortalScript
 #End Region
 
 #Region "Force Manipulation"
-		Private Sub ApplyLaunchForce(ent As Entity, dirEnt As Vector3, Optional ByVal dir As Vector3 = Nothing)
-			Dim timeScaleDivisor As Double = 1.0
+		Private Sub ApplyLaunchForce(ent As Entity, force As Vector3, Optional ByVal rotation As Vector3 = Nothing)
 			If (timeFrozen()) Then
-				SetEntityVelocity(ent, dirEnt * 5.0F, 1.0)
+				SetEntityVelocity(ent, force * 5.0F, 1.0)
 			Else
-				ent.ApplyForce(dirEnt, dir)
+				ent.ApplyForce(force, rotation)
 			End If
 		End Sub
 
-		Private Sub SetEntityVelocity(ent As Entity, dirEnt As Vector3, Optional ByVal force As Double = 1.0)
+		Private Sub SetEntityVelocity(ent As Entity, velocity As Vector3, Optional ByVal force As Double = 1.0)
 			Dim mult As Double = 1.0
 			If (timeFrozen()) Then
 				' With _timeScaleMultiplier 1 and _isFrozen set, this is 50 * 3 * 1 * 3 = 450,
 				' since the speed factor counts twice.
 				mult = 1.0 * GetForceFactor() * _timeScaleMultiplier * GetSpeedFactor()
 			End If
-			dirEnt *= CSng(mult * force)
+			velocity *= CSng(mult * force)
 			' The cap is at least 80 and otherwise 20% above the new speed, so the velocity set
 			' below is not clipped; a speed of 100 gets a cap of 120.
-			Native.Function.[Call](Hash.SET_ENTITY_MAX_SPEED, ent, System.Math.Max(80.0, dirEnt.Length() * 1.2))
-			ent.Velocity = dirEnt
+			Native.Function.[Call](Hash.SET_ENTITY_MAX_SPEED, ent, System.Math.Max(80.0, velocity.Length() * 1.2))
+			ent.Velocity = velocity
 		End Sub
 
 #End Region
 
-		Private Function GetElapsedMilliseconds(ByVal s As Date) As Double
+		Private Function GetElapsedMilliseconds(ByVal startTime As Date) As Double
 			Dim timeScaleDivisor As Double = 1.0
 			If (timeFrozen()) Then
 				timeScaleDivisor = 0.1
 			End If
 			' While frozen, time counts at a tenth, so 1000 real milliseconds read as 100.
-			Return Now.Subtract(s).TotalMilliseconds * timeScaleDivisor
+			Return Now.Subtract(startTime).TotalMilliseconds * timeScaleDivisor
 		End Function
 
 		Private Sub StartMeteorRain()

@@ -20,9 +20,9 @@ Partial Public Class PortalScript
                     _chargeSound3 = Nothing
                 End If
                 Dim dir = attackDir
-                Dim gp0 = Me.user.Position + dir * 25
+                Dim sendPos = Me.user.Position + dir * 25
                 If THelper.Exists(_attackTarget) Then
-                    gp0 = _attackTarget.Position
+                    sendPos = _attackTarget.Position
                     If _activeBlackHole IsNot Nothing Then
                         _activeBlackHole.target = _attackTarget
                     End If
@@ -30,23 +30,23 @@ Partial Public Class PortalScript
 
                     ' With no live target, the hole is aimed at the surface point and pushed off
                     ' it by its radius so it does not sit inside the surface.
-                    gp0 = targetedGroundPos
+                    sendPos = targetedGroundPos
                     ' The radius falls back to 0.5 when no hole is active.
-                    Dim bh_rad As Double = 0.5
+                    Dim holeRadius As Double = 0.5
                     If _activeBlackHole IsNot Nothing Then
-                        bh_rad = _activeBlackHole.getSize()
+                        holeRadius = _activeBlackHole.getSize()
                     End If
                     If targetedGround_isWall = False Then
                         ' On a floor it is lifted 1.5 radii, so a radius of 0.5 gives 0.75 up.
-                        gp0 += Vector3.WorldUp * CSng(bh_rad) * 1.5F
+                        sendPos += Vector3.WorldUp * CSng(holeRadius) * 1.5F
                     Else
                         ' On a wall it moves 1.1 radii along targetedGroundDir.
-                        gp0 += targetedGroundDir * CSng(bh_rad) * 1.1F
+                        sendPos += targetedGroundDir * CSng(holeRadius) * 1.1F
                     End If
                 End If
 
                 If _activeBlackHole IsNot Nothing Then
-                    _activeBlackHole.sendTo(gp0)
+                    _activeBlackHole.sendTo(sendPos)
                     _activeBlackHole.bReleased = True
                     blackHoles.Add(_activeBlackHole)
                     ' Only the oldest hole is dropped, and one per release, so the list stays
