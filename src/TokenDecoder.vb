@@ -103,11 +103,11 @@ Public Module TokenDecoder
     Public Const HandFxDict As String = HandFxAsset
     Public Const ImpactFxDict As String = ImpactFxAsset
 
-    ' Meteor rain (PortalScript.24) respawns a prop whose Tick threw unstableIssueText. AirborneProp.Tick
+    ' Meteor rain (Effects.MeteorRain) respawns a prop whose Tick threw unstableIssueText. AirborneProp.Tick
     ' (PortalScript.43) throws two messages only when Not AbortOnFailure (the replaceable failures): the target
     ' reached unstarted (whose AbortOnFailure twin is TargetReachedMessage) and the slow flight in frozen time.
     ' The normal end after detonation (DebugTimeoutMessage) is not replaced. unstableIssueText is used unqualified
-    ' in PortalScript.24; as a member of this Module it resolves there.
+    ' in Effects.MeteorRain; as a member of this Module it resolves there.
     Public Const unstableIssueText As String = TargetReachedUnstartedMessage
     Public Const FlightStartedMessage As String = TargetReachedUnstartedMessage
 
@@ -163,7 +163,7 @@ Public Module TokenDecoder
     Public Const ThrowStopDict As String = JumpAnimDict
     Public Const ThrowStopName As String = JumpChargeAnimName
 
-    ' Portal cast (PortalScript.17: played at 0.0464, raised to 0.314, eased, stopped by CancelPortalOpening).
+    ' Portal cast (Effects.PortalOpening: played at 0.0464, raised to 0.314, eased, stopped by CancelPortalOpening).
     Public Const ShootLowAnimDict As String = JumpAnimDict
     Public Const ShootLowAnimName As String = JumpChargeAnimName
     Public Const AimLowAnimDict As String = JumpAnimDict
@@ -181,7 +181,7 @@ Public Module TokenDecoder
     Public Const AimEasingAnimDict As String = JumpAnimDict
     Public Const AimEasingAnimName As String = JumpChargeAnimName
 
-    ' Black hole cast (Effects.7 UpdateBlackHoles; ReleaseBlackHole, PortalScript.22, stops it as ChargeAnim).
+    ' Black hole cast (Effects.7 UpdateBlackHoles; ReleaseBlackHole, Effects.TimeStone, stops it as ChargeAnim).
     Public Const IntroPlayAnimDict As String = JumpAnimDict
     Public Const IntroPlayAnimName As String = JumpChargeAnimName
     Public Const IntroCheckAnimDict As String = JumpAnimDict
@@ -273,7 +273,7 @@ Public Module TokenDecoder
     Public Const ChargeAnimDict3 As String = AnimDict08
     Public Const ChargeAnimName3 As String = AnimName08
 
-    ' Mass kill snap (PortalScript.18 UpdateSnapSequence; TriggerPanic, Effects.4, stops it while FleeStage > 0).
+    ' Mass kill snap (Effects.MassKill UpdateSnapSequence; TriggerPanic, Effects.4, stops it while FleeStage > 0).
     Public Const SnapAnimDict As String = SnapAnimDictPlay
     Public Const SnapAnimName As String = SnapAnimNamePlay
     Public Const SnapAnimDictCheck As String = SnapAnimDictPlay
@@ -293,7 +293,7 @@ Public Module TokenDecoder
     Public Const UserAnimDict As String = SnapAnimDictPlay
     Public Const UserAnimName As String = SnapAnimNamePlay
 
-    ' Turn into stone (PortalScript.21 UpdateStoneAttack and ResetStoneAttack).
+    ' Turn into stone (Effects.StoneTransform UpdateStoneAttack and ResetStoneAttack).
     Public Const StoneAnimDictA As String = StoneAnimDictB
     Public Const StoneAnimNameA As String = StoneAnimNameB
     Public Const StoneAnimDictC As String = StoneAnimDictB
@@ -313,7 +313,7 @@ Public Module TokenDecoder
     Public Const StoneAnimDictJ As String = StoneAnimDictB
     Public Const StoneAnimNameJ As String = StoneAnimNameB
 
-    ' Time stone raise (PortalScript.22 stages 1-3); StopAnimations (PortalScript.23) stops it as LowerBody.
+    ' Time stone raise (Effects.TimeStone stages 1-3); StopAnimations (Effects.TimeScaling) stops it as LowerBody.
     ' StopAnimations stops both clips together, so either order of LowerBody/UpperBody stops both.
     Public Const TimeStoneRaiseCheckDict As String = TimeStoneRaiseDict
     Public Const TimeStoneRaiseCheckName As String = TimeStoneRaiseName
@@ -326,7 +326,7 @@ Public Module TokenDecoder
     Public Const LowerBodyDict As String = TimeStoneRaiseDict
     Public Const LowerBodyAnim As String = TimeStoneRaiseName
 
-    ' Time stone end (PortalScript.22 stages 5-6); StopAnimations stops it as UpperBody.
+    ' Time stone end (Effects.TimeStone stages 5-6); StopAnimations stops it as UpperBody.
     Public Const TimeStoneEndCheckDict As String = TimeStoneEndDict
     Public Const TimeStoneEndCheckName As String = TimeStoneEndName
     Public Const TimeStoneEndSpeedDict As String = TimeStoneEndDict
