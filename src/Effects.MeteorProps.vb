@@ -167,7 +167,7 @@ Partial Public Class PortalScript
         Public Sub groundSmashAttack()
 
             ' Only starts while airborne or jumping, and never over another attack.
-            If Not Me.attackInProgress AndAlso (Me.bJumping OrElse THelper.isEntInAir(CType(user, Entity))) Then
+            If Not Me.attackInProgress AndAlso (Me.bJumping OrElse THelper.isEntInAir(user)) Then
                 If Not Me.canGrabEnt Then
                     Me.liftThrown.ReleaseHold(True)
                 End If

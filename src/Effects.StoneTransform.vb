@@ -56,7 +56,7 @@ Partial Public Class PortalScript
                     If THelper.Exists(_heldEntity2) Then
                         ' Each handle is affected at most once per attack. The list is emptied
                         ' only by ResetStoneAttack.
-                        If Not _affectedHandles.Contains(_heldEntity2.Handle) AndAlso TryAttachStone(_heldEntity2) Then
+                        If Not _affectedHandles.Contains(_heldEntity2.Handle) AndAlso TrySetStoneTarget(_heldEntity2) Then
                             _affectedHandles.Add(_heldEntity2.Handle)
                             Dim flash As New TEnergyExplosion(user.GetBoneCoord(Bone.IK_L_Hand) + THelper.RotationToDirection(user.Rotation) * 0.5F + Vector3.WorldUp * 0.1F, Me, realityStone.fxColor)
                             flash.pushForce = 0
@@ -114,7 +114,7 @@ Partial Public Class PortalScript
         ''' Only peds and vehicles qualify, except that water mode accepts any entity. An existing
         ''' stone wrapper is reused, and an invisible entity without one is rejected.
         ''' </summary>
-        Private Function TryAttachStone(target As Entity) As Boolean
+        Private Function TrySetStoneTarget(target As Entity) As Boolean
             If Not THelper.isPed(target) AndAlso Not THelper.isVehicle(target) AndAlso specialAttack <> SpecialAttackType.turn_into_water Then
                 Return False
             Else
