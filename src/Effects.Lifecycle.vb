@@ -38,7 +38,7 @@ Partial Public Class PortalScript
             _ignoredPeds = New List(Of Ped)()
             Agents = New List(Of PedAgent)()
             TrackedEntities = New List(Of Entity)()
-            splashed = New List(Of Entity)()
+            _frozenEntities = New List(Of Entity)()
             _affectedHandles = New List(Of Integer)()
             _effectHandles2 = New List(Of Integer)()
             _effectHandles3 = New List(Of Integer)()
@@ -71,7 +71,7 @@ Partial Public Class PortalScript
             _chargeDurationMs = 2000
             _baseTimeScale = 1
             _timeScaleMultiplier = 1
-            ' Full pedestrian and traffic density; each mass kill takes a step off (PrepareTarget).
+            ' Full pedestrian and traffic density; each mass kill takes a step off (StartSnapSequence).
             FleeCooldown = 1
             _fleeRadius = 1
             timerNotJumping = Now
@@ -79,7 +79,7 @@ Partial Public Class PortalScript
             ' The hand offset and its coefficient come from the suit's ini (written with these
             ' defaults where missing).
             handOffsetCoef = 1
-            ApplyHandOffset()
+            LoadHandOffset()
 
             ' The six stones, each with the offset and glow size last saved for it in the suit's ini
             ' (TGlovePowerFX.saveOffset writes them under the same keys).
@@ -98,12 +98,12 @@ Partial Public Class PortalScript
 
             liftThrown = New LiftController(Me)
             InitMeleeAttacks()
-            PreloadSmashModels()
+            PreloadMeteorModels()
 
             PortalScript._activeEntities2.Add(Me)
         End Sub
 
-        Private Sub ApplyHandOffset()
+        Private Sub LoadHandOffset()
             Dim ini = New IniFile(suit.suit.SettingsFile)
 
             ' The current values act as defaults when the key is absent.
@@ -222,8 +222,8 @@ Partial Public Class PortalScript
             PortalScript._activeEntities2.Remove(Me)
 
             ReleaseBlackHole()
-            CancelStage()
-            ExecuteThrow()
+            CancelPortalOpening()
+            EndTimeFreeze()
             PlayChargeRelease()
             ReleaseGrabbedEntity()
             StopGloveAnims()
@@ -297,10 +297,10 @@ Partial Public Class PortalScript
 
             user.ClearBloodDamage()
 
-            Dim obb = New OutputArgument
-            If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, obb) Then
+            Dim boneArg = New OutputArgument
+            If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, boneArg) Then
                 Native.Function.Call(CType(&HB8FEAEEBCC127425UL, Hash), user)
-                Dim leftDamage = CType(obb.GetResult(Of Integer)(), Bone)
+                Dim damagedBone = CType(boneArg.GetResult(Of Integer)(), Bone)
 
                 ' Each hit picks one of the two effects with equal chance.
                 If _random.NextDouble < 0.5 Then
@@ -309,10 +309,10 @@ Partial Public Class PortalScript
                     THelper.ptfx_triggerOnEntity(user, TokenDecoder.HitFxAsset2, TokenDecoder.HitFxName2, Vector3.Zero, Vector3.Zero, 0.0001, 1.0)
                 End If
 
-                THelper.ptfx_triggerOnPedBone(user, leftDamage, TokenDecoder.BoneFxAsset1, TokenDecoder.BoneFxName1, New Vector3(0.0F, 0.0F, 0.0F), New Vector3(-90.0F, 180.0F, 0.0F), 0.00001, 1.0)
+                THelper.ptfx_triggerOnPedBone(user, damagedBone, TokenDecoder.BoneFxAsset1, TokenDecoder.BoneFxName1, New Vector3(0.0F, 0.0F, 0.0F), New Vector3(-90.0F, 180.0F, 0.0F), 0.00001, 1.0)
                 ' Rotation uses 0 to 89 degrees on X and Z, since Next excludes the upper bound.
                 ' Scale ranges from 1.0 to 1.5.
-                THelper.ptfx_triggerOnPedBone(user, leftDamage, TokenDecoder.BoneFxAsset2, TokenDecoder.BoneFxName2, Vector3.Zero, New Vector3(_random.Next(0, 90), 0.0F, _random.Next(0, 90)), 1.0 + _random.NextDouble * 0.5, 1.0)
+                THelper.ptfx_triggerOnPedBone(user, damagedBone, TokenDecoder.BoneFxAsset2, TokenDecoder.BoneFxName2, Vector3.Zero, New Vector3(_random.Next(0, 90), 0.0F, _random.Next(0, 90)), 1.0 + _random.NextDouble * 0.5, 1.0)
 
                 ' Clearing the recorded bone stops one hit from retriggering these effects on
                 ' later frames.

@@ -7,10 +7,10 @@ Partial Public Class PortalScript
 
 	Partial Public Class Effects
 
-		Private splashed As List(Of Entity)
+		Private _frozenEntities As List(Of Entity)
 
-		Private Sub ReleaseLiftedEntities(ByVal clear As Boolean)
-			For Each e As Entity In splashed
+		Private Sub ReleaseFrozenEntities(ByVal pushDown As Boolean)
+			For Each e As Entity In _frozenEntities
 				Try
 					If (THelper.isPed(e)) Then
 						Native.Function.[Call](CType(602347721261201873UL, Hash), e, 1.0)
@@ -24,7 +24,7 @@ Partial Public Class PortalScript
 						e.HasGravity = True
 					End If
 
-					If clear Then
+					If pushDown Then
 						e.Velocity = e.Velocity + Vector3.WorldDown
 					End If
 				Catch
@@ -33,7 +33,7 @@ Partial Public Class PortalScript
 			Next
 
 			' Emptying the list stops entities being released twice.
-			splashed.Clear()
+			_frozenEntities.Clear()
 		End Sub
 
 		Private Sub StopAnimations()
@@ -42,7 +42,7 @@ Partial Public Class PortalScript
 		End Sub
 
 #Region "Time Manipulation"
-		Private Sub ExecuteThrow()
+		Private Sub EndTimeFreeze()
 			If (_throwTimer > 0) Then
 				' Zeroing the timer makes later calls do nothing until it is set again.
 				_throwTimer = 0
@@ -55,7 +55,7 @@ Partial Public Class PortalScript
 
 				liftThrown.TimeFactor = 1.0
 
-				ReleaseLiftedEntities(True)
+				ReleaseFrozenEntities(True)
 				StopAnimations()
 			End If
 		End Sub
@@ -75,14 +75,14 @@ Partial Public Class PortalScript
 			Return mult
 		End Function
 
-		Private Function GetDamageFactor() As Double
+		Private Function GetAnimSpeedFactor() As Double
 			If (timeFrozen()) Then
 				' With _baseTimeScale 1 and _isFrozen set, this is 35 * 15 = 525.
 				Return 35.0 * _baseTimeScale * GetSlowMoScale(1.0)
 			End If
 			Return 1.0
 		End Function
-		Private Function GetDelayFactor() As Double
+		Private Function GetAnimBlendFactor() As Double
 			If (timeFrozen()) Then
 				' Power 1.5 gives 15 * 1.5 = 22.5, so with _baseTimeScale 1 this is 675.
 				Return 30.0 * _baseTimeScale * GetSlowMoScale(1.5)
@@ -98,41 +98,40 @@ Partial Public Class PortalScript
 #End Region
 
 #Region "Force Manipulation"
-		Private Sub ApplyLaunchForce(ent As Entity, dirEnt As Vector3, Optional ByVal dir As Vector3 = Nothing)
-			Dim timeScaleDivisor As Double = 1.0
+		Private Sub ApplyLaunchForce(ent As Entity, force As Vector3, Optional ByVal rotation As Vector3 = Nothing)
 			If (timeFrozen()) Then
-				SetEntityVelocity(ent, dirEnt * 5.0F, 1.0)
+				SetEntityVelocity(ent, force * 5.0F, 1.0)
 			Else
-				ent.ApplyForce(dirEnt, dir)
+				ent.ApplyForce(force, rotation)
 			End If
 		End Sub
 
-		Private Sub SetEntityVelocity(ent As Entity, dirEnt As Vector3, Optional ByVal force As Double = 1.0)
+		Private Sub SetEntityVelocity(ent As Entity, velocity As Vector3, Optional ByVal force As Double = 1.0)
 			Dim mult As Double = 1.0
 			If (timeFrozen()) Then
 				' With _timeScaleMultiplier 1 and _isFrozen set, this is 50 * 3 * 1 * 3 = 450,
 				' since the speed factor counts twice.
 				mult = 1.0 * GetForceFactor() * _timeScaleMultiplier * GetSpeedFactor()
 			End If
-			dirEnt *= CSng(mult * force)
+			velocity *= CSng(mult * force)
 			' The cap is at least 80 and otherwise 20% above the new speed, so the velocity set
 			' below is not clipped; a speed of 100 gets a cap of 120.
-			Native.Function.[Call](Hash.SET_ENTITY_MAX_SPEED, ent, System.Math.Max(80.0, dirEnt.Length() * 1.2))
-			ent.Velocity = dirEnt
+			Native.Function.[Call](Hash.SET_ENTITY_MAX_SPEED, ent, System.Math.Max(80.0, velocity.Length() * 1.2))
+			ent.Velocity = velocity
 		End Sub
 
 #End Region
 
-		Private Function GetElapsedMilliseconds(ByVal s As Date) As Double
+		Private Function GetElapsedMilliseconds(ByVal startTime As Date) As Double
 			Dim timeScaleDivisor As Double = 1.0
 			If (timeFrozen()) Then
 				timeScaleDivisor = 0.1
 			End If
 			' While frozen, time counts at a tenth, so 1000 real milliseconds read as 100.
-			Return Now.Subtract(s).TotalMilliseconds * timeScaleDivisor
+			Return Now.Subtract(startTime).TotalMilliseconds * timeScaleDivisor
 		End Function
 
-		Private Sub PrepareAttack()
+		Private Sub StartMeteorRain()
 			If (attackInProgress()) Then
 				Exit Sub
 			End If
