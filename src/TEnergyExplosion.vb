@@ -11,7 +11,7 @@ Partial Public Class PortalScript
 
             Public Sub tick()
 
-                Dim ppos As Vector3
+                Dim spinePos As Vector3
 
                 Dim ct As DateTime = DateAndTime.Now
                 Dim ts As TimeSpan = ct.Subtract(_stateStartTime)
@@ -20,9 +20,9 @@ Partial Public Class PortalScript
                 ' at most every 300 ms, and only while the ped is on screen, e.g. with a 5000 ms
                 ' timeout they run from 4000 ms on.
                 If ts.TotalMilliseconds > _stateTimeoutMs - 1000 Then
-                    ts = DateAndTime.Now.Subtract(_lastCheckTime)
+                    ts = DateAndTime.Now.Subtract(_lastFxTime)
                     If ts.TotalMilliseconds > 300 Then
-                        _lastCheckTime = DateAndTime.Now
+                        _lastFxTime = DateAndTime.Now
                         If Ped.IsOnScreen Then
                             THelper.ptfx_triggerOnPedBone(Ped, 12844, "scr_xs_celebration",
                                 "scr_xs_money_rain_celeb",
@@ -65,7 +65,7 @@ Partial Public Class PortalScript
                     ' Playback is retried for up to 500 ms after state 2 begins. Once the clip is
                     ' playing, or the ped is in a vehicle, the sequence moves on.
                     If (Ped.IsInVehicle OrElse THelper.anim_isPlayingPedAnim(Ped, _animDict, _animName, 1)) = 0 Then
-                        THelper.anim_playPedAnim(Ped, _animDict, _animName, 7, THelper.animFlags.unk2_air, False, 1, _baseSpeed, True)
+                        THelper.anim_playPedAnim(Ped, _animDict, _animName, 7, THelper.animFlags.unk2_air, False, 1, _animStartTime, True)
                         ts = DateAndTime.Now.Subtract(_stateStartTime)
                         If ts.TotalMilliseconds > 500 Then _state = 3
                     Else
@@ -93,23 +93,23 @@ Partial Public Class PortalScript
                         ' Sparks are emitted only when the auxiliary prop exists, at offsets from
                         ' it that match the ped's spine position.
                         If THelper.checkPTFXPropAux() Then
-                            ppos = Ped.GetBoneCoord(Bone.SKEL_Spine0)
-                            THelper.ptfx_removeOnRange(ppos, 1)
+                            spinePos = Ped.GetBoneCoord(Bone.SKEL_Spine0)
+                            THelper.ptfx_removeOnRange(spinePos, 1)
 
                             THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, "scr_xs_ropes", "scr_xs_rope_fire",
-                                    THelper.ptfxPropAuxGetOffset(ppos), Vector3.Zero, 0.5, 10)
+                                    THelper.ptfxPropAuxGetOffset(spinePos), Vector3.Zero, 0.5, 10)
 
                             THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, "scr_xs_ropes", "scr_xs_rope_fire_flash",
-                                THelper.ptfxPropAuxGetOffset(ppos), Vector3.Zero, 0.5, 10)
+                                THelper.ptfxPropAuxGetOffset(spinePos), Vector3.Zero, 0.5, 10)
 
                             THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, "scr_xs_ropes", "scr_xs_rope_fire_sparks",
-                            THelper.ptfxPropAuxGetOffset(ppos), Vector3.Zero, 0.5, 1)
+                            THelper.ptfxPropAuxGetOffset(spinePos), Vector3.Zero, 0.5, 1)
 
                             THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, "scr_xs_ropes", "scr_xs_small_explosions",
-                            THelper.ptfxPropAuxGetOffset(ppos), Vector3.Zero, 0.5, 2)
+                            THelper.ptfxPropAuxGetOffset(spinePos), Vector3.Zero, 0.5, 2)
 
                             THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, "scr_xs_ropes", "scr_xs_explosion_burst",
-                            THelper.ptfxPropAuxGetOffset(ppos), Vector3.Zero,
+                            THelper.ptfxPropAuxGetOffset(spinePos), Vector3.Zero,
                             0.1, 1)
                         End If
 
@@ -135,9 +135,9 @@ Partial Public Class PortalScript
             Public maxTimeAlive As Short
             Private _sparkEffectId As Integer
             Private _coreEffectId As Integer
-            Private ptfxs As Double
+            Private _fxScale As Double
             Private _effectOffset As Vector3
-            Private setAttackDir As Boolean
+            Private _pushPending As Boolean
             Public radius As Double
             Private _script As Effects
             Public fxColor As Drawing.Color
@@ -159,8 +159,8 @@ Partial Public Class PortalScript
                 radius = 10
                 fxAlphaCoef = 0.025
                 fxLightAlphaCoef = 0.45
-                setAttackDir = True
-                ptfxs = 1
+                _pushPending = True
+                _fxScale = 1
                 THelper.checkPTFXPropAux()
                 _effectOffset = THelper.ptfxPropAuxGetOffset(pPos)
                 _explosions.Add(Me)
@@ -168,7 +168,7 @@ Partial Public Class PortalScript
 
             Public Sub tick()
                 ' explosion
-                Dim attackdir As Vector3
+                Dim pushOrigin As Vector3
 
                 Dim ct As DateTime = DateAndTime.Now
                 Dim ts As TimeSpan = ct.Subtract(_startTime)
@@ -182,72 +182,72 @@ Partial Public Class PortalScript
                         THelper.ptfx_stop(_coreEffectId)
                     End If
                     _coreEffectId = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, "scr_xs_explosions", "ent_pumpkin_seed_explode",
-                        _effectOffset, New Vector3, 20 * fxforce * ptfxs, 10 * ptfxs * fxAlphaCoef, False)
+                        _effectOffset, New Vector3, 20 * fxforce * _fxScale, 10 * _fxScale * fxAlphaCoef, False)
 
                     THelper.ptfx_setColorValues(_coreEffectId, fxColor.R, fxColor.G, fxColor.B)
 
                     ' The push runs once per explosion; the flag is cleared before the loop so
                     ' later ticks only update the particles.
-                    If setAttackDir Then
-                        setAttackDir = False
-                        attackdir = _origin - _script.attackDir
+                    If _pushPending Then
+                        _pushPending = False
+                        pushOrigin = _origin - _script.attackDir
 
-                        For Each iProHandle As Entity In World.GetNearbyEntities(_origin, radius)
+                        For Each nearbyEntity As Entity In World.GetNearbyEntities(_origin, radius)
 
                             ' An exception on one entity skips only that entity; the loop goes on
                             ' with the rest.
                             Try
-                                If (THelper.Exists(iProHandle) _
-                                            AndAlso THelper.entityIs(iProHandle, _script.user) = False _
-                                            AndAlso iProHandle.IsVisible = True _
-                                            AndAlso iProHandle.IsAttachedTo(_script.user) = False) = False Then
+                                If (THelper.Exists(nearbyEntity) _
+                                            AndAlso THelper.entityIs(nearbyEntity, _script.user) = False _
+                                            AndAlso nearbyEntity.IsVisible = True _
+                                            AndAlso nearbyEntity.IsAttachedTo(_script.user) = False) = False Then
                                     Continue For
                                 End If
 
                                 ' Each entity is pushed along the line from the point origin minus
                                 ' the script's attack direction through the entity.
-                                Dim dir As Vector3 = (iProHandle.Position - attackdir).Normalized
-                                Dim imod As Double = 1
+                                Dim dir As Vector3 = (nearbyEntity.Position - pushOrigin).Normalized
+                                Dim forceScale As Double = 1
                                 ' The falloff is clamped to 0.1 to 1. For example, with radius 10
                                 ' an entity at the origin gets 1, and one at distance 10 gets 1 -
                                 ' 10/21, about 0.52.
-                                Dim fxf As Double = System.Math.Max(0.1, System.Math.Min(1, 1 - iProHandle.Position.DistanceTo(_origin) / (Me.radius * 2.1)))
-                                If THelper.isVehicle(iProHandle) Then
+                                Dim falloff As Double = System.Math.Max(0.1, System.Math.Min(1, 1 - nearbyEntity.Position.DistanceTo(_origin) / (Me.radius * 2.1)))
+                                If THelper.isVehicle(nearbyEntity) Then
                                     ' Vehicles take 0.3 of the push force.
-                                    imod = 0.3
-                                    THelper.damageVehicleVisual(CType(iProHandle, GTA.Vehicle),
-                                        iProHandle.Position - dir, 100, 100, 0, 1, 0.2)
+                                    forceScale = 0.3
+                                    THelper.damageVehicleVisual(CType(nearbyEntity, GTA.Vehicle),
+                                        nearbyEntity.Position - dir, 100, 100, 0, 1, 0.2)
 
-                                    CType(iProHandle, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.BackLeftWindow)
-                                    CType(iProHandle, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.BackRightWindow)
-                                    CType(iProHandle, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.FrontLeftWindow)
-                                    CType(iProHandle, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.FrontRightWindow)
+                                    CType(nearbyEntity, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.BackLeftWindow)
+                                    CType(nearbyEntity, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.BackRightWindow)
+                                    CType(nearbyEntity, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.FrontLeftWindow)
+                                    CType(nearbyEntity, GTA.Vehicle).SmashWindow(GTA.VehicleWindow.FrontRightWindow)
 
-                                    THelper.addExplosion(iProHandle.Position, THelper.TExplosionType.Train, 2, 0,
+                                    THelper.addExplosion(nearbyEntity.Position, THelper.TExplosionType.Train, 2, 0,
                                         True, True, _script.user)
-                                ElseIf THelper.isPed(iProHandle) Then
-                                    If Not THelper.Exists(CType(iProHandle, Ped).CurrentVehicle) Then
-                                        THelper.setPedToRagdoll(CType(iProHandle, Ped), 1000, 1000, 0, True, True, False)
-                                        THelper.playSoundFromEntity(-1, TokenDecoder.b6Wo7MhHvUB95WSWVNZWHX2wT8WSWVNZWHX2wT5ivAEjMlU1fX5AmFfuZxuVSEiA, iProHandle, TokenDecoder.mFfuZxuVSEiA6Ak9Gil9Ieprf833oLqLAIwOAZ533oLqLAIwOAZAuYKhF7kVlznA)
-                                        ' The damage grows with closeness and push force, e.g. fxf
+                                ElseIf THelper.isPed(nearbyEntity) Then
+                                    If Not THelper.Exists(CType(nearbyEntity, Ped).CurrentVehicle) Then
+                                        THelper.setPedToRagdoll(CType(nearbyEntity, Ped), 1000, 1000, 0, True, True, False)
+                                        THelper.playSoundFromEntity(-1, TokenDecoder.b6Wo7MhHvUB95WSWVNZWHX2wT8WSWVNZWHX2wT5ivAEjMlU1fX5AmFfuZxuVSEiA, nearbyEntity, TokenDecoder.mFfuZxuVSEiA6Ak9Gil9Ieprf833oLqLAIwOAZ533oLqLAIwOAZAuYKhF7kVlznA)
+                                        ' The damage grows with closeness and push force, e.g. falloff
                                         ' 1 and pushForce 0.5 give 50 + 50 = 100.
-                                        _script.ShootPed(CType(iProHandle, Ped), CInt(50 * fxf + 100 * pushForce))
-                                    ElseIf THelper.entityIs(iProHandle, Game.Player.Character) = False Then
+                                        _script.ShootPed(CType(nearbyEntity, Ped), CInt(50 * falloff + 100 * pushForce))
+                                    ElseIf THelper.entityIs(nearbyEntity, Game.Player.Character) = False Then
                                         ' For a ped in a vehicle other than the player, the
                                         ' vehicle's occupants are handled instead of the ped.
-                                        _script.RagdollNearbyPeds(CType(iProHandle, Ped).CurrentVehicle)
+                                        _script.RagdollNearbyPeds(CType(nearbyEntity, Ped).CurrentVehicle)
                                     End If
                                 End If
 
-                                iProHandle.ApplyForce(dir * CSng(20 * pushForce) * CSng(imod) * CSng(fxf))
+                                nearbyEntity.ApplyForce(dir * CSng(20 * pushForce) * CSng(forceScale) * CSng(falloff))
 
                                 ' Objects at rest are detached and given a second push at an
                                 ' offset, so they move and spin.
-                                If THelper.isObject(iProHandle) AndAlso iProHandle.Velocity.Length = 0 Then
+                                If THelper.isObject(nearbyEntity) AndAlso nearbyEntity.Velocity.Length = 0 Then
 
-                                    THelper.detachProp(iProHandle, dir, 1)
+                                    THelper.detachProp(nearbyEntity, dir, 1)
 
-                                    iProHandle.ApplyForce(dir * 15 * CSng(imod) * CSng(pushForce), Vector3.WorldNorth + Vector3.WorldEast)
+                                    nearbyEntity.ApplyForce(dir * 15 * CSng(forceScale) * CSng(pushForce), Vector3.WorldNorth + Vector3.WorldEast)
 
                                 End If
                             Catch

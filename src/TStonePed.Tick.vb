@@ -134,7 +134,7 @@ Partial Public Class PortalScript
                                     Return
                                 End If
                             End If
-                        ElseIf _isReset Then
+                        ElseIf _isVehicle Then
                             ' Vehicles hand their velocity to every prop after 200 ms and drop the
                             ' victim reference, so the pieces carry the vehicle's momentum.
                             If elapsed > 200 Then
@@ -181,7 +181,7 @@ Partial Public Class PortalScript
                             victim.IsVisible = True
                             DirectCast(victim, Ped).Kill()
                         Else
-                            PortalScript.HideEntity(victim, _entityChecks.TrackedEntities)
+                            PortalScript.HideEntity(victim, _script.TrackedEntities)
                         End If
                     End If
                 End If
@@ -195,11 +195,11 @@ Partial Public Class PortalScript
             Public bDone As Boolean
             Private _host As Effects
             Private _state As Byte
-            Private _lastCheckTime As DateTime
+            Private _lastFxTime As DateTime
             Private _fallHeight As Double
             Private _animName As String
             Private _animDict As String
-            Private _baseSpeed As Double
+            Private _animStartTime As Double
             Private _animPhase As Double
 
             ''' <summary>

@@ -21,7 +21,7 @@ Partial Public Class PortalScript
                         _isPed = THelper.isPed(victim)
                         ' Holds whether the victim is a vehicle; the vehicle branch below depends
                         ' on it.
-                        _isReset = THelper.isVehicle(victim)
+                        _isVehicle = THelper.isVehicle(victim)
                         If type = SpecialAttackType.turn_into_stone Then
                             If _isPed Then
                                 Dim stoneAnims As New List(Of AnimInfo)
@@ -72,7 +72,7 @@ Partial Public Class PortalScript
 
                                 AttachPropToBone(Bone.IK_L_Foot, Vector3.Zero)
                                 AttachPropToBone(Bone.IK_R_Foot, Vector3.Zero)
-                            ElseIf _isReset Then
+                            ElseIf _isVehicle Then
                                 If victim.Model.IsBicycle OrElse victim.Model.IsBike OrElse victim.Model.IsQuadbike Then
 
 
@@ -110,7 +110,7 @@ Partial Public Class PortalScript
                                 'rag and push.
                                 For Each i As Entity In World.GetNearbyEntities(victim.Position, 15)
                                     Try
-                                        If _entityChecks.IsValidTarget(i) Then
+                                        If _script.IsValidTarget(i) Then
                                             ' Push is away from the victim plus upward, scaled by
                                             ' (15 - distance) * 1.2 / 15. At 5 units the factor is
                                             ' 0.8, and at 15 units it is 0, so nearer entities get

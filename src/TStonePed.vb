@@ -7,7 +7,7 @@ Partial Public Class PortalScript
 
         Partial Public Class TStonePed
             Public victim As Entity
-            Private _entityChecks As PortalScript.Effects
+            Private _script As PortalScript.Effects
             ''' <summary>
             ''' No initializer, so this list stays Nothing until assigned and must be created before
             ''' props are added.
@@ -22,7 +22,7 @@ Partial Public Class PortalScript
             Private _healthThreshold As Integer
             Private _animInfo As PortalScript.Effects.TStonePed.AnimInfo
             Private _isActive As Boolean
-            Private _isReset As Boolean
+            Private _isVehicle As Boolean
             Public type As PortalScript.SpecialAttackType
             Private _lastUpdate As Date
 
@@ -32,7 +32,7 @@ Partial Public Class PortalScript
             ''' </summary>
             Public Sub New(pVictim As Entity, pScript As PortalScript.Effects)
                 victim = pVictim
-                _entityChecks = pScript
+                _script = pScript
                 _attachedProps = New List(Of Prop)
             End Sub
 
