@@ -13,11 +13,11 @@ Partial Public Class PortalScript
             ''' Releases the previous pull set and rebuilds it from scratch, so only entities still
             ''' in range stay pulled.
             ''' </summary>
-            Private Sub PullNearbyEntities(t As Double)
+            Private Sub PullNearbyEntities(pSize As Double)
                 RagdollAndClearEntities()
-                ' Range grows with time and pull strength, capped at 300; e.g. t = 2 and strength
+                ' Range grows with pSize and pull strength, capped at 300; e.g. pSize = 2 and strength
                 ' 5 gives 100, so props are searched within 50 and peds and vehicles within 100.
-                Dim range As Double = System.Math.Min(300.0, t * 10.0 * _pullStrength)
+                Dim range As Double = System.Math.Min(300.0, pSize * 10.0 * _pullStrength)
                 ' With no pull strength the list stays empty after the release above.
                 If _pullStrength > 0.0 Then
                     For Each nearbyProp As Prop In World.GetNearbyProps(pos, CSng(range * 0.5))
@@ -100,14 +100,14 @@ Partial Public Class PortalScript
                 End If
             End Sub
 
-            Private Sub ApplyEntityEffect(target As Entity)
+            Private Sub SwallowEntity(victim As Entity)
                 ' Stops the previous pull sound so only one plays at a time.
                 If _pullSound IsNot Nothing Then
                     _pullSound.stopPlay(True)
                     _pullSound = Nothing
                 End If
                 _pullSound = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.P5q4gGoJeKEM80288WTyJwXzG30288WTyJwXzG5sXiWlG5WlWauAwrJBtrRX03fA & PortalScript._trainLabel, pos, False, 1.0, 65.0, False, False)
-                If target.Model.IsTrain Then PortalScript._derailTrain.derailTrain(target, _script.user, True)
+                If victim.Model.IsTrain Then PortalScript._derailTrain.derailTrain(victim, _script.user, True)
                 ' Debris size is capped at 5 however large the hole grows.
                 Dim scale As Double = System.Math.Min(5.0, _size)
                 _debris.Add(New DebrisParticle(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.wrJBtrRX03fC99KYYCfgKDguT3FgUc1FVKdF2l5FgUc1FVKdF2lAt7Nxm1mXpqkA, TokenDecoder.oUd0dFvYmROIBoUd0dFvYmROI3Ow7Ne19LZAOw5THn2QeaLCbkFATHn2QeaLCbkA, THelper.ptfxPropAuxGetOffset(pos + Vector3.WorldDown * 0.2F), New Vector3(0.0F, 0.0F, 0.0F), scale * 0.5, 10.0, False), scale * 1.0))
@@ -117,23 +117,23 @@ Partial Public Class PortalScript
                 explosion.fxAlphaCoef = 0.00251
                 explosion.fxLightAlphaCoef = 0.25
                 explosion.radius = 0.0
-                explosion = New TEnergyExplosion(target.Position, _script, _script.spaceStone.fxColor)
+                explosion = New TEnergyExplosion(victim.Position, _script, _script.spaceStone.fxColor)
                 explosion.pushForce = 0.0
                 ' Flash strength follows the size of the swallowed model's bounding box.
-                explosion.fxforce = target.Model.GetDimensions().Length()
+                explosion.fxforce = victim.Model.GetDimensions().Length()
                 explosion.fxAlphaCoef = 0.00251
                 explosion.fxLightAlphaCoef = 0.1
                 explosion.radius = 0.0
                 ' The player and peds with MaxHealth of 300 or more are not hidden; they are
                 ' ragdolled and shot, and pulling goes on.
-                If Not (THelper.entityIs(target, Game.Player.Character) OrElse (THelper.isPed(target) AndAlso target.MaxHealth >= 300)) Then
-                    PortalScript.HideEntity(target, _script.TrackedEntities)
+                If Not (THelper.entityIs(victim, Game.Player.Character) OrElse (THelper.isPed(victim) AndAlso victim.MaxHealth >= 300)) Then
+                    PortalScript.HideEntity(victim, _script.TrackedEntities)
                 Else
-                    If THelper.isPed(target) Then
-                        THelper.setPedToRagdoll(CType(target, Ped), 1000, 1000, 0, True, True, False)
-                        _script.ShootPed(CType(target, Ped), 200)
+                    If THelper.isPed(victim) Then
+                        THelper.setPedToRagdoll(CType(victim, Ped), 1000, 1000, 0, True, True, False)
+                        _script.ShootPed(CType(victim, Ped), 200)
                     End If
-                    _isPulling = True
+                    _isCollapsing = True
                 End If
                 ' Each swallowed entity grows the hole by 0.001.
                 setSize(_size + 0.001)
@@ -142,10 +142,10 @@ Partial Public Class PortalScript
             ''' <summary>
             ''' Returns Nothing when no item matches; items whose check throws are skipped.
             ''' </summary>
-            Private Function FindFirstMatch(target As Entity) As EntityForce
-                For Each item As EntityForce In _entityAdditionals
+            Private Function FindEntityForce(ent As Entity) As EntityForce
+                For Each item As EntityForce In _entityForces
                     Try
-                        If THelper.entityIs(item.ent, target) Then Return item
+                        If THelper.entityIs(item.ent, ent) Then Return item
                     Catch
                     End Try
                 Next

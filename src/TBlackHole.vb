@@ -20,8 +20,8 @@ Partial Public Class PortalScript
             End Sub
 
             Public Sub sendTo(ByVal pPos As Vector3)
-                _isDestroyed = True
-                _origin = pPos
+                _isTravelling = True
+                _destination = pPos
             End Sub
 
             Public Sub changePos(ByVal newPos As Vector3)
@@ -34,7 +34,7 @@ Partial Public Class PortalScript
                 End If
             End Sub
 
-            Dim _entityAdditionals As List(Of EntityForce)
+            Dim _entityForces As List(Of EntityForce)
 
             Public Sub tick()
                 ' While a target exists, the destination is refreshed every tick, so the sphere
@@ -42,8 +42,8 @@ Partial Public Class PortalScript
                 ' (hidden far below) is followed no more.
                 If Exists(target) AndAlso Not _script.isDeleted(target) Then
 
-                    _isDestroyed = True
-                    _origin = target.Position
+                    _isTravelling = True
+                    _destination = target.Position
                 End If
 
 
@@ -51,7 +51,7 @@ Partial Public Class PortalScript
                 If Not bReleased Then
                     _pullStrength = 0.3
                 Else
-                    If _isDestroyed AndAlso pos.DistanceTo(_origin) > 0.1 Then
+                    If _isTravelling AndAlso pos.DistanceTo(_destination) > 0.1 Then
 
                         ' While travelling, the pull eases back by 0.05 per tick but never below
                         ' 0.3.
@@ -59,13 +59,13 @@ Partial Public Class PortalScript
                             _pullStrength -= 0.05
                             If _pullStrength < 0.3 Then _pullStrength = 0.3
                         End If
-                        ' Moves the fraction _radius2 of the remaining distance, e.g. 0.25 of 8
-                        ' units is 2 units. Since _radius2 grows by 0.05 per tick toward 1, the
-                        ' steps get larger until the sphere lands on _origin.
-                        changePos(pos + (_origin - pos) * _radius2)
-                        If _radius2 < 1 Then _radius2 += 0.05
-                        If pos.DistanceTo(_origin) <= 0.1 Then
-                            _isDestroyed = False
+                        ' Moves the fraction _moveFraction of the remaining distance, e.g. 0.25 of 8
+                        ' units is 2 units. Since _moveFraction grows by 0.05 per tick toward 1, the
+                        ' steps get larger until the sphere lands on _destination.
+                        changePos(pos + (_destination - pos) * _moveFraction)
+                        If _moveFraction < 1 Then _moveFraction += 0.05
+                        If pos.DistanceTo(_destination) <= 0.1 Then
+                            _isTravelling = False
                         End If
                     Else
                         ' Once stopped, the pull rises by 0.02 per tick to a cap of 1. From 0.3
@@ -74,9 +74,9 @@ Partial Public Class PortalScript
                             _pullStrength += 0.02
                             If _pullStrength > 1 Then _pullStrength = 1
                         End If
-                        ' _isStarted works as a one-shot flag, so addClearFXArea runs only once,
+                        ' _clearFxPending works as a one-shot flag, so addClearFXArea runs only once,
                         ' on arrival.
-                        If _isStarted Then _isStarted = False : addClearFXArea(pos)
+                        If _clearFxPending Then _clearFxPending = False : addClearFXArea(pos)
                     End If
 
                 End If
@@ -99,7 +99,7 @@ Partial Public Class PortalScript
                 Dim hittarget As Boolean = False
                 If hitColl.DitHitEntity Then
                     hittarget = (Exists(target) AndAlso entityIs(hitColl.HitEntity, target))
-                    ApplyEntityEffect(hitColl.HitEntity)
+                    SwallowEntity(hitColl.HitEntity)
                 End If
                 ' With _size 2 and pull 1 this is 20, and it never exceeds 150.
                 Dim vecUpdateLength As Double = System.Math.Min(150, _size * 10 * _pullStrength)
@@ -108,10 +108,10 @@ Partial Public Class PortalScript
                     Dim x As Entity = _affectedEntities(i)
                     Try
                         If Exists(x) Then
-                            Dim distj As Vector3 = x.Position
-                            If distj.DistanceTo(pos) < _size Then
+                            Dim entityPos As Vector3 = x.Position
+                            If entityPos.DistanceTo(pos) < _size Then
                                 hittarget = hittarget OrElse (Exists(target) AndAlso entityIs(x, target))
-                                ApplyEntityEffect(x)
+                                SwallowEntity(x)
                                 _affectedEntities.RemoveAt(i)
                             Else
                                 Dim suckMulti As Double = 1
@@ -141,7 +141,7 @@ Partial Public Class PortalScript
 
                                 ' The first pulled tick only creates the record. Each later tick
                                 ' adds 0.03 to gForce, and objects get double that multiplier.
-                                Dim e As EntityForce = FindFirstMatch(x)
+                                Dim e As EntityForce = FindEntityForce(x)
                                 If Not e Is Nothing Then
                                     e.gForce += 0.03
                                     gfmulti = e.gForce
@@ -150,7 +150,7 @@ Partial Public Class PortalScript
                                     End If
                                 Else
                                     Dim ea As New EntityForce(x)
-                                    _entityAdditionals.Add(ea)
+                                    _entityForces.Add(ea)
 
                                 End If
                                 ' Force grows with distance. With vecUpdateLength 20, an entity 10
@@ -163,9 +163,9 @@ Partial Public Class PortalScript
 
                     End Try
                 Next
-                ' _isPulling latches, so the sweep starts 150 ms after the target was first hit.
-                If hittarget AndAlso Not _isPulling Then _isPulling = True : _lastPullTime = Now
-                If _isPulling AndAlso Now.Subtract(_lastPullTime).TotalMilliseconds > 150 Then
+                ' _isCollapsing latches, so the sweep starts 150 ms after the target was first hit.
+                If hittarget AndAlso Not _isCollapsing Then _isCollapsing = True : _collapseStartTime = Now
+                If _isCollapsing AndAlso Now.Subtract(_collapseStartTime).TotalMilliseconds > 150 Then
                     PullNearbyEntities(_size * 4)
                     For i = _affectedEntities.Count - 1 To 0 Step -1
                         Dim x As Entity = _affectedEntities(i)
@@ -175,7 +175,7 @@ Partial Public Class PortalScript
                                 ' rest with a force proportional to their offset.
                                 If x.Position.DistanceTo(pos) < _size * 2 Then
 
-                                    ApplyEntityEffect(x)
+                                    SwallowEntity(x)
                                     _affectedEntities.RemoveAt(i)
                                 Else
                                     If isPed(x) Then setPedToRagdoll(CType(x, Ped), 1000, 1000, 0, True, True, False)

@@ -91,16 +91,16 @@ Partial Public Class PortalScript
             End Sub
 
             Public Sub glowTick()
-                Dim timeerr As System.TimeSpan
-                timeerr = Now.Subtract(_lastGlowTime)
+                Dim elapsed As System.TimeSpan
+                elapsed = Now.Subtract(_lastGlowTime)
                 ' The glow stays on only while StartGlow keeps being called; 200 ms after the last
                 ' call the next tick runs stopGlow.
-                If timeerr.TotalMilliseconds < 200 Then
+                If elapsed.TotalMilliseconds < 200 Then
                     _isGlowing = True
 
                     If _flashActive Then
-                        timeerr = Now.Subtract(_glowStartTime)
-                        _flashActive = timeerr.TotalMilliseconds < 200
+                        elapsed = Now.Subtract(_glowStartTime)
+                        _flashActive = elapsed.TotalMilliseconds < 200
 
                         World.DrawLightWithRange(
                             getPosition(),
@@ -220,16 +220,16 @@ Partial Public Class PortalScript
             Private _lastUpdateTime As DateTime
             Private _script As Effects
             Private _affectedEntities As List(Of GTA.Entity)
-            Private _origin As GTA.Math.Vector3
+            Private _destination As GTA.Math.Vector3
             Private _ambientSound As THelper.T3DSoundPlayer
             Private _pullStrength As Double
             Public bReleased As Boolean
-            Private _isStarted As Boolean
+            Private _clearFxPending As Boolean
             Public target As GTA.Entity
-            Private _radius2 As Double
-            Private _isPulling As Boolean
-            Private _lastPullTime As DateTime
-            Private _isDestroyed As Boolean
+            Private _moveFraction As Double
+            Private _isCollapsing As Boolean
+            Private _collapseStartTime As DateTime
+            Private _isTravelling As Boolean
             Private _pullSound As THelper.T3DSoundPlayer
             Private _fragments As List(Of Prop)
             Private _debris As List(Of DebrisParticle)
@@ -240,14 +240,14 @@ Partial Public Class PortalScript
             ''' </summary>
             Public Sub New(pPos As GTA.Math.Vector3, pScript As Effects)
                 pos = pPos
-                _origin = pPos
+                _destination = pPos
                 _script = pScript
                 _spawnTime = Now
-                _isStarted = True
+                _clearFxPending = True
                 _effectIds = New List(Of Integer)
                 _affectedEntities = New List(Of GTA.Entity)
                 _debris = New List(Of DebrisParticle)
-                _entityAdditionals = New List(Of EntityForce)
+                _entityForces = New List(Of EntityForce)
                 THelper.checkPTFXPropAux()
             End Sub
 
