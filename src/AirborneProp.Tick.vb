@@ -20,9 +20,9 @@ Partial Public Class PortalScript
             Public Sub Tick()
                 Dim total As TimeSpan
                 Dim currentTime As DateTime
-                ' With debug timing on, only the elapsed time is checked, and the prop is not
+                ' With HasDetonated set, only the elapsed time is checked, and the prop is not
                 ' steered, lit or moved.
-                If DebugTimingEnabled Then
+                If HasDetonated Then
                     currentTime = Now
                     total = currentTime.Subtract(LastCheckTime)
                     If total.TotalMilliseconds > 50 Then
@@ -31,14 +31,11 @@ Partial Public Class PortalScript
                     Return
                 End If
 
-                Dim tm = Effects._preloadedModelHashes
-                Dim mdl = obj.Model
+                Dim isLarge = Effects._preloadedModelHashes.Contains(obj.Model.Hash)
 
-                Dim objIsFocused = tm.Contains(mdl.Hash)
-
-                If THelper.Exists(AttachedEntity) Then
+                If THelper.Exists(SteerTarget) Then
                     'lets steer
-                    MoveDirection += (Vector3.Normalize(AttachedEntity.Position - obj.Position) - MoveDirection) * 0.1F
+                    MoveDirection += (Vector3.Normalize(SteerTarget.Position - obj.Position) - MoveDirection) * 0.1F
                 End If
                 ' -666 turns off the vertical pull; otherwise Z closes 1% of its gap to
                 ' HoverHeight per tick.
@@ -53,13 +50,13 @@ Partial Public Class PortalScript
                 If light Then
                     ' Preloaded models are always lit; others are lit only if on screen or within
                     ' 100 units of the camera.
-                    If Not objIsFocused AndAlso Not obj.IsOnScreen AndAlso obj.Position.DistanceTo(GameplayCamera.Position) >= 100 Then
+                    If Not isLarge AndAlso Not obj.IsOnScreen AndAlso obj.Position.DistanceTo(GameplayCamera.Position) >= 100 Then
                         light = False
                     End If
                 End If
                 If light Then
                     Dim posOff = obj.Position + MoveDirection * 10
-                    If objIsFocused Then
+                    If isLarge Then
                         World.DrawLightWithRange(posOff + MoveDirection * 25, lightColor, 45, 5)
                         World.DrawLightWithRange(posOff + MoveDirection * 25, lightColor, 20, 10)
                         World.DrawLightWithRange(posOff + Vector3.WorldUp * 25 + MoveDirection * 10, lightColor, 75, 10)
@@ -72,41 +69,41 @@ Partial Public Class PortalScript
 
                 Dim velocLen = obj.Velocity.Length
 
-                Dim flew As Boolean = Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING, obj)
+                Dim hasHit As Boolean = Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_COLLIDED_WITH_ANYTHING, obj)
 
-                If Not flew Then
-                    flew = Not THelper.isEntInAir(obj, 5, IntersectOptions.Everything, 0.5)
+                If Not hasHit Then
+                    hasHit = Not THelper.isEntInAir(obj, 5, IntersectOptions.Everything, 0.5)
                 End If
-                If flew Then
+                If hasHit Then
                     Native.Function.Call(Hash.SET_ENTITY_RECORDS_COLLISIONS, obj, False)
                     Native.Function.Call(Hash.SET_ENTITY_RECORDS_COLLISIONS, obj, True)
                     If Not thanosEnt.timeFrozen() Then
                         ' While time runs, a hit is ignored if the prop still moves faster than
                         ' 80% of maxSpeed, so with maxSpeed 100 anything above 80 keeps flying.
                         If velocLen > maxSpeed * 0.8 Then
-                            flew = False
+                            hasHit = False
                         End If
                     End If
                 End If
 
                 ' Idle limit in milliseconds, measured from LastActiveTime, which only advances
                 ' out of water.
-                Dim maxTimeFromStart% = 50
+                Dim idleLimitMs% = 50
 
-                If objIsFocused Then
-                    maxTimeFromStart = 200
+                If isLarge Then
+                    idleLimitMs = 200
                 End If
 
                 If Not obj.IsInWater Then
                     LastActiveTime = Now
                 End If
 
-                If Not flew Then
+                If Not hasHit Then
                     ' Touching the attached entity in either direction counts as a hit.
-                    If Not THelper.Exists(AttachedEntity) OrElse ((Not AttachedEntity.IsTouching(obj)) AndAlso (Not obj.IsTouching(AttachedEntity))) Then
+                    If Not THelper.Exists(SteerTarget) OrElse ((Not SteerTarget.IsTouching(obj)) AndAlso (Not obj.IsTouching(SteerTarget))) Then
 
                     Else
-                        flew = True
+                        hasHit = True
                     End If
                 End If
 
@@ -114,7 +111,7 @@ Partial Public Class PortalScript
                 total = currentTime.Subtract(LastCheckTime)
 
                 ' Nothing detonates in the first 200 ms after LastCheckTime.
-                If (total.TotalMilliseconds > 200) AndAlso (flew OrElse (thanosEnt.GetElapsedMilliseconds(LastActiveTime) > maxTimeFromStart)) Then
+                If (total.TotalMilliseconds > 200) AndAlso (hasHit OrElse (thanosEnt.GetElapsedMilliseconds(LastActiveTime) > idleLimitMs)) Then
                     detonate()
                 Else
                     If Not thanosEnt.timeFrozen() Then
@@ -148,7 +145,7 @@ Partial Public Class PortalScript
 
                         obj.Rotation = THelper.directionToRotation(flatPointDirection, SpinAngle)
                     End If
-                    SpinAngle += RampTime
+                    SpinAngle += SpinStep
 
                     ' The wrap drops the remainder, so 358 plus 5 becomes 0, not 3.
                     If SpinAngle > 360 Then
@@ -160,8 +157,8 @@ Partial Public Class PortalScript
                     SmoothedSpeed += (obj.Velocity.Length - SmoothedSpeed) * 0.5
                     If PortalScript._frameCounter Mod 100 = 0 Then
                         ' Checked only every 100th frame, so the prop must sit within 1 unit of
-                        ' EffectOffset on that frame.
-                        If thanosEnt.GetElapsedMilliseconds(LastCheckTime) > 300 AndAlso obj.Position.DistanceTo(EffectOffset) < 1 Then
+                        ' TargetPoint on that frame.
+                        If thanosEnt.GetElapsedMilliseconds(LastCheckTime) > 300 AndAlso obj.Position.DistanceTo(TargetPoint) < 1 Then
                             detonate()
 
                             If (Not AbortOnFailure) Then

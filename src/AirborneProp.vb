@@ -25,18 +25,18 @@ Partial Public Class Effects
 	Partial Friend Class AirborneProp
 		Public obj As Prop
 		Private LastCheckTime As DateTime
-		Private DebugTimingEnabled As Boolean
+		Private HasDetonated As Boolean
 		Private MoveDirection As Vector3
 		Private MainEffectHandle As Integer
 		Private SecondaryEffectHandle As Integer
 		Private FrontEffectHandle As Integer
 		Private RearEffectHandle As Integer
-		Private EffectOffset As Vector3
-		Private WheelEffectHandle As Integer
+		Private TargetPoint As Vector3
+		Private SoundHandle As Integer
 		Private Marker As Blip
 		Private EffectScale As Double
 		Public maxSpeed As Double
-		Private AttachedEntity As Entity
+		Private SteerTarget As Entity
 		Private Sound As THelper.T3DSoundPlayer
 		Private AbortOnFailure As Boolean
 		Public thanosEnt As Effects
@@ -44,9 +44,9 @@ Partial Public Class Effects
 		Private CurrentSpeed As Double
 		Private StartTime As DateTime
 		Private TargetHeight As Double
-		Private RampTime As Double
+		Private SpinStep As Double
 		Private HoverHeight As Double
-		Private UsesAlternateFx As Boolean
+		Private DetonateStarted As Boolean
 
 		''' <summary>
 		''' Throws pObj at pTargetPos, steering after pTarget while it exists; the caller sets
@@ -55,8 +55,8 @@ Partial Public Class Effects
 		''' </summary>
 		Public Sub New(pObj As Prop, pTargetPos As Vector3, pTarget As Entity)
 			obj = pObj
-			EffectOffset = pTargetPos
-			AttachedEntity = pTarget
+			TargetPoint = pTargetPos
+			SteerTarget = pTarget
 			MoveDirection = Vector3.Normalize(pTargetPos - pObj.Position)
 			HoverHeight = -666
 			maxSpeed = 250
