@@ -164,10 +164,10 @@ Partial Public Class PortalScript
             Public iniPos As Vector3
             Private _originDirection As Vector3
             Public destPos As Vector3
-            Private _entryDirection As Vector3
+            Private _exitDirection As Vector3
             Private _openFxState As Byte
             Private _openFxTimer As DateTime
-            Private TeleportState As Effects
+            Private _script As Effects
             Private _trackedEntities As List(Of Entity)
             Private _isOpened As Boolean
             Public bDetectGroundPos As Boolean
@@ -176,7 +176,7 @@ Partial Public Class PortalScript
             Public bInstantMode As Boolean
             'open effect support vars
             Private _openProgress As Double
-            Private _activeElements As List(Of ptfxWithSize)
+            Private _fadingElements As List(Of ptfxWithSize)
             Public targetedEnt As Entity
             Private _closeProgress As Double
             Public bAttackMode As Boolean
@@ -186,7 +186,7 @@ Partial Public Class PortalScript
             Private _openFxStarted As Boolean
             Public bRemoved As Boolean
             Private _damageState As Byte
-            Private _damageAmount As Double
+            Private _sizeCoef As Double
 
             ''' <summary>
             ''' A portal from pIniPos to pDestPos: pDestDir is the way out at the destination, pFacing
@@ -196,19 +196,19 @@ Partial Public Class PortalScript
             Public Sub New(pIniPos As Vector3, pDestPos As Vector3, pDestDir As Vector3, pFacing As Vector3, pScript As Effects, pSizeCoef As Double)
                 iniPos = pIniPos
                 destPos = pDestPos
-                _entryDirection = pDestDir
+                _exitDirection = pDestDir
                 _originDirection = pFacing
-                TeleportState = pScript
-                _damageAmount = pSizeCoef
+                _script = pScript
+                _sizeCoef = pSizeCoef
                 _closeProgress = 1
                 _portalElements = New List(Of ptfxWithSize)
-                _activeElements = New List(Of ptfxWithSize)
+                _fadingElements = New List(Of ptfxWithSize)
                 _trackedEntities = New List(Of Entity)
                 timerToDelete = Now
             End Sub
 #Region "custom"
             Public Sub tick()
-                Call disappearRoutine()
+                Call openFxRoutine()
 
                 If _isOpened AndAlso Not bAttackMode Then
                     Call RelocateBlockingEntities()

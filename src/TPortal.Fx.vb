@@ -15,13 +15,13 @@ Partial Public Class PortalScript
             ''' ByRef because a train is replaced by whatever derailTrain returns, and the caller
             ''' must go on with that entity.
             ''' </summary>
-            Private Sub AttachBriefly(ByRef target As Entity, portalSource As Vector3, portalOffset As Vector3)
+            Private Sub AttachBriefly(ByRef target As Entity, pPos As Vector3, pRotOffset As Vector3)
 
-                If target.Model.IsTrain Then target = PortalScript._derailTrain.derailTrain(target, TeleportState.user, True)
+                If target.Model.IsTrain Then target = PortalScript._derailTrain.derailTrain(target, _script.user, True)
 
-                ' Attaching to the helper prop at the portal offset moves the entity there; the
-                ' portal offset is added to its current rotation.
-                target.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(portalSource), target.Rotation + portalOffset)
+                ' Attaching to the helper prop at pPos moves the entity there; the
+                ' pRotOffset is added to its current rotation.
+                target.AttachTo(THelper.ptfxPropAux, 0, THelper.ptfxPropAuxGetOffset(pPos), target.Rotation + pRotOffset)
                 ' Waits one frame so the attachment takes effect before the entity is released at
                 ' the new spot.
                 Wait(0)
@@ -32,7 +32,7 @@ Partial Public Class PortalScript
             End Sub
 
 
-            Private Sub disappearRoutine()
+            Private Sub openFxRoutine()
 
                 Dim direction As Vector3
                 Dim heading, sizeMultiplier As Double
@@ -42,7 +42,7 @@ Partial Public Class PortalScript
                 ' gates.
                 If _openFxState = 1 Then
 
-                    direction = THelper.RotationToDirection(TeleportState.user.Rotation)
+                    direction = THelper.RotationToDirection(_script.user.Rotation)
                     ' Flattened so only the horizontal facing sets the heading.
                     direction.Z = 0
                     sizeMultiplier = 2.5
@@ -77,9 +77,9 @@ Partial Public Class PortalScript
 
                 End If
 
-                If _activeElements.Count > 0 Then
+                If _fadingElements.Count > 0 Then
 
-                    For Each fadingElement In _activeElements
+                    For Each fadingElement In _fadingElements
                         THelper.ptfx_setAlpha(fadingElement.id, _openProgress)
                     Next
 
@@ -87,7 +87,7 @@ Partial Public Class PortalScript
                     If _openProgress < 1 Then
                         _openProgress = _openProgress + 0.001
                     Else
-                        _activeElements.Clear()
+                        _fadingElements.Clear()
                     End If
 
                 End If
@@ -117,11 +117,11 @@ Partial Public Class PortalScript
                     If bInstantMode Then
 
                         ' The last two elements are the two gates just added.
-                        _activeElements.Add(_portalElements(_portalElements.Count - 1))
-                        _activeElements.Add(_portalElements(_portalElements.Count - 2))
+                        _fadingElements.Add(_portalElements(_portalElements.Count - 1))
+                        _fadingElements.Add(_portalElements(_portalElements.Count - 2))
                         _openProgress = 0.1
 
-                        For Each fadingElement In _activeElements
+                        For Each fadingElement In _fadingElements
                             THelper.ptfx_setAlpha(fadingElement.id, _openProgress)
                         Next
 
@@ -133,7 +133,7 @@ Partial Public Class PortalScript
 
 
             Public Function getSizeCoef() As Double
-                Return PortalScript._derailChance * _damageAmount
+                Return PortalScript._derailChance * _sizeCoef
             End Function
 
             Public Sub remove()
@@ -152,9 +152,9 @@ Partial Public Class PortalScript
                     ' Shrinking waits until the gates exist.
                     If _openFxState <= 0 Then
 
-                        For Each scalableFXbullet In _portalElements
+                        For Each element In _portalElements
 
-                            THelper.ptfx_setScale(scalableFXbullet.id, 0.7 * getSizeCoef * _closeProgress)
+                            THelper.ptfx_setScale(element.id, 0.7 * getSizeCoef * _closeProgress)
 
 
                         Next
@@ -168,8 +168,8 @@ Partial Public Class PortalScript
                             _closingStage = 0
                             bRemoved = True
 
-                            For Each scalableFXbullet In _portalElements
-                                scalableFXbullet.finish()
+                            For Each element In _portalElements
+                                element.finish()
                             Next
                             ' Cleared after finishing so no removed effect id is touched again.
                             _portalElements.Clear()
@@ -191,15 +191,15 @@ Partial Public Class PortalScript
 
                 Public id As Integer
                 Private intensity As Double
-                Private MAXscale As Double
+                Private _finalScale As Double
 
                 Public Sub New(pId As Integer, pMaxScale As Double)
                     id = pId
-                    MAXscale = pMaxScale
+                    _finalScale = pMaxScale
                 End Sub
 
                 Public Sub setFinalSize()
-                    THelper.ptfx_setScale(id, MAXscale)
+                    THelper.ptfx_setScale(id, _finalScale)
                 End Sub
 
                 Public Sub finish()

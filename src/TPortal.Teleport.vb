@@ -23,8 +23,8 @@ Partial Public Class PortalScript
                 If Not _isOpened Then
                     _isOpened = True
                     CreateGateEffects()
-                    For Each TP In _portalElements
-                        TP.setFinalSize()
+                    For Each element In _portalElements
+                        element.setFinalSize()
                     Next
                 End If
             End Sub
@@ -67,8 +67,8 @@ Partial Public Class PortalScript
                 ' While the opening effect is at step 0, the elements are held at final size on
                 ' every call.
                 If _openFxStarted AndAlso _openStep = 0 Then
-                    For Each TP In _portalElements
-                        TP.setFinalSize()
+                    For Each element In _portalElements
+                        element.setFinalSize()
                     Next
                 End If
             End Sub
@@ -147,17 +147,17 @@ Partial Public Class PortalScript
             ''' Teleports an entity to the destination point.
             ''' </summary>
             Public Sub teleportToDest(e As Entity, Optional pForcedVelocity As Vector3 = Nothing, Optional pForcedDir As Vector3 = Nothing)
-                If THelper.entityIs(e, Game.Player.Character) Then TeleportState.bTeleported = True
+                If THelper.entityIs(e, Game.Player.Character) Then _script.bTeleported = True
                 Dim v = e.Velocity
                 Dim isRagdollPed As Boolean = THelper.isPed(e) AndAlso CType(e, Ped).IsRagdoll = True
-                ' True when the entry direction is mostly horizontal (|Z| < 0.5). Such entities
+                ' True when the exit direction is mostly horizontal (|Z| < 0.5). Such entities
                 ' are turned 180 degrees on arrival.
-                Dim f As Boolean = Abs(_entryDirection.Z) < 0.5
+                Dim isHorizontal As Boolean = Abs(_exitDirection.Z) < 0.5
                 Dim rot = Vector3.Zero
                 ' A zero vector counts as not given, so the callers' zero noForce keeps the
                 ' entity's own velocity.
                 If pForcedVelocity <> Nothing Then v = pForcedVelocity
-                If f Then rot = New Vector3(0, 0, 180)
+                If isHorizontal Then rot = New Vector3(0, 0, 180)
                 THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.PortalSoundDest & PortalScript._trainLabel, destPos, False, 0.7, 35, False, False)
                 THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.PortalSoundOrigin & PortalScript._trainLabel, iniPos, False, 0.7, 35, False, False)
                 AttachBriefly(e, destPos, rot)
@@ -175,7 +175,7 @@ Partial Public Class PortalScript
                     If THelper.Exists(targetedEnt) AndAlso targetedEnt.Position.DistanceTo(destPos) < 25 Then
                         e.Velocity = targetedEnt.Velocity
                     ElseIf THelper.isEntInAir(e, 4, IntersectOptions.Everything, 0.5) Then
-                        e.Velocity = TeleportState.attackDir * CSng(TeleportState.FallDistance)
+                        e.Velocity = _script.attackDir * CSng(_script.FallDistance)
                     Else
                         e.Velocity = Vector3.Zero
                     End If
@@ -183,14 +183,14 @@ Partial Public Class PortalScript
                 ElseIf pForcedDir <> Nothing Then
                     ' Speed is raised by 1%, so 10 becomes 10.1.
                     e.Velocity = pForcedDir * v.Length() * 1.01
-                ElseIf Not f Then
+                ElseIf Not isHorizontal Then
                     ' Blends the travel direction with half a unit vector pointing back toward the
                     ' origin. Velocity along +X with the origin along +Y gives
                     ' normalize((1,0,0)+(0,0.5,0)) = (0.894,0.447,0).
                     Dim tf = Vector3.Normalize(Vector3.Normalize(v) + Vector3.Normalize(iniPos - destPos) * 0.5)
                     e.Velocity = tf * v.Length() * 1.01
                 Else
-                    Dim tf = Vector3.Normalize(_entryDirection + Vector3.Normalize(iniPos - destPos) * 0.5)
+                    Dim tf = Vector3.Normalize(_exitDirection + Vector3.Normalize(iniPos - destPos) * 0.5)
                     e.Velocity = tf * v.Length() * 1.01
                 End If
                 ' Tracking the entity keeps it from being picked up at the destination and
@@ -202,12 +202,12 @@ Partial Public Class PortalScript
             ''' Sends an entity found at the destination back to the starting point.
             ''' </summary>
             Private Sub ReturnEntityToOrigin(pEntity As Entity)
-                If THelper.entityIs(pEntity, Game.Player.Character) Then TeleportState.bTeleported = True
+                If THelper.entityIs(pEntity, Game.Player.Character) Then _script.bTeleported = True
                 Dim v = pEntity.Velocity
                 Dim isRagdollPed As Boolean = THelper.isPed(pEntity) AndAlso CType(pEntity, Ped).IsRagdoll = True
-                Dim f As Boolean = Abs(_entryDirection.Z) < 0.5
+                Dim isHorizontal As Boolean = Abs(_exitDirection.Z) < 0.5
                 Dim rot = Vector3.Zero
-                If f Then rot = New Vector3(0, 0, 180)
+                If isHorizontal Then rot = New Vector3(0, 0, 180)
                 THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ReturnSoundDest & PortalScript._trainLabel, destPos, False, 0.7, 35, False, False)
                 THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ReturnSoundOrigin & PortalScript._trainLabel, iniPos, False, 0.7, 35, False, False)
                 AttachBriefly(pEntity, iniPos, rot)
