@@ -272,7 +272,7 @@ Partial Public Class PortalScript
                                             ' _activeEffects that share this thanosEnt.
                                             Dim flyingFragment As New AirborneProp(fragment, Vector3.Zero, Nothing)
                                             flyingFragment.MoveDirection = fdir + Vector3.WorldUp
-                                            flyingFragment.HoverHeight = -1.0
+                                            flyingFragment.TargetDirZ = -1.0
                                             flyingFragment.maxSpeed = 80.0
                                             flyingFragment.thanosEnt = Me.thanosEnt
                                             _activeEffects.Add(flyingFragment)
@@ -348,7 +348,7 @@ Partial Public Class PortalScript
                         End If
                         ' These are reached only when every step above succeeded.
                         HasDetonated = True
-                        LastCheckTime = Now
+                        PhaseStartTime = Now
                     Catch
                     End Try
                 End If

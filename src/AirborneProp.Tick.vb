@@ -10,7 +10,7 @@ Partial Public Class PortalScript
 
         Partial Friend Class AirborneProp
             Private SmoothedSpeed As Double
-            Private LastActiveTime As DateTime
+            Private LastDryTime As DateTime
             Private SpinAngle As Double
 
             ''' <summary>
@@ -24,7 +24,7 @@ Partial Public Class PortalScript
                 ' steered, lit or moved.
                 If HasDetonated Then
                     currentTime = Now
-                    total = currentTime.Subtract(LastCheckTime)
+                    total = currentTime.Subtract(PhaseStartTime)
                     If total.TotalMilliseconds > 50 Then
                         Throw New Exception(TokenDecoder.DebugTimeoutMessage)
                     End If
@@ -38,9 +38,9 @@ Partial Public Class PortalScript
                     MoveDirection += (Vector3.Normalize(SteerTarget.Position - obj.Position) - MoveDirection) * 0.1F
                 End If
                 ' -666 turns off the vertical pull; otherwise Z closes 1% of its gap to
-                ' HoverHeight per tick.
-                If HoverHeight <> -666 Then
-                    MoveDirection.Z += (HoverHeight - MoveDirection.Z) * 0.01
+                ' TargetDirZ per tick.
+                If TargetDirZ <> -666 Then
+                    MoveDirection.Z += (TargetDirZ - MoveDirection.Z) * 0.01
                 End If
 
                 Dim light = True
@@ -86,7 +86,7 @@ Partial Public Class PortalScript
                     End If
                 End If
 
-                ' Idle limit in milliseconds, measured from LastActiveTime, which only advances
+                ' Idle limit in milliseconds, measured from LastDryTime, which only advances
                 ' out of water.
                 Dim idleLimitMs% = 50
 
@@ -95,7 +95,7 @@ Partial Public Class PortalScript
                 End If
 
                 If Not obj.IsInWater Then
-                    LastActiveTime = Now
+                    LastDryTime = Now
                 End If
 
                 If Not hasHit Then
@@ -108,10 +108,10 @@ Partial Public Class PortalScript
                 End If
 
                 currentTime = Now
-                total = currentTime.Subtract(LastCheckTime)
+                total = currentTime.Subtract(PhaseStartTime)
 
-                ' Nothing detonates in the first 200 ms after LastCheckTime.
-                If (total.TotalMilliseconds > 200) AndAlso (hasHit OrElse (thanosEnt.GetElapsedMilliseconds(LastActiveTime) > idleLimitMs)) Then
+                ' Nothing detonates in the first 200 ms after PhaseStartTime.
+                If (total.TotalMilliseconds > 200) AndAlso (hasHit OrElse (thanosEnt.GetElapsedMilliseconds(LastDryTime) > idleLimitMs)) Then
                     detonate()
                 Else
                     If Not thanosEnt.timeFrozen() Then
@@ -129,13 +129,13 @@ Partial Public Class PortalScript
                     End If
                     If Not AbortOnFailure AndAlso thanosEnt.timeFrozen() Then
                         currentTime = Now
-                        total = currentTime.Subtract(LastCheckTime)
+                        total = currentTime.Subtract(PhaseStartTime)
                         If total.TotalMilliseconds > 500 AndAlso obj.Velocity.Length < 250 Then
                             Throw New Exception(TokenDecoder.FlightStartedMessage)
                         End If
                     End If
 
-                    If HoverHeight = -1 Then
+                    If TargetDirZ = -1 Then
                         obj.Rotation = THelper.directionToRotation(MoveDirection, SpinAngle)
                     Else
                         Dim flatPointDirection As Vector3 = MoveDirection
@@ -158,7 +158,7 @@ Partial Public Class PortalScript
                     If PortalScript._frameCounter Mod 100 = 0 Then
                         ' Checked only every 100th frame, so the prop must sit within 1 unit of
                         ' TargetPoint on that frame.
-                        If thanosEnt.GetElapsedMilliseconds(LastCheckTime) > 300 AndAlso obj.Position.DistanceTo(TargetPoint) < 1 Then
+                        If thanosEnt.GetElapsedMilliseconds(PhaseStartTime) > 300 AndAlso obj.Position.DistanceTo(TargetPoint) < 1 Then
                             detonate()
 
                             If (Not AbortOnFailure) Then
@@ -170,7 +170,7 @@ Partial Public Class PortalScript
 
                     If FxPending Then
                         currentTime = Now
-                        total = currentTime.Subtract(LastCheckTime)
+                        total = currentTime.Subtract(PhaseStartTime)
                         If total.TotalMilliseconds > 300 Then
                             startFX()
                         End If

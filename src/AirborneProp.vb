@@ -24,7 +24,7 @@ Partial Public Class Effects
 
 	Partial Friend Class AirborneProp
 		Public obj As Prop
-		Private LastCheckTime As DateTime
+		Private PhaseStartTime As DateTime
 		Private HasDetonated As Boolean
 		Private MoveDirection As Vector3
 		Private MainEffectHandle As Integer
@@ -45,7 +45,7 @@ Partial Public Class Effects
 		Private StartTime As DateTime
 		Private TargetHeight As Double
 		Private SpinStep As Double
-		Private HoverHeight As Double
+		Private TargetDirZ As Double
 		Private DetonateStarted As Boolean
 
 		''' <summary>
@@ -58,12 +58,12 @@ Partial Public Class Effects
 			TargetPoint = pTargetPos
 			SteerTarget = pTarget
 			MoveDirection = Vector3.Normalize(pTargetPos - pObj.Position)
-			HoverHeight = -666
+			TargetDirZ = -666
 			maxSpeed = 250
 			EffectScale = 2
 			FxPending = True
-			LastCheckTime = Now
-			LastActiveTime = Now
+			PhaseStartTime = Now
+			LastDryTime = Now
 		End Sub
 
 #Region "Methods"

@@ -211,7 +211,7 @@ Partial Public Class PortalScript
                 Call openFxRoutine()
 
                 If _isOpened AndAlso Not bAttackMode Then
-                    Call RelocateBlockingEntities()
+                    Call TeleportTouchingEntities()
                 End If
 
                 ' timeToDelete is in milliseconds counted from timerToDelete. A value of 0 or less

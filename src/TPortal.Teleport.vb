@@ -76,7 +76,7 @@ Partial Public Class PortalScript
             ''' <summary>
             ''' Forgets entities that have left the portal and teleports anything found within either end.
             ''' </summary>
-            Private Sub RelocateBlockingEntities()
+            Private Sub TeleportTouchingEntities()
                 Dim noForce As Vector3
                 ' Nothing is moved or probed once closing has begun.
                 If _closingStage > 0 Then
