@@ -139,14 +139,14 @@ Partial Public Class PortalScript
                         'already attacking. Don't retarget until current attack is finished.
                     Else
 
-                        ' The ally is preferred unless getStoneEnt finds a stone entity for it.
-                        ' Only then does the enemy get chosen.
-                        If thanosEnt.getStoneEnt(_allyEntity) Is Nothing Then
-                            thanosEnt.currentTarget = _allyEntity
+                        ' The temp target is preferred unless getStoneEnt finds a stone entity for it.
+                        ' Only then does the primary target get chosen.
+                        If thanosEnt.getStoneEnt(_tempTarget) Is Nothing Then
+                            thanosEnt.currentTarget = _tempTarget
                         End If
 
                         If Not THelper.Exists(thanosEnt.currentTarget) Then
-                            thanosEnt.currentTarget = _enemyEntity
+                            thanosEnt.currentTarget = _primaryTarget
 
                         End If
 

@@ -50,11 +50,11 @@ Partial Public Class PortalScript
             ' Every 200 frames, re-point at most one role at the player; the first matching branch
             ' wins.
             If PortalScript._frameCounter Mod 200 = 0 Then
-                If _isActive AndAlso Not THelper.entityIs(_ownerEntity, GTA.Game.Player.Character) Then
+                If _isVipPlayer AndAlso Not THelper.entityIs(_vip, GTA.Game.Player.Character) Then
                     setVip(GTA.Game.Player.Character)
-                ElseIf _isDead AndAlso Not THelper.entityIs(_enemyEntity, GTA.Game.Player.Character) Then
+                ElseIf _isPrimaryTargetPlayer AndAlso Not THelper.entityIs(_primaryTarget, GTA.Game.Player.Character) Then
                     setPrimaryTarget(GTA.Game.Player.Character)
-                ElseIf _isTempTargetPlayer AndAlso Not THelper.entityIs(_allyEntity, GTA.Game.Player.Character) Then
+                ElseIf _isTempTargetPlayer AndAlso Not THelper.entityIs(_tempTarget, GTA.Game.Player.Character) Then
                     setTempTarget(GTA.Game.Player.Character)
                 End If
             End If
@@ -222,15 +222,15 @@ Partial Public Class PortalScript
                 _ped.Task.ClearAllImmediately()
             End If
 
-            ' Target priority is enemy, then ally, then VIP; a deleted target counts as none.
-            Dim targetEnt As GTA.Entity = _enemyEntity
+            ' Target priority is primary target, then temp target, then VIP; a deleted target counts as none.
+            Dim targetEnt As GTA.Entity = _primaryTarget
 
             If Not (THelper.Exists(targetEnt)) Then
-                targetEnt = _allyEntity
+                targetEnt = _tempTarget
             End If
 
             If Not (THelper.Exists(targetEnt)) Then
-                targetEnt = _ownerEntity
+                targetEnt = _vip
             End If
 
             If THelper.Exists(targetEnt) AndAlso thanosEnt.isDeleted(targetEnt) Then
@@ -247,7 +247,7 @@ Partial Public Class PortalScript
                 Dim velo As Vector3 = targetEnt.Velocity
                 targetSpeed = velo.Length()
 
-                If THelper.entityIs(targetEnt, _ownerEntity) Then
+                If THelper.entityIs(targetEnt, _vip) Then
                     ' The VIP is kept at 5 units; other targets use the attack weight.
                     tempTargetDistance = 5
                 Else
@@ -277,10 +277,10 @@ Partial Public Class PortalScript
 
                 _lastSpawnTime = Now - New TimeSpan(0, 0, 10)
                 If distance > 200 Then
-                    ' An ally more than 200 units away is dropped instead of being reached by
+                    ' A temp target more than 200 units away is dropped instead of being reached by
                     ' portal.
-                    If THelper.Exists(targetEnt) AndAlso THelper.entityIs(targetEnt, _allyEntity) Then
-                        _allyEntity = Nothing
+                    If THelper.Exists(targetEnt) AndAlso THelper.entityIs(targetEnt, _tempTarget) Then
+                        _tempTarget = Nothing
                         Return True
                     End If
                     QueueMoveTarget(positionHuman.Around(5))

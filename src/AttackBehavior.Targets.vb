@@ -6,7 +6,7 @@ Partial Public Class PortalScript
     Partial Public Class AttackBehavior
         Private _isTempTargetPlayer As Boolean
 
-        Private _lastUpdate As Date
+        Private _lastScan As Date
         Private _tempTargetSince As Date
 
         ''' <summary>
@@ -32,10 +32,10 @@ Partial Public Class PortalScript
 
             ' While a dead or stoned target is held, _tempTargetSince stops moving, so it marks
             ' the last call at which the target was alive and not stone.
-            If THelper.Exists(_allyEntity) AndAlso (_allyEntity.IsDead OrElse thanosEnt.isStone(_allyEntity)) Then
+            If THelper.Exists(_tempTarget) AndAlso (_tempTarget.IsDead OrElse thanosEnt.isStone(_tempTarget)) Then
                 ' drop the last target once it has been dead or stoned for a second
                 If (Now.Subtract(_tempTargetSince).TotalMilliseconds > 1000) Then
-                    _allyEntity = Nothing
+                    _tempTarget = Nothing
                 Else
                     ' For that first second the method returns early, so no rescan can pick a new
                     ' target yet.
@@ -46,14 +46,14 @@ Partial Public Class PortalScript
             End If
             ' With no temp target, rescans happen every 1000 instead of every 10000, so a new
             ' threat is picked up sooner.
-            If Not THelper.Exists(_allyEntity) Then
+            If Not THelper.Exists(_tempTarget) Then
                 MIN_UPDATE_RATE = 1000
             End If
-            If Now.Subtract(_lastUpdate).TotalMilliseconds > MIN_UPDATE_RATE Then
+            If Now.Subtract(_lastScan).TotalMilliseconds > MIN_UPDATE_RATE Then
                 ' Clearing first means a target survives a rescan only if it is chosen again.
-                _lastUpdate = Now
+                _lastScan = Now
                 ' clean up
-                _allyEntity = Nothing
+                _tempTarget = Nothing
                 ' cache mobs near within range
                 THelper.reloadEntitiesAround(Game.Player.Character, 100, True, True, 100)
                 Dim mobs = New List(Of Entity)()
@@ -76,25 +76,25 @@ Partial Public Class PortalScript
                     If (
                         THelper.Exists(ent) AndAlso
                         ent.IsAlive AndAlso
-                        Not THelper.entityIs(ent, _ownerEntity) AndAlso
+                        Not THelper.entityIs(ent, _vip) AndAlso
                         Not THelper.entityIs(ent, _ped) AndAlso
                         THelper.getRoomOfEntity(ent) = rmid
                     ) Then
                         ' check if ent has damaged the vip
                         If (
-                            (THelper.Exists(_ownerEntity) AndAlso
+                            (THelper.Exists(_vip) AndAlso
                              (
-                                THelper.hasEntityBeenDamagedByEnt(_ownerEntity, ent, 1) OrElse
+                                THelper.hasEntityBeenDamagedByEnt(_vip, ent, 1) OrElse
                                 (
                                     THelper.isPed(ent) AndAlso
-                                    THelper.entityIs(_ownerEntity, Game.Player.Character) AndAlso
+                                    THelper.entityIs(_vip, Game.Player.Character) AndAlso
                                     THelper.isCop(ent) AndAlso
                                     Game.Player.WantedLevel > 0)))) Then
                             ' This is cleared before the stone check, so a stoned attacker's hit
                             ' is used up without being chosen.
-                            THelper.clearEntityLastDamageEntity(_ownerEntity)
+                            THelper.clearEntityLastDamageEntity(_vip)
                             If Not thanosEnt.isStone(ent) Then
-                                _allyEntity = ent
+                                _tempTarget = ent
                                 Exit For
                             End If
                         Else
@@ -103,7 +103,7 @@ Partial Public Class PortalScript
                                 THelper.clearEntityLastDamageEntity(_ped)
                                 ' While a primary target exists, attackers with MaxHealth 300 or
                                 ' less, such as one at 200, are ignored.
-                                If Not thanosEnt.isStone(ent) AndAlso Not (THelper.Exists(_enemyEntity) AndAlso ent.MaxHealth <= 300) Then
+                                If Not thanosEnt.isStone(ent) AndAlso Not (THelper.Exists(_primaryTarget) AndAlso ent.MaxHealth <= 300) Then
                                     attacker = ent
                                 End If
                             Else
@@ -116,22 +116,22 @@ Partial Public Class PortalScript
                         End If
                     End If
                 Next
-                If (Not THelper.Exists(_allyEntity)) Then
+                If (Not THelper.Exists(_tempTarget)) Then
                     If (THelper.Exists(attacker)) Then
-                        _allyEntity = attacker
+                        _tempTarget = attacker
                     End If
                 End If
             End If
         End Sub
 
         Sub remove(bDelete As Boolean)
-            ' Any exception is swallowed, and _targetBlip is reset to Nothing even if its blip no
+            ' Any exception is swallowed, and _blip is reset to Nothing even if its blip no
             ' longer exists.
             Try
-                If (THelper.blipExists(_targetBlip)) Then
-                    _targetBlip.Remove()
+                If (THelper.blipExists(_blip)) Then
+                    _blip.Remove()
                 End If
-                _targetBlip = Nothing
+                _blip = Nothing
                 If (Not thanosEnt Is Nothing) Then
                     thanosEnt.remove(Not THelper.entityIs(_ped, Game.Player.Character), bDelete)
                 End If
@@ -140,34 +140,34 @@ Partial Public Class PortalScript
         End Sub
 
         Sub setPrimaryTarget(e As Entity)
-            _enemyEntity = e
-            _isDead = THelper.entityIs(_enemyEntity, Game.Player.Character)
+            _primaryTarget = e
+            _isPrimaryTargetPlayer = THelper.entityIs(_primaryTarget, Game.Player.Character)
         End Sub
 
         Sub setTempTarget(e As Entity)
-            _allyEntity = e
-            _isTempTargetPlayer = THelper.entityIs(_allyEntity, Game.Player.Character)
+            _tempTarget = e
+            _isTempTargetPlayer = THelper.entityIs(_tempTarget, Game.Player.Character)
         End Sub
 
         Sub setVip(e As Entity)
-            _ownerEntity = e
-            _isActive = THelper.entityIs(_ownerEntity, Game.Player.Character)
+            _vip = e
+            _isVipPlayer = THelper.entityIs(_vip, Game.Player.Character)
             ' Checked by handle so the same vip is added once.
-            If (Not THelper.entityListContains(thanosEnt.protectedEntities, _ownerEntity.Handle)) Then
-                thanosEnt.protectedEntities.Add(_ownerEntity)
+            If (Not THelper.entityListContains(thanosEnt.protectedEntities, _vip.Handle)) Then
+                thanosEnt.protectedEntities.Add(_vip)
             End If
         End Sub
 
         Public Function getPrimaryTarget(e As Entity) As Entity
-            Return _enemyEntity
+            Return _primaryTarget
         End Function
 
         Public Function getTempTarget(e As Entity) As Entity
-            Return _allyEntity
+            Return _tempTarget
         End Function
 
         Public Function getVip(e As Entity) As Entity
-            Return _ownerEntity
+            Return _vip
         End Function
     End Class
 End Class

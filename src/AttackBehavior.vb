@@ -96,14 +96,14 @@ Partial Public Class PortalScript
 		Private _spawnTime As DateTime
 		Private _lastSpawnTime As DateTime
 		Private _lastCheck As DateTime
-		Private _enemyEntity As Entity
-		Private _allyEntity As Entity
-		Private _ownerEntity As Entity
+		Private _primaryTarget As Entity
+		Private _tempTarget As Entity
+		Private _vip As Entity
 		Private _hasOwner As Boolean
-		Private _targetBlip As Blip
+		Private _blip As Blip
 		Private _nextUpdate As DateTime
-		Private _isActive As Boolean
-		Private _isDead As Boolean
+		Private _isVipPlayer As Boolean
+		Private _isPrimaryTargetPlayer As Boolean
 		Private _isReady As Boolean
 		Private _isHidden As Boolean
 		Private _phase As Byte
@@ -156,35 +156,35 @@ Partial Public Class PortalScript
 			Dim direction As Vector3
 			Dim startingPos As Vector3
 			THelper.disablePedAmbAnims(_ped)
-			_targetBlip = (_ped.AddBlip())
+			_blip = (_ped.AddBlip())
 			If (Me.[type] = Allegiance.killer) Then
-				_targetBlip.Name = TokenDecoder.KillerBlipName
-				_targetBlip.Color = BlipColor.Yellow
+				_blip.Name = TokenDecoder.KillerBlipName
+				_blip.Color = BlipColor.Yellow
 			Else
 				Dim displacement As Double = 5
 
 				_ped.Position = World.GetNextPositionOnStreet(_ped.Position)
 				If (Me.[type] = Allegiance.Ally) Then
-					_targetBlip.Name = TokenDecoder.AllyBlipName
-					_targetBlip.Color = BlipColor.Blue
+					_blip.Name = TokenDecoder.AllyBlipName
+					_blip.Color = BlipColor.Blue
 
-					If THelper.entityIs(_ownerEntity, Game.Player.Character) Then
+					If THelper.entityIs(_vip, Game.Player.Character) Then
 						direction = GameplayCamera.Direction
 					Else
-						direction = THelper.RotationToDirection(Me._ownerEntity.Rotation)
+						direction = THelper.RotationToDirection(Me._vip.Rotation)
 					End If
 					' Z is zeroed without renormalising, so a pitched camera shortens the offset.
 					' At 60 degrees down, 5 units becomes 2.5.
 					direction.Z = 0
-					startingPos = Me._ownerEntity.Position
+					startingPos = Me._vip.Position
 					displacement = 5
 				ElseIf (Me.[type] = Allegiance.enemy) Then
-					_targetBlip.Name = TokenDecoder.EnemyBlipName
-					_targetBlip.Color = BlipColor.Red
+					_blip.Name = TokenDecoder.EnemyBlipName
+					_blip.Color = BlipColor.Red
 
-					direction = THelper.RotationToDirection(_enemyEntity.Rotation)
+					direction = THelper.RotationToDirection(_primaryTarget.Rotation)
 					direction.Z = 0
-					startingPos = _enemyEntity.Position
+					startingPos = _primaryTarget.Position
 					displacement = 100
 				End If
 				startingPos += direction * CSng(displacement) + Vector3.WorldUp * 0.2F
