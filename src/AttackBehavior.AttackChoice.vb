@@ -41,12 +41,12 @@ Partial Public Class PortalScript
 
         Private Function CanStartAttack() As Boolean
 
-            If _phase > 0 Then
+            If _entryPhase > 0 Then
                 Return False
             Else
-                ' When the alert level is zero (no portal sequence running), the attack is updated
+                ' When the portal step is zero (no portal sequence running), the attack is updated
                 ' and then the temp target is chosen again.
-                If _alertLevel > 0 Then
+                If _portalStep > 0 Then
                     Return True
                 Else
                     UpdateAttack()

@@ -27,20 +27,20 @@ Partial Public Class PortalScript
 
             ' Jump then smash: phase 1 jumps 10 units up after more than 1500 ms, and phase 2
             ' smashes 500 ms after that.
-            If _phase > 0 Then
-                If _phase = 1 Then
+            If _entryPhase > 0 Then
+                If _entryPhase = 1 Then
                     Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastWarning).TotalMilliseconds
+                    Dim totMSec As Double = timeSpan.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 1500 Then
-                        _phase = 2
+                        _entryPhase = 2
                         thanosEnt.jump(thanosEnt.user.Position + Vector3.WorldUp * 10, Nothing, 0)
-                        _lastWarning = Now
+                        _entryPhaseTime = Now
                     End If
-                ElseIf _phase = 2 Then
+                ElseIf _entryPhase = 2 Then
                     Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastWarning).TotalMilliseconds
+                    Dim totMSec As Double = timeSpan.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 500 Then
-                        _phase = 0
+                        _entryPhase = 0
                         thanosEnt.currentTarget = Nothing
                         thanosEnt.groundSmashAttack()
                     End If
@@ -82,16 +82,16 @@ Partial Public Class PortalScript
                 Return
             End If
 
-            ' After more than three unfreezes, queue a portal to a far-off point as a last way
+            ' After more than three revives, queue a portal to a far-off point as a last way
             ' out, then start counting again.
-            If _retryCount > 3 Then
-                _retryCount = 0
+            If _reviveCount > 3 Then
+                _reviveCount = 0
                 QueueMoveTarget(Vector3.WorldUp.Around(200) * 100)
             End If
 
             ' Last-frame health, recorded only when every step above returned True. A ped that
             ' dies with more than 500 stored is revived with this value instead of being removed.
-            _travelDistance = _ped.Health
+            _lastHealth = _ped.Health
 
         End Sub
 
@@ -104,25 +104,25 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub ClearTaskAndFreeze()
-            If _isFrozen Then
+            If _revivePending Then
                 Dim timeSpan As DateTime = Now
-                Dim totMSec As Double = timeSpan.Subtract(_lastSeen).TotalMilliseconds
-                ' Unfreeze at most once per second while frozen.
+                Dim totMSec As Double = timeSpan.Subtract(_lastRevive).TotalMilliseconds
+                ' Revive at most once per second while a revive is pending.
                 If totMSec > 1000 Then
-                    _isFrozen = False
-                    _lastSeen = Now
+                    _revivePending = False
+                    _lastRevive = Now
                     _ped.Task.ClearAllImmediately()
                     GTA.Native.[Function].Call(CType(10199190270953494990UL, SA), _ped)
-                    _retryCount += 1
+                    _reviveCount += 1
                 End If
             End If
 
             If Not (_ped.IsAlive) Then
-                If _travelDistance > 500 Then
-                    ' Revive with last-frame health and mark frozen, so about a second later the
-                    ' tasks are cleared and the retry count rises.
-                    _ped.Health = CInt(_travelDistance)
-                    _isFrozen = True
+                If _lastHealth > 500 Then
+                    ' Revive with last-frame health and mark a revive pending, so about a second later the
+                    ' tasks are cleared and the revive count rises.
+                    _ped.Health = CInt(_lastHealth)
+                    _revivePending = True
                 End If
             End If
         End Sub
@@ -133,9 +133,9 @@ Partial Public Class PortalScript
             End If
 
             ' Only one portal sequence at a time; requests made while one is running are dropped.
-            If _alertLevel = 0 Then
+            If _portalStep = 0 Then
                 _targetPos = segHuman
-                _alertLevel = 1
+                _portalStep = 1
             End If
         End Sub
 
@@ -150,30 +150,30 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If _alertLevel > 0 Then
+            If _portalStep > 0 Then
                 ' Portal steps: 1 opens the portal, 2 teleports after more than 1000 ms, 3 returns
                 ' to idle after another 500 ms.
-                If _alertLevel = 1 Then
+                If _portalStep = 1 Then
                     _portal = thanosEnt.createPortal(_targetPos, Vector3.Zero, True, portalDest, 1)
                     ' Nothing while another portal is being made: step 1 is tried on the next tick.
                     If _portal Is Nothing Then Return True
                     _portal.bAttackMode = True
-                    _alertLevel = 2
-                    _lastAlert = Now
-                ElseIf _alertLevel = 2 Then
+                    _portalStep = 2
+                    _portalStepTime = Now
+                ElseIf _portalStep = 2 Then
                     Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastAlert).TotalMilliseconds
+                    Dim totMSec As Double = timeSpan.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 1000 Then
                         _portal.teleportToDest(_ped, portalDest, portalDest)
                         _portal.timeToDelete = 1000
-                        _alertLevel = 3
-                        _lastAlert = Now
+                        _portalStep = 3
+                        _portalStepTime = Now
                     End If
-                ElseIf _alertLevel = 3 Then
+                ElseIf _portalStep = 3 Then
                     Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastAlert).TotalMilliseconds
+                    Dim totMSec As Double = timeSpan.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 500 Then
-                        _alertLevel = 0
+                        _portalStep = 0
                     End If
                 End If
             End If
@@ -182,8 +182,8 @@ Partial Public Class PortalScript
 
         Private Function IsPermanentlyDead() As Boolean
             If Not (_ped.IsAlive) Then
-                If _travelDistance > 500 Then
-                    _ped.Health = CInt(_travelDistance)
+                If _lastHealth > 500 Then
+                    _ped.Health = CInt(_lastHealth)
                     Return False
                 Else
                     Return True
@@ -204,7 +204,7 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If _alertLevel > 0 Then
+            If _portalStep > 0 Then
                 Return True
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class PortalScript
             ' standoff of 5, it chases beyond 5.5, runs beyond 6, and aims 4.5 units from the
             ' target on its own side.
             If distance > tempTargetDistance * 1.1 Then
-                _hasOwner = False
+                _inRange = False
 
                 _lastSpawnTime = Now - New TimeSpan(0, 0, 10)
                 If distance > 200 Then
@@ -301,36 +301,36 @@ Partial Public Class PortalScript
                         If raycast.DitHitAnything Then
                             thanosEnt.jump(positionHuman.Around(5), Nothing, 0.1)
                         End If
-                        _wasSeen = True
+                        _wasMoving = True
                     Else
                         timeSpan = Now
-                        Dim totMSec As Double = timeSpan.Subtract(_spawnTime).TotalMilliseconds
+                        Dim totMSec As Double = timeSpan.Subtract(_lastGroundTask).TotalMilliseconds
                         ' Ground tasks are reissued at most every 200 ms so they are not restarted
                         ' each frame.
                         If totMSec > 200 Then
-                            _spawnTime = Now
+                            _lastGroundTask = Now
                             _ped.AlwaysKeepTask = True
                             If targetSpeed > 4 OrElse distance > tempTargetDistance * 1.2 Then
                                 _ped.Task.RunTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
                             Else
                                 _ped.Task.GoTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
                             End If
-                            _wasSeen = True
+                            _wasMoving = True
                         End If
                     End If
                 End If
             Else
                 thanosEnt.stopSprintToTarget()
                 ' Turn to face the target only once, on the first frame after arriving.
-                If _wasSeen Then
-                    _wasSeen = False
+                If _wasMoving Then
+                    _wasMoving = False
                     If THelper.Exists(targetEnt) Then
                         _ped.Task.TurnTo(targetEnt)
                     Else
                         _ped.Task.TurnTo(positionHuman)
                     End If
                 End If
-                _hasOwner = True
+                _inRange = True
                 If THelper.Exists(thanosEnt.currentTarget) Then
                     timeSpan = Now
                     Dim totMSec As Double = timeSpan.Subtract(_nextUpdate).TotalMilliseconds

@@ -93,30 +93,30 @@ Partial Public Class PortalScript
 		Public _isOk As Boolean
 		Private _specialAttack As SpecialAttackType
 		Public [type] As Allegiance
-		Private _spawnTime As DateTime
+		Private _lastGroundTask As DateTime
 		Private _lastSpawnTime As DateTime
 		Private _lastCheck As DateTime
 		Private _primaryTarget As Entity
 		Private _tempTarget As Entity
 		Private _vip As Entity
-		Private _hasOwner As Boolean
+		Private _inRange As Boolean
 		Private _blip As Blip
 		Private _nextUpdate As DateTime
 		Private _isVipPlayer As Boolean
 		Private _isPrimaryTargetPlayer As Boolean
 		Private _isReady As Boolean
 		Private _isHidden As Boolean
-		Private _phase As Byte
-		Private _lastWarning As DateTime
-		Private _isFrozen As Boolean
-		Private _retryCount As Integer
-		Private _alertLevel As Byte
-		Private _lastAlert As DateTime
+		Private _entryPhase As Byte
+		Private _entryPhaseTime As DateTime
+		Private _revivePending As Boolean
+		Private _reviveCount As Integer
+		Private _portalStep As Byte
+		Private _portalStepTime As DateTime
 		Private _targetPos As Vector3
 		Private _portal As Effects.TPortal
-		Private _travelDistance As Double
-		Private _lastSeen As DateTime
-		Private _wasSeen As Boolean
+		Private _lastHealth As Double
+		Private _lastRevive As DateTime
+		Private _wasMoving As Boolean
 		Private _spawnIndex As Integer
 		Private _hitCount As Integer
 		Private _attackInterval As Integer
@@ -202,9 +202,9 @@ Partial Public Class PortalScript
 				Me.QueueMoveTarget(startingPos + Vector3.WorldUp * 0.5F)
 
 				If (Me.[type] = Allegiance.enemy) Then
-					' Only enemies start in phase 1 with a warning timestamp.
-					Me._phase = 1
-					Me._lastWarning = Now
+					' Only enemies start in phase 1 with an entry phase timestamp.
+					Me._entryPhase = 1
+					Me._entryPhaseTime = Now
 				End If
 			End If
 
