@@ -60,10 +60,10 @@ Partial Public Class PortalScript
 
             Dim specialAttacks As List(Of SpecialAttackType)
 
-            ' The cooldown counts up to the current interval, and a new attack is picked only when
+            ' The cast count rises to the current interval, and a new attack is picked only when
             ' it gets there.
-            If Me._spawnIndex >= Me._attackInterval Then
-                Me._spawnIndex = 0
+            If Me._castCount >= Me._attackInterval Then
+                Me._castCount = 0
 
                 specialAttacks = New List(Of SpecialAttackType)
 

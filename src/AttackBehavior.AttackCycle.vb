@@ -10,18 +10,18 @@ Partial Public Class PortalScript
     Partial Public Class AttackBehavior
 
         ''' <summary>
-        ''' Stance drives the jump sequence: 0 runs the normal attack logic, 1 launches a jump on
+        ''' _jumpStep drives the jump sequence: 0 runs the normal attack logic, 1 launches a jump on
         ''' the next tick, 2 waits for the landing to trigger the ground smash.
         ''' </summary>
         Private Sub UpdateAttack()
 #Region "control"
             ' Any pending attack is dropped so the normal branch starts fresh once the smash sets
-            ' stance back to 0.
-            If _stance > 0 Then
-                _targetInfo = SpecialAttackType.none
+            ' _jumpStep back to 0.
+            If _jumpStep > 0 Then
+                _pendingAttack = SpecialAttackType.none
                 _attackInterval = 0
                 ChooseAttack()
-                If _stance = 1 Then
+                If _jumpStep = 1 Then
                     ' Aim 30 units above the target, or above the boss itself when there is no
                     ' usable target.
                     Dim jumpTo As Vector3 = _ped.Position + GTA.Math.Vector3.WorldUp * 30.0F
@@ -30,20 +30,20 @@ Partial Public Class PortalScript
                     End If
 
                     thanosEnt.jump(jumpTo, Nothing, 0)
-                    _lastStanceChange = Now
-                    _stance = 2
-                ElseIf _stance = 2 Then
+                    _jumpStepTime = Now
+                    _jumpStep = 2
+                ElseIf _jumpStep = 2 Then
                     Dim vel As Vector3 = _ped.Velocity
                     ' The 1000 ms floor keeps the takeoff frame, still near the ground, from
                     ' counting as a landing.
-                    If (vel.Z < -1 OrElse Not THelper.isEntInAir(_ped, 5, IntersectOptions.Everything, 0.5)) AndAlso Now.Subtract(_lastStanceChange).TotalMilliseconds > 1000 Then
-                        _stance = 0
+                    If (vel.Z < -1 OrElse Not THelper.isEntInAir(_ped, 5, IntersectOptions.Everything, 0.5)) AndAlso Now.Subtract(_jumpStepTime).TotalMilliseconds > 1000 Then
+                        _jumpStep = 0
                         thanosEnt.groundSmashAttack()
                     End If
                 End If
 
             Else
-                If _targetInfo <> SpecialAttackType.none Then
+                If _pendingAttack <> SpecialAttackType.none Then
                     'already attacking. Don't retarget until current attack is finished.
                     If THelper.Exists(thanosEnt.currentTarget) AndAlso THelper.isPed(thanosEnt.currentTarget) AndAlso THelper.Exists(CType(thanosEnt.currentTarget, Ped).CurrentVehicle) Then
                         ' A ped inside a vehicle is attacked through the vehicle.
@@ -53,7 +53,7 @@ Partial Public Class PortalScript
 
                     ' A target already turned to stone is dropped so the stone attack is not cast
                     ' on it again.
-                    If THelper.Exists(thanosEnt.currentTarget) AndAlso _targetInfo = SpecialAttackType.turn_into_stone AndAlso thanosEnt.isStone(thanosEnt.currentTarget) Then
+                    If THelper.Exists(thanosEnt.currentTarget) AndAlso _pendingAttack = SpecialAttackType.turn_into_stone AndAlso thanosEnt.isStone(thanosEnt.currentTarget) Then
                         thanosEnt.currentTarget = Nothing
                     End If
 
@@ -61,17 +61,17 @@ Partial Public Class PortalScript
                         thanosEnt.attackDir = Vector3.Normalize(thanosEnt.currentTarget.Position - thanosEnt.getHandPos())
                     End If
 
-                    Dim durr As TimeSpan = Now.Subtract(_lastHit)
+                    Dim durr As TimeSpan = Now.Subtract(_chargeStart)
                     Dim das As Double = durr.TotalMilliseconds
                     Dim att1 As Boolean = False
 
-                    ' _attemptCount is a charge window in ms since _lastHit: 200 for melee, thrown
+                    ' _chargeWindow is a length in ms from _chargeStart: 200 for melee, thrown
                     ' and jump attacks, the special cost otherwise. Charging continues inside it
                     ' while the target lives or the attack duration has not run out; after that
                     ' the attack is released.
-                    If das < _attemptCount AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackCooldown(_targetInfo)) Then
+                    If das < _chargeWindow AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackCooldown(_pendingAttack)) Then
 
-                        If Not THelper.Exists(thanosEnt.currentTarget) AndAlso _targetInfo = SpecialAttackType.turn_into_stone Then
+                        If Not THelper.Exists(thanosEnt.currentTarget) AndAlso _pendingAttack = SpecialAttackType.turn_into_stone Then
                             'no target found.
                             Exit Sub
                         End If
@@ -91,13 +91,13 @@ Partial Public Class PortalScript
 
                         End If
                     Else
-                        _targetInfo = SpecialAttackType.none
+                        _pendingAttack = SpecialAttackType.none
 
                         If thanosEnt.specialAttack = SpecialAttackType.melee OrElse thanosEnt.specialAttack = SpecialAttackType.thrownEnt Then
                             thanosEnt.attack(False)
                         ElseIf thanosEnt.specialAttack = SpecialAttackType.jump_n_groundsmash Then
-                            ' The jump itself is driven by the stance branch on later ticks.
-                            _stance = 1
+                            ' The jump itself is driven by the _jumpStep branch on later ticks.
+                            _jumpStep = 1
                             Exit Sub
                         Else
                             thanosEnt.attack_specialAttack()
@@ -111,9 +111,9 @@ Partial Public Class PortalScript
 
                     ' Counts only attacks that actually started charging or firing.
                     If att1 Then
-                        _spawnIndex += 1
+                        _castCount += 1
 
-                        _hitCount += 1
+                        _totalCasts += 1
                         ChooseAttack()
 
                         _nextUpdate = Now
@@ -125,17 +125,17 @@ Partial Public Class PortalScript
                 ' have ended.
                 If thanosEnt.attackInProgress() OrElse thanosEnt.bJumping OrElse (THelper.Exists(thanosEnt.currentTarget) AndAlso THelper.isPed(thanosEnt.currentTarget) AndAlso CType(thanosEnt.currentTarget, Ped).IsRagdoll AndAlso thanosEnt.currentTarget.IsAlive) Then
 
-                    _lastSpawnTime = Now
+                    _lastBusyTime = Now
                     _lastAttack = Now
 
                 End If
 
-                If Now.Subtract(_lastSpawnTime).TotalMilliseconds < 2000 Then Exit Sub
+                If Now.Subtract(_lastBusyTime).TotalMilliseconds < 2000 Then Exit Sub
 
 
                 'select any available attack
                 If _isReady Then
-                    If thanosEnt.attackInProgress() OrElse _targetInfo <> SpecialAttackType.none Then
+                    If thanosEnt.attackInProgress() OrElse _pendingAttack <> SpecialAttackType.none Then
                         'already attacking. Don't retarget until current attack is finished.
                     Else
 
@@ -171,14 +171,14 @@ Partial Public Class PortalScript
 
                         If thanosEnt.specialAttack = SpecialAttackType.melee OrElse thanosEnt.specialAttack = SpecialAttackType.thrownEnt OrElse thanosEnt.specialAttack = SpecialAttackType.jump_n_groundsmash Then
 
-                            _targetInfo = _currentAttack
-                            _attemptCount = 200
-                            _lastHit = Now
+                            _pendingAttack = _currentAttack
+                            _chargeWindow = 200
+                            _chargeStart = Now
                         Else
 
-                            _targetInfo = _currentAttack
-                            _attemptCount = GetSpecialAttackCost(_targetInfo)
-                            _lastHit = Now
+                            _pendingAttack = _currentAttack
+                            _chargeWindow = GetSpecialAttackCost(_pendingAttack)
+                            _chargeStart = Now
                         End If
                     End If
                 End If

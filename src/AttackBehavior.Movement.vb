@@ -213,7 +213,7 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If thanosEnt.bJumping OrElse _stance > 0 Then
+            If thanosEnt.bJumping OrElse _jumpStep > 0 Then
                 Return True
             End If
 
@@ -275,7 +275,7 @@ Partial Public Class PortalScript
             If distance > tempTargetDistance * 1.1 Then
                 _inRange = False
 
-                _lastSpawnTime = Now - New TimeSpan(0, 0, 10)
+                _lastBusyTime = Now - New TimeSpan(0, 0, 10)
                 If distance > 200 Then
                     ' A temp target more than 200 units away is dropped instead of being reached by
                     ' portal.

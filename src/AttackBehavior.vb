@@ -94,7 +94,7 @@ Partial Public Class PortalScript
 		Private _specialAttack As SpecialAttackType
 		Public [type] As Allegiance
 		Private _lastGroundTask As DateTime
-		Private _lastSpawnTime As DateTime
+		Private _lastBusyTime As DateTime
 		Private _lastCheck As DateTime
 		Private _primaryTarget As Entity
 		Private _tempTarget As Entity
@@ -117,16 +117,16 @@ Partial Public Class PortalScript
 		Private _lastHealth As Double
 		Private _lastRevive As DateTime
 		Private _wasMoving As Boolean
-		Private _spawnIndex As Integer
-		Private _hitCount As Integer
+		Private _castCount As Integer
+		Private _totalCasts As Integer
 		Private _attackInterval As Integer
 		Private _currentAttack As SpecialAttackType
 		Private _excludedAttacks As List(Of SpecialAttackType)
-		Private _targetInfo As SpecialAttackType
-		Private _attemptCount As Integer
-		Private _lastHit As DateTime
-		Private _stance As Byte
-		Private _lastStanceChange As DateTime
+		Private _pendingAttack As SpecialAttackType
+		Private _chargeWindow As Integer
+		Private _chargeStart As DateTime
+		Private _jumpStep As Byte
+		Private _jumpStepTime As DateTime
 		Private _lastMove As DateTime
 		Private _lastAttack As DateTime
 
@@ -144,7 +144,7 @@ Partial Public Class PortalScript
 			thanosEnt.damageCoef = actor.AI_damageCauseCoef
 			_excludedAttacks = New List(Of SpecialAttackType)
 			' No attack is pending until UpdateAttack picks one, and it picks one only while ready.
-			_targetInfo = SpecialAttackType.none
+			_pendingAttack = SpecialAttackType.none
 			_isReady = True
 		End Sub
 
