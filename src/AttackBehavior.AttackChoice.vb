@@ -9,7 +9,7 @@ Partial Public Class PortalScript
         ''' The value is the cooldown in seconds for the current special attack. Any type not listed
         ''' gets 5.
         ''' </summary>
-        Private Function GetAttackWeight() As Double
+        Private Function GetAttackRange() As Double
             If thanosEnt.specialAttack = SpecialAttackType.glove_shoot Then
                 Return 20 '20 Seconds
             ElseIf thanosEnt.specialAttack = SpecialAttackType.meteor_rain Then

@@ -66,7 +66,7 @@ Partial Public Class PortalScript
                     Dim att1 As Boolean = False
 
                     ' _chargeWindow is a length in ms from _chargeStart: 200 for melee, thrown
-                    ' and jump attacks, the special cost otherwise. Charging continues inside it
+                    ' and jump attacks, the special charge window otherwise. Charging continues inside it
                     ' while the target lives or the attack duration has not run out; after that
                     ' the attack is released.
                     If das < _chargeWindow AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackCooldown(_pendingAttack)) Then
@@ -177,7 +177,7 @@ Partial Public Class PortalScript
                         Else
 
                             _pendingAttack = _currentAttack
-                            _chargeWindow = GetSpecialAttackCost(_pendingAttack)
+                            _chargeWindow = GetSpecialChargeWindow(_pendingAttack)
                             _chargeStart = Now
                         End If
                     End If
@@ -212,7 +212,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' Charge window in ms for a special attack, with 1500 for any type not listed.
         ''' </summary>
-        Private Function GetSpecialAttackCost(ByVal specialAttack As SpecialAttackType) As Integer
+        Private Function GetSpecialChargeWindow(ByVal specialAttack As SpecialAttackType) As Integer
             If specialAttack = SpecialAttackType.meteor_rain Then
                 Return 200
             ElseIf specialAttack = SpecialAttackType.black_hole Then

@@ -61,14 +61,14 @@ Partial Public Class PortalScript
 
             ' Must run before the IsAlive check below, because it can restore health; otherwise a
             ' revivable ped would be removed.
-            ClearTaskAndFreeze()
+            UpdateRevive()
 
             If Not (_ped.IsAlive) Then
                 remove(False)
                 Return
             End If
 
-            PlayLandingAnim()
+            PlayFallingAnim()
 
             If Not (UpdateChaseMovement()) Then
                 Return
@@ -78,7 +78,7 @@ Partial Public Class PortalScript
                 Return
             End If
 
-            If Not (UpdatePortalAttack()) Then
+            If Not (UpdatePortalTravel()) Then
                 Return
             End If
 
@@ -95,7 +95,7 @@ Partial Public Class PortalScript
 
         End Sub
 
-        Private Sub PlayLandingAnim()
+        Private Sub PlayFallingAnim()
             If _ped.IsAlive AndAlso Not (_ped.IsRagdoll) AndAlso Not (thanosEnt.attackInProgress()) AndAlso Not (thanosEnt.bWasChargingJump) AndAlso Not (thanosEnt.bJumping) AndAlso thanosEnt.falling() Then
                 If Not (THelper.anim_isPlayingPedAnim(_ped, TokenDecoder.FallCheckDict, TokenDecoder.FallCheckAnim, 1)) Then
                     THelper.anim_playPedAnim(_ped, TokenDecoder.FallDict, TokenDecoder.FallAnim, 8, THelper.animFlags.repeat, False, 1, 0, True)
@@ -103,7 +103,7 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub ClearTaskAndFreeze()
+        Private Sub UpdateRevive()
             If _revivePending Then
                 Dim timeSpan As DateTime = Now
                 Dim totMSec As Double = timeSpan.Subtract(_lastRevive).TotalMilliseconds
@@ -139,9 +139,9 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Function UpdatePortalAttack() As Boolean
+        Private Function UpdatePortalTravel() As Boolean
             Dim portalDest As Vector3
-            ' This also restores health as a side effect, like ClearTaskAndFreeze.
+            ' This also restores health as a side effect, like UpdateRevive.
             If IsPermanentlyDead() Then
                 Return False
             End If
@@ -248,10 +248,10 @@ Partial Public Class PortalScript
                 targetSpeed = velo.Length()
 
                 If THelper.entityIs(targetEnt, _vip) Then
-                    ' The VIP is kept at 5 units; other targets use the attack weight.
+                    ' The VIP is kept at 5 units; other targets use the attack range.
                     tempTargetDistance = 5
                 Else
-                    tempTargetDistance = GetAttackWeight()
+                    tempTargetDistance = GetAttackRange()
                 End If
 
             End If

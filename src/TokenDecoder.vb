@@ -476,7 +476,7 @@ Public Module TokenDecoder
     ' Walk clip (PortalScript.33: played as WalkAnimName with the sprint dict; ReleaseGrab stops it as SprintStopAnim).
     Public Const SprintStopAnim As String = WalkAnimName
 
-    ' Fall clip (PortalScript.11 PlayLandingAnim and TPortal.HandleGrabInput: checked and played).
+    ' Fall clip (AttackBehavior.Movement PlayFallingAnim and TPortal.HandleGrabInput: checked and played).
     Public Const FallCheckDict As String = FallDict
     Public Const FallCheckAnim As String = FallAnim
     Public Const FallPlayDict As String = FallDict
