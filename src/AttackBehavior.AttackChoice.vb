@@ -99,9 +99,9 @@ Partial Public Class PortalScript
 
                 ' Each excluded attack also loses only one copy. If every entry is removed, the
                 ' list is empty and indexing it with Random.Next(0, 0) throws.
-                For Each caughtThought As SpecialAttackType In _excludedAttacks
-                    If specialAttacks.Contains(caughtThought) Then
-                        specialAttacks.Remove(caughtThought)
+                For Each excluded As SpecialAttackType In _excludedAttacks
+                    If specialAttacks.Contains(excluded) Then
+                        specialAttacks.Remove(excluded)
                     End If
                 Next
 
@@ -115,7 +115,7 @@ Partial Public Class PortalScript
                 ' exclusive. For glove_shoot it doubles to 4 or 6, and for meteor_rain it is
                 ' forced to 1.
                 If Me._currentAttack = SpecialAttackType.glove_shoot Then
-                    _attackInterval = CInt(_attackInterval * 2)
+                    _attackInterval = _attackInterval * 2
                 ElseIf Me._currentAttack = SpecialAttackType.meteor_rain Then
                     _attackInterval = 1
                 End If

@@ -61,15 +61,14 @@ Partial Public Class PortalScript
                         thanosEnt.attackDir = Vector3.Normalize(thanosEnt.currentTarget.Position - thanosEnt.getHandPos())
                     End If
 
-                    Dim durr As TimeSpan = Now.Subtract(_chargeStart)
-                    Dim das As Double = durr.TotalMilliseconds
-                    Dim att1 As Boolean = False
+                    Dim sinceCharge As Double = Now.Subtract(_chargeStart).TotalMilliseconds
+                    Dim attackStarted As Boolean = False
 
                     ' _chargeWindow is a length in ms from _chargeStart: 200 for melee, thrown
                     ' and jump attacks, the special charge window otherwise. Charging continues inside it
                     ' while the target lives or the attack duration has not run out; after that
                     ' the attack is released.
-                    If das < _chargeWindow AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse das < GetAttackCooldown(_pendingAttack)) Then
+                    If sinceCharge < _chargeWindow AndAlso ((THelper.Exists(thanosEnt.currentTarget) AndAlso thanosEnt.currentTarget.IsAlive) OrElse sinceCharge < GetAttackCooldown(_pendingAttack)) Then
 
                         If Not THelper.Exists(thanosEnt.currentTarget) AndAlso _pendingAttack = SpecialAttackType.turn_into_stone Then
                             'no target found.
@@ -78,7 +77,7 @@ Partial Public Class PortalScript
 
                         If thanosEnt.specialAttack = SpecialAttackType.melee OrElse thanosEnt.specialAttack = SpecialAttackType.thrownEnt Then
                             If thanosEnt.startChargeAttack() Then
-                                att1 = True
+                                attackStarted = True
 
                             End If
                         ElseIf thanosEnt.specialAttack = SpecialAttackType.jump_n_groundsmash Then
@@ -87,7 +86,7 @@ Partial Public Class PortalScript
 
                         ElseIf thanosEnt.startChargeSpecialAttack() Then
 
-                            att1 = True
+                            attackStarted = True
 
                         End If
                     Else
@@ -104,13 +103,13 @@ Partial Public Class PortalScript
                         End If
 
                         If thanosEnt.attackInProgress() Then
-                            att1 = True
+                            attackStarted = True
                         End If
                     End If
 
 
                     ' Counts only attacks that actually started charging or firing.
-                    If att1 Then
+                    If attackStarted Then
                         _castCount += 1
 
                         _totalCasts += 1

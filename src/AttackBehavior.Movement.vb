@@ -29,16 +29,14 @@ Partial Public Class PortalScript
             ' smashes 500 ms after that.
             If _entryPhase > 0 Then
                 If _entryPhase = 1 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_entryPhaseTime).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 1500 Then
                         _entryPhase = 2
                         thanosEnt.jump(thanosEnt.user.Position + Vector3.WorldUp * 10, Nothing, 0)
                         _entryPhaseTime = Now
                     End If
                 ElseIf _entryPhase = 2 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_entryPhaseTime).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 500 Then
                         _entryPhase = 0
                         thanosEnt.currentTarget = Nothing
@@ -105,8 +103,7 @@ Partial Public Class PortalScript
 
         Private Sub UpdateRevive()
             If _revivePending Then
-                Dim timeSpan As DateTime = Now
-                Dim totMSec As Double = timeSpan.Subtract(_lastRevive).TotalMilliseconds
+                Dim totMSec As Double = Now.Subtract(_lastRevive).TotalMilliseconds
                 ' Revive at most once per second while a revive is pending.
                 If totMSec > 1000 Then
                     _revivePending = False
@@ -127,14 +124,14 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub QueueMoveTarget(segHuman As Vector3)
+        Private Sub QueueMoveTarget(destination As Vector3)
             If thanosEnt.attackInProgress() Then
                 Return
             End If
 
             ' Only one portal sequence at a time; requests made while one is running are dropped.
             If _portalStep = 0 Then
-                _targetPos = segHuman
+                _targetPos = destination
                 _portalStep = 1
             End If
         End Sub
@@ -161,8 +158,7 @@ Partial Public Class PortalScript
                     _portalStep = 2
                     _portalStepTime = Now
                 ElseIf _portalStep = 2 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_portalStepTime).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 1000 Then
                         _portal.teleportToDest(_ped, portalDest, portalDest)
                         _portal.timeToDelete = 1000
@@ -170,8 +166,7 @@ Partial Public Class PortalScript
                         _portalStepTime = Now
                     End If
                 ElseIf _portalStep = 3 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_portalStepTime).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 500 Then
                         _portalStep = 0
                     End If
@@ -237,42 +232,40 @@ Partial Public Class PortalScript
                 targetEnt = Nothing
             End If
 
-            Dim positionHuman As Vector3 = _ped.Position
+            Dim chasePos As Vector3 = _ped.Position
             ' With no target the ped aims at itself, so the distance is 0 and it goes straight to
             ' the idle branch.
-            Dim tempTargetDistance As Double = 1
+            Dim standoff As Double = 1
             Dim targetSpeed As Double = 0
             If THelper.Exists(targetEnt) AndAlso Not (thanosEnt.isDeleted(targetEnt)) Then
-                positionHuman = targetEnt.Position
-                Dim velo As Vector3 = targetEnt.Velocity
-                targetSpeed = velo.Length()
+                chasePos = targetEnt.Position
+                targetSpeed = targetEnt.Velocity.Length()
 
                 If THelper.entityIs(targetEnt, _vip) Then
                     ' The VIP is kept at 5 units; other targets use the attack range.
-                    tempTargetDistance = 5
+                    standoff = 5
                 Else
-                    tempTargetDistance = GetAttackRange()
+                    standoff = GetAttackRange()
                 End If
 
             End If
 
-            thanosEnt.attackDir = Vector3.Normalize(positionHuman - _ped.Position)
+            thanosEnt.attackDir = Vector3.Normalize(chasePos - _ped.Position)
             thanosEnt.sprintDir = thanosEnt.attackDir
 
-            Dim timeSpan As DateTime
-            Dim distance As Double = _ped.Position.DistanceTo(positionHuman)
+            Dim distance As Double = _ped.Position.DistanceTo(chasePos)
 
             If THelper.Exists(targetEnt) AndAlso THelper.isEntInAir(targetEnt, 2, IntersectOptions.Everything, 0.5) Then
                 ' An airborne target is measured flat and given a 50-unit standoff so the ped
                 ' waits below it.
-                distance = THelper.getDistance2D(_ped.Position, positionHuman)
-                tempTargetDistance = 50
+                distance = THelper.getDistance2D(_ped.Position, chasePos)
+                standoff = 50
             End If
 
             ' The 1.1 and 1.2 factors stop the ped switching between chasing and idling. With a
             ' standoff of 5, it chases beyond 5.5, runs beyond 6, and aims 4.5 units from the
             ' target on its own side.
-            If distance > tempTargetDistance * 1.1 Then
+            If distance > standoff * 1.1 Then
                 _inRange = False
 
                 _lastBusyTime = Now - New TimeSpan(0, 0, 10)
@@ -283,7 +276,7 @@ Partial Public Class PortalScript
                         _tempTarget = Nothing
                         Return True
                     End If
-                    QueueMoveTarget(positionHuman.Around(5))
+                    QueueMoveTarget(chasePos.Around(5))
                 Else
                     If (distance > 15 OrElse targetSpeed > 6) AndAlso THelper.Exists(targetEnt) AndAlso THelper.hasEntClearLOSToEnt(_ped, targetEnt, 17) Then
                         If distance > 15 Then
@@ -293,27 +286,26 @@ Partial Public Class PortalScript
                         Else
                             thanosEnt.sprintTempSpeed = System.Math.Max(15, targetSpeed)
                         End If
-                        thanosEnt.sprintToTarget(positionHuman)
+                        thanosEnt.sprintToTarget(chasePos)
                         Dim boneCoord As Vector3 = _ped.GetBoneCoord(CType(16335, Bone))
                         ' A zero-length capsule around that bone hitting something means the body
                         ' is blocked, so it jumps toward the target.
                         Dim raycast As RaycastResult = World.RaycastCapsule(boneCoord, boneCoord, 0.2F, IntersectOptions.Everything, _ped)
                         If raycast.DitHitAnything Then
-                            thanosEnt.jump(positionHuman.Around(5), Nothing, 0.1)
+                            thanosEnt.jump(chasePos.Around(5), Nothing, 0.1)
                         End If
                         _wasMoving = True
                     Else
-                        timeSpan = Now
-                        Dim totMSec As Double = timeSpan.Subtract(_lastGroundTask).TotalMilliseconds
+                        Dim totMSec As Double = Now.Subtract(_lastGroundTask).TotalMilliseconds
                         ' Ground tasks are reissued at most every 200 ms so they are not restarted
                         ' each frame.
                         If totMSec > 200 Then
                             _lastGroundTask = Now
                             _ped.AlwaysKeepTask = True
-                            If targetSpeed > 4 OrElse distance > tempTargetDistance * 1.2 Then
-                                _ped.Task.RunTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
+                            If targetSpeed > 4 OrElse distance > standoff * 1.2 Then
+                                _ped.Task.RunTo(chasePos + Vector3.Normalize(_ped.Position - chasePos) * CSng(standoff) * 0.9F)
                             Else
-                                _ped.Task.GoTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
+                                _ped.Task.GoTo(chasePos + Vector3.Normalize(_ped.Position - chasePos) * CSng(standoff) * 0.9F)
                             End If
                             _wasMoving = True
                         End If
@@ -327,13 +319,12 @@ Partial Public Class PortalScript
                     If THelper.Exists(targetEnt) Then
                         _ped.Task.TurnTo(targetEnt)
                     Else
-                        _ped.Task.TurnTo(positionHuman)
+                        _ped.Task.TurnTo(chasePos)
                     End If
                 End If
                 _inRange = True
                 If THelper.Exists(thanosEnt.currentTarget) Then
-                    timeSpan = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_nextUpdate).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_nextUpdate).TotalMilliseconds
                     If totMSec > 5000 Then
                         _nextUpdate = Now
                     End If

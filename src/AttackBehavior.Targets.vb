@@ -69,7 +69,7 @@ Partial Public Class PortalScript
                 End If
                 Dim attacker As Entity = Nothing
                 ' Only entities in the same room as _ped are considered.
-                Dim rmid As Integer = THelper.getRoomOfEntity(_ped)
+                Dim roomId As Integer = THelper.getRoomOfEntity(_ped)
                 For Each ent In mobs
                     ' Priority: a vip attacker wins at once; otherwise the last entity that
                     ' damaged _ped; otherwise, for killer, the first entity scanned.
@@ -78,7 +78,7 @@ Partial Public Class PortalScript
                         ent.IsAlive AndAlso
                         Not THelper.entityIs(ent, _vip) AndAlso
                         Not THelper.entityIs(ent, _ped) AndAlso
-                        THelper.getRoomOfEntity(ent) = rmid
+                        THelper.getRoomOfEntity(ent) = roomId
                     ) Then
                         ' check if ent has damaged the vip
                         If (
