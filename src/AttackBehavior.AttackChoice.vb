@@ -9,7 +9,7 @@ Partial Public Class PortalScript
         ''' The value is the cooldown in seconds for the current special attack. Any type not listed
         ''' gets 5.
         ''' </summary>
-        Private Function GetAttackWeight() As Double
+        Private Function GetAttackRange() As Double
             If thanosEnt.specialAttack = SpecialAttackType.glove_shoot Then
                 Return 20 '20 Seconds
             ElseIf thanosEnt.specialAttack = SpecialAttackType.meteor_rain Then
@@ -41,12 +41,12 @@ Partial Public Class PortalScript
 
         Private Function CanStartAttack() As Boolean
 
-            If _phase > 0 Then
+            If _entryPhase > 0 Then
                 Return False
             Else
-                ' When the alert level is zero (no portal sequence running), the attack is updated
+                ' When the portal step is zero (no portal sequence running), the attack is updated
                 ' and then the temp target is chosen again.
-                If _alertLevel > 0 Then
+                If _portalStep > 0 Then
                     Return True
                 Else
                     UpdateAttack()
@@ -60,10 +60,10 @@ Partial Public Class PortalScript
 
             Dim specialAttacks As List(Of SpecialAttackType)
 
-            ' The cooldown counts up to the current interval, and a new attack is picked only when
+            ' The cast count rises to the current interval, and a new attack is picked only when
             ' it gets there.
-            If Me._spawnIndex >= Me._attackInterval Then
-                Me._spawnIndex = 0
+            If Me._castCount >= Me._attackInterval Then
+                Me._castCount = 0
 
                 specialAttacks = New List(Of SpecialAttackType)
 
@@ -99,9 +99,9 @@ Partial Public Class PortalScript
 
                 ' Each excluded attack also loses only one copy. If every entry is removed, the
                 ' list is empty and indexing it with Random.Next(0, 0) throws.
-                For Each caughtThought As SpecialAttackType In _excludedAttacks
-                    If specialAttacks.Contains(caughtThought) Then
-                        specialAttacks.Remove(caughtThought)
+                For Each excluded As SpecialAttackType In _excludedAttacks
+                    If specialAttacks.Contains(excluded) Then
+                        specialAttacks.Remove(excluded)
                     End If
                 Next
 
@@ -115,7 +115,7 @@ Partial Public Class PortalScript
                 ' exclusive. For glove_shoot it doubles to 4 or 6, and for meteor_rain it is
                 ' forced to 1.
                 If Me._currentAttack = SpecialAttackType.glove_shoot Then
-                    _attackInterval = CInt(_attackInterval * 2)
+                    _attackInterval = _attackInterval * 2
                 ElseIf Me._currentAttack = SpecialAttackType.meteor_rain Then
                     _attackInterval = 1
                 End If

@@ -93,40 +93,40 @@ Partial Public Class PortalScript
 		Public _isOk As Boolean
 		Private _specialAttack As SpecialAttackType
 		Public [type] As Allegiance
-		Private _spawnTime As DateTime
-		Private _lastSpawnTime As DateTime
+		Private _lastGroundTask As DateTime
+		Private _lastBusyTime As DateTime
 		Private _lastCheck As DateTime
-		Private _enemyEntity As Entity
-		Private _allyEntity As Entity
-		Private _ownerEntity As Entity
-		Private _hasOwner As Boolean
-		Private _targetBlip As Blip
+		Private _primaryTarget As Entity
+		Private _tempTarget As Entity
+		Private _vip As Entity
+		Private _inRange As Boolean
+		Private _blip As Blip
 		Private _nextUpdate As DateTime
-		Private _isActive As Boolean
-		Private _isDead As Boolean
+		Private _isVipPlayer As Boolean
+		Private _isPrimaryTargetPlayer As Boolean
 		Private _isReady As Boolean
 		Private _isHidden As Boolean
-		Private _phase As Byte
-		Private _lastWarning As DateTime
-		Private _isFrozen As Boolean
-		Private _retryCount As Integer
-		Private _alertLevel As Byte
-		Private _lastAlert As DateTime
+		Private _entryPhase As Byte
+		Private _entryPhaseTime As DateTime
+		Private _revivePending As Boolean
+		Private _reviveCount As Integer
+		Private _portalStep As Byte
+		Private _portalStepTime As DateTime
 		Private _targetPos As Vector3
 		Private _portal As Effects.TPortal
-		Private _travelDistance As Double
-		Private _lastSeen As DateTime
-		Private _wasSeen As Boolean
-		Private _spawnIndex As Integer
-		Private _hitCount As Integer
+		Private _lastHealth As Double
+		Private _lastRevive As DateTime
+		Private _wasMoving As Boolean
+		Private _castCount As Integer
+		Private _totalCasts As Integer
 		Private _attackInterval As Integer
 		Private _currentAttack As SpecialAttackType
 		Private _excludedAttacks As List(Of SpecialAttackType)
-		Private _targetInfo As SpecialAttackType
-		Private _attemptCount As Integer
-		Private _lastHit As DateTime
-		Private _stance As Byte
-		Private _lastStanceChange As DateTime
+		Private _pendingAttack As SpecialAttackType
+		Private _chargeWindow As Integer
+		Private _chargeStart As DateTime
+		Private _jumpStep As Byte
+		Private _jumpStepTime As DateTime
 		Private _lastMove As DateTime
 		Private _lastAttack As DateTime
 
@@ -144,7 +144,7 @@ Partial Public Class PortalScript
 			thanosEnt.damageCoef = actor.AI_damageCauseCoef
 			_excludedAttacks = New List(Of SpecialAttackType)
 			' No attack is pending until UpdateAttack picks one, and it picks one only while ready.
-			_targetInfo = SpecialAttackType.none
+			_pendingAttack = SpecialAttackType.none
 			_isReady = True
 		End Sub
 
@@ -156,35 +156,35 @@ Partial Public Class PortalScript
 			Dim direction As Vector3
 			Dim startingPos As Vector3
 			THelper.disablePedAmbAnims(_ped)
-			_targetBlip = (_ped.AddBlip())
+			_blip = (_ped.AddBlip())
 			If (Me.[type] = Allegiance.killer) Then
-				_targetBlip.Name = TokenDecoder.KillerBlipName
-				_targetBlip.Color = BlipColor.Yellow
+				_blip.Name = TokenDecoder.KillerBlipName
+				_blip.Color = BlipColor.Yellow
 			Else
 				Dim displacement As Double = 5
 
 				_ped.Position = World.GetNextPositionOnStreet(_ped.Position)
 				If (Me.[type] = Allegiance.Ally) Then
-					_targetBlip.Name = TokenDecoder.AllyBlipName
-					_targetBlip.Color = BlipColor.Blue
+					_blip.Name = TokenDecoder.AllyBlipName
+					_blip.Color = BlipColor.Blue
 
-					If THelper.entityIs(_ownerEntity, Game.Player.Character) Then
+					If THelper.entityIs(_vip, Game.Player.Character) Then
 						direction = GameplayCamera.Direction
 					Else
-						direction = THelper.RotationToDirection(Me._ownerEntity.Rotation)
+						direction = THelper.RotationToDirection(Me._vip.Rotation)
 					End If
 					' Z is zeroed without renormalising, so a pitched camera shortens the offset.
 					' At 60 degrees down, 5 units becomes 2.5.
 					direction.Z = 0
-					startingPos = Me._ownerEntity.Position
+					startingPos = Me._vip.Position
 					displacement = 5
 				ElseIf (Me.[type] = Allegiance.enemy) Then
-					_targetBlip.Name = TokenDecoder.EnemyBlipName
-					_targetBlip.Color = BlipColor.Red
+					_blip.Name = TokenDecoder.EnemyBlipName
+					_blip.Color = BlipColor.Red
 
-					direction = THelper.RotationToDirection(_enemyEntity.Rotation)
+					direction = THelper.RotationToDirection(_primaryTarget.Rotation)
 					direction.Z = 0
-					startingPos = _enemyEntity.Position
+					startingPos = _primaryTarget.Position
 					displacement = 100
 				End If
 				startingPos += direction * CSng(displacement) + Vector3.WorldUp * 0.2F
@@ -202,9 +202,9 @@ Partial Public Class PortalScript
 				Me.QueueMoveTarget(startingPos + Vector3.WorldUp * 0.5F)
 
 				If (Me.[type] = Allegiance.enemy) Then
-					' Only enemies start in phase 1 with a warning timestamp.
-					Me._phase = 1
-					Me._lastWarning = Now
+					' Only enemies start in phase 1 with an entry phase timestamp.
+					Me._entryPhase = 1
+					Me._entryPhaseTime = Now
 				End If
 			End If
 

@@ -27,20 +27,18 @@ Partial Public Class PortalScript
 
             ' Jump then smash: phase 1 jumps 10 units up after more than 1500 ms, and phase 2
             ' smashes 500 ms after that.
-            If _phase > 0 Then
-                If _phase = 1 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastWarning).TotalMilliseconds
+            If _entryPhase > 0 Then
+                If _entryPhase = 1 Then
+                    Dim totMSec As Double = Now.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 1500 Then
-                        _phase = 2
+                        _entryPhase = 2
                         thanosEnt.jump(thanosEnt.user.Position + Vector3.WorldUp * 10, Nothing, 0)
-                        _lastWarning = Now
+                        _entryPhaseTime = Now
                     End If
-                ElseIf _phase = 2 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastWarning).TotalMilliseconds
+                ElseIf _entryPhase = 2 Then
+                    Dim totMSec As Double = Now.Subtract(_entryPhaseTime).TotalMilliseconds
                     If totMSec > 500 Then
-                        _phase = 0
+                        _entryPhase = 0
                         thanosEnt.currentTarget = Nothing
                         thanosEnt.groundSmashAttack()
                     End If
@@ -50,25 +48,25 @@ Partial Public Class PortalScript
             ' Every 200 frames, re-point at most one role at the player; the first matching branch
             ' wins.
             If PortalScript._frameCounter Mod 200 = 0 Then
-                If _isActive AndAlso Not THelper.entityIs(_ownerEntity, GTA.Game.Player.Character) Then
+                If _isVipPlayer AndAlso Not THelper.entityIs(_vip, GTA.Game.Player.Character) Then
                     setVip(GTA.Game.Player.Character)
-                ElseIf _isDead AndAlso Not THelper.entityIs(_enemyEntity, GTA.Game.Player.Character) Then
+                ElseIf _isPrimaryTargetPlayer AndAlso Not THelper.entityIs(_primaryTarget, GTA.Game.Player.Character) Then
                     setPrimaryTarget(GTA.Game.Player.Character)
-                ElseIf _isTempTargetPlayer AndAlso Not THelper.entityIs(_allyEntity, GTA.Game.Player.Character) Then
+                ElseIf _isTempTargetPlayer AndAlso Not THelper.entityIs(_tempTarget, GTA.Game.Player.Character) Then
                     setTempTarget(GTA.Game.Player.Character)
                 End If
             End If
 
             ' Must run before the IsAlive check below, because it can restore health; otherwise a
             ' revivable ped would be removed.
-            ClearTaskAndFreeze()
+            UpdateRevive()
 
             If Not (_ped.IsAlive) Then
                 remove(False)
                 Return
             End If
 
-            PlayLandingAnim()
+            PlayFallingAnim()
 
             If Not (UpdateChaseMovement()) Then
                 Return
@@ -78,24 +76,24 @@ Partial Public Class PortalScript
                 Return
             End If
 
-            If Not (UpdatePortalAttack()) Then
+            If Not (UpdatePortalTravel()) Then
                 Return
             End If
 
-            ' After more than three unfreezes, queue a portal to a far-off point as a last way
+            ' After more than three revives, queue a portal to a far-off point as a last way
             ' out, then start counting again.
-            If _retryCount > 3 Then
-                _retryCount = 0
+            If _reviveCount > 3 Then
+                _reviveCount = 0
                 QueueMoveTarget(Vector3.WorldUp.Around(200) * 100)
             End If
 
             ' Last-frame health, recorded only when every step above returned True. A ped that
             ' dies with more than 500 stored is revived with this value instead of being removed.
-            _travelDistance = _ped.Health
+            _lastHealth = _ped.Health
 
         End Sub
 
-        Private Sub PlayLandingAnim()
+        Private Sub PlayFallingAnim()
             If _ped.IsAlive AndAlso Not (_ped.IsRagdoll) AndAlso Not (thanosEnt.attackInProgress()) AndAlso Not (thanosEnt.bWasChargingJump) AndAlso Not (thanosEnt.bJumping) AndAlso thanosEnt.falling() Then
                 If Not (THelper.anim_isPlayingPedAnim(_ped, TokenDecoder.FallCheckDict, TokenDecoder.FallCheckAnim, 1)) Then
                     THelper.anim_playPedAnim(_ped, TokenDecoder.FallDict, TokenDecoder.FallAnim, 8, THelper.animFlags.repeat, False, 1, 0, True)
@@ -103,45 +101,44 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub ClearTaskAndFreeze()
-            If _isFrozen Then
-                Dim timeSpan As DateTime = Now
-                Dim totMSec As Double = timeSpan.Subtract(_lastSeen).TotalMilliseconds
-                ' Unfreeze at most once per second while frozen.
+        Private Sub UpdateRevive()
+            If _revivePending Then
+                Dim totMSec As Double = Now.Subtract(_lastRevive).TotalMilliseconds
+                ' Revive at most once per second while a revive is pending.
                 If totMSec > 1000 Then
-                    _isFrozen = False
-                    _lastSeen = Now
+                    _revivePending = False
+                    _lastRevive = Now
                     _ped.Task.ClearAllImmediately()
                     GTA.Native.[Function].Call(CType(10199190270953494990UL, SA), _ped)
-                    _retryCount += 1
+                    _reviveCount += 1
                 End If
             End If
 
             If Not (_ped.IsAlive) Then
-                If _travelDistance > 500 Then
-                    ' Revive with last-frame health and mark frozen, so about a second later the
-                    ' tasks are cleared and the retry count rises.
-                    _ped.Health = CInt(_travelDistance)
-                    _isFrozen = True
+                If _lastHealth > 500 Then
+                    ' Revive with last-frame health and mark a revive pending, so about a second later the
+                    ' tasks are cleared and the revive count rises.
+                    _ped.Health = CInt(_lastHealth)
+                    _revivePending = True
                 End If
             End If
         End Sub
 
-        Private Sub QueueMoveTarget(segHuman As Vector3)
+        Private Sub QueueMoveTarget(destination As Vector3)
             If thanosEnt.attackInProgress() Then
                 Return
             End If
 
             ' Only one portal sequence at a time; requests made while one is running are dropped.
-            If _alertLevel = 0 Then
-                _targetPos = segHuman
-                _alertLevel = 1
+            If _portalStep = 0 Then
+                _targetPos = destination
+                _portalStep = 1
             End If
         End Sub
 
-        Private Function UpdatePortalAttack() As Boolean
+        Private Function UpdatePortalTravel() As Boolean
             Dim portalDest As Vector3
-            ' This also restores health as a side effect, like ClearTaskAndFreeze.
+            ' This also restores health as a side effect, like UpdateRevive.
             If IsPermanentlyDead() Then
                 Return False
             End If
@@ -150,30 +147,28 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If _alertLevel > 0 Then
+            If _portalStep > 0 Then
                 ' Portal steps: 1 opens the portal, 2 teleports after more than 1000 ms, 3 returns
                 ' to idle after another 500 ms.
-                If _alertLevel = 1 Then
+                If _portalStep = 1 Then
                     _portal = thanosEnt.createPortal(_targetPos, Vector3.Zero, True, portalDest, 1)
                     ' Nothing while another portal is being made: step 1 is tried on the next tick.
                     If _portal Is Nothing Then Return True
                     _portal.bAttackMode = True
-                    _alertLevel = 2
-                    _lastAlert = Now
-                ElseIf _alertLevel = 2 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastAlert).TotalMilliseconds
+                    _portalStep = 2
+                    _portalStepTime = Now
+                ElseIf _portalStep = 2 Then
+                    Dim totMSec As Double = Now.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 1000 Then
                         _portal.teleportToDest(_ped, portalDest, portalDest)
                         _portal.timeToDelete = 1000
-                        _alertLevel = 3
-                        _lastAlert = Now
+                        _portalStep = 3
+                        _portalStepTime = Now
                     End If
-                ElseIf _alertLevel = 3 Then
-                    Dim timeSpan As DateTime = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_lastAlert).TotalMilliseconds
+                ElseIf _portalStep = 3 Then
+                    Dim totMSec As Double = Now.Subtract(_portalStepTime).TotalMilliseconds
                     If totMSec > 500 Then
-                        _alertLevel = 0
+                        _portalStep = 0
                     End If
                 End If
             End If
@@ -182,8 +177,8 @@ Partial Public Class PortalScript
 
         Private Function IsPermanentlyDead() As Boolean
             If Not (_ped.IsAlive) Then
-                If _travelDistance > 500 Then
-                    _ped.Health = CInt(_travelDistance)
+                If _lastHealth > 500 Then
+                    _ped.Health = CInt(_lastHealth)
                     Return False
                 Else
                     Return True
@@ -204,7 +199,7 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If _alertLevel > 0 Then
+            If _portalStep > 0 Then
                 Return True
             End If
 
@@ -213,7 +208,7 @@ Partial Public Class PortalScript
                 Return True
             End If
 
-            If thanosEnt.bJumping OrElse _stance > 0 Then
+            If thanosEnt.bJumping OrElse _jumpStep > 0 Then
                 Return True
             End If
 
@@ -222,68 +217,66 @@ Partial Public Class PortalScript
                 _ped.Task.ClearAllImmediately()
             End If
 
-            ' Target priority is enemy, then ally, then VIP; a deleted target counts as none.
-            Dim targetEnt As GTA.Entity = _enemyEntity
+            ' Target priority is primary target, then temp target, then VIP; a deleted target counts as none.
+            Dim targetEnt As GTA.Entity = _primaryTarget
 
             If Not (THelper.Exists(targetEnt)) Then
-                targetEnt = _allyEntity
+                targetEnt = _tempTarget
             End If
 
             If Not (THelper.Exists(targetEnt)) Then
-                targetEnt = _ownerEntity
+                targetEnt = _vip
             End If
 
             If THelper.Exists(targetEnt) AndAlso thanosEnt.isDeleted(targetEnt) Then
                 targetEnt = Nothing
             End If
 
-            Dim positionHuman As Vector3 = _ped.Position
+            Dim chasePos As Vector3 = _ped.Position
             ' With no target the ped aims at itself, so the distance is 0 and it goes straight to
             ' the idle branch.
-            Dim tempTargetDistance As Double = 1
+            Dim standoff As Double = 1
             Dim targetSpeed As Double = 0
             If THelper.Exists(targetEnt) AndAlso Not (thanosEnt.isDeleted(targetEnt)) Then
-                positionHuman = targetEnt.Position
-                Dim velo As Vector3 = targetEnt.Velocity
-                targetSpeed = velo.Length()
+                chasePos = targetEnt.Position
+                targetSpeed = targetEnt.Velocity.Length()
 
-                If THelper.entityIs(targetEnt, _ownerEntity) Then
-                    ' The VIP is kept at 5 units; other targets use the attack weight.
-                    tempTargetDistance = 5
+                If THelper.entityIs(targetEnt, _vip) Then
+                    ' The VIP is kept at 5 units; other targets use the attack range.
+                    standoff = 5
                 Else
-                    tempTargetDistance = GetAttackWeight()
+                    standoff = GetAttackRange()
                 End If
 
             End If
 
-            thanosEnt.attackDir = Vector3.Normalize(positionHuman - _ped.Position)
+            thanosEnt.attackDir = Vector3.Normalize(chasePos - _ped.Position)
             thanosEnt.sprintDir = thanosEnt.attackDir
 
-            Dim timeSpan As DateTime
-            Dim distance As Double = _ped.Position.DistanceTo(positionHuman)
+            Dim distance As Double = _ped.Position.DistanceTo(chasePos)
 
             If THelper.Exists(targetEnt) AndAlso THelper.isEntInAir(targetEnt, 2, IntersectOptions.Everything, 0.5) Then
                 ' An airborne target is measured flat and given a 50-unit standoff so the ped
                 ' waits below it.
-                distance = THelper.getDistance2D(_ped.Position, positionHuman)
-                tempTargetDistance = 50
+                distance = THelper.getDistance2D(_ped.Position, chasePos)
+                standoff = 50
             End If
 
             ' The 1.1 and 1.2 factors stop the ped switching between chasing and idling. With a
             ' standoff of 5, it chases beyond 5.5, runs beyond 6, and aims 4.5 units from the
             ' target on its own side.
-            If distance > tempTargetDistance * 1.1 Then
-                _hasOwner = False
+            If distance > standoff * 1.1 Then
+                _inRange = False
 
-                _lastSpawnTime = Now - New TimeSpan(0, 0, 10)
+                _lastBusyTime = Now - New TimeSpan(0, 0, 10)
                 If distance > 200 Then
-                    ' An ally more than 200 units away is dropped instead of being reached by
+                    ' A temp target more than 200 units away is dropped instead of being reached by
                     ' portal.
-                    If THelper.Exists(targetEnt) AndAlso THelper.entityIs(targetEnt, _allyEntity) Then
-                        _allyEntity = Nothing
+                    If THelper.Exists(targetEnt) AndAlso THelper.entityIs(targetEnt, _tempTarget) Then
+                        _tempTarget = Nothing
                         Return True
                     End If
-                    QueueMoveTarget(positionHuman.Around(5))
+                    QueueMoveTarget(chasePos.Around(5))
                 Else
                     If (distance > 15 OrElse targetSpeed > 6) AndAlso THelper.Exists(targetEnt) AndAlso THelper.hasEntClearLOSToEnt(_ped, targetEnt, 17) Then
                         If distance > 15 Then
@@ -293,47 +286,45 @@ Partial Public Class PortalScript
                         Else
                             thanosEnt.sprintTempSpeed = System.Math.Max(15, targetSpeed)
                         End If
-                        thanosEnt.sprintToTarget(positionHuman)
+                        thanosEnt.sprintToTarget(chasePos)
                         Dim boneCoord As Vector3 = _ped.GetBoneCoord(CType(16335, Bone))
                         ' A zero-length capsule around that bone hitting something means the body
                         ' is blocked, so it jumps toward the target.
                         Dim raycast As RaycastResult = World.RaycastCapsule(boneCoord, boneCoord, 0.2F, IntersectOptions.Everything, _ped)
                         If raycast.DitHitAnything Then
-                            thanosEnt.jump(positionHuman.Around(5), Nothing, 0.1)
+                            thanosEnt.jump(chasePos.Around(5), Nothing, 0.1)
                         End If
-                        _wasSeen = True
+                        _wasMoving = True
                     Else
-                        timeSpan = Now
-                        Dim totMSec As Double = timeSpan.Subtract(_spawnTime).TotalMilliseconds
+                        Dim totMSec As Double = Now.Subtract(_lastGroundTask).TotalMilliseconds
                         ' Ground tasks are reissued at most every 200 ms so they are not restarted
                         ' each frame.
                         If totMSec > 200 Then
-                            _spawnTime = Now
+                            _lastGroundTask = Now
                             _ped.AlwaysKeepTask = True
-                            If targetSpeed > 4 OrElse distance > tempTargetDistance * 1.2 Then
-                                _ped.Task.RunTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
+                            If targetSpeed > 4 OrElse distance > standoff * 1.2 Then
+                                _ped.Task.RunTo(chasePos + Vector3.Normalize(_ped.Position - chasePos) * CSng(standoff) * 0.9F)
                             Else
-                                _ped.Task.GoTo(positionHuman + Vector3.Normalize(_ped.Position - positionHuman) * CSng(tempTargetDistance) * 0.9F)
+                                _ped.Task.GoTo(chasePos + Vector3.Normalize(_ped.Position - chasePos) * CSng(standoff) * 0.9F)
                             End If
-                            _wasSeen = True
+                            _wasMoving = True
                         End If
                     End If
                 End If
             Else
                 thanosEnt.stopSprintToTarget()
                 ' Turn to face the target only once, on the first frame after arriving.
-                If _wasSeen Then
-                    _wasSeen = False
+                If _wasMoving Then
+                    _wasMoving = False
                     If THelper.Exists(targetEnt) Then
                         _ped.Task.TurnTo(targetEnt)
                     Else
-                        _ped.Task.TurnTo(positionHuman)
+                        _ped.Task.TurnTo(chasePos)
                     End If
                 End If
-                _hasOwner = True
+                _inRange = True
                 If THelper.Exists(thanosEnt.currentTarget) Then
-                    timeSpan = Now
-                    Dim totMSec As Double = timeSpan.Subtract(_nextUpdate).TotalMilliseconds
+                    Dim totMSec As Double = Now.Subtract(_nextUpdate).TotalMilliseconds
                     If totMSec > 5000 Then
                         _nextUpdate = Now
                     End If
