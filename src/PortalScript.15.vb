@@ -51,7 +51,7 @@ Partial Public Class PortalScript
             ' Ground speed is _maxJumpSpeed per sprint level: a sprint starts at level 1 (10 m/s) and
             ' rises by 0.0225 a frame to the top level 4 (40 m/s); the walk goes at level 0.25. The
             ' walk level and the top level are _effectProgress and _sprintDeceleration, and the clip
-            ' speed scale is _soundFade (PortalScript.33).
+            ' speed scale is _soundFade (Effects.SprintLoop).
             _maxJumpSpeed = 10
             sprintMinLevel = 1
             _sprintAcceleration = 1

@@ -99,7 +99,7 @@ Public Module TokenDecoder
     Public Const HistoryFileWrite As String = HistoryFileRead
 
     ' Particle assets: an effect name is triggered with the asset that holds it (HandFxName with HandFxAsset at
-    ' PortalScript.28, ImpactFxName with ImpactFxAsset at Effects.5 and PortalScript.44).
+    ' Effects.ShockWaveFx, ImpactFxName with ImpactFxAsset at Effects.5 and PortalScript.44).
     Public Const HandFxDict As String = HandFxAsset
     Public Const ImpactFxDict As String = ImpactFxAsset
 
@@ -125,7 +125,7 @@ Public Module TokenDecoder
     Public Const StopAnimDict As String = JumpAnimDict
     Public Const StopAnimName As String = JumpChargeAnimName
 
-    ' Jump hang pose (PortalScript.34: checked, played, sped, held, stopped).
+    ' Jump hang pose (Effects.JumpFlight: checked, played, sped, held, stopped).
     Public Const PlayAnimDict As String = JumpAnimDict
     Public Const PlayAnimName As String = JumpChargeAnimName
     Public Const CheckAnimDict As String = JumpAnimDict
@@ -231,7 +231,7 @@ Public Module TokenDecoder
     Public Const StopHeldAnimDict As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
     Public Const StopHeldAnimName As String = OIYJVVy7g0oI2UFQOf4Q7uDKC8UFQOf4Q7uDKC6g5ikSsTxjCUqAb2fRHUdx2OgA
 
-    ' Glove shot, first clip (Effects.8 stages 1-2); PlayChargeRelease (PortalScript.28) stops it as ChargeAnim 1.
+    ' Glove shot, first clip (Effects.8 stages 1-2); PlayChargeRelease (Effects.ShockWaveFx) stops it as ChargeAnim 1.
     Public Const AnimDict01 As String = AnimDict02
     Public Const AnimName01 As String = AnimName02
     Public Const AnimDict03 As String = AnimDict02
@@ -336,7 +336,7 @@ Public Module TokenDecoder
     Public Const UpperBodyDict As String = TimeStoneEndDict
     Public Const UpperBodyAnim As String = TimeStoneEndName
 
-    ' Ground smash charge pose (PortalScript.26 UpdateAttack2); StopGloveAnims (PortalScript.27) stops it as GloveAnim 1.
+    ' Ground smash charge pose (Effects.SmashDive UpdateAttack2); StopGloveAnims (Effects.SmashImpact) stops it as GloveAnim 1.
     Public Const ChargeAnimDictA As String = ChargeAnimDictB
     Public Const ChargeAnimNameA As String = ChargeAnimNameB
     Public Const ChargeAnimDictC As String = ChargeAnimDictB
@@ -346,7 +346,7 @@ Public Module TokenDecoder
     Public Const GloveAnimDict1 As String = ChargeAnimDictB
     Public Const GloveAnimName1 As String = ChargeAnimNameB
 
-    ' Ground smash raised arm (upper body, PortalScript.26); stopped as GloveAnim 2.
+    ' Ground smash raised arm (upper body, Effects.SmashDive); stopped as GloveAnim 2.
     Public Const RaiseAnimDictA As String = RaiseAnimDictB
     Public Const RaiseAnimNameA As String = RaiseAnimNameB
     Public Const RaiseAnimDictC As String = RaiseAnimDictB
@@ -358,7 +358,7 @@ Public Module TokenDecoder
     Public Const GloveAnimDict2 As String = RaiseAnimDictB
     Public Const GloveAnimName2 As String = RaiseAnimNameB
 
-    ' Ground smash impact (PortalScript.26); stopped as GloveAnim 3.
+    ' Ground smash impact (Effects.SmashDive); stopped as GloveAnim 3.
     Public Const SmashAnimDictA As String = SmashAnimDictB
     Public Const SmashAnimNameA As String = SmashAnimNameB
     Public Const SmashAnimDictC As String = SmashAnimDictB
@@ -368,8 +368,8 @@ Public Module TokenDecoder
     Public Const GloveAnimDict3 As String = SmashAnimDictB
     Public Const GloveAnimName3 As String = SmashAnimNameB
 
-    ' Mind grab struggle pose (PortalScript.29 UpdateAttackAnimation while _animStopPending; PullGrabbedEntity,
-    ' PortalScript.30, stops it and clears _animStopPending).
+    ' Mind grab struggle pose (Effects.TargetSprint UpdateAttackAnimation while _animStopPending; PullGrabbedEntity,
+    ' Effects.MindGrab, stops it and clears _animStopPending).
     Public Const AirAnimDict1 As String = AirAnimDict2
     Public Const AirAnimName1 As String = AirAnimName2
     Public Const AirAnimDict3 As String = AirAnimDict2
@@ -381,7 +381,7 @@ Public Module TokenDecoder
     Public Const GrabStruggleDict As String = AirAnimDict2
     Public Const GrabStruggleAnim As String = AirAnimName2
 
-    ' Mind grab hold clip (PortalScript.30 steps 3-4); ReleaseGrabbedEntity stops it as Release 1. Its dict names
+    ' Mind grab hold clip (Effects.MindGrab steps 3-4); ReleaseGrabbedEntity stops it as Release 1. Its dict names
     ' LiftSpeedDict and LiftCheckDict are shared with the stone lift above, so the dict joins that one.
     Public Const HoldPlayDict As String = JumpAnimDict
     Public Const HoldCheckDict As String = JumpAnimDict
@@ -391,7 +391,7 @@ Public Module TokenDecoder
     Public Const ReleaseDict1 As String = JumpAnimDict
     Public Const ReleaseAnim1 As String = HoldPlayAnim
 
-    ' Mind grab wind-up held at 0.56 (PortalScript.30 steps 5-7); stopped as Release 2.
+    ' Mind grab wind-up held at 0.56 (Effects.MindGrab steps 5-7); stopped as Release 2.
     Public Const WindUpCheckDict As String = WindUpPlayDict
     Public Const WindUpCheckAnim As String = WindUpPlayAnim
     Public Const WindUpHoldCheckDict As String = WindUpPlayDict
@@ -407,7 +407,7 @@ Public Module TokenDecoder
     Public Const ReleaseDict2 As String = WindUpPlayDict
     Public Const ReleaseAnim2 As String = WindUpPlayAnim
 
-    ' Mind grab throw pose held at 0.2679 (PortalScript.30 steps 5-7); stopped as Release 3.
+    ' Mind grab throw pose held at 0.2679 (Effects.MindGrab steps 5-7); stopped as Release 3.
     Public Const ThrowPoseCheckDict As String = ThrowPosePlayDict
     Public Const ThrowPoseCheckAnim As String = ThrowPosePlayAnim
     Public Const ThrowPoseHoldCheckDict As String = ThrowPosePlayDict
@@ -423,7 +423,7 @@ Public Module TokenDecoder
     Public Const ReleaseDict3 As String = ThrowPosePlayDict
     Public Const ReleaseAnim3 As String = ThrowPosePlayAnim
 
-    ' High fall landing (PortalScript.32 UpdateJumpAnim); StopJumpAnims stops it as JumpStop 1.
+    ' High fall landing (Effects.LandingAnims UpdateJumpAnim); StopJumpAnims stops it as JumpStop 1.
     Public Const HighFallCheckDict As String = HighFallPlayDict
     Public Const HighFallCheckName As String = HighFallPlayName
     Public Const HighFallSlowDict As String = HighFallPlayDict
@@ -437,7 +437,7 @@ Public Module TokenDecoder
     Public Const JumpStopDict1 As String = HighFallPlayDict
     Public Const JumpStopName1 As String = HighFallPlayName
 
-    ' Standing landing (PortalScript.32); stopped as JumpStop 2.
+    ' Standing landing (Effects.LandingAnims); stopped as JumpStop 2.
     Public Const LandStopCheckDict As String = LandStopPlayDict
     Public Const LandStopCheckName As String = LandStopPlayName
     Public Const LandStopSpeedDict As String = LandStopPlayDict
@@ -449,7 +449,7 @@ Public Module TokenDecoder
     Public Const JumpStopDict2 As String = LandStopPlayDict
     Public Const JumpStopName2 As String = LandStopPlayName
 
-    ' Running landing, left or right by the side letter (PortalScript.32); StopJumpAnims stops both sides as
+    ' Running landing, left or right by the side letter (Effects.LandingAnims); StopJumpAnims stops both sides as
     ' JumpStop 3 and 4, the clip names being the prefix and the side letter.
     Public Const LandRunCheckDict As String = LandRunPlayDict
     Public Const LandRunSpeedDict As String = LandRunPlayDict
@@ -464,7 +464,7 @@ Public Module TokenDecoder
     Public Const JumpStopName3 As String = LandRunPlayPrefix & "l"
     Public Const JumpStopName4 As String = LandRunPlayPrefix & "r"
 
-    ' Sprint stop clip (PortalScript.33 _stopStage: checked, played, sped; StopChargeAnim, PortalScript.32, stops it).
+    ' Sprint stop clip (Effects.SprintLoop _stopStage: checked, played, sped; StopChargeAnim, Effects.LandingAnims, stops it).
     ' TPortal.HandleGrabInput checks and speeds it under the same names.
     Public Const LandCheckDict As String = LandDict
     Public Const LandCheckAnim As String = LandAnim
@@ -473,7 +473,7 @@ Public Module TokenDecoder
     Public Const ChargeStopDict As String = LandDict
     Public Const ChargeStopName As String = LandAnim
 
-    ' Walk clip (PortalScript.33: played as WalkAnimName with the sprint dict; ReleaseGrab stops it as SprintStopAnim).
+    ' Walk clip (Effects.SprintLoop: played as WalkAnimName with the sprint dict; ReleaseGrab stops it as SprintStopAnim).
     Public Const SprintStopAnim As String = WalkAnimName
 
     ' Fall clip (PortalScript.11 PlayLandingAnim and TPortal.HandleGrabInput: checked and played).
@@ -486,17 +486,17 @@ Public Module TokenDecoder
     Public Const OverlayStopDict As String = GrabOverlayDict
     Public Const OverlayStopAnim As String = GrabOverlayAnim
 
-    ' Jump landing (PortalScript.35 HandleJumpLanding: stops the clip it checks).
+    ' Jump landing (Effects.SlamAttack HandleJumpLanding: stops the clip it checks).
     Public Const JumpDict2 As String = JumpDict1
     Public Const JumpClip2 As String = JumpClip1
 
-    ' Slam jump clip (PortalScript.35 UpdateJumpAttack: checked, played, timed).
+    ' Slam jump clip (Effects.SlamAttack UpdateJumpAttack: checked, played, timed).
     Public Const JumpDict3 As String = JumpDict4
     Public Const JumpClip3 As String = JumpClip4
     Public Const JumpDict5 As String = JumpDict4
     Public Const JumpClip5 As String = JumpClip4
 
-    ' Slam clip (PortalScript.35 UpdateJumpAttack: checked, played at 0.31, held at 0.41, resumed, ended at 0.47).
+    ' Slam clip (Effects.SlamAttack UpdateJumpAttack: checked, played at 0.31, held at 0.41, resumed, ended at 0.47).
     Public Const JumpDict6 As String = JumpDict7
     Public Const SlamClip1 As String = SlamClip2
     Public Const JumpDict8 As String = JumpDict7
