@@ -62,10 +62,10 @@ Partial Public Class PortalScript
 
 		End Sub
 		Public Function falling() As Boolean
-			' This stays true for 200 ms after UpdateAttack3 last applied a downward force.
+			' This stays true for 200 ms after UpdateFall last applied a downward force.
 			Return Now.Subtract(LastCheckTime2).TotalMilliseconds < 200
 		End Function
-		Private Sub UpdateAttack3()
+		Private Sub UpdateFall()
 			Dim launchForce As Vector3
 			If attackInProgress() Then
 				IsAttackPending = False
@@ -133,11 +133,11 @@ Partial Public Class PortalScript
 			ElseIf IsAttackPending Then
 				IsAttackPending = False
 				StopAnims()
-				If Not attackInProgress() Then StartSprint(False)
+				If Not attackInProgress() Then StartSprintLanding(False)
 				If AttackState = 0 Then ReleaseCharge(0, 1, 1, 1, 1)
 			End If
 		End Sub
-		Private Sub StartSprint(Optional ByVal bForce As Boolean = False)
+		Private Sub StartSprintLanding(Optional ByVal bForce As Boolean = False)
 			If LiftStage > 0 Then Return
 
 			Dim wantSprint As Boolean = shouldSprint()

@@ -17,7 +17,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' Runs each tick while bJumping and advances one stage at a time through JumpCooldown.
         ''' </summary>
-        Private Sub UpdateThrownLifted()
+        Private Sub UpdateJumpFlight()
 
             If bJumping Then
                 LastCheckTime2 = Now

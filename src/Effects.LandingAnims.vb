@@ -9,11 +9,11 @@ Partial Public Class PortalScript
 
         ''' <summary>
         ''' LiftStage 0 means no jump animation. Each branch first waits in stage 1 until its
-        ''' animation is playing. It then advances, and it calls StopJumpAnims once the final
+        ''' animation is playing. It then advances, and it calls StopLandingAnims once the final
         ''' animation is no longer playing. IsHighFall takes precedence over StopOnLanding, and the
         ''' running landing is the fallback.
         ''' </summary>
-        Private Sub UpdateJumpAnim()
+        Private Sub UpdateLandingAnim()
             If LiftStage > 0 Then
                 If IsHighFall Then
                     If LiftStage = 1 Then
@@ -36,7 +36,7 @@ Partial Public Class PortalScript
                             LiftStage = 3
                         End If
                     ElseIf LiftStage = 3 Then
-                        If Not anim_isPlayingPedAnim(user, TokenDecoder.HighFallEndDict, TokenDecoder.HighFallEndName, 0.487) Then StopJumpAnims()
+                        If Not anim_isPlayingPedAnim(user, TokenDecoder.HighFallEndDict, TokenDecoder.HighFallEndName, 0.487) Then StopLandingAnims()
                     End If
                 ElseIf StopOnLanding Then
                     If LiftStage = 1 Then
@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                         End If
                     ElseIf LiftStage = 2 Then
                         Dim animTime As Double = anim_getAnimTime(user, TokenDecoder.LandStopTimeDict, TokenDecoder.LandStopTimeName)
-                        If Not anim_isPlayingPedAnim(user, TokenDecoder.LandStopEndDict, TokenDecoder.LandStopEndName, 0.487) Then StopJumpAnims()
+                        If Not anim_isPlayingPedAnim(user, TokenDecoder.LandStopEndDict, TokenDecoder.LandStopEndName, 0.487) Then StopLandingAnims()
                     End If
                 Else
                     ' SprintVariant 1 picks the right-side animations, and any other value picks
@@ -68,13 +68,13 @@ Partial Public Class PortalScript
                         End If
                     ElseIf LiftStage = 2 Then
                         Dim animTime As Double = anim_getAnimTime(user, TokenDecoder.LandRunTimeDict, TokenDecoder.LandRunTimePrefix & side)
-                        If Not anim_isPlayingPedAnim(user, TokenDecoder.LandRunEndDict, TokenDecoder.LandRunEndPrefix & side, 0.6) Then StopJumpAnims()
+                        If Not anim_isPlayingPedAnim(user, TokenDecoder.LandRunEndDict, TokenDecoder.LandRunEndPrefix & side, 0.6) Then StopLandingAnims()
                     End If
                 End If
             End If
         End Sub
 
-        Private Sub StopJumpAnims()
+        Private Sub StopLandingAnims()
             If LiftStage > 0 Then
                 ' LiftStage is cleared before the stops, and the guard makes repeat calls do
                 ' nothing.
@@ -131,7 +131,7 @@ Partial Public Class PortalScript
         ''' <summary>
         ''' The guard makes this do nothing unless a charge stop stage is set.
         ''' </summary>
-        Private Sub StopChargeAnim()
+        Private Sub EndSprintStopAnim()
             If _stopStage > 0 Then
                 _stopStage = 0
                 anim_stopPedAnim(user, TokenDecoder.ChargeStopDict, TokenDecoder.ChargeStopName, 2)

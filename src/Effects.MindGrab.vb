@@ -15,7 +15,7 @@ Partial Public Class PortalScript
 		''' </summary>
 		Private Sub RunGrabStep()
 			If grabEntWithMind_step > 0 Then
-				UpdateAttackAnimation()
+				UpdateGrabPose()
 				'grab ent
 				If grabEntWithMind_step = 1 Then
 					AimAtGrabTarget()
@@ -35,7 +35,7 @@ Partial Public Class PortalScript
 					PullGrabbedEntity()
 				ElseIf grabEntWithMind_step = 3 Then
 					PullGrabbedEntity()
-					adjustAttackDir()
+					FaceCurrentTarget()
 
 					If (Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.HoldCheckDict, TokenDecoder.HoldCheckAnim, 1.0)) Then
 						THelper.anim_playPedAnim(user, TokenDecoder.HoldPlayDict, TokenDecoder.HoldPlayAnim, 8.0, THelper.animFlags.unk2_air, False, 1.0, 0.0, True)
@@ -49,7 +49,7 @@ Partial Public Class PortalScript
 					End If
 				ElseIf grabEntWithMind_step = 4 Then
 					PullGrabbedEntity()
-					adjustAttackDir()
+					FaceCurrentTarget()
 
 					THelper.anim_setAnimSpeed(user, TokenDecoder.LiftSpeedDict, TokenDecoder.LiftSpeedAnim, 1.0)
 
@@ -58,7 +58,7 @@ Partial Public Class PortalScript
 					End If
 				ElseIf grabEntWithMind_step = 5 Then
 					PullGrabbedEntity()
-					adjustAttackDir()
+					FaceCurrentTarget()
 					If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.WindUpCheckDict, TokenDecoder.WindUpCheckAnim, 1.0) Then
 						THelper.anim_playPedAnim(user, TokenDecoder.WindUpPlayDict, TokenDecoder.WindUpPlayAnim, 5.0, THelper.animFlags.unk2_air, False, 1.0, 0.36, True)
 					ElseIf Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.ThrowPoseCheckDict, TokenDecoder.ThrowPoseCheckAnim, 1.0) Then
@@ -68,7 +68,7 @@ Partial Public Class PortalScript
 					End If
 				ElseIf grabEntWithMind_step = 6 Then
 					PullGrabbedEntity()
-					adjustAttackDir()
+					FaceCurrentTarget()
 					' A near-zero speed plus a fixed time freezes the wind-up pose at 0.56.
 					If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.WindUpHoldCheckDict, TokenDecoder.WindUpHoldCheckAnim, 0.56) Then
 						THelper.anim_setAnimSpeed(user, TokenDecoder.WindUpHoldSpeedDict, TokenDecoder.WindUpHoldSpeedAnim, 0.01)
@@ -120,7 +120,7 @@ Partial Public Class PortalScript
 			End If
 		End Sub
 
-		Private Sub adjustAttackDir()
+		Private Sub FaceCurrentTarget()
 			'orient on enemy
 			Dim newDir As Vector3 = attackDir
 			If THelper.Exists(currentTarget) Then

@@ -109,7 +109,7 @@ Partial Public Class PortalScript
             Return THelper.Exists(ent) AndAlso _carriageIds.Contains(ent.Model.Hash)
         End Function
 
-        Private Function FindClosestProp(maxDistance As Double) As Prop
+        Private Function FindClosestLampPole(maxDistance As Double) As Prop
             Dim userPos As Vector3 = user.Position
 
             ' The first model in _carriageIds with any prop in range wins, even if a later model's

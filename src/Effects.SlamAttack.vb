@@ -32,7 +32,7 @@ Partial Public Class PortalScript
         Public Sub jumpAttack_load_disabled()
             'Save time
             If bJumping OrElse IsAttackPending Then
-                ' This refreshes the 200 ms launch window that BeginAttack checks.
+                ' This refreshes the 200 ms launch window that BeginJumpAttack checks.
                 _lastJumpTime = Now
             End If
         End Sub
@@ -41,7 +41,7 @@ Partial Public Class PortalScript
             Return Now.Subtract(_lastJumpTime).TotalMilliseconds < 200
         End Function
 
-        Private Sub BeginAttack()
+        Private Sub BeginJumpAttack()
             If Not attackInProgress() Then
                 ' The attack starts only within 200 ms of the last recorded jump time, or when a
                 ' jump is queued, and never while another attack state is active.
@@ -63,7 +63,7 @@ Partial Public Class PortalScript
                 ' When IsJumpBlocked returns False, everything is reset before any animation or
                 ' velocity is applied.
                 If Not IsJumpBlocked(False, False, False, False) Then
-                    StopChargeAnims()
+                    EndJumpAttack()
                     Return
                 End If
 
@@ -112,7 +112,7 @@ Partial Public Class PortalScript
                     End If
                 ElseIf AttackState = 3 Then
                     'End of jump
-                    If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict10, TokenDecoder.LandClip1, 0.47) Then StopChargeAnims()
+                    If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict10, TokenDecoder.LandClip1, 0.47) Then EndJumpAttack()
                 End If
             End If
         End Sub

@@ -6,7 +6,7 @@ Partial Public Class PortalScript
 
 	Partial Public Class Effects
 
-		Private Sub UpdateAttack2()
+		Private Sub UpdateGroundSmash()
 			Dim vTmp As Vector3
 
 			If _animStage > 0 Then

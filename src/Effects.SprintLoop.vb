@@ -5,7 +5,7 @@ Partial Public Class PortalScript
 
     Partial Public Class Effects
 
-        Private Sub ProcessFrame()
+        Private Sub UpdateSprint()
             If user.IsAlive Then
                 Dim sprinting As Boolean = shouldSprint()
                 Dim walking As Boolean = False
@@ -17,7 +17,7 @@ Partial Public Class PortalScript
                         _lastSoundCheck = Now
                         tickFreeze(user.Position, 20)
                     End If
-                    StopChargeAnim()
+                    EndSprintStopAnim()
                     Dim moveDir As Vector3 = sprintDir
                     ' The ray runs from the body to 2 ahead and 3 down, so it finds the ground
                     ' just in front.
@@ -29,11 +29,11 @@ Partial Public Class PortalScript
                         ' Z 10.0 and ground at 8.6, this gives -0.5, pulling it down.
                         moveDir.Z = CSng((user.Position.Z - 0.9 - ray.HitCoords.Z) * -1)
                     Else
-                        ReleaseGrab()
+                        StopSprint()
                         Return
                     End If
                     If bJumping AndAlso JumpCooldown > 1 Then
-                        ReleaseGrab()
+                        StopSprint()
                         Return
                     End If
                     _stopRequested = True
@@ -133,7 +133,7 @@ Partial Public Class PortalScript
                     End If
                     _effectFinished = False
                 Else
-                    ReleaseGrab()
+                    StopSprint()
                     If _effectActive AndAlso _stopStage > 0 Then
                         ' Stage 1 keeps the landing clip going until the check clip plays or a
                         ' jump charge began, and then it moves to stage 2.
@@ -145,7 +145,7 @@ Partial Public Class PortalScript
                                 THelper.anim_setAnimSpeed(user, TokenDecoder.LandSpeedDict, TokenDecoder.LandSpeedAnim, 1)
                             End If
                         ElseIf _stopStage = 2 Then
-                            If Now.Subtract(_stopStageTime).TotalMilliseconds > 500 Then StopChargeAnim()
+                            If Now.Subtract(_stopStageTime).TotalMilliseconds > 500 Then EndSprintStopAnim()
                         End If
                     End If
                     If shouldWalk() Then FaceDirection(attackDir)
@@ -153,7 +153,7 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub ReleaseGrab()
+        Private Sub StopSprint()
             ' Does nothing unless the sprint clip is marked playing, so repeated calls each frame
             ' are harmless.
             Dim isJumping As Boolean = _sprintActive

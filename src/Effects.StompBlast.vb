@@ -196,7 +196,7 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub StopChargeAnims()
+        Private Sub EndJumpAttack()
             If AttackState > 0 Then
                 ' Cleared first, so a repeated call does nothing.
                 AttackState = 0

@@ -78,7 +78,7 @@ Partial Public Class PortalScript
         Public Sub thrownEnt()
             ' While a mind-grab is active this advances it to step 3 rather than throwing.
             If grabEntWithMind_step > 0 Then
-                SetGrabStepToLift()
+                StartGrabThrow()
             Else
                 Dim pEndPos As Vector3 = user.Position + attackDir * 50
                 If THelper.Exists(currentTarget) Then pEndPos = currentTarget.Position
@@ -116,14 +116,14 @@ Partial Public Class PortalScript
 
         End Sub
 
-        Private Sub SetGrabStepToLift()
+        Private Sub StartGrabThrow()
             ' Only steps 1 and 2 move to 3.
             If grabEntWithMind_step > 0 AndAlso grabEntWithMind_step < 3 Then
                 grabEntWithMind_step = 3
             End If
         End Sub
 
-        Private Sub UpdateAttackAnimation()
+        Private Sub UpdateGrabPose()
             If grabEntWithMind_step > 2 OrElse Not _animStopPending Then
 
             Else

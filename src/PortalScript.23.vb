@@ -146,7 +146,7 @@ Partial Public Class PortalScript
 			THelper.ptfx_requestAsset(TokenDecoder.ParticleAssetB)
 			THelper.ptfx_requestAsset(TokenDecoder.ParticleAssetC)
 			THelper.ptfx_requestAsset(TokenDecoder.ParticleAssetD)
-			BeginAttack()
+			BeginJumpAttack()
 			_lastTarget = currentTarget
 			' _aimPoint only changes when there is no existing target.
 			If Not THelper.Exists(_lastTarget) Then

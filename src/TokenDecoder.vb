@@ -336,7 +336,7 @@ Public Module TokenDecoder
     Public Const UpperBodyDict As String = TimeStoneEndDict
     Public Const UpperBodyAnim As String = TimeStoneEndName
 
-    ' Ground smash charge pose (Effects.SmashDive UpdateAttack2); StopGloveAnims (Effects.SmashImpact) stops it as GloveAnim 1.
+    ' Ground smash charge pose (Effects.SmashDive UpdateGroundSmash); StopGloveAnims (Effects.SmashImpact) stops it as GloveAnim 1.
     Public Const ChargeAnimDictA As String = ChargeAnimDictB
     Public Const ChargeAnimNameA As String = ChargeAnimNameB
     Public Const ChargeAnimDictC As String = ChargeAnimDictB
@@ -368,7 +368,7 @@ Public Module TokenDecoder
     Public Const GloveAnimDict3 As String = SmashAnimDictB
     Public Const GloveAnimName3 As String = SmashAnimNameB
 
-    ' Mind grab struggle pose (Effects.TargetSprint UpdateAttackAnimation while _animStopPending; PullGrabbedEntity,
+    ' Mind grab struggle pose (Effects.TargetSprint UpdateGrabPose while _animStopPending; PullGrabbedEntity,
     ' Effects.MindGrab, stops it and clears _animStopPending).
     Public Const AirAnimDict1 As String = AirAnimDict2
     Public Const AirAnimName1 As String = AirAnimName2
@@ -423,7 +423,7 @@ Public Module TokenDecoder
     Public Const ReleaseDict3 As String = ThrowPosePlayDict
     Public Const ReleaseAnim3 As String = ThrowPosePlayAnim
 
-    ' High fall landing (Effects.LandingAnims UpdateJumpAnim); StopJumpAnims stops it as JumpStop 1.
+    ' High fall landing (Effects.LandingAnims UpdateLandingAnim); StopLandingAnims stops it as JumpStop 1.
     Public Const HighFallCheckDict As String = HighFallPlayDict
     Public Const HighFallCheckName As String = HighFallPlayName
     Public Const HighFallSlowDict As String = HighFallPlayDict
@@ -449,7 +449,7 @@ Public Module TokenDecoder
     Public Const JumpStopDict2 As String = LandStopPlayDict
     Public Const JumpStopName2 As String = LandStopPlayName
 
-    ' Running landing, left or right by the side letter (Effects.LandingAnims); StopJumpAnims stops both sides as
+    ' Running landing, left or right by the side letter (Effects.LandingAnims); StopLandingAnims stops both sides as
     ' JumpStop 3 and 4, the clip names being the prefix and the side letter.
     Public Const LandRunCheckDict As String = LandRunPlayDict
     Public Const LandRunSpeedDict As String = LandRunPlayDict
@@ -464,7 +464,7 @@ Public Module TokenDecoder
     Public Const JumpStopName3 As String = LandRunPlayPrefix & "l"
     Public Const JumpStopName4 As String = LandRunPlayPrefix & "r"
 
-    ' Sprint stop clip (Effects.SprintLoop _stopStage: checked, played, sped; StopChargeAnim, Effects.LandingAnims, stops it).
+    ' Sprint stop clip (Effects.SprintLoop _stopStage: checked, played, sped; EndSprintStopAnim, Effects.LandingAnims, stops it).
     ' TPortal.HandleGrabInput checks and speeds it under the same names.
     Public Const LandCheckDict As String = LandDict
     Public Const LandCheckAnim As String = LandAnim
@@ -473,7 +473,7 @@ Public Module TokenDecoder
     Public Const ChargeStopDict As String = LandDict
     Public Const ChargeStopName As String = LandAnim
 
-    ' Walk clip (Effects.SprintLoop: played as WalkAnimName with the sprint dict; ReleaseGrab stops it as SprintStopAnim).
+    ' Walk clip (Effects.SprintLoop: played as WalkAnimName with the sprint dict; StopSprint stops it as SprintStopAnim).
     Public Const SprintStopAnim As String = WalkAnimName
 
     ' Fall clip (PortalScript.11 PlayLandingAnim and TPortal.HandleGrabInput: checked and played).
