@@ -5,18 +5,16 @@ Partial Public Class PortalScript
 	Inherits GTA.Script
 
 	Partial Public Class Effects
-		Dim LastPtfxTime As DateTime
-		Private Sub PlayLandingEffects(ByVal start As Vector3, Optional ByVal bScream As Boolean = False)
-			Dim currentSlice As DateTime = Now
-
-				Dim ms As Double = currentSlice.Subtract(LastPtfxTime).TotalMilliseconds
-				Dim v0 As Vector3
+		Dim LastLandingFxTime As DateTime
+		Private Sub PlayLandingEffects(ByVal start As Vector3, Optional ByVal bRagdoll As Boolean = False)
+				Dim ms As Double = Now.Subtract(LastLandingFxTime).TotalMilliseconds
+				Dim flatVel As Vector3
 				Dim speed As Double
 				Dim dtMinTime As Double
 				Dim startLevel As Double
 				Dim decalTypes As List(Of THelper.TDecalTypes)
 
-				Dim radius As Double
+				Dim volume As Double
 
 				speed = user.Velocity.Length
 
@@ -30,16 +28,16 @@ Partial Public Class PortalScript
 				End If
 
 				' The timestamp is reset even when the prop check below fails.
-				LastPtfxTime = Now
+				LastLandingFxTime = Now
 				If THelper.checkPTFXPropAux() Then
-					v0 = user.Velocity
-					v0.Z = 0.0F
+					flatVel = user.Velocity
+					flatVel.Z = 0.0F
 					' Horizontal speed / 20 is clamped to 1..3 and then halved, so startLevel runs
 					' 0.5..1.5. For example, 30 m/s gives 1.5, which becomes 0.75.
-					startLevel = System.Math.Max(1.0F, System.Math.Min(3.0F, v0.Length / 20.0F)) * 0.5
+					startLevel = System.Math.Max(1.0F, System.Math.Min(3.0F, flatVel.Length / 20.0F)) * 0.5
 					' startLevel exceeds 1 only above 40 m/s horizontal, so slow landings need a
-					' scream or more than 5 m/s total speed.
-					If startLevel > 1 OrElse bScream OrElse speed > 5 Then
+					' ragdoll hit or more than 5 m/s total speed.
+					If startLevel > 1 OrElse bRagdoll OrElse speed > 5 Then
 						THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.PtfxAssetName, TokenDecoder.PtfxEffectName, THelper.ptfxPropAuxGetOffset(start + Vector3.WorldUp * 0.1F), New Vector3(0, 0, 0), startLevel * 1.5, 1.0)
 
 						decalTypes = New List(Of THelper.TDecalTypes)
@@ -52,11 +50,11 @@ Partial Public Class PortalScript
 						THelper.addDecal(start, decalTypes(_random.Next(0, decalTypes.Count)), 1.5 * startLevel, 1.5 * startLevel, 20, 1, 0.1, 0.1, 0.1)
 					End If
 
-					radius = 0.5
-					If user.Velocity.Length > 10 Then radius = 1
-					If Not bScream Then
+					volume = 0.5
+					If user.Velocity.Length > 10 Then volume = 1
+					If Not bRagdoll Then
 						' Next(1, 3) yields 1 or 2.
-						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._trainLabel, start, False, radius, 150, False, False)
+						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._trainLabel, start, False, volume, 150, False, False)
 					End If
 				End If
 
@@ -74,35 +72,35 @@ Partial Public Class PortalScript
 				Return
 			End If
 
-			Dim res1 As RaycastResult = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, user)
+			Dim groundHit As RaycastResult = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, user)
 			Dim shouldJump As Boolean
 			shouldJump = user.IsInAir OrElse user.IsFalling OrElse System.Math.Abs(user.Velocity.Z) > 1
-			Dim jumpedTooDifferentPlantZ As Boolean = user.Velocity.Z < -2
+			Dim fallingFast As Boolean = user.Velocity.Z < -2
 
-			Dim heightTooMuch As Integer = 4
+			Dim minHeight As Integer = 4
 			' Ground closer than 4 m (6 m after a fall over 30) cancels the jump. If nothing is
 			' hit within 30 m, the jump stays on.
-			If FallDistance > 30 Then heightTooMuch = 6
+			If FallDistance > 30 Then minHeight = 6
 
-			If shouldJump OrElse jumpedTooDifferentPlantZ Then
-				If res1.DitHitAnything AndAlso user.Position.Z - res1.HitCoords.Z < heightTooMuch Then
+			If shouldJump OrElse fallingFast Then
+				If groundHit.DitHitAnything AndAlso user.Position.Z - groundHit.HitCoords.Z < minHeight Then
 					shouldJump = False
-					jumpedTooDifferentPlantZ = False
+					fallingFast = False
 				End If
 			End If
 
 			Dim blockJump As Boolean = False
 			If HasJustLaunched() Then
 				' Right after a launch, ground within 3 m blocks the downward push.
-				res1 = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
-				If res1.DitHitAnything Then
+				groundHit = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
+				If groundHit.DitHitAnything Then
 					blockJump = True
 				End If
 			End If
 
 			' LandingPending keeps this branch active for 100 ms after it was last set.
 			If Not blockJump AndAlso (shouldJump OrElse (LandingPending AndAlso DateTime.Now.Subtract(LastLandingTime).TotalMilliseconds < 100)) Then
-				If shouldJump AndAlso jumpedTooDifferentPlantZ Then
+				If shouldJump AndAlso fallingFast Then
 					LandingPending = True
 					LastLandingTime = Now
 				End If

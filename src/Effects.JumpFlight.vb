@@ -11,7 +11,7 @@ Partial Public Class PortalScript
 
 
         Private AnimBlocked As Boolean
-        Private ModeTimer As Date
+        Private JumpStageTime As Date
 
 
         ''' <summary>
@@ -59,7 +59,7 @@ Partial Public Class PortalScript
                     Else
                         JumpCooldown = 2
                         anim_setAnimSpeed(user, TokenDecoder.SpeedAnimDict, TokenDecoder.SpeedAnimName, 1)
-                        ModeTimer = Now
+                        JumpStageTime = Now
                     End If
                 ElseIf JumpCooldown = 2 Then
 
@@ -70,7 +70,7 @@ Partial Public Class PortalScript
                     anim_setAnimTime(user, TokenDecoder.HoldTimeDict, TokenDecoder.HoldTimeName, 0.321)
                     ' The hang ends after HoldTimeLimit ms, or early when CanRelease is set and
                     ' timerNotJumping is under 10 ms old.
-                    If Now.Subtract(ModeTimer).TotalMilliseconds > HoldTimeLimit OrElse (Now.Subtract(timerNotJumping).TotalMilliseconds < 10 AndAlso CanRelease) Then
+                    If Now.Subtract(JumpStageTime).TotalMilliseconds > HoldTimeLimit OrElse (Now.Subtract(timerNotJumping).TotalMilliseconds < 10 AndAlso CanRelease) Then
                         anim_stopPedAnim(user, TokenDecoder.StopAnimDict, TokenDecoder.StopAnimName, 2)
                         Dim targetPos2 As Vector3 = TargetPosition
 
@@ -105,7 +105,7 @@ Partial Public Class PortalScript
                         ' overshooting.
                         MaxDistance = 10000
                         IsHolding = False
-                        ModeTimer = Now
+                        JumpStageTime = Now
                     End If
                 ElseIf JumpCooldown = 3 Then
 
@@ -147,18 +147,18 @@ Partial Public Class PortalScript
                         user.Velocity = newVel
                         ' With time frozen, elapsed time counts half, so the rise lasts twice as
                         ' long in real time.
-                        Dim secs As Double = Now.Subtract(ModeTimer).TotalMilliseconds
+                        Dim secs As Double = Now.Subtract(JumpStageTime).TotalMilliseconds
                         If timeFrozen() Then secs *= 0.5
                         If secs > ThresholdMs Then
                             JumpCooldown = 4
                             IsLongThrow = secs > 2000
                             ForceScale = 0
-                            ModeTimer = Now
+                            JumpStageTime = Now
                         End If
                     End If
                 ElseIf JumpCooldown = 4 Then
                     ' With time frozen, the dive waits 500 ms first.
-                    If Not timeFrozen() OrElse Now.Subtract(ModeTimer).TotalMilliseconds > 500 Then
+                    If Not timeFrozen() OrElse Now.Subtract(JumpStageTime).TotalMilliseconds > 500 Then
 
                         ' Shakes only once per dive, because the flag is cleared here.
                         If bPlayer AndAlso CameraShakeDone Then

@@ -7,7 +7,7 @@ Partial Public Class PortalScript
 
     Partial Public Class Effects
 
-        Private timeGloveShootLockOn As DateTime
+        Private timeGloveShootStart As DateTime
 
         Private Sub PushNearbyEntities(intensity As Double)
             ' Radius grows 35 m per unit of intensity and is capped at 100 m. For example,
@@ -163,7 +163,7 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub SpawnImpactEffects(origin As Vector3, intensity As Double, smallExpVFXSnd As Boolean)
+        Private Sub SpawnImpactEffects(origin As Vector3, intensity As Double, waterSplash As Boolean)
             Dim groundPos = THelper.getGroundPos(origin + Vector3.WorldUp * 0.2F)
 
             ' Particle bursts are only spawned within 45 m of the camera. Decals below are added
@@ -187,7 +187,7 @@ Partial Public Class PortalScript
             ' Above intensity 2, a single large decal is used. Otherwise decals are layered at
             ' heights −0.1, 0 and 0.1.
             If (intensity > 2) Then
-                If (Not smallExpVFXSnd) Then
+                If (Not waterSplash) Then
                     THelper.addTempDecalType(THelper.TDecalTypes.bang_concrete_bang)
                     THelper.addTempDecalType(THelper.TDecalTypes.bang_concrete_bang2)
                     THelper.addTempDecalType(THelper.TDecalTypes.weapImpact_melee_concrete)
@@ -199,7 +199,7 @@ Partial Public Class PortalScript
                 Dim dOff As Double = -0.1
                 While dOff <= 0.1
                     Dim decalTypes As New List(Of THelper.TDecalTypes)
-                    If (Not smallExpVFXSnd) Then
+                    If (Not waterSplash) Then
                         decalTypes.Add(THelper.TDecalTypes.bang_concrete_bang)
                         decalTypes.Add(THelper.TDecalTypes.bang_concrete_bang2)
                         decalTypes.Add(THelper.TDecalTypes.weapImpact_melee_concrete)
@@ -211,7 +211,7 @@ Partial Public Class PortalScript
                     ' picked.
                     THelper.addDecal(groundPos + Vector3.WorldUp * CSng(dOff), decalTypes(_random.Next(0, decalTypes.Count)),
                              intensity * 5, intensity * 5, 20, 1, 0.1, 0.1, 0.1)
-                    If (Not smallExpVFXSnd) Then
+                    If (Not waterSplash) Then
                         THelper.addDecal(groundPos + Vector3.WorldUp * CSng(dOff), THelper.TDecalTypes.bang_bullet_bang, intensity * 1.5, intensity * 1.5, 20, 1, 0.1, 0.1, 0.1)
                     End If
                     dOff += 0.1
@@ -236,7 +236,7 @@ Partial Public Class PortalScript
                     _attackRequested = False
 
                     ' This timestamp records when the shot started.
-                    timeGloveShootLockOn = Now
+                    timeGloveShootStart = Now
                 End If
             End If
         End Sub
