@@ -20,48 +20,48 @@ Partial Public Class PortalScript
             ' Overrides even an explicit power, and 0.1 always lands in the middle tier.
             If _forceMinCharge Then attackStrength = 0.1
 
-            Dim x As Vector3 = Vector3.Zero
-            Dim aMult As Byte = 1
-            Dim eType As Byte = 1
+            Dim stompOffset As Vector3 = Vector3.Zero
+            Dim stompCount As Byte = 1
+            Dim tier As Byte = 1
 
-            ' Charge picks the tier. Above 0.9 gives 10 stomps (eType 3), above 0 gives 5 (eType
-            ' 2), and zero or less gives one stomp at the feet (eType 1).
+            ' Charge picks the tier. Above 0.9 gives 10 stomps (tier 3), above 0 gives 5 (tier
+            ' 2), and zero or less gives one stomp at the feet (tier 1).
             If attackStrength > 0.9 Then
-                aMult = 10
-                eType = 3
-                x = Vector3.RelativeLeft * 1.8F + Vector3.RelativeFront * 1.0F
+                stompCount = 10
+                tier = 3
+                stompOffset = Vector3.RelativeLeft * 1.8F + Vector3.RelativeFront * 1.0F
             ElseIf attackStrength > 0 Then
-                aMult = 5
-                eType = 2
-                x = Vector3.RelativeLeft * 1.0F + Vector3.RelativeFront * 0.5F
+                stompCount = 5
+                tier = 2
+                stompOffset = Vector3.RelativeLeft * 1.0F + Vector3.RelativeFront * 0.5F
             End If
 
-            Dim p As Vector3 = user.GetOffsetInWorldCoords(x)
+            Dim stompPos As Vector3 = user.GetOffsetInWorldCoords(stompOffset)
 
-            p.Z = user.GetBoneCoord(GTA.Bone.IK_L_Foot).Z
+            stompPos.Z = user.GetBoneCoord(GTA.Bone.IK_L_Foot).Z
 
-            Dim ghead As Double = user.Heading
-            Dim mfac As Double = attackStrength
+            Dim stompHeading As Double = user.Heading
+            Dim stompScale As Double = attackStrength
             Dim j As Byte = 1
 
-            While j <= aMult
-                If aMult > 1 Then
-                    Dim p2z As Double = p.Z
-                    Dim djx As Double = j * 0.5
+            While j <= stompCount
+                If stompCount > 1 Then
+                    Dim footZ As Double = stompPos.Z
+                    Dim stepOut As Double = j * 0.5
 
-                    p = user.GetOffsetInWorldCoords(x) + THelper.HeadingToDirection(ghead) * djx
+                    stompPos = user.GetOffsetInWorldCoords(stompOffset) + THelper.HeadingToDirection(stompHeading) * stepOut
                     ' Keeps the foot height so the ground probe starts from the same level every
                     ' time.
-                    p.Z = p2z
+                    stompPos.Z = footZ
 
-                    ' Each stomp turns a further 360/aMult degrees, which is 36 for 10 stomps. It
+                    ' Each stomp turns a further 360/stompCount degrees, which is 36 for 10 stomps. It
                     ' also steps out j*0.5 m, so 10 stomps span 0.5 to 5 m.
-                    ghead = ghead + 360 / aMult
+                    stompHeading = stompHeading + 360 / stompCount
                 End If
 
 
                 If THelper.checkPTFXPropAux() Then
-                    THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.StompPtfxAsset, TokenDecoder.StompPtfxName, THelper.ptfxPropAuxGetOffset(p + Vector3.WorldUp * 0.1F), New Vector3(0, 0, 0), mfac * 6 * effectScale, 1)
+                    THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.StompPtfxAsset, TokenDecoder.StompPtfxName, THelper.ptfxPropAuxGetOffset(stompPos + Vector3.WorldUp * 0.1F), New Vector3(0, 0, 0), stompScale * 6 * effectScale, 1)
                 End If
 
                 Dim decals As New List(Of THelper.TDecalTypes)
@@ -72,107 +72,107 @@ Partial Public Class PortalScript
 
                 ' Adds up to 0.2 per stomp and carries over, so later stomps in the ring tend to
                 ' be larger.
-                mfac = mfac + _random.NextDouble * 0.2
+                stompScale = stompScale + _random.NextDouble * 0.2
 
-                p = THelper.getGroundPos(p + Vector3.WorldUp * 0.5F)
+                stompPos = THelper.getGroundPos(stompPos + Vector3.WorldUp * 0.5F)
 
-                THelper.addDecal(p, decals(_random.Next(0, decals.Count)), 6 * mfac * effectScale, 6 * mfac * effectScale, 20, 1, 0.1, 0.1, 0.1)
+                THelper.addDecal(stompPos, decals(_random.Next(0, decals.Count)), 6 * stompScale * effectScale, 6 * stompScale * effectScale, 20, 1, 0.1, 0.1, 0.1)
 
                 j += 1
             End While
 
 
-            If eType = 3 Then
+            If tier = 3 Then
                 THelper.addExplosion(user.Position + Vector3.WorldDown * 10, THelper.TExplosionType.Bullet, 15, 0.2, True, False, Nothing)
                 THelper.playSoundFromEntity(-1, TokenDecoder.StompSoundName, user, TokenDecoder.StompSoundSet)
-            ElseIf eType = 2 Then
+            ElseIf tier = 2 Then
                 THelper.addExplosion(user.Position + Vector3.WorldDown * 20, THelper.TExplosionType.Bullet, 10, 0.1, True, False, Nothing)
             End If
 
-            Dim explosionBaseForce As Double = 15
+            Dim pushRadius As Double = 15
 
-            Dim multip As Double = eType / 3
-            Dim xvec As Vector3 = Vector3.Zero
+            Dim pushScale As Double = tier / 3
+            Dim outwardDir As Vector3 = Vector3.Zero
 
-            ' At eType 1 this is 0, so the push is purely upward. It is 0.5 at eType 2 and 1 at
-            ' eType 3.
-            Dim em2 As Double = (eType - 1) / 2
+            ' At tier 1 this is 0, so the push is purely upward. It is 0.5 at tier 2 and 1 at
+            ' tier 3.
+            Dim outwardFactor As Double = (tier - 1) / 2
 
             If IsLongThrow Then
-                explosionBaseForce = 150
-                multip = 3
-            ElseIf eType = 2 Then
-                explosionBaseForce = 25
-            ElseIf eType = 3 Then
-                explosionBaseForce = 35
+                pushRadius = 150
+                pushScale = 3
+            ElseIf tier = 2 Then
+                pushRadius = 25
+            ElseIf tier = 3 Then
+                pushRadius = 35
             End If
 
-            ' Gives eType 2 a factor of 1/3, eType 3 a factor of 0.5, and a long throw 1.5.
-            multip = multip * 0.5
+            ' Gives tier 2 a factor of 1/3, tier 3 a factor of 0.5, and a long throw 1.5.
+            pushScale = pushScale * 0.5
 
-            Dim eList As New List(Of Entity)
+            Dim targets As New List(Of Entity)
 
             ' Props
 
-            For Each thing In GTA.World.GetNearbyProps(user.Position, System.Math.Min(25, explosionBaseForce))
+            For Each thing In GTA.World.GetNearbyProps(user.Position, System.Math.Min(25, pushRadius))
                 Try
-                    If IsValidTarget(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then targets.Add(thing)
                 Catch : End Try
             Next
 
             ' Vehicles
 
-            For Each thing In GTA.World.GetNearbyVehicles(user.Position, explosionBaseForce)
+            For Each thing In GTA.World.GetNearbyVehicles(user.Position, pushRadius)
                 Try
-                    If IsValidTarget(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then targets.Add(thing)
                 Catch : End Try
             Next
 
             ' Peds
 
-            For Each thing In GTA.World.GetNearbyPeds(user.Position, explosionBaseForce)
+            For Each thing In GTA.World.GetNearbyPeds(user.Position, pushRadius)
                 Try
-                    If IsValidTarget(thing) Then eList.Add(thing)
+                    If IsValidTarget(thing) Then targets.Add(thing)
                 Catch : End Try
             Next
 
 
-            For Each e2 In eList
+            For Each ent In targets
                 ' Errors are swallowed per entity, so one failing entity does not stop the rest.
                 Try
-                    If THelper.Exists(e2) Then
+                    If THelper.Exists(ent) Then
                         ' Linear falloff with a floor of 0.2. At 10 m with a 25 m radius this
                         ' gives 0.6.
-                        Dim modi As Double = System.Math.Max(0.2, 1 - e2.Position.DistanceTo(user.Position) / explosionBaseForce)
+                        Dim falloff As Double = System.Math.Max(0.2, 1 - ent.Position.DistanceTo(user.Position) / pushRadius)
 
-                        xvec = Vector3.Normalize(e2.Position - user.Position) * em2
+                        outwardDir = Vector3.Normalize(ent.Position - user.Position) * outwardFactor
 
-                        If THelper.isPed(e2) Then
-                            If e2.Position.DistanceTo(user.Position) < 2 Then THelper.setPedToRagdoll(DirectCast(e2, Ped), 1000, 1000, 0, True, True, False)
+                        If THelper.isPed(ent) Then
+                            If ent.Position.DistanceTo(user.Position) < 2 Then THelper.setPedToRagdoll(DirectCast(ent, Ped), 1000, 1000, 0, True, True, False)
                             ' Only a default charge (power = -1) shoots peds, with 50*strength, so
                             ' a full charge gives 50.
-                            If power = -1 AndAlso Not THelper.Exists(DirectCast(e2, Ped).CurrentVehicle) Then ShootPed(DirectCast(e2, Ped), CInt(50 * attackStrength))
+                            If power = -1 AndAlso Not THelper.Exists(DirectCast(ent, Ped).CurrentVehicle) Then ShootPed(DirectCast(ent, Ped), CInt(50 * attackStrength))
 
-                        ElseIf THelper.isVehicle(e2) Then
-                            If eType > 1 Then
-                                THelper.playSoundFromEntity(-1, TokenDecoder.VehicleImpactSound, e2, "")
-                                RagdollNearbyPeds(DirectCast(e2, Vehicle))
+                        ElseIf THelper.isVehicle(ent) Then
+                            If tier > 1 Then
+                                THelper.playSoundFromEntity(-1, TokenDecoder.VehicleImpactSound, ent, "")
+                                RagdollNearbyPeds(DirectCast(ent, Vehicle))
                             End If
 
                         Else
-                            If eType > 1 Then
-                                THelper.detachProp(e2, xvec, multip)
+                            If tier > 1 Then
+                                THelper.detachProp(ent, outwardDir, pushScale)
                             End If
                         End If
 
-                        Dim vel As Vector3 = e2.Velocity
+                        Dim vel As Vector3 = ent.Velocity
 
                         ' A long throw discards existing motion, so every target gets the same
                         ' launch.
                         If IsLongThrow Then vel = Vector3.Zero
 
-                        e2.Velocity = vel + (Vector3.WorldUp * 10 + xvec * 8) * multip * modi * forceFactor
-                        e2.ApplyForce((Vector3.WorldUp * 5 + xvec * 8) * multip * modi * forceFactor, Vector3.WorldNorth * _random.NextDouble + Vector3.WorldEast * _random.NextDouble + Vector3.WorldSouth * _random.NextDouble + Vector3.WorldWest * _random.NextDouble)
+                        ent.Velocity = vel + (Vector3.WorldUp * 10 + outwardDir * 8) * pushScale * falloff * forceFactor
+                        ent.ApplyForce((Vector3.WorldUp * 5 + outwardDir * 8) * pushScale * falloff * forceFactor, Vector3.WorldNorth * _random.NextDouble + Vector3.WorldEast * _random.NextDouble + Vector3.WorldSouth * _random.NextDouble + Vector3.WorldWest * _random.NextDouble)
                     End If
                 Catch : End Try
 
@@ -180,19 +180,19 @@ Partial Public Class PortalScript
 
             If THelper.getPlayerCamPos.DistanceTo(user.Position) < 50 Then
                 ' Shake fades linearly to zero at 50 m. A camera at 25 m gets half.
-                Dim m0 As Double = 1 - THelper.getPlayerCamPos.DistanceTo(user.Position) / 50
+                Dim camFalloff As Double = 1 - THelper.getPlayerCamPos.DistanceTo(user.Position) / 50
 
-                Dim shval As Double = 0.06
+                Dim shakeAmount As Double = 0.06
 
                 If IsLongThrow Then
-                    shval = 0.5
-                ElseIf eType = 3 Then
-                    shval = 0.18
-                ElseIf eType = 2 Then
-                    shval = 0.1
+                    shakeAmount = 0.5
+                ElseIf tier = 3 Then
+                    shakeAmount = 0.18
+                ElseIf tier = 2 Then
+                    shakeAmount = 0.1
                 End If
 
-                THelper.shakePlayerCam(2, shval * m0 * 1.2 * shakeFactor)
+                THelper.shakePlayerCam(2, shakeAmount * camFalloff * 1.2 * shakeFactor)
             End If
         End Sub
 
