@@ -34,13 +34,13 @@ Partial Public Class PortalScript
                 ' During the dive, a capsule cast from the body to 1 m below the lower foot ends
                 ' the dive on any hit.
                 If JumpCooldown = 4 Then
-                    Dim p1 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
-                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
-                    If p1.Z < p2.Z Then
-                        p2 = p1
+                    Dim rightFoot As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
+                    Dim lowerFoot As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
+                    If rightFoot.Z < lowerFoot.Z Then
+                        lowerFoot = rightFoot
                     End If
-                    Dim inters As RaycastResult = World.RaycastCapsule(user.Position, p2 + Vector3.WorldDown * 1.0F, 0.2F, IntersectOptions.Everything, user)
-                    If inters.DitHitAnything Then
+                    Dim footHit As RaycastResult = World.RaycastCapsule(user.Position, lowerFoot + Vector3.WorldDown * 1.0F, 0.2F, IntersectOptions.Everything, user)
+                    If footHit.DitHitAnything Then
                         JumpCooldown = 5
                     End If
                 End If
@@ -72,25 +72,25 @@ Partial Public Class PortalScript
                     ' timerNotJumping is under 10 ms old.
                     If Now.Subtract(JumpStageTime).TotalMilliseconds > HoldTimeLimit OrElse (Now.Subtract(timerNotJumping).TotalMilliseconds < 10 AndAlso CanRelease) Then
                         anim_stopPedAnim(user, TokenDecoder.StopAnimDict, TokenDecoder.StopAnimName, 2)
-                        Dim targetPos2 As Vector3 = TargetPosition
+                        Dim aimTarget As Vector3 = TargetPosition
 
 
                         ' Aims 0.15 s ahead of a moving target.
-                        If THelper.Exists(TargetEntity) Then targetPos2 = TargetEntity.Position + TargetEntity.Velocity * 0.15F
+                        If THelper.Exists(TargetEntity) Then aimTarget = TargetEntity.Position + TargetEntity.Velocity * 0.15F
 
                         ' Vector3.Zero means no target, so the rise branch of stage 3 is used
                         ' instead.
-                        If targetPos2 <> Vector3.Zero Then
-                            AimPoint = targetPos2
+                        If aimTarget <> Vector3.Zero Then
+                            AimPoint = aimTarget
                             OriginPoint = user.Position
                             ThrowPower = 1.0
                             ' ThrowDirection becomes an apex point, not a direction: 30% of the
                             ' way across, raised max(10, 40% of distance) above the higher end.
                             ' For 50 m with both ends at Z 0, that is 15 m out and 20 m up.
-                            ThrowDirection = Vector3.Normalize(targetPos2 - user.Position)
+                            ThrowDirection = Vector3.Normalize(aimTarget - user.Position)
                             ThrowDirection.Z = 0.0F
                             ThrowDirection = user.Position + ThrowDirection * user.Position.DistanceTo(AimPoint) * 0.3F
-                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, targetPos2.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
+                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, aimTarget.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
                         End If
 
                         JumpCooldown = 3

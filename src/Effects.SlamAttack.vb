@@ -10,15 +10,13 @@ Partial Public Class PortalScript
         Private _jumpQueued As Boolean
 
         Private Sub HandleJumpLanding()
-            Dim b As Ped
             If bJumping Then
                 bJumping = False
                 JumpCooldown = 0
                 If THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict1, TokenDecoder.JumpClip1, 1) Then THelper.anim_stopPedAnim(user, TokenDecoder.JumpDict2, TokenDecoder.JumpClip2, 2.0)
                 StopAnims()
                 Disable_controls(20)
-                b = user
-                b.Velocity = b.Velocity + Vector3.WorldDown * 1.0F
+                user.Velocity = user.Velocity + Vector3.WorldDown * 1.0F
                 If Not IsAttackPending Then THelper.deactivateCam()
                 TargetEntity = Nothing
                 TargetPosition = Vector3.Zero
@@ -57,8 +55,8 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub UpdateJumpAttack()
-            Dim b As Double
-            Dim c As Short
+            Dim shockWaveScale As Double
+            Dim holdMs As Short
             If AttackState > 0 Then
                 ' When IsJumpBlocked returns False, everything is reset before any animation or
                 ' velocity is applied.
@@ -87,23 +85,23 @@ Partial Public Class PortalScript
                         AttackState = 2
                         THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SlamSoundPrefix & CStr(PortalScript._random.Next(1, 4)) & "" & PortalScript._trainLabel, user, False, 0.8, 150, False, False)
                         lockPlayerFreeAim(False)
-                        b = 1
-                        If IsLongThrow Then b = 3
+                        shockWaveScale = 1
+                        If IsLongThrow Then shockWaveScale = 3
                         ' Fall distance is clamped to 0.1–1 by dividing by 125. A 50 fall gives
                         ' 0.4, 200 gives 1, and 5 gives 0.1. A long throw triples the shockwave
                         ' scale, so it ranges from 0.1 to 3.
                         _chargeLevel2 = System.Math.Max(0.1, System.Math.Min(1, FallDistance / 125))
                         ReleaseCharge(-1, 1, 1, 1, 1)
-                        startShockWaveFX(_chargeLevel2 * b, THelper.getGroundPos(user.Position) + Vector3.WorldUp * 0.2F, 0.8, False)
+                        startShockWaveFX(_chargeLevel2 * shockWaveScale, THelper.getGroundPos(user.Position) + Vector3.WorldUp * 0.2F, 0.8, False)
                         If IsLongThrow Then _recoveryTime = 1500
                         _impactTime = Now
                     End If
                 ElseIf AttackState = 2 Then
                     ' The landing pose is held for 500 ms, or 1100 ms on a long throw. During that
                     ' time the clip is pinned at 0.41.
-                    c = 500
-                    If IsLongThrow Then c = 1100
-                    If GetElapsedMilliseconds(_impactTime) < c Then
+                    holdMs = 500
+                    If IsLongThrow Then holdMs = 1100
+                    If GetElapsedMilliseconds(_impactTime) < holdMs Then
                         THelper.anim_setAnimTime(user, TokenDecoder.JumpDict8, TokenDecoder.SlamClip3, 0.41)
                     Else
                         'Next step

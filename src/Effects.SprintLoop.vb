@@ -156,8 +156,7 @@ Partial Public Class PortalScript
         Private Sub StopSprint()
             ' Does nothing unless the sprint clip is marked playing, so repeated calls each frame
             ' are harmless.
-            Dim isJumping As Boolean = _sprintActive
-            If isJumping Then
+            If _sprintActive Then
                 ' This must come before ClampVelocity, because that call returns early for the
                 ' player while _stopRequested is True.
                 _stopRequested = False

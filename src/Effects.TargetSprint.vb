@@ -40,23 +40,23 @@ Partial Public Class PortalScript
                 Return False
             End If
 
-            Dim v3Dir = Vector3.Normalize(pTargetPos - user.Position)
-            FaceDirection(v3Dir)
+            Dim targetDir = Vector3.Normalize(pTargetPos - user.Position)
+            FaceDirection(targetDir)
 
             PlaySprintAnim()
 
-            Dim v3 = v3Dir
+            Dim moveDir = targetDir
 
             Dim raycastHit = World.Raycast(user.Position, user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2) + Vector3.WorldDown * 3, IntersectOptions.Map)
             If (raycastHit.DitHitAnything AndAlso Not user.IsRagdoll) Then
                 ' Vertical speed pulls the ped toward a point 0.9 above the ground ahead. With ped
                 ' Z 10 and hit Z 8, Z = -(10 - 0.9 - 8) = -1.1, a downward pull.
-                v3.Z = CSng((user.Position.Z - 0.9 - raycastHit.HitCoords.Z) * -1.0)
+                moveDir.Z = CSng((user.Position.Z - 0.9 - raycastHit.HitCoords.Z) * -1.0)
             End If
             ' Moves 10% of the way to the new Z on each call, so starting from 0 toward -1.1 gives
             ' -0.11. This keeps the height from jittering.
-            _smoothedZ += (v3.Z - _smoothedZ) * 0.1
-            v3.Z = CSng(_smoothedZ)
+            _smoothedZ += (moveDir.Z - _smoothedZ) * 0.1
+            moveDir.Z = CSng(_smoothedZ)
 
             'add speed
             Dim speed = _sprintSpeed
@@ -67,7 +67,7 @@ Partial Public Class PortalScript
                 sprintTempSpeed = 0.0
             End If
 
-            SetEntityVelocity(user, v3 * CSng(speed), 1.0)
+            SetEntityVelocity(user, moveDir * CSng(speed), 1.0)
 
             ' After each stop the speed restarts at 15 and rises 0.4 per call until it reaches at
             ' least 60.
@@ -92,8 +92,8 @@ Partial Public Class PortalScript
         Public Sub startJumpAttackTarget()
             ' currentTarget must not be Nothing here. The jump only happens when the ped is not
             ' exactly at the target.
-            Dim ragTime As Double = (currentTarget.Position.DistanceTo(user.Position))
-            If (ragTime > 0) Then
+            Dim distance As Double = (currentTarget.Position.DistanceTo(user.Position))
+            If (distance > 0) Then
                 JumpToTarget()
             End If
         End Sub
