@@ -64,7 +64,7 @@ Partial Public Class PortalScript
 			Return Now.Subtract(LastCheckTime2).TotalMilliseconds < 200
 		End Function
 		Private Sub UpdateFall()
-			Dim launchForce As Vector3
+			Dim forceOffset As Vector3
 			If attackInProgress() Then
 				IsAttackPending = False
 				Return
@@ -114,9 +114,9 @@ Partial Public Class PortalScript
 					Dim adir As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 1.15F * CSng(GetChargeDuration())
 
 					If Not timeFrozen() Then
-						ApplyLaunchForce(user, Vector3.WorldDown + adir, launchForce)
+						ApplyLaunchForce(user, Vector3.WorldDown + adir, forceOffset)
 					Else
-						ApplyLaunchForce(user, Vector3.WorldDown * 5 + adir, launchForce)
+						ApplyLaunchForce(user, Vector3.WorldDown * 5 + adir, forceOffset)
 					End If
 					Dim mDir As Vector3 = attackDir
 					mDir.Z = 0
@@ -125,7 +125,7 @@ Partial Public Class PortalScript
 					Dim adir2 As Vector3 = attackDir
 					' Z is capped at -0.75, so this push always points downward.
 					adir2.Z = CSng(System.Math.Min(-0.75, adir2.Z))
-					ApplyLaunchForce(user, adir2 * 10.0F, launchForce)
+					ApplyLaunchForce(user, adir2 * 10.0F, forceOffset)
 				End If
 				LastCheckTime2 = Now
 			ElseIf IsAttackPending Then
