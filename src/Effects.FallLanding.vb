@@ -5,18 +5,16 @@ Partial Public Class PortalScript
 	Inherits GTA.Script
 
 	Partial Public Class Effects
-		Dim LastPtfxTime As DateTime
-		Private Sub PlayLandingEffects(ByVal start As Vector3, Optional ByVal bScream As Boolean = False)
-			Dim currentSlice As DateTime = Now
-
-				Dim ms As Double = currentSlice.Subtract(LastPtfxTime).TotalMilliseconds
-				Dim v0 As Vector3
+		Dim LastLandingFxTime As DateTime
+		Private Sub PlayLandingEffects(ByVal start As Vector3, Optional ByVal bRagdoll As Boolean = False)
+				Dim ms As Double = Now.Subtract(LastLandingFxTime).TotalMilliseconds
+				Dim flatVel As Vector3
 				Dim speed As Double
 				Dim dtMinTime As Double
 				Dim startLevel As Double
 				Dim decalTypes As List(Of THelper.TDecalTypes)
 
-				Dim radius As Double
+				Dim volume As Double
 
 				speed = user.Velocity.Length
 
@@ -30,16 +28,16 @@ Partial Public Class PortalScript
 				End If
 
 				' The timestamp is reset even when the prop check below fails.
-				LastPtfxTime = Now
+				LastLandingFxTime = Now
 				If THelper.checkPTFXPropAux() Then
-					v0 = user.Velocity
-					v0.Z = 0.0F
+					flatVel = user.Velocity
+					flatVel.Z = 0.0F
 					' Horizontal speed / 20 is clamped to 1..3 and then halved, so startLevel runs
 					' 0.5..1.5. For example, 30 m/s gives 1.5, which becomes 0.75.
-					startLevel = System.Math.Max(1.0F, System.Math.Min(3.0F, v0.Length / 20.0F)) * 0.5
+					startLevel = System.Math.Max(1.0F, System.Math.Min(3.0F, flatVel.Length / 20.0F)) * 0.5
 					' startLevel exceeds 1 only above 40 m/s horizontal, so slow landings need a
-					' scream or more than 5 m/s total speed.
-					If startLevel > 1 OrElse bScream OrElse speed > 5 Then
+					' ragdoll hit or more than 5 m/s total speed.
+					If startLevel > 1 OrElse bRagdoll OrElse speed > 5 Then
 						THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.PtfxAssetName, TokenDecoder.PtfxEffectName, THelper.ptfxPropAuxGetOffset(start + Vector3.WorldUp * 0.1F), New Vector3(0, 0, 0), startLevel * 1.5, 1.0)
 
 						decalTypes = New List(Of THelper.TDecalTypes)
@@ -52,21 +50,21 @@ Partial Public Class PortalScript
 						THelper.addDecal(start, decalTypes(_random.Next(0, decalTypes.Count)), 1.5 * startLevel, 1.5 * startLevel, 20, 1, 0.1, 0.1, 0.1)
 					End If
 
-					radius = 0.5
-					If user.Velocity.Length > 10 Then radius = 1
-					If Not bScream Then
+					volume = 0.5
+					If user.Velocity.Length > 10 Then volume = 1
+					If Not bRagdoll Then
 						' Next(1, 3) yields 1 or 2.
-						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._trainLabel, start, False, radius, 150, False, False)
+						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._trainLabel, start, False, volume, 150, False, False)
 					End If
 				End If
 
 		End Sub
 		Public Function falling() As Boolean
-			' This stays true for 200 ms after UpdateAttack3 last applied a downward force.
+			' This stays true for 200 ms after UpdateFall last applied a downward force.
 			Return Now.Subtract(LastCheckTime2).TotalMilliseconds < 200
 		End Function
-		Private Sub UpdateAttack3()
-			Dim launchForce As Vector3
+		Private Sub UpdateFall()
+			Dim forceOffset As Vector3
 			If attackInProgress() Then
 				IsAttackPending = False
 				Return
@@ -74,35 +72,35 @@ Partial Public Class PortalScript
 				Return
 			End If
 
-			Dim res1 As RaycastResult = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, user)
+			Dim groundHit As RaycastResult = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, user)
 			Dim shouldJump As Boolean
 			shouldJump = user.IsInAir OrElse user.IsFalling OrElse System.Math.Abs(user.Velocity.Z) > 1
-			Dim jumpedTooDifferentPlantZ As Boolean = user.Velocity.Z < -2
+			Dim fallingFast As Boolean = user.Velocity.Z < -2
 
-			Dim heightTooMuch As Integer = 4
+			Dim minHeight As Integer = 4
 			' Ground closer than 4 m (6 m after a fall over 30) cancels the jump. If nothing is
 			' hit within 30 m, the jump stays on.
-			If FallDistance > 30 Then heightTooMuch = 6
+			If FallDistance > 30 Then minHeight = 6
 
-			If shouldJump OrElse jumpedTooDifferentPlantZ Then
-				If res1.DitHitAnything AndAlso user.Position.Z - res1.HitCoords.Z < heightTooMuch Then
+			If shouldJump OrElse fallingFast Then
+				If groundHit.DitHitAnything AndAlso user.Position.Z - groundHit.HitCoords.Z < minHeight Then
 					shouldJump = False
-					jumpedTooDifferentPlantZ = False
+					fallingFast = False
 				End If
 			End If
 
 			Dim blockJump As Boolean = False
 			If HasJustLaunched() Then
 				' Right after a launch, ground within 3 m blocks the downward push.
-				res1 = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
-				If res1.DitHitAnything Then
+				groundHit = World.Raycast(user.Position, user.Position + Vector3.WorldDown * 3.0F, IntersectOptions.Everything, user)
+				If groundHit.DitHitAnything Then
 					blockJump = True
 				End If
 			End If
 
 			' LandingPending keeps this branch active for 100 ms after it was last set.
 			If Not blockJump AndAlso (shouldJump OrElse (LandingPending AndAlso DateTime.Now.Subtract(LastLandingTime).TotalMilliseconds < 100)) Then
-				If shouldJump AndAlso jumpedTooDifferentPlantZ Then
+				If shouldJump AndAlso fallingFast Then
 					LandingPending = True
 					LastLandingTime = Now
 				End If
@@ -116,9 +114,9 @@ Partial Public Class PortalScript
 					Dim adir As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 1.15F * CSng(GetChargeDuration())
 
 					If Not timeFrozen() Then
-						ApplyLaunchForce(user, Vector3.WorldDown + adir, launchForce)
+						ApplyLaunchForce(user, Vector3.WorldDown + adir, forceOffset)
 					Else
-						ApplyLaunchForce(user, Vector3.WorldDown * 5 + adir, launchForce)
+						ApplyLaunchForce(user, Vector3.WorldDown * 5 + adir, forceOffset)
 					End If
 					Dim mDir As Vector3 = attackDir
 					mDir.Z = 0
@@ -127,17 +125,17 @@ Partial Public Class PortalScript
 					Dim adir2 As Vector3 = attackDir
 					' Z is capped at -0.75, so this push always points downward.
 					adir2.Z = CSng(System.Math.Min(-0.75, adir2.Z))
-					ApplyLaunchForce(user, adir2 * 10.0F, launchForce)
+					ApplyLaunchForce(user, adir2 * 10.0F, forceOffset)
 				End If
 				LastCheckTime2 = Now
 			ElseIf IsAttackPending Then
 				IsAttackPending = False
 				StopAnims()
-				If Not attackInProgress() Then StartSprint(False)
+				If Not attackInProgress() Then StartSprintLanding(False)
 				If AttackState = 0 Then ReleaseCharge(0, 1, 1, 1, 1)
 			End If
 		End Sub
-		Private Sub StartSprint(Optional ByVal bForce As Boolean = False)
+		Private Sub StartSprintLanding(Optional ByVal bForce As Boolean = False)
 			If LiftStage > 0 Then Return
 
 			Dim wantSprint As Boolean = shouldSprint()

@@ -11,13 +11,13 @@ Partial Public Class PortalScript
 
 
         Private AnimBlocked As Boolean
-        Private ModeTimer As Date
+        Private JumpStageTime As Date
 
 
         ''' <summary>
         ''' Runs each tick while bJumping and advances one stage at a time through JumpCooldown.
         ''' </summary>
-        Private Sub UpdateThrownLifted()
+        Private Sub UpdateJumpFlight()
 
             If bJumping Then
                 LastCheckTime2 = Now
@@ -34,13 +34,13 @@ Partial Public Class PortalScript
                 ' During the dive, a capsule cast from the body to 1 m below the lower foot ends
                 ' the dive on any hit.
                 If JumpCooldown = 4 Then
-                    Dim p1 As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
-                    Dim p2 As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
-                    If p1.Z < p2.Z Then
-                        p2 = p1
+                    Dim rightFoot As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
+                    Dim lowerFoot As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
+                    If rightFoot.Z < lowerFoot.Z Then
+                        lowerFoot = rightFoot
                     End If
-                    Dim inters As RaycastResult = World.RaycastCapsule(user.Position, p2 + Vector3.WorldDown * 1.0F, 0.2F, IntersectOptions.Everything, user)
-                    If inters.DitHitAnything Then
+                    Dim footHit As RaycastResult = World.RaycastCapsule(user.Position, lowerFoot + Vector3.WorldDown * 1.0F, 0.2F, IntersectOptions.Everything, user)
+                    If footHit.DitHitAnything Then
                         JumpCooldown = 5
                     End If
                 End If
@@ -59,7 +59,7 @@ Partial Public Class PortalScript
                     Else
                         JumpCooldown = 2
                         anim_setAnimSpeed(user, TokenDecoder.SpeedAnimDict, TokenDecoder.SpeedAnimName, 1)
-                        ModeTimer = Now
+                        JumpStageTime = Now
                     End If
                 ElseIf JumpCooldown = 2 Then
 
@@ -70,27 +70,27 @@ Partial Public Class PortalScript
                     anim_setAnimTime(user, TokenDecoder.HoldTimeDict, TokenDecoder.HoldTimeName, 0.321)
                     ' The hang ends after HoldTimeLimit ms, or early when CanRelease is set and
                     ' timerNotJumping is under 10 ms old.
-                    If Now.Subtract(ModeTimer).TotalMilliseconds > HoldTimeLimit OrElse (Now.Subtract(timerNotJumping).TotalMilliseconds < 10 AndAlso CanRelease) Then
+                    If Now.Subtract(JumpStageTime).TotalMilliseconds > HoldTimeLimit OrElse (Now.Subtract(timerNotJumping).TotalMilliseconds < 10 AndAlso CanRelease) Then
                         anim_stopPedAnim(user, TokenDecoder.StopAnimDict, TokenDecoder.StopAnimName, 2)
-                        Dim targetPos2 As Vector3 = TargetPosition
+                        Dim aimTarget As Vector3 = TargetPosition
 
 
                         ' Aims 0.15 s ahead of a moving target.
-                        If THelper.Exists(TargetEntity) Then targetPos2 = TargetEntity.Position + TargetEntity.Velocity * 0.15F
+                        If THelper.Exists(TargetEntity) Then aimTarget = TargetEntity.Position + TargetEntity.Velocity * 0.15F
 
                         ' Vector3.Zero means no target, so the rise branch of stage 3 is used
                         ' instead.
-                        If targetPos2 <> Vector3.Zero Then
-                            AimPoint = targetPos2
+                        If aimTarget <> Vector3.Zero Then
+                            AimPoint = aimTarget
                             OriginPoint = user.Position
                             ThrowPower = 1.0
                             ' ThrowDirection becomes an apex point, not a direction: 30% of the
                             ' way across, raised max(10, 40% of distance) above the higher end.
                             ' For 50 m with both ends at Z 0, that is 15 m out and 20 m up.
-                            ThrowDirection = Vector3.Normalize(targetPos2 - user.Position)
+                            ThrowDirection = Vector3.Normalize(aimTarget - user.Position)
                             ThrowDirection.Z = 0.0F
                             ThrowDirection = user.Position + ThrowDirection * user.Position.DistanceTo(AimPoint) * 0.3F
-                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, targetPos2.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
+                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, aimTarget.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
                         End If
 
                         JumpCooldown = 3
@@ -105,7 +105,7 @@ Partial Public Class PortalScript
                         ' overshooting.
                         MaxDistance = 10000
                         IsHolding = False
-                        ModeTimer = Now
+                        JumpStageTime = Now
                     End If
                 ElseIf JumpCooldown = 3 Then
 
@@ -147,18 +147,18 @@ Partial Public Class PortalScript
                         user.Velocity = newVel
                         ' With time frozen, elapsed time counts half, so the rise lasts twice as
                         ' long in real time.
-                        Dim secs As Double = Now.Subtract(ModeTimer).TotalMilliseconds
+                        Dim secs As Double = Now.Subtract(JumpStageTime).TotalMilliseconds
                         If timeFrozen() Then secs *= 0.5
                         If secs > ThresholdMs Then
                             JumpCooldown = 4
                             IsLongThrow = secs > 2000
                             ForceScale = 0
-                            ModeTimer = Now
+                            JumpStageTime = Now
                         End If
                     End If
                 ElseIf JumpCooldown = 4 Then
                     ' With time frozen, the dive waits 500 ms first.
-                    If Not timeFrozen() OrElse Now.Subtract(ModeTimer).TotalMilliseconds > 500 Then
+                    If Not timeFrozen() OrElse Now.Subtract(JumpStageTime).TotalMilliseconds > 500 Then
 
                         ' Shakes only once per dive, because the flag is cleared here.
                         If bPlayer AndAlso CameraShakeDone Then
