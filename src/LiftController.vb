@@ -49,7 +49,7 @@ Public Class LiftController
     Private _liftStart As Date
     Private _spinHits As New List(Of Integer)
 
-    ' The hand things are held in; the lamp pole is attached to the same bone (PortalScript.AttackParams).
+    ' The hand things are held in; the lamp pole is attached to the same bone (Effects.PoleThrow).
     Private Const HandBoneId As Integer = 57005
     ' Two full turns: 40 frames of 18 degrees.
     Private Const SpinFrames As Integer = 40

@@ -151,7 +151,7 @@ Public Module TokenDecoder
     Public Const FinishCheckDict As String = JumpAnimDict
     Public Const FinishCheckName As String = JumpChargeAnimName
 
-    ' Lamp-pole throw (PortalScript.AttackParams UpdateGrab: checked, played, sped, released, followed, ended, stopped).
+    ' Lamp-pole throw (Effects.PoleThrow UpdateGrab: checked, played, sped, released, followed, ended, stopped).
     Public Const ThrowPlayDict As String = JumpAnimDict
     Public Const ThrowPlayName As String = JumpChargeAnimName
     Public Const ThrowReleaseDict As String = JumpAnimDict
