@@ -99,7 +99,7 @@ Public Module TokenDecoder
     Public Const HistoryFileWrite As String = HistoryFileRead
 
     ' Particle assets: an effect name is triggered with the asset that holds it (HandFxName with HandFxAsset at
-    ' PortalScript.28, ImpactFxName with ImpactFxAsset at Effects.5 and PortalScript.44).
+    ' PortalScript.28, ImpactFxName with ImpactFxAsset at Effects.LiftSlam and PortalScript.44).
     Public Const HandFxDict As String = HandFxAsset
     Public Const ImpactFxDict As String = ImpactFxAsset
 
@@ -115,7 +115,7 @@ Public Module TokenDecoder
     ' the name it is played under. The next seven groups are one clip, because the code uses the same names in each:
     ' StopAnim (jump(), the jump hang, the stone lift, the portal cast and attack()), HoldSpeed, CheckAnim, ThrowCheck,
     ' ThrowSpeed and ChargeAnim (the jump charge, and ReleaseBlackHole).
-    ' Jump charge pose (Effects.9 chargeJump: checked, played, slowed, held; jump() stops it).
+    ' Jump charge pose (Effects.JumpCharge chargeJump: checked, played, slowed, held; jump() stops it).
     Public Const ChargeAnimDict As String = JumpAnimDict
     Public Const ChargeAnimName As String = JumpChargeAnimName
     Public Const ChargeLoopDict As String = JumpAnimDict
@@ -137,7 +137,7 @@ Public Module TokenDecoder
     Public Const HoldTimeDict As String = JumpAnimDict
     Public Const HoldTimeName As String = JumpChargeAnimName
 
-    ' Stone lift and throw (Effects.5 UpdateStoneLift: checked, played, sped, held, thrown, finished, stopped).
+    ' Stone lift and throw (Effects.LiftSlam UpdateStoneLift: checked, played, sped, held, thrown, finished, stopped).
     Public Const LiftPlayDict As String = JumpAnimDict
     Public Const LiftPlayName As String = JumpChargeAnimName
     Public Const LiftCheckDict As String = JumpAnimDict
@@ -181,7 +181,7 @@ Public Module TokenDecoder
     Public Const AimEasingAnimDict As String = JumpAnimDict
     Public Const AimEasingAnimName As String = JumpChargeAnimName
 
-    ' Black hole cast (Effects.7 UpdateBlackHoles; ReleaseBlackHole, PortalScript.22, stops it as ChargeAnim).
+    ' Black hole cast (Effects.BlackHoleCast UpdateBlackHoles; ReleaseBlackHole, PortalScript.22, stops it as ChargeAnim).
     Public Const IntroPlayAnimDict As String = JumpAnimDict
     Public Const IntroPlayAnimName As String = JumpChargeAnimName
     Public Const IntroCheckAnimDict As String = JumpAnimDict
@@ -197,11 +197,11 @@ Public Module TokenDecoder
     Public Const ReleaseSpeedAnimDict As String = JumpAnimDict
     Public Const ReleaseSpeedAnimName As String = JumpChargeAnimName
 
-    ' Bystander loop (Effects.4 UpdateAgents: not replayed while the check clip plays).
+    ' Bystander loop (Effects.SnapCrowd UpdateAgents: not replayed while the check clip plays).
     Public Const LoopAnimDict As String = JumpAnimDict
     Public Const LoopAnimName As String = JumpChargeAnimName
 
-    ' Soul steal, the user's clip (Effects.6 UpdateSoulShots; StopChargeEffects, Effects.7, stops it).
+    ' Soul steal, the user's clip (Effects.SoulDrain UpdateSoulShots; StopChargeEffects, Effects.BlackHoleCast, stops it).
     Public Const dOV4s1pjY49K9brzSapRX13dy6fC0WYRbXRGWG6fC0WYRbXRGWGAUgpraDVjeE4A As String = [me]
     Public Const PABYPRKkwRqoBPABYPRKkwRqo6QUgHqDvYlPRT6sRLxyosY0cQNAsRLxyosY0cQA As String = t1fPWCNZmKFr0KW98lAslavYW7OqoptcwmCWbP6OqoptcwmCWbPAlJKBCO1aO59A
     Public Const gfxF1cVaQgvL1gfxF1cVaQgvL7Y6UcmOcmyGWa6dTrHdzSnbqjuAdTrHdzSnbqjA As String = [me]
@@ -219,7 +219,7 @@ Public Module TokenDecoder
     Public Const StopChargeAnimDict As String = [me]
     Public Const StopChargeAnimName As String = t1fPWCNZmKFr0KW98lAslavYW7OqoptcwmCWbP6OqoptcwmCWbPAlJKBCO1aO59A
 
-    ' Soul steal, the victim's clip (Effects.6; StopChargeEffects stops it on the held entity).
+    ' Soul steal, the victim's clip (Effects.SoulDrain; StopChargeEffects stops it on the held entity).
     Public Const gGdzEJZutntmCkbO34ukuhMF27kbO34ukuhMF26P3TPoiM5VxZJA1OZ5fIC5HYbA As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
     Public Const mg As String = OIYJVVy7g0oI2UFQOf4Q7uDKC8UFQOf4Q7uDKC6g5ikSsTxjCUqAb2fRHUdx2OgA
     Public Const b2fRHUdx2Og73dXq8yGU8FNEO8hrVqrUI8fZyi6hrVqrUI8fZyiASKyCOGxyqYaA As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
@@ -231,7 +231,7 @@ Public Module TokenDecoder
     Public Const StopHeldAnimDict As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
     Public Const StopHeldAnimName As String = OIYJVVy7g0oI2UFQOf4Q7uDKC8UFQOf4Q7uDKC6g5ikSsTxjCUqAb2fRHUdx2OgA
 
-    ' Glove shot, first clip (Effects.8 stages 1-2); PlayChargeRelease (PortalScript.28) stops it as ChargeAnim 1.
+    ' Glove shot, first clip (Effects.BeamCharge stages 1-2); PlayChargeRelease (PortalScript.28) stops it as ChargeAnim 1.
     Public Const AnimDict01 As String = AnimDict02
     Public Const AnimName01 As String = AnimName02
     Public Const AnimDict03 As String = AnimDict02
@@ -241,7 +241,7 @@ Public Module TokenDecoder
     Public Const ChargeAnimDict1 As String = AnimDict02
     Public Const ChargeAnimName1 As String = AnimName02
 
-    ' Glove shot, pose held at 0.56 (Effects.8 stages 3-5); stopped as ChargeAnim 2.
+    ' Glove shot, pose held at 0.56 (Effects.BeamCharge stages 3-5); stopped as ChargeAnim 2.
     Public Const AnimDict05 As String = AnimDict06
     Public Const AnimName05 As String = AnimName06
     Public Const AnimDict09 As String = AnimDict06
@@ -257,7 +257,7 @@ Public Module TokenDecoder
     Public Const ChargeAnimDict2 As String = AnimDict06
     Public Const ChargeAnimName2 As String = AnimName06
 
-    ' Glove shot, upper-body pose held at 0.2679 (Effects.8 stages 3-5); stopped as ChargeAnim 3.
+    ' Glove shot, upper-body pose held at 0.2679 (Effects.BeamCharge stages 3-5); stopped as ChargeAnim 3.
     Public Const AnimDict07 As String = AnimDict08
     Public Const AnimName07 As String = AnimName08
     Public Const AnimDict12 As String = AnimDict08
@@ -273,7 +273,7 @@ Public Module TokenDecoder
     Public Const ChargeAnimDict3 As String = AnimDict08
     Public Const ChargeAnimName3 As String = AnimName08
 
-    ' Mass kill snap (PortalScript.18 UpdateSnapSequence; TriggerPanic, Effects.4, stops it while FleeStage > 0).
+    ' Mass kill snap (PortalScript.18 UpdateSnapSequence; TriggerPanic, Effects.SnapCrowd, stops it while FleeStage > 0).
     Public Const SnapAnimDict As String = SnapAnimDictPlay
     Public Const SnapAnimName As String = SnapAnimNamePlay
     Public Const SnapAnimDictCheck As String = SnapAnimDictPlay
