@@ -10,18 +10,18 @@ Partial Public Class PortalScript
     Inherits Script
 
     Partial Public Class Effects
-        Private Sub StopChargeEffects()
+        Private Sub StopSoulDrain()
             ' The flag is cleared first, so the stop runs once per charge.
-            If _pendingAnimStop > 0 Then
-                _pendingAnimStop = 0
+            If _soulStage > 0 Then
+                _soulStage = 0
                 THelper.anim_stopPedAnim(user, TokenDecoder.StopChargeAnimDict, TokenDecoder.StopChargeAnimName, 2)
-                If THelper.Exists(_heldEntity3) Then
-                    THelper.anim_stopPedAnim(_heldEntity3, TokenDecoder.StopHeldAnimDict, TokenDecoder.StopHeldAnimName, 2)
+                If THelper.Exists(_soulVictim) Then
+                    THelper.anim_stopPedAnim(_soulVictim, TokenDecoder.StopHeldAnimDict, TokenDecoder.StopHeldAnimName, 2)
                 End If
-                If (Not (_chargeSound Is Nothing)) Then
-                    _chargeSound.stopPlay(True)
+                If (Not (_soulSound Is Nothing)) Then
+                    _soulSound.stopPlay(True)
                     ' Cleared so a later call does not stop the same sound again.
-                    _chargeSound = Nothing
+                    _soulSound = Nothing
                 End If
             End If
         End Sub
@@ -70,9 +70,9 @@ Partial Public Class PortalScript
         End Sub
         Sub blackHoleCreate(ByVal eTarget As Entity)
             ' Calls are ignored while a cast is in progress.
-            If _attackState = 0 Then
-                _attackState = 1
-                _attackTarget = eTarget
+            If _blackHoleStage = 0 Then
+                _blackHoleStage = 1
+                _blackHoleTarget = eTarget
                 If bJumping Then
                     user.Task.ClearAllImmediately()
                 End If
@@ -80,7 +80,7 @@ Partial Public Class PortalScript
             End If
         End Sub
         Function blackHoleCreate_inProgress() As Boolean
-            Return (_attackState > 0)
+            Return (_blackHoleStage > 0)
         End Function
         Private Sub UpdateBlackHoles()
             ' Both loops run backwards so that removing the current hole does not skip the next
@@ -132,35 +132,35 @@ Partial Public Class PortalScript
                     blackHoles.RemoveAt(a)
                 End Try
             Next
-            If _attackState > 0 Then
+            If _blackHoleStage > 0 Then
                 spaceStone.StartGlow()
                 Dim tdir As Vector3 = attackDir
                 ' Aims from the hand at the target when one exists, else along attackDir.
-                If THelper.Exists(_attackTarget) Then
-                    tdir = Vector3.Normalize(_attackTarget.Position - getHandPos())
+                If THelper.Exists(_blackHoleTarget) Then
+                    tdir = Vector3.Normalize(_blackHoleTarget.Position - getHandPos())
                 End If
                 FaceDirection(tdir)
-                If _attackState = 1 Then
+                If _blackHoleStage = 1 Then
                     If (Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.IntroCheckAnimDict, TokenDecoder.IntroCheckAnimName, 1)) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.IntroPlayAnimDict, TokenDecoder.IntroPlayAnimName, 8, THelper.animFlags.unk2_air, False, 1, 0.096, True)
                     Else
                         THelper.anim_setAnimSpeed(user, TokenDecoder.IntroSpeedAnimDict, TokenDecoder.IntroSpeedAnimName, 2)
                         THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ImpactSoundName & PortalScript._trainLabel, user, False, 1, 150, False, False)
-                        _attackState = 2
+                        _blackHoleStage = 2
                     End If
-                ElseIf _attackState = 2 Then
+                ElseIf _blackHoleStage = 2 Then
                     If (Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.CastCheckAnimDict, TokenDecoder.CastCheckAnimName, 0.3203)) Then
-                        _attackState = 3
+                        _blackHoleStage = 3
                         ' Stops any earlier cast sound before replacing it, so none is left
                         ' playing.
-                        If (Not _chargeSound3 Is Nothing) Then
-                            _chargeSound3.stopPlay(True)
-                            _chargeSound3 = Nothing
+                        If (Not _blackHoleSound Is Nothing) Then
+                            _blackHoleSound.stopPlay(True)
+                            _blackHoleSound = Nothing
                         End If
-                        _chargeSound3 = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.StartSoundName & PortalScript._trainLabel, user, False, 1, 150, False, False)
+                        _blackHoleSound = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.StartSoundName & PortalScript._trainLabel, user, False, 1, 150, False, False)
                         _activeBlackHole = New TBlackHole(getHandPos() + Vector3.WorldUp * 0.2, Me)
                     End If
-                ElseIf _attackState = 3 Then
+                ElseIf _blackHoleStage = 3 Then
                     ' Holds the cast animation at phase 0.3203 with near-zero speed while the hole
                     ' grows.
                     THelper.anim_setAnimTime(user, TokenDecoder.CastTimeAnimDict, TokenDecoder.CastTimeAnimName, 0.3203)
@@ -171,9 +171,9 @@ Partial Public Class PortalScript
                     ' The 2500 ms is counted from blackHoleCreate, so it includes the intro
                     ' stages.
                     If (Now.Subtract(_blackHoleStartTime).TotalMilliseconds > 2500) OrElse (Not IsAttackReady()) Then
-                        _attackState = 4
+                        _blackHoleStage = 4
                     End If
-                ElseIf _attackState = 4 Then
+                ElseIf _blackHoleStage = 4 Then
                     THelper.anim_setAnimSpeed(user, TokenDecoder.ReleaseSpeedAnimDict, TokenDecoder.ReleaseSpeedAnimName, 1)
                     ReleaseBlackHole()
                 End If

@@ -48,7 +48,7 @@ Partial Public Class PortalScript
                     ResetStoneAttack()
 
                 ElseIf stealSoulShoot_inProgress() Then
-                    StopChargeEffects()
+                    StopSoulDrain()
 
                 ElseIf blackHoleCreate_inProgress() Then
                     ReleaseBlackHole()

@@ -118,9 +118,9 @@ Partial Public Class PortalScript
         Dim _targetJustAcquired As Boolean
         Dim _liftStatus As Object
         Dim _heldEntity As Entity
-        Dim _stageStartTime2 As Date
-        Dim _hasLanded As Boolean
-        Dim _liftedEntity As Entity
+        Dim _liftStageTime As Date
+        Dim _slamMode As Boolean
+        Dim _throwTarget As Entity
         Dim _stoneAttackStage As Byte
         Dim _stoneAttackTime As Date
         Dim _targetStone As TStonePed
@@ -129,22 +129,22 @@ Partial Public Class PortalScript
         Dim _affectedHandles As List(Of Integer)
         Dim _chargeSound2 As T3DSoundPlayer
         Dim _stoneTargets As List(Of TStonePed)
-        Dim _pendingAnimStop As Byte
-        Dim _animStopTime As Date
-        Dim _lastUpdateTime As Date
-        Dim _lastEffectTime As Date
-        Dim _heldEntity3 As Entity
+        Dim _soulStage As Byte
+        Dim _soulStartTime As Date
+        Dim _lastSoulDamageTime As Date
+        Dim _lastSoulPartTime As Date
+        Dim _soulVictim As Entity
         Dim _lastSoundTime As Date
-        Dim _chargeSound As T3DSoundPlayer
+        Dim _soulSound As T3DSoundPlayer
         Dim _handEffects As List(Of HandPowerEffect)
         Dim _nearbyPeds As List(Of Ped)
         Dim _lastScanTime As Date
         Dim _slowMoActive As Boolean
-        Dim _attackState As Byte
+        Dim _blackHoleStage As Byte
         Dim _attackStateTime As Date
-        Dim _attackTarget As Entity
+        Dim _blackHoleTarget As Entity
         Dim _blackHoleStartTime As Date
-        Dim _chargeSound3 As T3DSoundPlayer
+        Dim _blackHoleSound As T3DSoundPlayer
         Dim _activeBlackHole As TBlackHole
         Public blackHoles As List(Of TBlackHole)
         Dim _throwTimer As Byte

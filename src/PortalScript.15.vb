@@ -230,7 +230,7 @@ Partial Public Class PortalScript
             HandleJumpLanding()
             TriggerPanic()
             StopParticleEffects()
-            StopChargeEffects()
+            StopSoulDrain()
             ReleasePortal()
             ResetStoneAttack()
 

@@ -66,7 +66,7 @@ Partial Public Class PortalScript
             End If
 
             RunMeleeAttack()
-            UpdateStoneLift()
+            UpdateLiftThrow()
             ReleaseEntity()
             UpdateShockWaveFX()
             UpdateSnap()

@@ -66,7 +66,7 @@ Partial Public Class PortalScript
                 End If
 
             ElseIf CanLiftTarget() Then
-                _liftedEntity = EntTrg
+                _throwTarget = EntTrg
                 TryLiftTarget()
             End If
 
@@ -102,7 +102,7 @@ Partial Public Class PortalScript
                         ' attack fire once per target.
                         If _targetJustAcquired Then
                             _targetJustAcquired = False
-                            _liftedEntity = LastTarget
+                            _throwTarget = LastTarget
                             ' A successful lift replaces the melee attack.
                             If TryLiftTarget() Then
                                 _meleeAttack = Nothing
@@ -152,12 +152,12 @@ Partial Public Class PortalScript
             If CanLiftTarget() Then
                 _liftStatus = 1
                 _heldEntity = liftThrown.LiftedEntity
-                ' True only when the held entity is a ped and _liftedEntity does not exist.
-                _hasLanded = Not (THelper.isPed(_heldEntity) = False OrElse THelper.Exists(_liftedEntity))
+                ' True only when the held entity is a ped and _throwTarget does not exist.
+                _slamMode = Not (THelper.isPed(_heldEntity) = False OrElse THelper.Exists(_throwTarget))
                 SetEntityVelocity(user, Vector3.WorldDown, 1.0)
                 ' Single-line If: the velocity reset and the pointing both run only when
-                ' _liftedEntity exists.
-                If THelper.Exists(_liftedEntity) Then _liftedEntity.Velocity = Vector3.Zero : pointUserToCoord(_liftedEntity.Position)
+                ' _throwTarget exists.
+                If THelper.Exists(_throwTarget) Then _throwTarget.Velocity = Vector3.Zero : pointUserToCoord(_throwTarget.Position)
 
                 Return True
             End If

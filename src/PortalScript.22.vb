@@ -9,22 +9,22 @@ Partial Public Class PortalScript
         Dim _freezeStartedAt As Date
 
         Private Sub ReleaseBlackHole()
-            ' Charging is signalled by a nonzero _attackState, and it is cleared first so a second
+            ' Charging is signalled by a nonzero _blackHoleStage, and it is cleared first so a second
             ' call does nothing.
-            If _attackState > 0 Then
-                _attackState = 0
+            If _blackHoleStage > 0 Then
+                _blackHoleStage = 0
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict, TokenDecoder.ChargeAnimName, 2)
 
-                If _chargeSound3 IsNot Nothing Then
-                    _chargeSound3.stopPlay(True)
-                    _chargeSound3 = Nothing
+                If _blackHoleSound IsNot Nothing Then
+                    _blackHoleSound.stopPlay(True)
+                    _blackHoleSound = Nothing
                 End If
                 Dim dir = attackDir
                 Dim gp0 = Me.user.Position + dir * 25
-                If THelper.Exists(_attackTarget) Then
-                    gp0 = _attackTarget.Position
+                If THelper.Exists(_blackHoleTarget) Then
+                    gp0 = _blackHoleTarget.Position
                     If _activeBlackHole IsNot Nothing Then
-                        _activeBlackHole.target = _attackTarget
+                        _activeBlackHole.target = _blackHoleTarget
                     End If
                 Else
 

@@ -194,8 +194,8 @@ Partial Public Class PortalScript
             _animStage > 0 OrElse
             _stage > 0 OrElse
             _stoneAttackStage > 0 OrElse
-            _pendingAnimStop > 0 OrElse
-            _attackState > 0 OrElse
+            _soulStage > 0 OrElse
+            _blackHoleStage > 0 OrElse
             grabEntWithMind_step > 2 OrElse
             TargetState > 0
             ' This caches the result, so the call has a side effect.

@@ -137,7 +137,7 @@ Public Module TokenDecoder
     Public Const HoldTimeDict As String = JumpAnimDict
     Public Const HoldTimeName As String = JumpChargeAnimName
 
-    ' Stone lift and throw (Effects.LiftSlam UpdateStoneLift: checked, played, sped, held, thrown, finished, stopped).
+    ' Stone lift and throw (Effects.LiftSlam UpdateLiftThrow: checked, played, sped, held, thrown, finished, stopped).
     Public Const LiftPlayDict As String = JumpAnimDict
     Public Const LiftPlayName As String = JumpChargeAnimName
     Public Const LiftCheckDict As String = JumpAnimDict
@@ -201,7 +201,7 @@ Public Module TokenDecoder
     Public Const LoopAnimDict As String = JumpAnimDict
     Public Const LoopAnimName As String = JumpChargeAnimName
 
-    ' Soul steal, the user's clip (Effects.SoulDrain UpdateSoulShots; StopChargeEffects, Effects.BlackHoleCast, stops it).
+    ' Soul steal, the user's clip (Effects.SoulDrain UpdateSoulShots; StopSoulDrain, Effects.BlackHoleCast, stops it).
     Public Const dOV4s1pjY49K9brzSapRX13dy6fC0WYRbXRGWG6fC0WYRbXRGWGAUgpraDVjeE4A As String = [me]
     Public Const PABYPRKkwRqoBPABYPRKkwRqo6QUgHqDvYlPRT6sRLxyosY0cQNAsRLxyosY0cQA As String = t1fPWCNZmKFr0KW98lAslavYW7OqoptcwmCWbP6OqoptcwmCWbPAlJKBCO1aO59A
     Public Const gfxF1cVaQgvL1gfxF1cVaQgvL7Y6UcmOcmyGWa6dTrHdzSnbqjuAdTrHdzSnbqjA As String = [me]
@@ -219,7 +219,7 @@ Public Module TokenDecoder
     Public Const StopChargeAnimDict As String = [me]
     Public Const StopChargeAnimName As String = t1fPWCNZmKFr0KW98lAslavYW7OqoptcwmCWbP6OqoptcwmCWbPAlJKBCO1aO59A
 
-    ' Soul steal, the victim's clip (Effects.SoulDrain; StopChargeEffects stops it on the held entity).
+    ' Soul steal, the victim's clip (Effects.SoulDrain; StopSoulDrain stops it on the held entity).
     Public Const gGdzEJZutntmCkbO34ukuhMF27kbO34ukuhMF26P3TPoiM5VxZJA1OZ5fIC5HYbA As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
     Public Const mg As String = OIYJVVy7g0oI2UFQOf4Q7uDKC8UFQOf4Q7uDKC6g5ikSsTxjCUqAb2fRHUdx2OgA
     Public Const b2fRHUdx2Og73dXq8yGU8FNEO8hrVqrUI8fZyi6hrVqrUI8fZyiASKyCOGxyqYaA As String = FArZBhh6Wsj51FArZBhh6Wsj58sVNHuVPw3UpM6oSxyl3FwU2NfAoSxyl3FwU2NA
