@@ -7,15 +7,15 @@ Partial Public Class PortalScript
     Partial Public Class Effects
 
 #Region "Special"
-        Private _stageTime As DateTime
+        Private _beamStageTime As DateTime
 
         ''' <summary>
-        ''' Staged charge driven by _chargeLevel 1 to 5; at 0 nothing runs. Each call advances at
+        ''' Staged charge driven by _beamStage 1 to 5; at 0 nothing runs. Each call advances at
         ''' most one stage.
         ''' </summary>
-        Private Sub UpdateSpecialAttack()
+        Private Sub UpdateGloveBeam()
             Dim emptyVector As Vector3
-            If _chargeLevel > 0 Then
+            If _beamStage > 0 Then
 
                 ' Aims 25 degrees above attackDir at a point 50 units out, so the user faces a
                 ' raised point rather than the target itself.
@@ -26,30 +26,30 @@ Partial Public Class PortalScript
 
                 ' Stage 1 keeps starting the animation until it is seen playing, then moves to
                 ' stage 2 and plays the first charge sound once.
-                If _chargeLevel = 1 Then
+                If _beamStage = 1 Then
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict01, TokenDecoder.AnimName01, 1) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.AnimDict02, TokenDecoder.AnimName02, 8, THelper.animFlags.unk2_air, False, 1, 0, True)
                     Else
-                        _chargeLevel = 2
+                        _beamStage = 2
                         THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.SoundName01 & _trainLabel, user, False, 1, 150, False, False)
                     End If
-                ElseIf _chargeLevel = 2 Then
+                ElseIf _beamStage = 2 Then
                     'continue playing jump anim until anim is finished
                     THelper.anim_setAnimSpeed(user, TokenDecoder.AnimDict03, TokenDecoder.AnimName03, 1)
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict04, TokenDecoder.AnimName04, 0.111) Then
-                        _chargeLevel = 3
+                        _beamStage = 3
                     End If
-                ElseIf _chargeLevel = 3 Then
+                ElseIf _beamStage = 3 Then
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict05, TokenDecoder.AnimName05, 1) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.AnimDict06, TokenDecoder.AnimName06, 5, THelper.animFlags.unk2_air, False, 1, 0.36, True)
                     Else
                         If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict07, TokenDecoder.AnimName07, 1) Then
                             THelper.anim_playPedAnim(user, TokenDecoder.AnimDict08, TokenDecoder.AnimName08, 6, THelper.animFlags.upperbody, False, 1, 0.2542, True)
                         Else
-                            _chargeLevel = 4
+                            _beamStage = 4
                         End If
                     End If
-                ElseIf _chargeLevel = 4 Then
+                ElseIf _beamStage = 4 Then
                     ' Setting speed to 0.01 and the time back to 0.56 freezes this animation at
                     ' that pose.
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict09, TokenDecoder.AnimName09, 0.56) Then
@@ -57,17 +57,17 @@ Partial Public Class PortalScript
                         THelper.anim_setAnimTime(user, TokenDecoder.AnimDict11, TokenDecoder.AnimName11, 0.56)
                     End If
 
-                    ' Entering stage 5 resets _stageTime; the 80, 500 and 7000 ms checks below all
+                    ' Entering stage 5 resets _beamStageTime; the 80, 500 and 7000 ms checks below all
                     ' count from here.
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.AnimDict12, TokenDecoder.AnimName12, 0.2679) Then
-                        _chargeLevel = 5
+                        _beamStage = 5
                         THelper.anim_setAnimSpeed(user, TokenDecoder.AnimDict13, TokenDecoder.AnimName13, 0.01)
                         THelper.anim_setAnimTime(user, TokenDecoder.AnimDict14, TokenDecoder.AnimName14, 0.2679)
 
-                        _chargeSound4 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.SoundName02 & _trainLabel, user, False, 1, 150, False, False)
-                        _stageTime = Now()
+                        _beamSound = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.SoundName02 & _trainLabel, user, False, 1, 150, False, False)
+                        _beamStageTime = Now()
                     End If
-                ElseIf _chargeLevel = 5 Then
+                ElseIf _beamStage = 5 Then
 
                     ' Both poses are re-frozen every update so they stay held for as long as stage
                     ' 5 lasts.
@@ -86,7 +86,7 @@ Partial Public Class PortalScript
 
                     ' Clearing the flag first means this explosion is created once per pending
                     ' request.
-                    If _explosionPending AndAlso (Now() - _stageTime).TotalMilliseconds > 80 Then
+                    If _explosionPending AndAlso (Now() - _beamStageTime).TotalMilliseconds > 80 Then
                         _explosionPending = False
                         Dim explosion As New TEnergyExplosion(getHandPos(), Me, Me.powerStone.fxColor) With {
                             .pushForce = 0,
@@ -98,23 +98,23 @@ Partial Public Class PortalScript
                     End If
 
                     ' A charge held 7 seconds in stage 5 releases on its own.
-                    If (Now() - _stageTime).TotalMilliseconds > 7000 Then
+                    If (Now() - _beamStageTime).TotalMilliseconds > 7000 Then
                         Me.PlayChargeRelease()
                     End If
                 End If
 
                 ' Stages 4 and 5 keep the stone glowing at size coefficient 5.
-                If _chargeLevel > 3 Then
+                If _beamStage > 3 Then
                     _glowColor = powerStone.fxColor
 
                     powerStone.tempSizeCoef = 5
                     powerStone.StartGlow()
                 End If
 
-                ' A requested attack is held until stage 5 has lasted 500 ms (_stageTime is set on
+                ' A requested attack is held until stage 5 has lasted 500 ms (_beamStageTime is set on
                 ' entering it) before release.
-                If _attackRequested AndAlso _chargeLevel = 5 Then
-                    If (Now() - _stageTime).TotalMilliseconds > 500 Then
+                If _attackRequested AndAlso _beamStage = 5 Then
+                    If (Now() - _beamStageTime).TotalMilliseconds > 500 Then
                         _attackRequested = False
                         Me.PlayChargeRelease()
                     End If

@@ -7,16 +7,16 @@ Partial Public Class PortalScript
     Partial Public Class Effects
 #Region "Variables"
 
-        Dim lastInput As Date
+        Dim _launchPhaseTime As Date
 #End Region
 
-        Private Sub IdleVariation()
-            If _phase = 0 Then
+        Private Sub StartDroneAttack()
+            If _dronePhase = 0 Then
                 _lockedTarget = currentTarget
                 ' Thresholds give front 30% (roll < 0.3), side 30% (0.3 to 0.6) and straight 40%.
                 Dim roll As Double = PortalScript._random.NextDouble()
                 ' Reset here so front and straight rolls do not keep the 45 left by an earlier
-                ' side roll, which enemyListener would subtract.
+                ' side roll, which EndDroneAttack would subtract.
                 _headingTurn = 0
                 If roll < 0.3 Then
                     _animDictionary = TokenDecoder.FrontDictionary
@@ -53,78 +53,78 @@ Partial Public Class PortalScript
                     pointUserToCoord(THelper.getPlayerCamPos() + THelper.getPlayerCamDir() * 50)
                     user.Heading += _headingTurn
                 End If
-                _phase = 1
-                lastInput = Now
+                _dronePhase = 1
+                _launchPhaseTime = Now
             End If
         End Sub
 
-        Private Sub UpdateState()
-            If _phase > 0 Then
+        Private Sub UpdateDroneAttack()
+            If _dronePhase > 0 Then
                 ' Timeout: once more than 1000 ms have passed since entering phase 2 and the
                 ' animation is not playing, reset instead of waiting forever.
-                If _phase > 1 AndAlso GetElapsedMilliseconds(lastInput) > 1000 AndAlso
+                If _dronePhase > 1 AndAlso GetElapsedMilliseconds(_launchPhaseTime) > 1000 AndAlso
                    Not THelper.anim_isPlayingPedAnim(user, _animDictionary, _animName, 1) Then
-                    enemyListener()
+                    EndDroneAttack()
                     Return
                 End If
                 ' Re-aim every tick, then reapply the turn so the side variant stays offset by 45
                 ' degrees from the target.
-                If _phase > 1 AndAlso THelper.Exists(_lockedTarget) Then
+                If _dronePhase > 1 AndAlso THelper.Exists(_lockedTarget) Then
                     pointUserToCoord(_lockedTarget.Position)
                     user.Heading += _headingTurn
                     ' Only phases 2 and 3 match the target's velocity, and only beyond 4 units, so
                     ' the user keeps pace without pushing into it.
-                    If _phase < 4 AndAlso user.Position.DistanceTo2D(_lockedTarget.Position) > 4 Then
+                    If _dronePhase < 4 AndAlso user.Position.DistanceTo2D(_lockedTarget.Position) > 4 Then
                         SetEntityVelocity(user, _lockedTarget.Velocity, 1)
                     End If
                 End If
-                If _phase = 1 Then
+                If _dronePhase = 1 Then
                     If THelper.Exists(_lockedTarget) AndAlso HasClearPathTo(4, _lockedTarget) Then
                         ' A failed sprint aborts the whole attack back to phase 0.
-                        If Not sprintToTarget(_lockedTarget.Position) Then enemyListener()
+                        If Not sprintToTarget(_lockedTarget.Position) Then EndDroneAttack()
                     Else
                         stopSprintToTarget()
                         PlayEffortSound(True)
-                        _phase = 2
-                        lastInput = Now
+                        _dronePhase = 2
+                        _launchPhaseTime = Now
                     End If
-                ElseIf _phase = 2 Then
+                ElseIf _dronePhase = 2 Then
                     ' Keep requesting the animation until it reports playing; only then advance.
                     If Not THelper.anim_isPlayingPedAnim(user, _animDictionary, _animName, 1) Then
                         THelper.anim_playPedAnim(user, _animDictionary, _animName, 8, THelper.animFlags.unk2_air, False, 1, _animBlendSpeed, True)
                     Else
-                        _phase = 3
+                        _dronePhase = 3
                     End If
-                ElseIf _phase = 3 Then
+                ElseIf _dronePhase = 3 Then
                     If Not THelper.anim_isPlayingPedAnim(user, _animDictionary, _animName, _animPhaseStart) Then
                         ' Advancing to phase 4 straight after makes the launch happen once per
                         ' attack.
                         LaunchNearbyEntities()
-                        _phase = 4
+                        _dronePhase = 4
                     End If
-                ElseIf _phase = 4 Then
+                ElseIf _dronePhase = 4 Then
                     If Not THelper.anim_isPlayingPedAnim(user, _animDictionary, _animName, _animPhaseEnd) Then
-                        enemyListener()
+                        EndDroneAttack()
                     End If
                 End If
             End If
         End Sub
 
-        Private Sub enemyListener()
-            _phase = 0
+        Private Sub EndDroneAttack()
+            _dronePhase = 0
             THelper.anim_stopPedAnim(user, _animDictionary, _animName, 2)
             ' Undoes the heading turn added in the earlier phases.
             user.Heading -= _headingTurn
         End Sub
 
-        Private Sub ShootPed(owner As Ped, endZ As Integer)
-            THelper.fireSingleBullet(owner.Position + Vector3.WorldDown * 0.3F, owner.Position + Vector3.WorldUp * 10, user, 1, 100, _weaponHash, True, True, True, True)
+        Private Sub ShootPed(victim As Ped, damage As Integer)
+            THelper.fireSingleBullet(victim.Position + Vector3.WorldDown * 0.3F, victim.Position + Vector3.WorldUp * 10, user, 1, 100, _weaponHash, True, True, True, True)
             Dim daco As Double = 1
             ' Player and allies deal unscaled damage; other attackers also scale by _horn.
             If Not bAlly AndAlso Not bPlayer Then daco = PortalScript._horn
-            ' For example, endZ 50 with damageCoef 0.8 and daco 1 deals CInt(40.0) = 40; CInt
+            ' For example, damage 50 with damageCoef 0.8 and daco 1 deals CInt(40.0) = 40; CInt
             ' rounds halves to even.
-            THelper.damagePed(owner, CInt(endZ * damageCoef * daco), 1)
+            THelper.damagePed(victim, CInt(damage * damageCoef * daco), 1)
         End Sub
     End Class
 End Class

@@ -31,17 +31,17 @@ Partial Public Class PortalScript
 				myDroneRot.X = 20
 				_spawnedVehicle.Rotation = myDroneRot
 				[Function].Call(CType(&HE46A3FCBDE2A1B1UL, Hash), _spawnedVehicle, 1000.0)
-				Dim directionDown As Vector3 = Vector3.WorldDown
+				Dim launchDir As Vector3 = Vector3.WorldDown
 				' Without a locked target the vehicle is fired straight down.
-				If Exists(_lockedTarget) Then directionDown = Vector3.Normalize(_lockedTarget.Position - _spawnedVehicle.Position)
-				_spawnedVehicle.Velocity = directionDown * 100
+				If Exists(_lockedTarget) Then launchDir = Vector3.Normalize(_lockedTarget.Position - _spawnedVehicle.Position)
+				_spawnedVehicle.Velocity = launchDir * 100
 				_spawnedVehicle.Alpha = 10
 				_spawnedVehicle.IsVisible = False
 			End If
 			' Searches a 6 m sphere whose centre is 2.9 m in front of the player.
-			Dim propsToCheck = World.GetNearbyEntities(user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.9), 6)
-			For i As Integer = 0 To propsToCheck.Length - 1
-				Dim thisEnt As Entity = propsToCheck(i)
+			Dim nearbyEntities = World.GetNearbyEntities(user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.9), 6)
+			For i As Integer = 0 To nearbyEntities.Length - 1
+				Dim thisEnt As Entity = nearbyEntities(i)
 				Try
 					If IsValidTarget(thisEnt) Then
 						Dim attachedTo = thisEnt.GetEntityAttachedTo()
@@ -58,13 +58,13 @@ Partial Public Class PortalScript
 						End If
 						Dim tgtPos = tgtToShoot.Position
 						Dim distanceToThis = tgtPos.DistanceTo(user.Position)
-						Dim myFrontOfMe As Vector3 = RotationToDirection(user.Rotation)
-						Dim maxDistTotgtToShoot As Vector3 = user.Position + myFrontOfMe * distanceToThis
+						Dim facingDir As Vector3 = RotationToDirection(user.Rotation)
+						Dim aheadPoint As Vector3 = user.Position + facingDir * distanceToThis
 						' Keeps only targets roughly ahead of the player: the point the same
 						' distance along the facing direction must lie within half that distance
 						' of the target. At 10 m that is within 5 m, a cone of about 29 degrees
 						' either side.
-						If maxDistTotgtToShoot.DistanceTo(tgtToShoot.Position) < (distanceToThis * 0.5) Then
+						If aheadPoint.DistanceTo(tgtToShoot.Position) < (distanceToThis * 0.5) Then
 							If isPed(tgtToShoot) Then
 								If tgtToShoot.IsAttached() Then tgtToShoot.Detach()
 								setPedToRagdoll(DirectCast(tgtToShoot, Ped), 1000, 1000, 0, True, True, False)
@@ -176,9 +176,9 @@ Partial Public Class PortalScript
 			' Only one portal can be under creation at a time; _stage is set to 1 below.
 			If _stage > 0 Then Return Nothing
 			If checkPTFXPropAux() Then
-				_isCancelled = pInstantCreate
-				Dim myFrontOfMe = World.Raycast(user.Position, user.GetOffsetInWorldCoords(Vector3.RelativeFront * 3), IntersectOptions.Map, user)
-				If myFrontOfMe.DitHitAnything Then pointUserToCoord(pPos)
+				_instantPortal = pInstantCreate
+				Dim wallAhead = World.Raycast(user.Position, user.GetOffsetInWorldCoords(Vector3.RelativeFront * 3), IntersectOptions.Map, user)
+				If wallAhead.DitHitAnything Then pointUserToCoord(pPos)
 				Dim iniPos = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 3) + Vector3.WorldDown * 0.4
 
 				' An omitted pIniPos is the zero vector, so passing Vector3.Zero also falls back
@@ -189,17 +189,17 @@ Partial Public Class PortalScript
 					Dim fixIniPos = getGroundPos(iniPos + Vector3.WorldUp * 2)
 					' A start point less than 1 m above the ground is lifted to 1 m above it.
 					If iniPos.Z - fixIniPos.Z < 1 Then iniPos = fixIniPos + Vector3.WorldUp
-					If _isCancelled Then iniPos = user.Position + Vector3.Normalize(user.Velocity) * 5
+					If _instantPortal Then iniPos = user.Position + Vector3.Normalize(user.Velocity) * 5
 				End If
-				_anchorPosition = iniPos
-				_startPosition = Vector3.Normalize(user.Position - iniPos)
-				_middlePosition = pPos
-				_endPosition = pDir
-				_currentPortal = New TPortal(_anchorPosition, _middlePosition, _endPosition, _startPosition, Me, pSizeCoef)
+				_portalIniPos = iniPos
+				_portalFacing = Vector3.Normalize(user.Position - iniPos)
+				_portalDestPos = pPos
+				_portalDestDir = pDir
+				_currentPortal = New TPortal(_portalIniPos, _portalDestPos, _portalDestDir, _portalFacing, Me, pSizeCoef)
 				portalsList.Add(_currentPortal)
 				' Once the list holds more than _maxTrains portals, the oldest one is removed.
 				If portalsList.Count > _maxTrains Then portalsList(0).remove()
-				_currentPortal.bInstantMode = _isCancelled
+				_currentPortal.bInstantMode = _instantPortal
 				spaceStone.StartGlow()
 				_stage = 1
 				Return _currentPortal

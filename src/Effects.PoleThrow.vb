@@ -38,7 +38,7 @@ Partial Public Class PortalScript
 
                 ' Only the first matching case runs, so a pending charge wins over aiming and the
                 ' other attacks.
-                If _chargeLevel > 0 Then
+                If _beamStage > 0 Then
                     bChargingAttack = False
                     bChargingSpecialAttack = False
                     _attackRequested = True
@@ -198,7 +198,7 @@ Partial Public Class PortalScript
 
             UpdateGrab()
 
-            UpdateState()
+            UpdateDroneAttack()
 
             ' Clearing _isLifting first makes the drop run only once per lift, when the throw
             ' timer reaches zero.

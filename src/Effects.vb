@@ -68,7 +68,7 @@ Partial Public Class PortalScript
         Dim _weaponHash As Integer
         Dim _spawnedVehicle As Vehicle
         Dim _isLifting As Boolean
-        Dim _phase As Byte
+        Dim _dronePhase As Byte
         Dim _phaseStartTime As Date
         Dim _aimDirection As Vector3
         Dim _aimOffset As Vector3
@@ -84,13 +84,13 @@ Partial Public Class PortalScript
         Public portalsList As List(Of TPortal)
         Dim _stage As Byte
         Dim _stageStartTime4 As Date
-        Dim _anchorPosition As Vector3
-        Dim _startPosition As Vector3
-        Dim _middlePosition As Vector3
-        Dim _endPosition As Vector3
+        Dim _portalIniPos As Vector3
+        Dim _portalFacing As Vector3
+        Dim _portalDestPos As Vector3
+        Dim _portalDestDir As Vector3
         Dim _effectHandles3 As List(Of Integer)
         Dim _currentPortal As TPortal
-        Dim _isCancelled As Boolean
+        Dim _instantPortal As Boolean
         Dim FleeStage As Byte
         Dim FocusPed As Ped
         Dim _focusStartTime As Date
@@ -217,9 +217,9 @@ Partial Public Class PortalScript
         Dim _previousTarget As Entity
         Dim _chargeLevel3 As Double
         Dim _shockWaveStrength As Double
-        Dim _chargeLevel As Byte
+        Dim _beamStage As Byte
         Dim _chargeLevelTime As Date
-        Dim _chargeSound4 As T3DSoundPlayer
+        Dim _beamSound As T3DSoundPlayer
         Dim _explosionPending As Boolean
         Dim _lastRaycastTime As Date
         Dim _effectHandles2 As List(Of Integer)

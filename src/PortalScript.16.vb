@@ -70,7 +70,7 @@ Partial Public Class PortalScript
             ReleaseEntity()
             UpdateShockWaveFX()
             UpdateSnap()
-            UpdateSpecialAttack()
+            UpdateGloveBeam()
             TickAll()
             UpdateAttack2()
             UpdateTimeStone()

@@ -42,15 +42,15 @@ Partial Public Class PortalScript
         Private Sub RunStateMachine()
             If (_stage > 0) Then
                 _glowColor = Color.Purple
-                If _isCancelled Then spaceStone.StartGlow()
+                If _instantPortal Then spaceStone.StartGlow()
                 If (_stage = 1) Then
-                    If Not (_isCancelled OrElse THelper.anim_isPlayingPedAnim(user, TokenDecoder.AimLowAnimDict, TokenDecoder.AimLowAnimName, 1.0)) Then
+                    If Not (_instantPortal OrElse THelper.anim_isPlayingPedAnim(user, TokenDecoder.AimLowAnimDict, TokenDecoder.AimLowAnimName, 1.0)) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.ShootLowAnimDict, TokenDecoder.ShootLowAnimName, 8.0, THelper.animFlags.unk2_air, False, 1.0, 0.0464, True)
                     Else
                         _stage = 2 'fast forward to next stage
                         _currentPortal.startOpenFX()
                         If Not _hotkeysEnabled Then
-                            If Not _isCancelled Then
+                            If Not _instantPortal Then
                                 THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.OpenFxSound & _trainLabel, user, False, 1.0, 150.0, False, False)
                             Else
                                 THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.OpenFxSoundAlt & _trainLabel, user, False, 1.0, 150.0, False, False)
@@ -62,7 +62,7 @@ Partial Public Class PortalScript
                 Else
                     If (_stage = 2) Then
                         spaceStone.StartGlow()
-                        If Not (Not _isCancelled AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.ArmRaiseAnimDict, TokenDecoder.ArmRaiseAnimName, 0.314)) Then
+                        If Not (Not _instantPortal AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.ArmRaiseAnimDict, TokenDecoder.ArmRaiseAnimName, 0.314)) Then
                             _stage = 3
                             ' Nearly freezing the animation and pinning it at 0.314 holds the
                             ' raised-arm pose while the trail plays.
@@ -71,7 +71,7 @@ Partial Public Class PortalScript
                             Dim aimPlaneCoord As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
                             ' Unit direction from the left hand to a point 0.35 times the portal
                             ' size coefficient above the anchor.
-                            Dim originSegPt As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
+                            Dim originSegPt As Vector3 = Vector3.Normalize(_portalIniPos + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
                             ' Makes four particles at linedist 0.1, 0.5, 0.9 and 1.3, placed 0.15,
                             ' 0.75, 1.35 and 1.95 along the direction, with scales 0.25, 0.5, 0.9
                             ' and 1.3.
@@ -86,7 +86,7 @@ Partial Public Class PortalScript
                     ElseIf (_stage = 3) Then
                         spaceStone.StartGlow()
                         Dim aimPlaneCoord As Vector3 = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
-                        Dim originSegPt As Vector3 = Vector3.Normalize(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
+                        Dim originSegPt As Vector3 = Vector3.Normalize(_portalIniPos + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef()) - aimPlaneCoord)
                         ' Repeats the 0.1 plus 0.4 sequence, so each handle keeps the slot it was
                         ' created at; list order must match creation order.
                         Dim linedist As Double = 0.1
@@ -97,11 +97,11 @@ Partial Public Class PortalScript
                         Dim diffMil As Double = Now.Subtract(_stageStartTime4).TotalMilliseconds
                         ' Stage 3 lasts 1 second unless cancelled or hotkeys are enabled, which
                         ' skip it at once.
-                        If (_isCancelled OrElse diffMil > 1000 OrElse _hotkeysEnabled) Then
+                        If (_instantPortal OrElse diffMil > 1000 OrElse _hotkeysEnabled) Then
                             _stage = 4
-                            THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.CoreGlowFxAsset, TokenDecoder.CoreGlowFxName, THelper.ptfxPropAuxGetOffset(_anchorPosition + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef())), New Vector3(0.0F, 0.0F, 0.0F), 35.0, 1.0)
+                            THelper.ptfx_triggerOnEntity(THelper.ptfxPropAux, TokenDecoder.CoreGlowFxAsset, TokenDecoder.CoreGlowFxName, THelper.ptfxPropAuxGetOffset(_portalIniPos + Vector3.WorldUp * 0.35F * CSng(_currentPortal.getSizeCoef())), New Vector3(0.0F, 0.0F, 0.0F), 35.0, 1.0)
                             _currentPortal.open()
-                            If (_isCancelled AndAlso bPlayer) Then
+                            If (_instantPortal AndAlso bPlayer) Then
                                 Dim destCoord As Vector3
                                 _currentPortal.teleportToDest(user, destCoord, destCoord)
                                 HandleJumpLanding()
@@ -118,7 +118,7 @@ Partial Public Class PortalScript
                             Dim diffMil As Double = Now.Subtract(_stageStartTime4).TotalMilliseconds
                             ' AndAlso binds tighter than OrElse: cancelled, past 1500 ms, or
                             ' hotkeys enabled and past 500 ms.
-                            If (_isCancelled OrElse diffMil > 1500 OrElse _hotkeysEnabled AndAlso diffMil > 500) Then
+                            If (_instantPortal OrElse diffMil > 1500 OrElse _hotkeysEnabled AndAlso diffMil > 500) Then
                                 _stage = 5
                                 THelper.anim_setAnimTime(user, TokenDecoder.AirToGroundTimeAnimDict, TokenDecoder.AirToGroundTimeAnimName, 0.5544)
                                 THelper.anim_setAnimSpeed(user, TokenDecoder.AirToGroundSpeedAnimDict, TokenDecoder.AirToGroundSpeedAnimName, 1.0)
@@ -128,7 +128,7 @@ Partial Public Class PortalScript
                             If (_stage = 5) Then
                                 ' Ends the sequence when cancelled or when the aim-easing
                                 ' animation check fails.
-                                If Not (Not _isCancelled AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.AimEasingAnimDict, TokenDecoder.AimEasingAnimName, 0.8264)) Then
+                                If Not (Not _instantPortal AndAlso THelper.anim_isPlayingPedAnim(user, TokenDecoder.AimEasingAnimDict, TokenDecoder.AimEasingAnimName, 0.8264)) Then
                                     CancelStage()
                                 End If
                             End If

@@ -223,8 +223,8 @@ Partial Public Class PortalScript
             ' A new shot starts only when no attack is running and the charge is 0. Setting the
             ' charge to 1 makes later calls no-ops until it is reset.
             If (Not attackInProgress()) Then
-                If (_chargeLevel = 0) Then
-                    _chargeLevel = 1
+                If (_beamStage = 0) Then
+                    _beamStage = 1
 
                     StopAnims()
 
@@ -242,7 +242,7 @@ Partial Public Class PortalScript
         End Sub
 
         Public Function gloveShoot_inProgress() As Boolean
-            Return _chargeLevel > 0
+            Return _beamStage > 0
         End Function
 
     End Class

@@ -29,8 +29,8 @@ Partial Public Class PortalScript
 
         Private Sub PlayChargeRelease()
             ' Zeroing the level makes later calls do nothing until charging starts again.
-            If _chargeLevel > 0 Then
-                _chargeLevel = 0
+            If _beamStage > 0 Then
+                _beamStage = 0
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict1, TokenDecoder.ChargeAnimName1, 2)
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict2, TokenDecoder.ChargeAnimName2, 2)
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict3, TokenDecoder.ChargeAnimName3, 2)
@@ -40,7 +40,7 @@ Partial Public Class PortalScript
                 StopParticleEffects()
                 THelper.play3DSound(ReticleTextureDictionary + TokenDecoder.ChargeReleaseSound + _trainLabel, user, False, 1, 150, False, False)
 
-                If _chargeSound4 IsNot Nothing Then _chargeSound4.stopPlay(True)
+                If _beamSound IsNot Nothing Then _beamSound.stopPlay(True)
             End If
         End Sub
 

@@ -188,8 +188,8 @@ Partial Public Class PortalScript
             Not _meleeAttack Is Nothing OrElse
             _liftStatus > 0 OrElse
             _grabState > 0 OrElse
-            _phase > 0 OrElse
-            _chargeLevel > 0 OrElse
+            _dronePhase > 0 OrElse
+            _beamStage > 0 OrElse
             ShootState > 0 OrElse
             _animStage > 0 OrElse
             _stage > 0 OrElse
