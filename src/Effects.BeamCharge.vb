@@ -19,9 +19,9 @@ Partial Public Class PortalScript
 
                 ' Aims 25 degrees above attackDir at a point 50 units out, so the user faces a
                 ' raised point rather than the target itself.
-                Dim vd = THelper.directionToRotation(attackDir, 0)
-                vd.Z = vd.Z + 25
-                Dim targetPos = user.Position + THelper.RotationToDirection(vd) * 50
+                Dim aimRot = THelper.directionToRotation(attackDir, 0)
+                aimRot.Z = aimRot.Z + 25
+                Dim targetPos = user.Position + THelper.RotationToDirection(aimRot) * 50
                 Me.pointUserToCoord(targetPos)
 
                 ' Stage 1 keeps starting the animation until it is seen playing, then moves to
@@ -129,21 +129,21 @@ Partial Public Class PortalScript
         Private Function RaycastAttack(direction As Vector3) As Vector3
             If (Now() - _lastRaycastTime).TotalMilliseconds > 150 Then
 
-                Dim dir = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
-                Dim end1 = dir + direction * 150
+                Dim handPos = user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset())
+                Dim rayEnd = handPos + direction * 150
                 ' A set attackPos replaces the 150 unit range, ending the ray 0.5 units beyond it.
                 If attackPos <> Vector3.Zero Then
-                    end1 = attackPos + direction * 0.5
+                    rayEnd = attackPos + direction * 0.5
                 End If
                 ' Starts 0.5 units out from the hand and ignores the user so the ray does not hit
                 ' the caster.
-                Dim casting As RaycastResult = World.Raycast(dir + direction * 0.5, end1, IntersectOptions.Everything, user)
-                If casting.DitHitAnything Then
+                Dim rayHit As RaycastResult = World.Raycast(handPos + direction * 0.5, rayEnd, IntersectOptions.Everything, user)
+                If rayHit.DitHitAnything Then
                     _lastRaycastTime = Now()
 
-                    Me.SpawnImpactEffects(casting.HitCoords, 0.2, specialAttack = SpecialAttackType.turn_into_water)
+                    Me.SpawnImpactEffects(rayHit.HitCoords, 0.2, specialAttack = SpecialAttackType.turn_into_water)
 
-                    Return casting.HitCoords
+                    Return rayHit.HitCoords
                 End If
             End If
             Return Nothing

@@ -7,7 +7,7 @@ Partial Public Class PortalScript
 
     Partial Public Class Effects
 
-        Private lastFootEffectTime As Date
+        Private _lastRagdollFxTime As Date
 
         Public Sub grabEnt()
             ' Ignored while an attack, a jump or a pending attack is active, so grabbing never
@@ -58,41 +58,41 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Sub UpdateGrabBones()
+        Private Sub UpdateBodyContacts()
             ' Smooths speed toward the current velocity by 10% per call. From 0 at speed 20 it
             ' becomes 2, then 3.8. This value later scales the push applied to hit entities.
-            FallDistance += (user.Velocity.Length() - FallDistance) * 0.1
+            _smoothedSpeed += (user.Velocity.Length() - _smoothedSpeed) * 0.1
 
             Dim dir = THelper.RotationToDirection(user.Rotation)
 
             Dim speedFactor As Double = 0.15
-            If LiftStage > 0 Then speedFactor = 0.3
+            If _jumpAnimStage > 0 Then speedFactor = 0.3
 
             Dim pos As Vector3
             ' Landing effects play only on the update where contact is regained after being lost,
             ' not on every frame of contact.
             If TryRaycastBone(Bone.IK_R_Foot, pos, speedFactor) Then
-                If LeftBoneLost Then
-                    LeftBoneLost = False
+                If _rightFootLifted Then
+                    _rightFootLifted = False
                     PlayLandingEffects(pos + dir * 0.3F, False)
                 End If
             Else
-                LeftBoneLost = True
+                _rightFootLifted = True
             End If
             If TryRaycastBone(Bone.IK_L_Foot, pos, speedFactor) Then
-                If RightBoneLost Then
-                    RightBoneLost = False
+                If _leftFootLifted Then
+                    _leftFootLifted = False
                     PlayLandingEffects(pos + dir * 0.3F, False)
                 End If
             Else
-                RightBoneLost = True
+                _leftFootLifted = True
             End If
 
             ' Ragdoll impact effects are throttled to one burst per 100 ms and need speed above 1.
-            If user.IsRagdoll AndAlso Now.Subtract(lastFootEffectTime).TotalMilliseconds > 100 Then
+            If user.IsRagdoll AndAlso Now.Subtract(_lastRagdollFxTime).TotalMilliseconds > 100 Then
 
                 If user.Velocity.Length() > 1.0F Then
-                    lastFootEffectTime = Now
+                    _lastRagdollFxTime = Now
 
                     If TryRaycastBone(Bone.IK_Root, pos, 0.2) Then
                         PlayLandingEffects(pos, True)
@@ -145,26 +145,26 @@ Partial Public Class PortalScript
             If THelper.entityIs(e, liftThrown.liftedEntity) Then Exit Sub
             ' No push when the user is nearly still and the entity is not already moving fast.
             If user.Velocity.Length() < 1.0F AndAlso e.Velocity.Length() < 10.0F Then Exit Sub
-            Dim vect3WDirection = THelper.RotationToDirection(user.Rotation)
+            Dim pushDir = THelper.RotationToDirection(user.Rotation)
             ' Blends the facing direction with the direction to the entity, then normalizes the
             ' result.
-            vect3WDirection += Vector3.Normalize(e.Position - user.Position)
-            vect3WDirection = Vector3.Normalize(vect3WDirection)
+            pushDir += Vector3.Normalize(e.Position - user.Position)
+            pushDir = Vector3.Normalize(pushDir)
 
             Dim resCapsule = World.RaycastCapsule(user.GetOffsetInWorldCoords(Vector3.RelativeFront + Vector3.RelativeBottom * 0.2F), user.Position + Vector3.WorldDown * 2.0F, 0.2F, IntersectOptions.Everything, user)
             If resCapsule.DitHitEntity AndAlso THelper.entityIs(resCapsule.HitEntity, e) Then
                 ' A hit more than 0.4 below the user's position is treated as a stomp and pushed
                 ' straight down.
                 If resCapsule.HitCoords.Z < (user.Position + Vector3.WorldDown * 0.4F).Z Then
-                    vect3WDirection.X = 0.0F
-                    vect3WDirection.Y = 0.0F
-                    vect3WDirection.Z = -1.0F
+                    pushDir.X = 0.0F
+                    pushDir.Y = 0.0F
+                    pushDir.Z = -1.0F
                 End If
             End If
 
             ' A zero vector equals Nothing here, so the zero vectors passed by the callers keep
             ' the computed direction.
-            If direction <> Nothing Then vect3WDirection = direction
+            If direction <> Nothing Then pushDir = direction
 
             If THelper.isPed(e) Then
                 ' Only peds with maximum health under 300 are ragdolled.
@@ -173,13 +173,13 @@ Partial Public Class PortalScript
                 End If
             ElseIf THelper.isVehicle(e) Then
                 THelper.damageVehicleVisual(CType(e, Vehicle), hitPos, 200, 200, 0, 1, 0.2)
-                e.ApplyForce(vect3WDirection * CSng(FallDistance))
+                e.ApplyForce(pushDir * CSng(_smoothedSpeed))
                 If direction = Nothing Then
-                    e.Velocity = vect3WDirection * CSng(FallDistance)
+                    e.Velocity = pushDir * CSng(_smoothedSpeed)
                 End If
                 RagdollNearbyPeds(CType(e, Vehicle))
             ElseIf THelper.isObject(e) Then
-                THelper.detachProp(e, vect3WDirection, FallDistance)
+                THelper.detachProp(e, pushDir, _smoothedSpeed)
             End If
         End Sub
 

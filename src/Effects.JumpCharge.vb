@@ -13,7 +13,7 @@ Partial Public Class PortalScript
         ''' Returns True only when the user is in none of the listed states, ignoring any state
         ''' whose flag is passed as True.
         ''' </summary>
-        Private Function IsJumpBlocked(Optional bRagdoll As Boolean = False, Optional bClimbing As Boolean = False, Optional bGettingIntoVehicle As Boolean = False, Optional bGettingUp As Boolean = False) As Boolean
+        Private Function IsUserFree(Optional bRagdoll As Boolean = False, Optional bClimbing As Boolean = False, Optional bGettingIntoVehicle As Boolean = False, Optional bGettingUp As Boolean = False) As Boolean
             Return Not (Not bRagdoll AndAlso user.IsRagdoll) _
             AndAlso Not (Not bClimbing AndAlso user.IsClimbing) _
             AndAlso Not (Not bGettingIntoVehicle AndAlso user.IsGettingIntoAVehicle) _
@@ -31,7 +31,7 @@ Partial Public Class PortalScript
             If bIgnoreNextJumpCall Then Exit Sub
             ' Leaves if an attack is running or the user is ragdolling, climbing, entering a
             ' vehicle or getting up.
-            If attackInProgress() OrElse Not IsJumpBlocked() Then Exit Sub
+            If attackInProgress() OrElse Not IsUserFree() Then Exit Sub
             If Not user.IsAlive Then Exit Sub
             If falling() Then
                 bWasChargingJump = False
@@ -65,20 +65,20 @@ Partial Public Class PortalScript
                 ReleaseGrabbedEntity()
                 ' The charge sound starts only on the first charging call, because
                 ' bWasChargingJump turns True just below.
-                If Not bWasChargingJump Then _chargeSound6 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeSoundName & _trainLabel, user, False, 1, 150,
+                If Not bWasChargingJump Then _jumpChargeSound = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeSoundName & _trainLabel, user, False, 1, 150,
                     False, False)
                 _glowColor = powerStone.fxColor
                 powerStone.StartGlow()
 
                 bWasChargingJump = True
-                Dim distElapsed As Double = Now.Subtract(timerNotJumping).TotalMilliseconds
+                Dim heldMs As Double = Now.Subtract(timerNotJumping).TotalMilliseconds
                 ' The elapsed hold is clamped to 100..500 ms, e.g. 50 ms gives 100 and 800 ms
                 ' gives 500, and time freeze doubles it.
-                ThresholdMs = System.Math.Max(100, System.Math.Min(500, distElapsed))
+                ThresholdMs = System.Math.Max(100, System.Math.Min(500, heldMs))
                 If timeFrozen() Then ThresholdMs *= 2
                 ' Holding the charge past 2500 ms launches the jump by itself and sets
                 ' bIgnoreNextJumpCall, so later calls leave at the top.
-                If distElapsed > 2500 Then
+                If heldMs > 2500 Then
                     bIgnoreNextJumpCall = True
                     jump()
                 End If
@@ -98,7 +98,7 @@ Partial Public Class PortalScript
             If bJumping Then Exit Sub
 
             ' Getting up is excused here, so a jump can start then.
-            If IsJumpBlocked(False, False, False, True) Then
+            If IsUserFree(False, False, False, True) Then
                 CanRelease = True
                 _hasTargetLock = False
                 HoldTimeLimit = 150
@@ -143,7 +143,7 @@ Partial Public Class PortalScript
                 ' plays at full volume.
                 THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.JumpSoundName & _trainLabel, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,
                     False, False)
-                If Not _chargeSound6 Is Nothing Then _chargeSound6.stopPlay(True)
+                If Not _jumpChargeSound Is Nothing Then _jumpChargeSound.stopPlay(True)
                 _chargeDuration = 0
                 _jumpStartTime = Now : timerJumping = Now
             End If

@@ -75,13 +75,13 @@ Partial Public Class PortalScript
 
         End Function
 
-        Private Sub GrabLampPole(ByVal ptr As Entity)
+        Private Sub GrabLampPole(ByVal pole As Entity)
             'questo prende in mano un lampione sotto di se
 
-            If Not THelper.Exists(_grabbedProp2) Then
-                If isLampPoleOk(ptr) Then
-                    Me._grabbedProp = ptr
-                    _grabState = 1
+            If Not THelper.Exists(_heldPole) Then
+                If isLampPoleOk(pole) Then
+                    Me._poleTarget = pole
+                    _poleGrabStage = 1
                 End If
             Else
                 StartLift()
@@ -94,42 +94,42 @@ Partial Public Class PortalScript
         Private Sub UpdateGrab()
             ' The grab is a state machine: 0 idle, 1 running to the pole, 2 starting the throw
             ' animation, 3 waiting for the release point, 4 waiting for the follow-through.
-            If _grabState <= 0 Then
+            If _poleGrabStage <= 0 Then
                 Return
             End If
 
-            If _grabState = 1 Then
-                If HasClearPathTo(2, _grabbedProp) Then
-                    If sprintToTarget(_grabbedProp.Position) = False Then
+            If _poleGrabStage = 1 Then
+                If HasClearPathTo(2, _poleTarget) Then
+                    If sprintToTarget(_poleTarget.Position) = False Then
                         ' Stop the grab if the sprint cannot reach the pole, instead of waiting on
                         ' it forever.
-                        _grabState = 0
+                        _poleGrabStage = 0
                     End If
                 Else
                     Me.stopSprintToTarget()
-                    _grabState = 2
+                    _poleGrabStage = 2
                 End If
 
 
-            ElseIf _grabState = 2 Then
+            ElseIf _poleGrabStage = 2 Then
                 If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.ThrowCheckDict, TokenDecoder.ThrowCheckName, 1) Then
                     THelper.anim_playPedAnim(user, TokenDecoder.ThrowPlayDict, TokenDecoder.ThrowPlayName, 8, THelper.animFlags.normal, False, 1, 0, True)
                 Else
-                    _grabState = 3
+                    _poleGrabStage = 3
                 End If
 
-            ElseIf _grabState = 3 Then
+            ElseIf _poleGrabStage = 3 Then
 
                 THelper.anim_setAnimSpeed(user, TokenDecoder.ThrowSpeedDict, TokenDecoder.ThrowSpeedName, 2)
 
                 ' Launch once the throw animation passes 0.174 of its length, so the prop leaves
                 ' the hand at the release point.
                 If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.ThrowReleaseDict, TokenDecoder.ThrowReleaseName, 0.174) Then
-                    LaunchEntity(_grabbedProp)
-                    _grabState = 4
+                    PickUpPole(_poleTarget)
+                    _poleGrabStage = 4
                 End If
 
-            ElseIf _grabState = 4 Then
+            ElseIf _poleGrabStage = 4 Then
 
                 THelper.anim_setAnimSpeed(user, TokenDecoder.ThrowFollowSpeedDict, TokenDecoder.ThrowFollowSpeedName, 2)
 
@@ -137,13 +137,13 @@ Partial Public Class PortalScript
                 ' start.
                 If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.ThrowEndDict, TokenDecoder.ThrowEndName, 0.598) Then
                     THelper.anim_stopPedAnim(user, TokenDecoder.ThrowStopDict, TokenDecoder.ThrowStopName, 2)
-                    _grabState = 0
+                    _poleGrabStage = 0
                 End If
             End If
 
         End Sub
 
-        Private Function LaunchEntity(ByVal ent As Entity) As Boolean
+        Private Function PickUpPole(ByVal ent As Entity) As Boolean
             Dim boneRot As Vector3
 
             If Not IsValidTarget(ent) Then
@@ -151,7 +151,7 @@ Partial Public Class PortalScript
             End If
 
             ' Cleared before the existence check so a failed launch leaves no held prop behind.
-            _grabbedProp2 = Nothing
+            _heldPole = Nothing
 
             If THelper.Exists(ent) Then
 
@@ -162,26 +162,26 @@ Partial Public Class PortalScript
                 THelper.ptfx_triggerOnEntity(ent, TokenDecoder.ImpactFxDict, TokenDecoder.ImpactFxName, Vector3.Zero, Vector3.Zero, 1.5, 1)
 
 
-                _grabbedProp2 = ent
-                _grabbedProp2.Detach()
-                _grabbedProp2.FreezePosition = False
-                Dim playerPos As Vector3 = _grabbedProp2.Position.Around(0.3) + Vector3.WorldUp
-                Dim shootPos As Vector3 = _grabbedProp2.Position
+                _heldPole = ent
+                _heldPole.Detach()
+                _heldPole.FreezePosition = False
+                Dim shotFrom As Vector3 = _heldPole.Position.Around(0.3) + Vector3.WorldUp
+                Dim shotTo As Vector3 = _heldPole.Position
 
-                THelper.fireSingleBullet(playerPos, shootPos, Nothing, 1000, 500, _weaponHash, True, True, False, True)
+                THelper.fireSingleBullet(shotFrom, shotTo, Nothing, 1000, 500, _weaponHash, True, True, False, True)
                 ' Wait one frame so the shot is applied before the prop is attached to the hand.
                 Script.Wait(0)
 
-                THelper.attachEntToEnt(_grabbedProp2, user, 0, THelper.getPedBoneIndex(user, 57005), _attachOffset, New Vector3(-85, 100, 0), False, False, False, False, True)
+                THelper.attachEntToEnt(_heldPole, user, 0, THelper.getPedBoneIndex(user, 57005), _attachOffset, New Vector3(-85, 100, 0), False, False, False, False, True)
                 ' Collision is turned off while attached so the held prop does not push the
                 ' player.
-                THelper.setCollision(_grabbedProp2, False, True)
+                THelper.setCollision(_heldPole, False, True)
 
                 THelper.addExplosion(user.Position + Vector3.WorldDown * 15, THelper.TExplosionType.Bike, 0.1, 0, False, False, Nothing)
 
                 ' The check keeps the same prop from being added to the list twice.
-                If Not IsProtectedEntity(_grabbedProp2) Then
-                    Me.protectedEntities.Add(_grabbedProp2)
+                If Not IsProtectedEntity(_heldPole) Then
+                    Me.protectedEntities.Add(_heldPole)
                 End If
 
 
@@ -205,18 +205,18 @@ Partial Public Class PortalScript
             If _isLifting AndAlso liftThrown.ThrowTimer = 0 Then
                 _isLifting = False
 
-                _grabbedProp2.Detach()
-                Dim playerPos As Vector3 = _grabbedProp2.Position
-                Dim shootPos As Vector3 = _grabbedProp2.Position.Around(0.1) + Vector3.WorldUp
+                _heldPole.Detach()
+                Dim shotFrom As Vector3 = _heldPole.Position
+                Dim shotTo As Vector3 = _heldPole.Position.Around(0.1) + Vector3.WorldUp
 
-                THelper.fireSingleBullet(playerPos, shootPos, Nothing, 1000, 500, _weaponHash, True, True, False, True)
-                THelper.addExplosion(playerPos, THelper.TExplosionType.Bike, 0.1, 0, False, False, Nothing)
+                THelper.fireSingleBullet(shotFrom, shotTo, Nothing, 1000, 500, _weaponHash, True, True, False, True)
+                THelper.addExplosion(shotFrom, THelper.TExplosionType.Bike, 0.1, 0, False, False, Nothing)
                 Script.Wait(0)
-                _grabbedProp2.Velocity = Vector3.WorldDown * 5
-                _grabbedProp2.ApplyForce(Vector3.WorldDown * 5)
+                _heldPole.Velocity = Vector3.WorldDown * 5
+                _heldPole.ApplyForce(Vector3.WorldDown * 5)
                 ' Dropping the reference lets the next GrabLampPole call grab a new pole instead
                 ' of lifting again.
-                _grabbedProp2 = Nothing
+                _heldPole = Nothing
             End If
         End Sub
 
@@ -224,7 +224,7 @@ Partial Public Class PortalScript
 
         Private Sub StartLift()
             ' The lift controller takes over the held prop from here on.
-            liftThrown.TargetProp = Me._grabbedProp2
+            liftThrown.TargetProp = Me._heldPole
             liftThrown.isThrown = True
             liftThrown.setMindControl_protectEnt(False)
             _isLifting = True

@@ -78,17 +78,17 @@ Partial Public Class PortalScript
             ManagedPeds.Clear()
             FleeingPeds.Clear()
 
-            Dim annx As New List(Of Vector3)
-            Dim annr As Double = 500
+            Dim scanCentres As New List(Of Vector3)
+            Dim scanRadius As Double = 500
 
-            annx.Add(user.Position)
+            scanCentres.Add(user.Position)
 
             ' With a live FocusPed, only that ped flees and nobody nearby is gathered.
             If Exists(FocusPed) Then
                 FleeingPeds.Add(FocusPed)
             Else
-                For Each pos In annx
-                    For Each elem As Ped In GTA.World.GetNearbyPeds(pos, annr)
+                For Each pos In scanCentres
+                    For Each elem As Ped In GTA.World.GetNearbyPeds(pos, scanRadius)
                         Try
                             If Exists(elem) Then
                                 If IsValidTarget(elem) Then
@@ -104,7 +104,7 @@ Partial Public Class PortalScript
                         End Try
 
                     Next
-                    For Each elem As Vehicle In GTA.World.GetNearbyVehicles(pos, annr)
+                    For Each elem As Vehicle In GTA.World.GetNearbyVehicles(pos, scanRadius)
                         Try
                             If Exists(elem) Then
                                 If IsValidTarget(elem) Then
@@ -128,12 +128,12 @@ Partial Public Class PortalScript
                 Next
 
                 ' A coin flip picks the starting parity, then every other ped flees. For example,
-                ' 4 peds with uslH3 True sends peds 0 and 2 to FleeingPeds. If FleeCooldown <= 0,
+                ' 4 peds with flees True sends peds 0 and 2 to FleeingPeds. If FleeCooldown <= 0,
                 ' every ped flees.
-                Dim uslH3 As Boolean = (_random.NextDouble() < 0.5)
+                Dim flees As Boolean = (_random.NextDouble() < 0.5)
                 For Each elem As Ped In ManagedPeds
-                    If uslH3 OrElse FleeCooldown <= 0 Then FleeingPeds.Add(elem)
-                    uslH3 = Not uslH3
+                    If flees OrElse FleeCooldown <= 0 Then FleeingPeds.Add(elem)
+                    flees = Not flees
                 Next
 
                 ' Fleeing peds are taken out of ManagedPeds, so the later agent and hold lists do
@@ -180,7 +180,7 @@ Partial Public Class PortalScript
                     TargetState = 1
                     TargetPhase = 1
                     ' A panic level above 0.45 starts the target at phase 2 instead of 1.
-                    If PanicLevel > 0.45 Then
+                    If _specialForceCoef > 0.45 Then
                         TargetPhase = 2
                     End If
                 End If

@@ -48,7 +48,7 @@ Partial Public Class PortalScript
         Dim _specialChargeStartTime As Date
         Public bChargingSpecialAttack As Boolean
         Dim _specialChargePending As Boolean
-        Dim PanicLevel As Double
+        Dim _specialForceCoef As Double
         Dim _chargeReady As Boolean
         Public specialAttack As SpecialAttackType
         ''' <summary>
@@ -57,13 +57,13 @@ Partial Public Class PortalScript
         ''' </summary>
         Dim _chargeDurationMs As Short
         Public timerSpecialAttackDown As Date
-        Dim _grabbedProp As Prop
+        Dim _poleTarget As Prop
         ''' <summary>
         ''' Byte step fields hold 0 to 255 and start at 0, so step 0 is where every new instance
         ''' begins. Stepping below 0 or past 255 does not fit the type.
         ''' </summary>
-        Dim _grabState As Byte
-        Dim _grabbedProp2 As Prop
+        Dim _poleGrabStage As Byte
+        Dim _heldPole As Prop
         Dim _attachOffset As Vector3
         Dim _weaponHash As Integer
         Dim _spawnedVehicle As Vehicle
@@ -253,9 +253,9 @@ Partial Public Class PortalScript
         Dim _chargeSound5 As T3DSoundPlayer
         Dim _animStopPending As Boolean
         Dim _isFalling As Boolean
-        Dim FallDistance As Double
-        Dim LeftBoneLost As Boolean
-        Dim RightBoneLost As Boolean
+        Dim _smoothedSpeed As Double
+        Dim _rightFootLifted As Boolean
+        Dim _leftFootLifted As Boolean
         Dim _boneCheckTime As Date
         Dim _lastFallTime As Date
         Dim IsAttackPending As Boolean
@@ -263,7 +263,7 @@ Partial Public Class PortalScript
         Dim LandingPending As Boolean
         Dim KeepUpright As Boolean
         Dim LastCheckTime2 As Date
-        Dim LiftStage As Byte
+        Dim _jumpAnimStage As Byte
         Dim LastSprintStopTime As Date
         Dim LastSprintTime As Date
         Dim IsHighFall As Boolean
@@ -324,7 +324,7 @@ Partial Public Class PortalScript
         ''' </summary>
         Dim _glowColor As System.Drawing.Color
         Public bWasChargingJump As Boolean
-        Dim _chargeSound6 As T3DSoundPlayer
+        Dim _jumpChargeSound As T3DSoundPlayer
         Public bIgnoreNextJumpCall As Boolean
         Public bJumping As Boolean
 

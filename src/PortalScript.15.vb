@@ -46,7 +46,7 @@ Partial Public Class PortalScript
             _preloadedModels = New List(Of Model)()
 
             _weaponHash = CInt(WeaponHash.AdvancedRifle)
-            ' A lamp pole is held by its base (LaunchEntity attaches it at this offset).
+            ' A lamp pole is held by its base (PickUpPole attaches it at this offset).
             _attachOffset = Vector3.Zero
             ' Ground speed is _maxJumpSpeed per sprint level: a sprint starts at level 1 (10 m/s) and
             ' rises by 0.0225 a frame to the top level 4 (40 m/s); the walk goes at level 0.25. The

@@ -53,7 +53,7 @@ Partial Public Class PortalScript
             ProcessFrame()
             UpdateAttack3()
             UpdateJumpAnim()
-            UpdateGrabBones()
+            UpdateBodyContacts()
             CheckSelfCollision()
             UpdateJumpAttack()
 
@@ -244,10 +244,10 @@ Partial Public Class PortalScript
 
         Private Sub UpdateSpecialCharge()
 
-            ' PanicLevel is sampled once per charge, on the first update after it started.
+            ' _specialForceCoef is sampled once per charge, on the first update after it started.
             If (Me._specialChargePending) Then
                 Me._specialChargePending = False
-                Me.PanicLevel = Me.getSpecialAttackForceCoef
+                Me._specialForceCoef = Me.getSpecialAttackForceCoef
             End If
 
         End Sub

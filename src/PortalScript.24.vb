@@ -98,9 +98,9 @@ Partial Public Class PortalScript
                         ' on the next tick.
                         ._lastBurstTime = Now.Subtract(New TimeSpan(0, 0, 1))
                     End With
-                    ' With PanicLevel 0.5 this gives Floor(3.5) = 3 bursts. CByte throws if the
+                    ' With _specialForceCoef 0.5 this gives Floor(3.5) = 3 bursts. CByte throws if the
                     ' product falls outside 0 to 255.
-                    _burstsRemaining = CByte(System.Math.Floor(7.0 * PanicLevel))
+                    _burstsRemaining = CByte(System.Math.Floor(7.0 * _specialForceCoef))
                     ShootState = 5
                 ElseIf ShootState = 5 Then
                     If Not anim_isPlayingPedAnim(user, "fra_0_int-27", "furious_f", 0.3818) Then

@@ -20,7 +20,7 @@ Partial Public Class PortalScript
 
             Dim attackDir As New Vector3
             Dim bSpikeStorm As Boolean = False
-            Dim nSpikeWavesCnt As Integer = 1 + System.Math.Floor(6 * Me.PanicLevel)
+            Dim nSpikeWavesCnt As Integer = 1 + System.Math.Floor(6 * Me._specialForceCoef)
 
             If Me._specialModeActive Then
                 bSpikeStorm = True

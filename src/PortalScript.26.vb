@@ -108,7 +108,7 @@ Partial Public Class PortalScript
 
 						' Shockwave strength is fall distance over 180, clamped to 0.2..1.0, so a
 						' 90 unit fall gives 0.5 and any fall up to 36 gives the 0.2 floor.
-						_shockWaveStrength = System.Math.Min(1.0, System.Math.Max(0.2, FallDistance / 180.0))
+						_shockWaveStrength = System.Math.Min(1.0, System.Math.Max(0.2, _smoothedSpeed / 180.0))
 						startShockWaveFX(_shockWaveStrength, THelper.getGroundPos(user.GetBoneCoord(Bone.IK_L_Hand)) + Vector3.WorldUp * 0.1F, 1.0, False)
 						Dim fxSize = _shockWaveStrength
 						' Weak smashes shrink the burst twentyfold (0.3 becomes 0.015), while a

@@ -99,7 +99,7 @@ Partial Public Class PortalScript
         End Sub
 
         Private Function HasGrabbedProp() As Boolean
-            Return THelper.Exists(_grabbedProp2)
+            Return THelper.Exists(_heldPole)
         End Function
 
         Public Sub startgrabEntWithMind()

@@ -22,7 +22,7 @@ Partial Public Class PortalScript
 
 				' Slow landings outside a lift are throttled to one effect per 500 ms. Faster ones
 				' fire on every call.
-				If speed < 5 AndAlso LiftStage = 0 Then
+				If speed < 5 AndAlso _jumpAnimStage = 0 Then
 					dtMinTime = 500
 					If ms < dtMinTime Then
 						Return
@@ -82,7 +82,7 @@ Partial Public Class PortalScript
 			Dim heightTooMuch As Integer = 4
 			' Ground closer than 4 m (6 m after a fall over 30) cancels the jump. If nothing is
 			' hit within 30 m, the jump stays on.
-			If FallDistance > 30 Then heightTooMuch = 6
+			If _smoothedSpeed > 30 Then heightTooMuch = 6
 
 			If shouldJump OrElse jumpedTooDifferentPlantZ Then
 				If res1.DitHitAnything AndAlso user.Position.Z - res1.HitCoords.Z < heightTooMuch Then
@@ -138,7 +138,7 @@ Partial Public Class PortalScript
 			End If
 		End Sub
 		Private Sub StartSprint(Optional ByVal bForce As Boolean = False)
-			If LiftStage > 0 Then Return
+			If _jumpAnimStage > 0 Then Return
 
 			Dim wantSprint As Boolean = shouldSprint()
 			' IsSprinting is set even when the cooldown below returns early.
@@ -152,7 +152,7 @@ Partial Public Class PortalScript
 			LastSprintTime = Now
 			Dim groundPos As Vector3 = THelper.getGroundPos(user.Position + Vector3.WorldUp)
 			If groundPos.DistanceTo(user.Position) < 15 Then
-				IsHighFall = FallDistance > 29
+				IsHighFall = _smoothedSpeed > 29
 				StopOnLanding = False
 				If Not IsHighFall Then
 					Dim flatVel As Vector3 = user.Velocity
@@ -172,7 +172,7 @@ Partial Public Class PortalScript
 					user.Velocity = vel
 				End If
 				user.Task.ClearAllImmediately()
-				LiftStage = 1
+				_jumpAnimStage = 1
 				LastSprintStopTime = Now
 			End If
 		End Sub

@@ -8,23 +8,23 @@ Partial Public Class PortalScript
     Partial Public Class Effects
 
         ''' <summary>
-        ''' LiftStage 0 means no jump animation. Each branch first waits in stage 1 until its
+        ''' _jumpAnimStage 0 means no jump animation. Each branch first waits in stage 1 until its
         ''' animation is playing. It then advances, and it calls StopJumpAnims once the final
         ''' animation is no longer playing. IsHighFall takes precedence over StopOnLanding, and the
         ''' running landing is the fallback.
         ''' </summary>
         Private Sub UpdateJumpAnim()
-            If LiftStage > 0 Then
+            If _jumpAnimStage > 0 Then
                 If IsHighFall Then
-                    If LiftStage = 1 Then
+                    If _jumpAnimStage = 1 Then
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.HighFallCheckDict, TokenDecoder.HighFallCheckName, 1) Then
                             anim_playPedAnim(user, TokenDecoder.HighFallPlayDict, TokenDecoder.HighFallPlayName, 10, animFlags.unk2_air, False, 1, 0.359, True)
                         Else
-                            LiftStage = 2
+                            _jumpAnimStage = 2
                             ReleaseCharge(-1, 0.2, 0.05, 0.5, 1)
                             LastSprintStopTime = Now
                         End If
-                    ElseIf LiftStage = 2 Then
+                    ElseIf _jumpAnimStage = 2 Then
                         ' For the first 500 ms of stage 2 the high-fall pose is pinned at time
                         ' 0.389 at one-tenth speed. LastSprintStopTime is reused here as the
                         ' stage-2 start stamp.
@@ -33,22 +33,22 @@ Partial Public Class PortalScript
                             anim_setAnimTime(user, TokenDecoder.HighFallTimeDict, TokenDecoder.HighFallTimeName, 0.389)
                         Else
                             anim_setAnimSpeed(user, TokenDecoder.HighFallResumeDict, TokenDecoder.HighFallResumeName, 1)
-                            LiftStage = 3
+                            _jumpAnimStage = 3
                         End If
-                    ElseIf LiftStage = 3 Then
+                    ElseIf _jumpAnimStage = 3 Then
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.HighFallEndDict, TokenDecoder.HighFallEndName, 0.487) Then StopJumpAnims()
                     End If
                 ElseIf StopOnLanding Then
-                    If LiftStage = 1 Then
+                    If _jumpAnimStage = 1 Then
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.LandStopCheckDict, TokenDecoder.LandStopCheckName, 1) Then
                             anim_playPedAnim(user, TokenDecoder.LandStopPlayDict, TokenDecoder.LandStopPlayName, 8, animFlags.unk2_air, False, 1, 0, True)
                         Else
-                            LiftStage = 2
+                            _jumpAnimStage = 2
                             anim_setAnimSpeed(user, TokenDecoder.LandStopSpeedDict, TokenDecoder.LandStopSpeedName, 1)
                             Dim groundPos As Vector3 = getGroundPos(user.Position + Vector3.WorldUp)
                             PlayLandingEffects(groundPos, False)
                         End If
-                    ElseIf LiftStage = 2 Then
+                    ElseIf _jumpAnimStage = 2 Then
                         Dim animTime As Double = anim_getAnimTime(user, TokenDecoder.LandStopTimeDict, TokenDecoder.LandStopTimeName)
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.LandStopEndDict, TokenDecoder.LandStopEndName, 0.487) Then StopJumpAnims()
                     End If
@@ -57,16 +57,16 @@ Partial Public Class PortalScript
                     ' the left side.
                     Dim side As String = "l"
                     If SprintVariant = 1 Then side = "r"
-                    If LiftStage = 1 Then
+                    If _jumpAnimStage = 1 Then
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.LandRunCheckDict, TokenDecoder.LandRunCheckPrefix & side, 1) Then
                             anim_playPedAnim(user, TokenDecoder.LandRunPlayDict, TokenDecoder.LandRunPlayPrefix & side, 8, animFlags.unk2_air, False, 1, 0, True)
                         Else
-                            LiftStage = 2
+                            _jumpAnimStage = 2
                             anim_setAnimSpeed(user, TokenDecoder.LandRunSpeedDict, TokenDecoder.LandRunSpeedPrefix & side, 1)
                             Dim groundPos As Vector3 = getGroundPos(user.Position + Vector3.WorldUp)
                             PlayLandingEffects(groundPos, False)
                         End If
-                    ElseIf LiftStage = 2 Then
+                    ElseIf _jumpAnimStage = 2 Then
                         Dim animTime As Double = anim_getAnimTime(user, TokenDecoder.LandRunTimeDict, TokenDecoder.LandRunTimePrefix & side)
                         If Not anim_isPlayingPedAnim(user, TokenDecoder.LandRunEndDict, TokenDecoder.LandRunEndPrefix & side, 0.6) Then StopJumpAnims()
                     End If
@@ -75,10 +75,10 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub StopJumpAnims()
-            If LiftStage > 0 Then
-                ' LiftStage is cleared before the stops, and the guard makes repeat calls do
+            If _jumpAnimStage > 0 Then
+                ' _jumpAnimStage is cleared before the stops, and the guard makes repeat calls do
                 ' nothing.
-                LiftStage = 0
+                _jumpAnimStage = 0
                 anim_stopPedAnim(user, TokenDecoder.JumpStopDict1, TokenDecoder.JumpStopName1, 2)
                 anim_stopPedAnim(user, TokenDecoder.JumpStopDict2, TokenDecoder.JumpStopName2, 2)
                 anim_stopPedAnim(user, TokenDecoder.JumpStopDict3, TokenDecoder.JumpStopName3, 2)
@@ -122,7 +122,7 @@ Partial Public Class PortalScript
                     OrElse Now.Subtract(timerMoveLeft).TotalMilliseconds < 200 OrElse Now.Subtract(timerMoveRight).TotalMilliseconds < 200 Then
                     ' Any active jump state blocks walking, including a landing stage, a cooldown,
                     ' a jump, or a charge.
-                    If LiftStage = 0 AndAlso JumpCooldown = 0 AndAlso Not bJumping AndAlso Not bWasChargingJump Then Return True
+                    If _jumpAnimStage = 0 AndAlso JumpCooldown = 0 AndAlso Not bJumping AndAlso Not bWasChargingJump Then Return True
                 End If
             End If
             Return False

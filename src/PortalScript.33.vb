@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                         ' An empty name means no start clip is chosen yet, so the choice runs once
                         ' per sprint start and is cleared on the loop path.
                         If _sprintStartAnim = "" Then
-                            If FallDistance > 130 AndAlso canGrabEnt() Then
+                            If _smoothedSpeed > 130 AndAlso canGrabEnt() Then
                                 THelper.addExplosion(user.Position + Vector3.WorldDown * 30.0F, THelper.TExplosionType.Bullet, 1, 0, False, True, Nothing)
                                 _sprintStartDict = TokenDecoder.HeavyStartDict
                                 _sprintStartAnim = TokenDecoder.HeavyStartAnim
@@ -178,7 +178,7 @@ Partial Public Class PortalScript
 
         Public Function inIdleAnims() As Boolean
             Return canGrabEnt() AndAlso Not bJumping AndAlso Not bWasChargingJump AndAlso
-            Not shouldSprint() AndAlso LiftStage = 0
+            Not shouldSprint() AndAlso _jumpAnimStage = 0
         End Function
 
         Public Function attackInProgress() As Boolean
@@ -187,7 +187,7 @@ Partial Public Class PortalScript
             liftThrown.IsThrowing() OrElse
             Not _meleeAttack Is Nothing OrElse
             _liftStatus > 0 OrElse
-            _grabState > 0 OrElse
+            _poleGrabStage > 0 OrElse
             _dronePhase > 0 OrElse
             _beamStage > 0 OrElse
             ShootState > 0 OrElse

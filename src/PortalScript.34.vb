@@ -23,7 +23,7 @@ Partial Public Class PortalScript
                 LastCheckTime2 = Now
                 ' Once the jump is no longer blocked, landing is handled at once, whatever the
                 ' stage.
-                If Not IsJumpBlocked(False, False, False, True) Then
+                If Not IsUserFree(False, False, False, True) Then
                     HandleJumpLanding()
                     Return
                 End If

@@ -60,9 +60,9 @@ Partial Public Class PortalScript
             Dim b As Double
             Dim c As Short
             If AttackState > 0 Then
-                ' When IsJumpBlocked returns False, everything is reset before any animation or
+                ' When IsUserFree returns False, everything is reset before any animation or
                 ' velocity is applied.
-                If Not IsJumpBlocked(False, False, False, False) Then
+                If Not IsUserFree(False, False, False, False) Then
                     StopChargeAnims()
                     Return
                 End If
@@ -92,7 +92,7 @@ Partial Public Class PortalScript
                         ' Fall distance is clamped to 0.1–1 by dividing by 125. A 50 fall gives
                         ' 0.4, 200 gives 1, and 5 gives 0.1. A long throw triples the shockwave
                         ' scale, so it ranges from 0.1 to 3.
-                        _chargeLevel2 = System.Math.Max(0.1, System.Math.Min(1, FallDistance / 125))
+                        _chargeLevel2 = System.Math.Max(0.1, System.Math.Min(1, _smoothedSpeed / 125))
                         ReleaseCharge(-1, 1, 1, 1, 1)
                         startShockWaveFX(_chargeLevel2 * b, THelper.getGroundPos(user.Position) + Vector3.WorldUp * 0.2F, 0.8, False)
                         If IsLongThrow Then _recoveryTime = 1500

@@ -175,7 +175,7 @@ Partial Public Class PortalScript
                     If THelper.Exists(targetedEnt) AndAlso targetedEnt.Position.DistanceTo(destPos) < 25 Then
                         e.Velocity = targetedEnt.Velocity
                     ElseIf THelper.isEntInAir(e, 4, IntersectOptions.Everything, 0.5) Then
-                        e.Velocity = TeleportState.attackDir * CSng(TeleportState.FallDistance)
+                        e.Velocity = TeleportState.attackDir * CSng(TeleportState._smoothedSpeed)
                     Else
                         e.Velocity = Vector3.Zero
                     End If

@@ -13,10 +13,10 @@ Partial Public Class PortalScript
             Dim e, h, l, o As String
             Dim p, s, v, x As Double
 
-            ' All grab handling runs only while IsJumpBlocked is true. If no entity can be
+            ' All grab handling runs only while IsUserFree is true. If no entity can be
             ' grabbed, only liftThrown.lastActionTime is refreshed and the animation state is left
             ' alone.
-            If IsJumpBlocked(False, False, False, False) Then
+            If IsUserFree(False, False, False, False) Then
                 If Not canGrabEnt() Then
                     liftThrown.lastActionTime = Now
                 Else
