@@ -65,13 +65,13 @@ Partial Public Class PortalScript
 
             Dim dir = THelper.RotationToDirection(user.Rotation)
 
-            Dim speedFactor As Double = 0.15
-            If _jumpAnimStage > 0 Then speedFactor = 0.3
+            Dim footRadius As Double = 0.15
+            If _jumpAnimStage > 0 Then footRadius = 0.3
 
             Dim pos As Vector3
             ' Landing effects play only on the update where contact is regained after being lost,
             ' not on every frame of contact.
-            If TryRaycastBone(Bone.IK_R_Foot, pos, speedFactor) Then
+            If TryRaycastBone(Bone.IK_R_Foot, pos, footRadius) Then
                 If _rightFootLifted Then
                     _rightFootLifted = False
                     PlayLandingEffects(pos + dir * 0.3F, False)
@@ -79,7 +79,7 @@ Partial Public Class PortalScript
             Else
                 _rightFootLifted = True
             End If
-            If TryRaycastBone(Bone.IK_L_Foot, pos, speedFactor) Then
+            If TryRaycastBone(Bone.IK_L_Foot, pos, footRadius) Then
                 If _leftFootLifted Then
                     _leftFootLifted = False
                     PlayLandingEffects(pos + dir * 0.3F, False)

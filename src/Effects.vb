@@ -354,7 +354,7 @@ Partial Public Class PortalScript
         Dim CameraShakeDone As Boolean
         Dim ThresholdMs As Double
         Dim AttackState As Byte
-        Dim _lastFallSpeed As Double
+        Dim _peakVerticalSpeed As Double
         Dim _lastJumpTime As Date
         Dim _impactTime As Date
         Dim _groundTarget As Vector3

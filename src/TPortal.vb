@@ -7,11 +7,11 @@ Partial Public Class PortalScript
     Partial Public Class Effects
 
         Private Sub HandleGrabInput()
-            Dim y As Vector3
-            Dim b As Double
-            Dim c As Boolean
-            Dim e, h, l, o As String
-            Dim p, s, v, x As Double
+            Dim localVel As Vector3
+            Dim vertSpeed As Double
+            Dim bDecay As Boolean
+            Dim animName, overlayAnim, animDict, overlayDict As String
+            Dim animSpeed, startPhase, overlayPhase, mouseX As Double
 
             ' All grab handling runs only while IsUserFree is true. If no entity can be
             ' grabbed, only liftThrown.lastActionTime is refreshed and the animation state is left
@@ -23,23 +23,23 @@ Partial Public Class PortalScript
                     If attackInProgress() Then Return
 
                     If (bJumping OrElse falling()) AndAlso bPlayer Then
-                        c = True
+                        bDecay = True
 
                         If THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY) Then
-                            c = False
+                            bDecay = False
                             ' The cap is checked before adding, so the charge can overshoot 1 by
                             ' up to one step of 0.1.
                             If _chargeDuration < 1 Then _chargeDuration += 0.1
                         ElseIf THelper.isButtonPressed(THelper.controls.INPUT_MOVE_DOWN_ONLY) Then
-                            c = False
+                            bDecay = False
                             ' Down drains ten times slower than up fills, at 0.01 per tick toward
                             ' -1. While moving forward it also cuts jumpBaseVel by 2% each tick.
                             If _chargeDuration > -1 Then _chargeDuration -= 0.01
-                            If THelper.isEntMovingFwd(user, y) Then jumpBaseVel *= 0.98F
+                            If THelper.isEntMovingFwd(user, localVel) Then jumpBaseVel *= 0.98F
                         End If
 
                         If _chargeDuration <> 0 Then
-                            If c Then
+                            If bDecay Then
                                 ' With neither key held, the charge decays by 1% per tick and
                                 ' snaps to 0 below 0.1. From 1 this takes about 230 ticks, since
                                 ' 0.99^229 is about 0.1.
@@ -53,60 +53,60 @@ Partial Public Class PortalScript
                     End If
 
                     If Not WasAnimBlocked Then
-                        l = TokenDecoder.GrabIdleDict
-                        e = TokenDecoder.GrabIdleAnim
-                        p = 0.05
-                        s = 0.899
-                        o = TokenDecoder.GrabOverlayDict
-                        h = TokenDecoder.GrabOverlayAnim
-                        v = 0.104
+                        animDict = TokenDecoder.GrabIdleDict
+                        animName = TokenDecoder.GrabIdleAnim
+                        animSpeed = 0.05
+                        startPhase = 0.899
+                        overlayDict = TokenDecoder.GrabOverlayDict
+                        overlayAnim = TokenDecoder.GrabOverlayAnim
+                        overlayPhase = 0.104
 
                         If KeepUpright Then
-                            e = TokenDecoder.UprightAnim
-                            l = TokenDecoder.UprightDict
-                            p = 0.5
-                            s = 0
-                            x = THelper.getMouseChange_X(False)
+                            animName = TokenDecoder.UprightAnim
+                            animDict = TokenDecoder.UprightDict
+                            animSpeed = 0.5
+                            startPhase = 0
+                            mouseX = THelper.getMouseChange_X(False)
 
                             ' A turn animation stays selected for 200 ms after the last mouse move
                             ' past 10, so it does not flicker between ticks. Right is checked
                             ' first and wins if both timers are live.
-                            If x > 10 OrElse Now.Subtract(_lastTurnRightTime).TotalMilliseconds < 200 Then
-                                If x > 10 Then _lastTurnRightTime = Now
-                                e = TokenDecoder.TurnRightAnim
-                            ElseIf x < -10 OrElse Now.Subtract(_lastTurnLeftTime).TotalMilliseconds < 200 Then
-                                If x < -10 Then _lastTurnLeftTime = Now
-                                e = TokenDecoder.TurnLeftAnim
+                            If mouseX > 10 OrElse Now.Subtract(_lastTurnRightTime).TotalMilliseconds < 200 Then
+                                If mouseX > 10 Then _lastTurnRightTime = Now
+                                animName = TokenDecoder.TurnRightAnim
+                            ElseIf mouseX < -10 OrElse Now.Subtract(_lastTurnLeftTime).TotalMilliseconds < 200 Then
+                                If mouseX < -10 Then _lastTurnLeftTime = Now
+                                animName = TokenDecoder.TurnLeftAnim
                             End If
 
-                            ' Upright mode stops the overlay and clears o, so the overlay block
+                            ' Upright mode stops the overlay and clears overlayDict, so the overlay block
                             ' below is skipped.
                             Call THelper.anim_stopPedAnim(user, TokenDecoder.OverlayStopDict, TokenDecoder.OverlayStopAnim, 2)
-                            o = ""
+                            overlayDict = ""
                             user.Heading = CSng(THelper.directionToHeading(attackDir))
                         End If
 
-                        If Not THelper.anim_isPlayingPedAnim(user, l, e, 1) Then
-                            ' _lastFallSpeed restarts from 0 whenever the base animation is
+                        If Not THelper.anim_isPlayingPedAnim(user, animDict, animName, 1) Then
+                            ' _peakVerticalSpeed restarts from 0 whenever the base animation is
                             ' restarted.
-                            _lastFallSpeed = 0
-                            Call THelper.anim_playPedAnim(user, l, e, 8, THelper.animFlags.repeat, False, 1, s, True)
+                            _peakVerticalSpeed = 0
+                            Call THelper.anim_playPedAnim(user, animDict, animName, 8, THelper.animFlags.repeat, False, 1, startPhase, True)
                         Else
                             ' Speed is applied only once the animation is already playing, and a
                             ' speed of 1 is left untouched.
-                            If p <> 1 Then Call THelper.anim_setAnimSpeed(user, l, e, p)
+                            If animSpeed <> 1 Then Call THelper.anim_setAnimSpeed(user, animDict, animName, animSpeed)
 
-                            If o <> "" Then
-                                If Not THelper.anim_isPlayingPedAnim(user, o, h, 1) Then
-                                    Call THelper.anim_playPedAnim(user, o, h, 8, THelper.animFlags.repeat Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False, 1, 0, True)
+                            If overlayDict <> "" Then
+                                If Not THelper.anim_isPlayingPedAnim(user, overlayDict, overlayAnim, 1) Then
+                                    Call THelper.anim_playPedAnim(user, overlayDict, overlayAnim, 8, THelper.animFlags.repeat Or THelper.animFlags.upperBody Or THelper.animFlags.secondary, False, 1, 0, True)
                                 Else
-                                    If v >= 0 Then
-                                        Call THelper.anim_setAnimSpeed(user, o, h, 0.25)
-                                        ' Setting the time every tick holds the overlay at phase v
+                                    If overlayPhase >= 0 Then
+                                        Call THelper.anim_setAnimSpeed(user, overlayDict, overlayAnim, 0.25)
+                                        ' Setting the time every tick holds the overlay at phase overlayPhase
                                         ' instead of letting it loop.
-                                        Call THelper.anim_setAnimTime(user, o, h, v)
+                                        Call THelper.anim_setAnimTime(user, overlayDict, overlayAnim, overlayPhase)
                                     Else
-                                        Call THelper.anim_setAnimSpeed(user, o, h, 1)
+                                        Call THelper.anim_setAnimSpeed(user, overlayDict, overlayAnim, 1)
                                     End If
                                 End If
                             End If
@@ -123,9 +123,9 @@ Partial Public Class PortalScript
                         End If
                     End If
 
-                    b = user.Velocity.Z
+                    vertSpeed = user.Velocity.Z
                     ' This keeps the largest vertical velocity seen since the last reset.
-                    If b > _lastFallSpeed Then _lastFallSpeed = b
+                    If vertSpeed > _peakVerticalSpeed Then _peakVerticalSpeed = vertSpeed
                 End If
             End If
         End Sub
