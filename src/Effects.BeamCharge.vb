@@ -151,11 +151,11 @@ Partial Public Class PortalScript
 
 
         Private Sub StopParticleEffects()
-            For Each i In _effectHandles2
+            For Each i In _handBeamFx
                 THelper.ptfx_stop(i)
             Next
             ' Clearing the list keeps stopped handles from being stopped again.
-            _effectHandles2.Clear()
+            _handBeamFx.Clear()
         End Sub
 #End Region
 

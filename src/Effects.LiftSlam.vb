@@ -99,7 +99,7 @@ Partial Public Class PortalScript
                 If bJumping Then
                     user.Task.ClearAllImmediately()
                 End If
-                _lastAttackTime = Now()
+                _stoneStartTime = Now()
             End If
         End Sub
 

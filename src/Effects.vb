@@ -83,12 +83,12 @@ Partial Public Class PortalScript
         Public protectedEntities As List(Of Entity)
         Public portalsList As List(Of TPortal)
         Dim _stage As Byte
-        Dim _stageStartTime4 As Date
+        Dim _portalStageTime As Date
         Dim _portalIniPos As Vector3
         Dim _portalFacing As Vector3
         Dim _portalDestPos As Vector3
         Dim _portalDestDir As Vector3
-        Dim _effectHandles3 As List(Of Integer)
+        Dim _portalTrailFx As List(Of Integer)
         Dim _currentPortal As TPortal
         Dim _instantPortal As Boolean
         Dim FleeStage As Byte
@@ -124,10 +124,10 @@ Partial Public Class PortalScript
         Dim _stoneAttackStage As Byte
         Dim _stoneAttackTime As Date
         Dim _targetStone As TStonePed
-        Dim _heldEntity2 As Entity
-        Dim _lastAttackTime As Date
+        Dim _stoneVictim As Entity
+        Dim _stoneStartTime As Date
         Dim _affectedHandles As List(Of Integer)
-        Dim _chargeSound2 As T3DSoundPlayer
+        Dim _stoneChargeSound As T3DSoundPlayer
         Dim _stoneTargets As List(Of TStonePed)
         Dim _soulStage As Byte
         Dim _soulStartTime As Date
@@ -147,7 +147,7 @@ Partial Public Class PortalScript
         Dim _blackHoleSound As T3DSoundPlayer
         Dim _activeBlackHole As TBlackHole
         Public blackHoles As List(Of TBlackHole)
-        Dim _throwTimer As Byte
+        Dim _freezeStage As Byte
         Dim _stateChangedAt As Date
         Dim _stateCheckedAt As Date
         Dim _pulledEntities As List(Of Entity)
@@ -222,7 +222,7 @@ Partial Public Class PortalScript
         Dim _beamSound As T3DSoundPlayer
         Dim _explosionPending As Boolean
         Dim _lastRaycastTime As Date
-        Dim _effectHandles2 As List(Of Integer)
+        Dim _handBeamFx As List(Of Integer)
         Dim _handProp As Prop
         Public handOffset As Vector3
         Public handOffsetCoef As Double
@@ -250,7 +250,7 @@ Partial Public Class PortalScript
         Public grabEntWithMindTarget As Entity
         Public grabEntWithMind_step As Byte
         Dim _stageStartTime3 As Date
-        Dim _chargeSound5 As T3DSoundPlayer
+        Dim _grabSound As T3DSoundPlayer
         Dim _animStopPending As Boolean
         Dim _isFalling As Boolean
         Dim _smoothedSpeed As Double

@@ -40,8 +40,8 @@ Partial Public Class PortalScript
             TrackedEntities = New List(Of Entity)()
             splashed = New List(Of Entity)()
             _affectedHandles = New List(Of Integer)()
-            _effectHandles2 = New List(Of Integer)()
-            _effectHandles3 = New List(Of Integer)()
+            _handBeamFx = New List(Of Integer)()
+            _portalTrailFx = New List(Of Integer)()
             _particleHandles = New List(Of Integer)()
             _preloadedModels = New List(Of Model)()
 

@@ -76,12 +76,12 @@ Partial Public Class PortalScript
                             ' 0.75, 1.35 and 1.95 along the direction, with scales 0.25, 0.5, 0.9
                             ' and 1.3.
                             For linedist As Double = 0.1 To 1.4 Step 0.4
-                                _effectHandles3.Add(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.TrailFxAsset, TokenDecoder.TrailFxName, THelper.ptfxPropAuxGetOffset(aimPlaneCoord + originSegPt * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F), System.Math.Max(0.25, linedist), 1.0, False))
-                                THelper.ptfx_setColorValues(_effectHandles3(_effectHandles3.Count - 1), 0, 0, 0)
+                                _portalTrailFx.Add(THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.TrailFxAsset, TokenDecoder.TrailFxName, THelper.ptfxPropAuxGetOffset(aimPlaneCoord + originSegPt * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F), System.Math.Max(0.25, linedist), 1.0, False))
+                                THelper.ptfx_setColorValues(_portalTrailFx(_portalTrailFx.Count - 1), 0, 0, 0)
                             Next
                             ' Only set here, so the stage 4 timeouts also count from the start of
                             ' stage 3.
-                            _stageStartTime4 = Now
+                            _portalStageTime = Now
                         End If
                     ElseIf (_stage = 3) Then
                         spaceStone.StartGlow()
@@ -90,11 +90,11 @@ Partial Public Class PortalScript
                         ' Repeats the 0.1 plus 0.4 sequence, so each handle keeps the slot it was
                         ' created at; list order must match creation order.
                         Dim linedist As Double = 0.1
-                        For Each p In _effectHandles3
+                        For Each p In _portalTrailFx
                             THelper.ptfx_setOffset(p, THelper.ptfxPropAuxGetOffset(aimPlaneCoord + originSegPt * CSng(linedist) * 1.5F), New Vector3(-90.0F, 0.0F, 0.0F))
                             linedist += 0.4
                         Next
-                        Dim diffMil As Double = Now.Subtract(_stageStartTime4).TotalMilliseconds
+                        Dim diffMil As Double = Now.Subtract(_portalStageTime).TotalMilliseconds
                         ' Stage 3 lasts 1 second unless cancelled or hotkeys are enabled, which
                         ' skip it at once.
                         If (_instantPortal OrElse diffMil > 1000 OrElse _hotkeysEnabled) Then
@@ -115,7 +115,7 @@ Partial Public Class PortalScript
                         End If
                     Else
                         If (_stage = 4) Then
-                            Dim diffMil As Double = Now.Subtract(_stageStartTime4).TotalMilliseconds
+                            Dim diffMil As Double = Now.Subtract(_portalStageTime).TotalMilliseconds
                             ' AndAlso binds tighter than OrElse: cancelled, past 1500 ms, or
                             ' hotkeys enabled and past 500 ms.
                             If (_instantPortal OrElse diffMil > 1500 OrElse _hotkeysEnabled AndAlso diffMil > 500) Then
@@ -139,11 +139,11 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub StopEffects()
-            For Each p In _effectHandles3
+            For Each p In _portalTrailFx
                 THelper.ptfx_remove(p, False)
             Next
             ' Clearing keeps a later StopEffects from removing the same handles again.
-            _effectHandles3.Clear()
+            _portalTrailFx.Clear()
         End Sub
 
         Private Sub CancelStage()

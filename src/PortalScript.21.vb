@@ -32,11 +32,11 @@ Partial Public Class PortalScript
                     If Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.StoneAnimDictD, TokenDecoder.StoneAnimNameD, 0.3203) Then
                         _stoneAttackStage = 3
                         ' Stops any earlier loop first so only one charge loop ever plays.
-                        If _chargeSound2 IsNot Nothing Then
-                            _chargeSound2.stopPlay(True)
-                            _chargeSound2 = Nothing
+                        If _stoneChargeSound IsNot Nothing Then
+                            _stoneChargeSound.stopPlay(True)
+                            _stoneChargeSound = Nothing
                         End If
-                        _chargeSound2 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeLoopSoundName & _trainLabel, user, False, 1, 150, False, False)
+                        _stoneChargeSound = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeLoopSoundName & _trainLabel, user, False, 1, 150, False, False)
                     End If
                 ElseIf _stoneAttackStage = 3 Then
                     StartHandBeamFX(realityStone, o)
@@ -53,18 +53,18 @@ Partial Public Class PortalScript
                     ' stops it so the pose holds while grabbing.
                     THelper.anim_setAnimTime(user, TokenDecoder.StoneAnimDictE, TokenDecoder.StoneAnimNameE, 0.3203)
                     THelper.anim_setAnimSpeed(user, TokenDecoder.StoneAnimDictF, TokenDecoder.StoneAnimNameF, 0.001)
-                    If THelper.Exists(_heldEntity2) Then
+                    If THelper.Exists(_stoneVictim) Then
                         ' Each handle is affected at most once per attack. The list is emptied
                         ' only by ResetStoneAttack.
-                        If Not _affectedHandles.Contains(_heldEntity2.Handle) AndAlso TryAttachStone(_heldEntity2) Then
-                            _affectedHandles.Add(_heldEntity2.Handle)
+                        If Not _affectedHandles.Contains(_stoneVictim.Handle) AndAlso TryAttachStone(_stoneVictim) Then
+                            _affectedHandles.Add(_stoneVictim.Handle)
                             Dim e As New TEnergyExplosion(user.GetBoneCoord(Bone.IK_L_Hand) + THelper.RotationToDirection(user.Rotation) * 0.5F + Vector3.WorldUp * 0.1F, Me, realityStone.fxColor)
                             e.pushForce = 0
                             e.fxforce = 1.5
                             e.fxAlphaCoef = 0.005
                             e.fxLightAlphaCoef = 0.25
                             e.radius = 0
-                            e = New TEnergyExplosion(_heldEntity2.GetOffsetInWorldCoords(Vector3.Zero) + Vector3.WorldUp * 0.2F, Me, realityStone.fxColor)
+                            e = New TEnergyExplosion(_stoneVictim.GetOffsetInWorldCoords(Vector3.Zero) + Vector3.WorldUp * 0.2F, Me, realityStone.fxColor)
                             e.pushForce = 0
                             e.fxforce = 2
                             e.fxAlphaCoef = 0.005
@@ -75,21 +75,21 @@ Partial Public Class PortalScript
                         ' Cleared after every attempt, so the next frame picks up currentTarget
                         ' again. A target is therefore retried every other frame, and
                         ' _affectedHandles stops it from being hit twice.
-                        _heldEntity2 = Nothing
+                        _stoneVictim = Nothing
                     Else
-                        _heldEntity2 = currentTarget
+                        _stoneVictim = currentTarget
                         ' In water mode with no current target, fall back to the first visible,
                         ' unattached object hit between 0.5 and 150 units along the aim, ignoring
                         ' the user.
-                        If specialAttack = SpecialAttackType.turn_into_water AndAlso Not THelper.Exists(_heldEntity2) Then
+                        If specialAttack = SpecialAttackType.turn_into_water AndAlso Not THelper.Exists(_stoneVictim) Then
                             Dim l As Vector3 = getHandPos()
                             Dim h As RaycastResult = World.Raycast(l + attackDir * 0.5F, l + attackDir * 150.0F, IntersectOptions.Objects, user)
-                            If h.DitHitEntity AndAlso h.HitEntity.IsVisible AndAlso Not h.HitEntity.IsAttached() Then _heldEntity2 = h.HitEntity
+                            If h.DitHitEntity AndAlso h.HitEntity.IsVisible AndAlso Not h.HitEntity.IsAttached() Then _stoneVictim = h.HitEntity
                         End If
                     End If
-                    ' Stage 3 ends 2500 ms after _lastAttackTime, or as soon as IsAttackReady
+                    ' Stage 3 ends 2500 ms after _stoneStartTime, or as soon as IsAttackReady
                     ' turns false, such as when a player lets go for 350 ms.
-                    If Now.Subtract(_lastAttackTime).TotalMilliseconds > 2500 OrElse Not IsAttackReady() Then
+                    If Now.Subtract(_stoneStartTime).TotalMilliseconds > 2500 OrElse Not IsAttackReady() Then
                         _stoneAttackStage = 4
                     End If
                 ElseIf _stoneAttackStage = 4 Then
@@ -156,9 +156,9 @@ Partial Public Class PortalScript
                 THelper.anim_setAnimSpeed(user, TokenDecoder.StoneAnimDictI, TokenDecoder.StoneAnimNameI, 1)
                 THelper.anim_stopPedAnim(user, TokenDecoder.StoneAnimDictJ, TokenDecoder.StoneAnimNameJ, 2)
                 ReleaseStone()
-                If _chargeSound2 IsNot Nothing Then
-                    _chargeSound2.stopPlay(True)
-                    _chargeSound2 = Nothing
+                If _stoneChargeSound IsNot Nothing Then
+                    _stoneChargeSound.stopPlay(True)
+                    _stoneChargeSound = Nothing
                 End If
                 _targetStone = Nothing
             End If

@@ -66,10 +66,10 @@ Partial Public Class PortalScript
         Sub freezeTime()
             ' The first call starts the raise stage, and any call while a freeze runs jumps to the
             ' end stage 5.
-            If _throwTimer = 0 Then
-                _throwTimer = 1
+            If _freezeStage = 0 Then
+                _freezeStage = 1
             Else
-                _throwTimer = 5
+                _freezeStage = 5
             End If
         End Sub
         Private Sub StartFreeze()
@@ -81,7 +81,7 @@ Partial Public Class PortalScript
             Return Now.Subtract(_freezeStartedAt).TotalMilliseconds < 300
         End Function
         Private Sub ApplyTimeScale()
-            If _throwTimer > 0 Then
+            If _freezeStage > 0 Then
                 If FreezeJustStarted() Then
                     ' For example, the scale is 0.5 for 300 ms, then 0 when _isFrozen is set,
                     ' otherwise 0.2.
@@ -96,14 +96,14 @@ Partial Public Class PortalScript
 
         Function timeFrozen() As Boolean
             ' Only stages 4 to 6 count as frozen, and only after the first 300 ms.
-            Return (_throwTimer > 3 AndAlso Not FreezeJustStarted())
+            Return (_freezeStage > 3 AndAlso Not FreezeJustStarted())
         End Function
 
         ''' <summary>
-        ''' _throwTimer runs the freeze as stages 1 to 6, and 0 means idle.
+        ''' _freezeStage runs the freeze as stages 1 to 6, and 0 means idle.
         ''' </summary>
         Private Sub UpdateTimeStone()
-            If _throwTimer > 0 Then
+            If _freezeStage > 0 Then
                 timeStone.tempSizeCoef = 0.2
                 timeStone.StartGlow()
                 Dim moving As Boolean = bJumping OrElse attackInProgress() OrElse shouldSprint() OrElse user.Velocity.Length() > 2
@@ -111,14 +111,14 @@ Partial Public Class PortalScript
                     ApplyTimeScale()
                     liftThrown.TimeFactor = 10
                 End If
-                If _throwTimer = 1 Then
+                If _freezeStage = 1 Then
                     If Not moving AndAlso Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneRaiseCheckDict, TokenDecoder.TimeStoneRaiseCheckName, 1) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.TimeStoneRaiseDict, TokenDecoder.TimeStoneRaiseName, 8, THelper.animFlags.UpperBody Or THelper.animFlags.AllowPlayerControl, False, 1, 0.0464, True)
                     Else
-                        _throwTimer = 2
+                        _freezeStage = 2
                         _stateChangedAt = Now
                     End If
-                ElseIf _throwTimer = 2 Then
+                ElseIf _freezeStage = 2 Then
                     ' The hold ends on movement, when the check pose is no longer playing at that
                     ' phase, or after 1000 ms.
                     If moving OrElse Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneHoldCheckDict, TokenDecoder.TimeStoneHoldCheckName, 0.314) OrElse Now.Subtract(_stateChangedAt).TotalMilliseconds > 1000 Then
@@ -135,30 +135,30 @@ Partial Public Class PortalScript
                             THelper.changeTimeCycle(PortalScript._trainSpeedLabel, PortalScript._maxSpeed2)
                         End If
                         _stateChangedAt = Now
-                        _throwTimer = 3
+                        _freezeStage = 3
                     End If
-                ElseIf _throwTimer = 3 Then
+                ElseIf _freezeStage = 3 Then
                     If moving OrElse Now.Subtract(_stateChangedAt).TotalMilliseconds > 300 Then
                         THelper.anim_setAnimSpeed(user, TokenDecoder.TimeStoneReleaseDict, TokenDecoder.TimeStoneReleaseName, 1)
                         StopAnimations()
-                        _throwTimer = 4
+                        _freezeStage = 4
                         StartFreeze()
                     End If
-                ElseIf _throwTimer = 4 Then
+                ElseIf _freezeStage = 4 Then
                     ' The screen filter is reapplied once a second for as long as time stays
                     ' frozen.
                     If Now.Subtract(_stateChangedAt).TotalMilliseconds > 1000 AndAlso PortalScript._trainSpeedLabel <> "" AndAlso PortalScript._maxSpeed2 > 0 Then
                         _stateChangedAt = Now
                         THelper.changeTimeCycle(PortalScript._trainSpeedLabel, PortalScript._maxSpeed2)
                     End If
-                ElseIf _throwTimer = 5 Then
+                ElseIf _freezeStage = 5 Then
                     If Not moving AndAlso Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneEndCheckDict, TokenDecoder.TimeStoneEndCheckName, 1) Then
                         THelper.anim_playPedAnim(user, TokenDecoder.TimeStoneEndDict, TokenDecoder.TimeStoneEndName, 8, THelper.animFlags.UpperBody Or THelper.animFlags.AllowPlayerControl, False, 1, 0, True)
                     Else
-                        _throwTimer = 6
+                        _freezeStage = 6
                         THelper.anim_setAnimSpeed(user, TokenDecoder.TimeStoneEndSpeedDict, TokenDecoder.TimeStoneEndSpeedName, 1)
                     End If
-                ElseIf _throwTimer = 6 Then
+                ElseIf _freezeStage = 6 Then
                     ' The throw happens as soon as the player moves or the end pose stops playing
                     ' at that phase.
                     If moving OrElse Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneFinishCheckDict, TokenDecoder.TimeStoneFinishCheckName, 0.0323582084476948) Then

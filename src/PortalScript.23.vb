@@ -43,9 +43,9 @@ Partial Public Class PortalScript
 
 #Region "Time Manipulation"
 		Private Sub ExecuteThrow()
-			If (_throwTimer > 0) Then
+			If (_freezeStage > 0) Then
 				' Zeroing the timer makes later calls do nothing until it is set again.
-				_throwTimer = 0
+				_freezeStage = 0
 				Game.TimeScale = 1.0F
 				THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundSubfolder & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
 

@@ -20,9 +20,9 @@ Partial Public Class PortalScript
                 Dim localOffset As Vector3 = _handProp.GetOffsetFromWorldCoords(user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset()))
 
                 For offset As Double = -0.1 To 0.1 Step 0.025
-                    _effectHandles2.Add(THelper.ptfx_startOnEntity(_handProp, TokenDecoder.HandFxAsset, TokenDecoder.HandFxName, localOffset + Vector3.RelativeTop * CSng(offset), New Vector3(-90, 0, 0), 1 + _random.NextDouble() * 7, 1 + _random.NextDouble() * 50, False))
+                    _handBeamFx.Add(THelper.ptfx_startOnEntity(_handProp, TokenDecoder.HandFxAsset, TokenDecoder.HandFxName, localOffset + Vector3.RelativeTop * CSng(offset), New Vector3(-90, 0, 0), 1 + _random.NextDouble() * 7, 1 + _random.NextDouble() * 50, False))
                     ' Colors the handle added just above.
-                    THelper.ptfx_setColorValues(_effectHandles2(_effectHandles2.Count - 1), fx.fxColor.R, fx.fxColor.G, fx.fxColor.B)
+                    THelper.ptfx_setColorValues(_handBeamFx(_handBeamFx.Count - 1), fx.fxColor.R, fx.fxColor.G, fx.fxColor.B)
                 Next
             End If
         End Sub

@@ -22,11 +22,11 @@ Partial Public Class PortalScript
 
 					_animStopPending = True
 					' The previous sound is stopped so only one looping handle is kept.
-					If _chargeSound5 IsNot Nothing Then
-						_chargeSound5.stopPlay(True)
-						_chargeSound5 = Nothing
+					If _grabSound IsNot Nothing Then
+						_grabSound.stopPlay(True)
+						_grabSound = Nothing
 					End If
-					_chargeSound5 = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.GrabStartSound & PortalScript._trainLabel, user, True, 1.0, 150.0, False, False)
+					_grabSound = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.GrabStartSound & PortalScript._trainLabel, user, True, 1.0, 150.0, False, False)
 					grabEntWithMind_step = 2
 				ElseIf grabEntWithMind_step = 2 Then
 					mindStone.StartGlow()
@@ -41,9 +41,9 @@ Partial Public Class PortalScript
 						THelper.anim_playPedAnim(user, TokenDecoder.HoldPlayDict, TokenDecoder.HoldPlayAnim, 8.0, THelper.animFlags.unk2_air, False, 1.0, 0.0, True)
 					Else
 						grabEntWithMind_step = 4
-						If _chargeSound5 IsNot Nothing Then
-							_chargeSound5.stopPlay(True)
-							_chargeSound5 = Nothing
+						If _grabSound IsNot Nothing Then
+							_grabSound.stopPlay(True)
+							_grabSound = Nothing
 						End If
 						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ThrowSound & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
 					End If
@@ -180,9 +180,9 @@ Partial Public Class PortalScript
 				Dim lastGrabStep As Byte = grabEntWithMind_step
 				grabEntWithMind_step = 0
 
-				If _chargeSound5 IsNot Nothing Then
-					_chargeSound5.stopPlay(True)
-					_chargeSound5 = Nothing
+				If _grabSound IsNot Nothing Then
+					_grabSound.stopPlay(True)
+					_grabSound = Nothing
 				End If
 				'stop anims
 
