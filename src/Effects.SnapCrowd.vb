@@ -26,8 +26,7 @@ Partial Public Class PortalScript
                 ' rest.
                 Try
                     If Exists(elem) Then
-                        Dim a = New PedAgent(elem, Me)
-                        Agents.Add(a)
+                        Agents.Add(New PedAgent(elem, Me))
                     End If
                 Catch ex As Exception
                 End Try

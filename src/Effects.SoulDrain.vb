@@ -174,8 +174,7 @@ Partial Public Class PortalScript
                                 End If
                                 If (Now - _lastSoulPartTime).TotalMilliseconds > 100 Then
                                     _lastSoulPartTime = Now
-                                    Dim tmp = New HandPowerEffect(DirectCast(_soulVictim, Ped).GetBoneCoord(Bone.IK_Head), Vector3.Zero, soulStone.fxColor, Me)
-                                    _handEffects.Add(tmp)
+                                    _handEffects.Add(New HandPowerEffect(DirectCast(_soulVictim, Ped).GetBoneCoord(Bone.IK_Head), Vector3.Zero, soulStone.fxColor, Me))
                                 End If
                             End If
                             ' Dead victims are forced to -100 so the health check in stealEntSoul
