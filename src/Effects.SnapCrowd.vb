@@ -21,7 +21,7 @@ Partial Public Class PortalScript
         End Sub
 
         Private Sub CreateAgents()
-            For Each elem As Ped In FleeingPeds
+            For Each elem As Ped In _snapVictims
                 ' Each ped has its own Try, so one failure does not stop agents being made for the
                 ' rest.
                 Try
@@ -34,7 +34,7 @@ Partial Public Class PortalScript
         End Sub
 
         Public Function isDeleted(ent As Entity) As Boolean
-            Return entityListContains(TrackedEntities, ent.Handle)
+            Return entityListContains(_hiddenEntities, ent.Handle)
         End Function
 
         Private Sub UpdateAgents()
@@ -47,8 +47,8 @@ Partial Public Class PortalScript
             If timeDif.TotalMilliseconds > 1000 Then
                 LastCheckTime = Now
                 ' Walk backwards so RemoveAt(k) does not shift unvisited entries and skip a ped.
-                For k = ManagedPeds.Count - 1 To 0 Step -1
-                    tPed = ManagedPeds(k)
+                For k = _sparedPeds.Count - 1 To 0 Step -1
+                    tPed = _sparedPeds(k)
                     Try
                         If Exists(tPed) Then
                             tPed.BlockPermanentEvents = True
@@ -64,7 +64,7 @@ Partial Public Class PortalScript
                                 anim_playPedAnim(tPed, TokenDecoder.LoopAnimDict, TokenDecoder.LoopAnimName, 8, animFlags.repeat, False, 1, 0, True)
                             End If
                         Else
-                            ManagedPeds.RemoveAt(k)
+                            _sparedPeds.RemoveAt(k)
                         End If
                     Catch ex As Exception
                     End Try
@@ -74,24 +74,24 @@ Partial Public Class PortalScript
 
         Private Sub CollectNearbyPeds()
             ' Both lists are rebuilt from scratch on each call.
-            ManagedPeds.Clear()
-            FleeingPeds.Clear()
+            _sparedPeds.Clear()
+            _snapVictims.Clear()
 
             Dim scanCentres As New List(Of Vector3)
             Dim scanRadius As Double = 500
 
             scanCentres.Add(user.Position)
 
-            ' With a live FocusPed, only that ped flees and nobody nearby is gathered.
+            ' With a live FocusPed, only that ped is a victim and nobody nearby is gathered.
             If Exists(FocusPed) Then
-                FleeingPeds.Add(FocusPed)
+                _snapVictims.Add(FocusPed)
             Else
                 For Each pos In scanCentres
                     For Each elem As Ped In GTA.World.GetNearbyPeds(pos, scanRadius)
                         Try
                             If Exists(elem) Then
                                 If IsValidTarget(elem) Then
-                                    ManagedPeds.Add(elem)
+                                    _sparedPeds.Add(elem)
                                     elem.BlockPermanentEvents = True
                                     elem.Task.ClearAll()
                                     elem.AlwaysKeepTask = True
@@ -110,7 +110,7 @@ Partial Public Class PortalScript
                                     For Each p As Ped In getVehPassengers(elem)
                                         If Exists(p) Then
                                             If IsValidTarget(p) Then
-                                                ManagedPeds.Add(p)
+                                                _sparedPeds.Add(p)
                                                 p.BlockPermanentEvents = True
                                                 p.Task.ClearAll()
                                                 p.AlwaysKeepTask = True
@@ -126,32 +126,32 @@ Partial Public Class PortalScript
                     Next
                 Next
 
-                ' A coin flip picks the starting parity, then every other ped flees. For example,
-                ' 4 peds with flees True sends peds 0 and 2 to FleeingPeds. If FleeCooldown <= 0,
-                ' every ped flees.
-                Dim flees As Boolean = (_random.NextDouble() < 0.5)
-                For Each elem As Ped In ManagedPeds
-                    If flees OrElse FleeCooldown <= 0 Then FleeingPeds.Add(elem)
-                    flees = Not flees
+                ' A coin flip picks the starting parity, then every other ped is picked. For example,
+                ' 4 peds with picked True sends peds 0 and 2 to _snapVictims. If FleeCooldown <= 0,
+                ' every ped is picked.
+                Dim picked As Boolean = (_random.NextDouble() < 0.5)
+                For Each elem As Ped In _sparedPeds
+                    If picked OrElse FleeCooldown <= 0 Then _snapVictims.Add(elem)
+                    picked = Not picked
                 Next
 
-                ' Fleeing peds are taken out of ManagedPeds, so the later agent and hold lists do
+                ' Picked peds are taken out of _sparedPeds, so the later agent and hold lists do
                 ' not share the same peds.
-                For i As Integer = ManagedPeds.Count - 1 To 0 Step -1
-                    If pedListContains(FleeingPeds, ManagedPeds(i).Handle) Then
-                        ManagedPeds.RemoveAt(i)
+                For i As Integer = _sparedPeds.Count - 1 To 0 Step -1
+                    If pedListContains(_snapVictims, _sparedPeds(i).Handle) Then
+                        _sparedPeds.RemoveAt(i)
                     End If
                 Next
             End If
         End Sub
 
         Private Sub TriggerPanic()
-            ' FleeStage is reset to 0, so the release runs once per stage. Only ManagedPeds are
-            ' sent fleeing; FleeingPeds is just emptied.
+            ' FleeStage is reset to 0, so the release runs once per stage. Only _sparedPeds are
+            ' sent fleeing; _snapVictims is just emptied.
             If FleeStage > 0 Then
                 FleeStage = 0
                 FocusPed = Nothing
-                For Each ndPed As Ped In ManagedPeds
+                For Each ndPed As Ped In _sparedPeds
                     Try
                         If Exists(ndPed) Then
                             ndPed.Task.ClearAll()
@@ -163,8 +163,8 @@ Partial Public Class PortalScript
                     Catch e As Exception
                     End Try
                 Next
-                ManagedPeds.Clear()
-                FleeingPeds.Clear()
+                _sparedPeds.Clear()
+                _snapVictims.Clear()
                 anim_stopPedAnim(user, TokenDecoder.UserAnimDict, TokenDecoder.UserAnimName, 2)
                 massKill_keepTasks = True
             End If

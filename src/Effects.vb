@@ -96,13 +96,13 @@ Partial Public Class PortalScript
         Dim _focusStartTime As Date
         Dim LastCheckTime As Date
         Dim _camera As Camera
-        Dim ManagedPeds As List(Of Ped)
-        Dim FleeingPeds As List(Of Ped)
+        Dim _sparedPeds As List(Of Ped)
+        Dim _snapVictims As List(Of Ped)
         Dim Agents As List(Of PedAgent)
         Dim TimeCycleStrength As Double
         Dim _timeCycleActive As Boolean
         Public massKill_keepTasks As Boolean
-        Dim TrackedEntities As List(Of Entity)
+        Dim _hiddenEntities As List(Of Entity)
         Dim FleeCooldown As Double
         Dim _fleeRadius As Double
         Dim TargetState As Byte

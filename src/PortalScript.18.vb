@@ -153,14 +153,14 @@ Partial Public Class PortalScript
                     End If
 
                     ' _focusStartTime is reset first, so this sweep runs at most once per 1000 ms.
-                    ' It needs stage 0 and no agents or fleeing peds left.
-                    If _timeCycleActive AndAlso Now.Subtract(_focusStartTime).TotalMilliseconds > 1000.0 AndAlso Agents.Count <= 0 AndAlso FleeingPeds.Count <= 0 AndAlso FleeStage = 0 Then
+                    ' It needs stage 0 and no agents or snap victims left.
+                    If _timeCycleActive AndAlso Now.Subtract(_focusStartTime).TotalMilliseconds > 1000.0 AndAlso Agents.Count <= 0 AndAlso _snapVictims.Count <= 0 AndAlso FleeStage = 0 Then
                         _focusStartTime = Now
                         CollectNearbyPeds()
-                        For index As Integer = FleeingPeds.Count - 1 To 0 Step -1
+                        For index As Integer = _snapVictims.Count - 1 To 0 Step -1
                             ' Each ped has its own Try, so one failure does not stop the sweep.
                             Try
-                                Dim ped As Ped = FleeingPeds(index)
+                                Dim ped As Ped = _snapVictims(index)
                                 ' The player's own character is never hidden.
                                 If THelper.Exists(ped) AndAlso Not THelper.entityIs(ped, Game.Player.Character) Then
                                     ' Only grounded vehicles are stopped. Airborne ones keep their
@@ -174,9 +174,9 @@ Partial Public Class PortalScript
                             End Try
                         Next
                         ' Emptying these lists lets the count checks above pass on a later tick.
-                        ManagedPeds.Clear()
+                        _sparedPeds.Clear()
                         Agents.Clear()
-                        FleeingPeds.Clear()
+                        _snapVictims.Clear()
                     End If
                 End If
             End If

@@ -181,7 +181,7 @@ Partial Public Class PortalScript
                             victim.IsVisible = True
                             DirectCast(victim, Ped).Kill()
                         Else
-                            PortalScript.HideEntity(victim, _entityChecks.TrackedEntities)
+                            PortalScript.HideEntity(victim, _entityChecks._hiddenEntities)
                         End If
                     End If
                 End If

@@ -116,7 +116,7 @@ Partial Public Class PortalScript
                         ' Other peds are hidden through the host's tracked list, but the player
                         ' character is killed instead.
                         If THelper.entityIs(Ped, Game.Player.Character) = False Then
-                            PortalScript.HideEntity(Ped, _host.TrackedEntities)
+                            PortalScript.HideEntity(Ped, _host._hiddenEntities)
                         Else
                             Ped.Kill()
                         End If

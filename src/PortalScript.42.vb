@@ -127,7 +127,7 @@ Partial Public Class PortalScript
                 ' The player and peds with MaxHealth of 300 or more are not hidden; they are
                 ' ragdolled and shot, and pulling goes on.
                 If Not (THelper.entityIs(target, Game.Player.Character) OrElse (THelper.isPed(target) AndAlso target.MaxHealth >= 300)) Then
-                    PortalScript.HideEntity(target, _script.TrackedEntities)
+                    PortalScript.HideEntity(target, _script._hiddenEntities)
                 Else
                     If THelper.isPed(target) Then
                         THelper.setPedToRagdoll(CType(target, Ped), 1000, 1000, 0, True, True, False)

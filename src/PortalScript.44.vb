@@ -344,7 +344,7 @@ Partial Public Class PortalScript
                         Native.Function.Call(Hash.START_SCRIPT_FIRE, point.X, point.Y, point.Z, 10, True)
                         THelper.MarkAsNoLongerNeeded(Me.obj, 20000)
                         If Not isGroundPush Then
-                            HideEntity(Me.obj, thanosEnt.TrackedEntities)
+                            HideEntity(Me.obj, thanosEnt._hiddenEntities)
                         End If
                         ' These are reached only when every step above succeeded.
                         DebugTimingEnabled = True
