@@ -53,7 +53,7 @@ Partial Public Class PortalScript
             UpdateSprint()
             UpdateFall()
             UpdateLandingAnim()
-            UpdateGrabBones()
+            UpdateBodyContacts()
             CheckSelfCollision()
             UpdateJumpAttack()
 
@@ -66,11 +66,11 @@ Partial Public Class PortalScript
             End If
 
             RunMeleeAttack()
-            UpdateStoneLift()
+            UpdateLiftThrow()
             ReleaseEntity()
             UpdateShockWaveFX()
             UpdateMeteorRain()
-            UpdateSpecialAttack()
+            UpdateGloveBeam()
             TickAll()
             UpdateGroundSmash()
             UpdateTimeStone()
@@ -244,10 +244,10 @@ Partial Public Class PortalScript
 
         Private Sub UpdateSpecialCharge()
 
-            ' PanicLevel is sampled once per charge, on the first update after it started.
+            ' _specialForceCoef is sampled once per charge, on the first update after it started.
             If (Me._specialChargePending) Then
                 Me._specialChargePending = False
-                Me.PanicLevel = Me.getSpecialAttackForceCoef
+                Me._specialForceCoef = Me.getSpecialAttackForceCoef
             End If
 
         End Sub

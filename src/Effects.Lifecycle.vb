@@ -32,21 +32,21 @@ Partial Public Class PortalScript
             blackHoles = New List(Of TBlackHole)()
             _stoneTargets = New List(Of TStonePed)()
             _handEffects = New List(Of HandPowerEffect)()
-            ManagedPeds = New List(Of Ped)()
-            FleeingPeds = New List(Of Ped)()
+            _sparedPeds = New List(Of Ped)()
+            _snapVictims = New List(Of Ped)()
             _nearbyPeds = New List(Of Ped)()
             _ignoredPeds = New List(Of Ped)()
             Agents = New List(Of PedAgent)()
-            TrackedEntities = New List(Of Entity)()
+            _hiddenEntities = New List(Of Entity)()
             _frozenEntities = New List(Of Entity)()
             _affectedHandles = New List(Of Integer)()
-            _effectHandles2 = New List(Of Integer)()
-            _effectHandles3 = New List(Of Integer)()
+            _handBeamFx = New List(Of Integer)()
+            _portalTrailFx = New List(Of Integer)()
             _particleHandles = New List(Of Integer)()
             _preloadedModels = New List(Of Model)()
 
             _weaponHash = CInt(WeaponHash.AdvancedRifle)
-            ' A lamp pole is held by its base (LaunchEntity attaches it at this offset).
+            ' A lamp pole is held by its base (PickUpPole attaches it at this offset).
             _attachOffset = Vector3.Zero
             ' Ground speed is _maxJumpSpeed per sprint level: a sprint starts at level 1 (10 m/s) and
             ' rises by 0.0225 a frame to the top level 4 (40 m/s); the walk goes at level 0.25. The
@@ -230,7 +230,7 @@ Partial Public Class PortalScript
             HandleJumpLanding()
             TriggerPanic()
             StopParticleEffects()
-            StopChargeEffects()
+            StopSoulDrain()
             ReleasePortal()
             ResetStoneAttack()
 

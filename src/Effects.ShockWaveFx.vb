@@ -20,17 +20,17 @@ Partial Public Class PortalScript
                 Dim localOffset As Vector3 = _handProp.GetOffsetFromWorldCoords(user.GetBoneCoord(Bone.IK_L_Hand, getHandOffset()))
 
                 For offset As Double = -0.1 To 0.1 Step 0.025
-                    _effectHandles2.Add(THelper.ptfx_startOnEntity(_handProp, TokenDecoder.HandFxAsset, TokenDecoder.HandFxName, localOffset + Vector3.RelativeTop * CSng(offset), New Vector3(-90, 0, 0), 1 + _random.NextDouble() * 7, 1 + _random.NextDouble() * 50, False))
+                    _handBeamFx.Add(THelper.ptfx_startOnEntity(_handProp, TokenDecoder.HandFxAsset, TokenDecoder.HandFxName, localOffset + Vector3.RelativeTop * CSng(offset), New Vector3(-90, 0, 0), 1 + _random.NextDouble() * 7, 1 + _random.NextDouble() * 50, False))
                     ' Colors the handle added just above.
-                    THelper.ptfx_setColorValues(_effectHandles2(_effectHandles2.Count - 1), fx.fxColor.R, fx.fxColor.G, fx.fxColor.B)
+                    THelper.ptfx_setColorValues(_handBeamFx(_handBeamFx.Count - 1), fx.fxColor.R, fx.fxColor.G, fx.fxColor.B)
                 Next
             End If
         End Sub
 
         Private Sub PlayChargeRelease()
             ' Zeroing the level makes later calls do nothing until charging starts again.
-            If _chargeLevel > 0 Then
-                _chargeLevel = 0
+            If _beamStage > 0 Then
+                _beamStage = 0
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict1, TokenDecoder.ChargeAnimName1, 2)
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict2, TokenDecoder.ChargeAnimName2, 2)
                 THelper.anim_stopPedAnim(user, TokenDecoder.ChargeAnimDict3, TokenDecoder.ChargeAnimName3, 2)
@@ -40,7 +40,7 @@ Partial Public Class PortalScript
                 StopParticleEffects()
                 THelper.play3DSound(ReticleTextureDictionary + TokenDecoder.ChargeReleaseSound + _trainLabel, user, False, 1, 150, False, False)
 
-                If _chargeSound4 IsNot Nothing Then _chargeSound4.stopPlay(True)
+                If _beamSound IsNot Nothing Then _beamSound.stopPlay(True)
             End If
         End Sub
 

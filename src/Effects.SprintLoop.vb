@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                         ' An empty name means no start clip is chosen yet, so the choice runs once
                         ' per sprint start and is cleared on the loop path.
                         If _sprintStartAnim = "" Then
-                            If FallDistance > 130 AndAlso canGrabEnt() Then
+                            If _smoothedSpeed > 130 AndAlso canGrabEnt() Then
                                 THelper.addExplosion(user.Position + Vector3.WorldDown * 30.0F, THelper.TExplosionType.Bullet, 1, 0, False, True, Nothing)
                                 _sprintStartDict = TokenDecoder.HeavyStartDict
                                 _sprintStartAnim = TokenDecoder.HeavyStartAnim
@@ -177,7 +177,7 @@ Partial Public Class PortalScript
 
         Public Function inIdleAnims() As Boolean
             Return canGrabEnt() AndAlso Not bJumping AndAlso Not bWasChargingJump AndAlso
-            Not shouldSprint() AndAlso LiftStage = 0
+            Not shouldSprint() AndAlso _jumpAnimStage = 0
         End Function
 
         Public Function attackInProgress() As Boolean
@@ -186,15 +186,15 @@ Partial Public Class PortalScript
             liftThrown.IsThrowing() OrElse
             Not _meleeAttack Is Nothing OrElse
             _liftStatus > 0 OrElse
-            _grabState > 0 OrElse
-            _phase > 0 OrElse
-            _chargeLevel > 0 OrElse
+            _poleGrabStage > 0 OrElse
+            _dronePhase > 0 OrElse
+            _beamStage > 0 OrElse
             ShootState > 0 OrElse
             _animStage > 0 OrElse
             _stage > 0 OrElse
             _stoneAttackStage > 0 OrElse
-            _pendingAnimStop > 0 OrElse
-            _attackState > 0 OrElse
+            _soulStage > 0 OrElse
+            _blackHoleStage > 0 OrElse
             grabEntWithMind_step > 2 OrElse
             TargetState > 0
             ' This caches the result, so the call has a side effect.

@@ -48,7 +48,7 @@ Partial Public Class PortalScript
         Dim _specialChargeStartTime As Date
         Public bChargingSpecialAttack As Boolean
         Dim _specialChargePending As Boolean
-        Dim PanicLevel As Double
+        Dim _specialForceCoef As Double
         Dim _chargeReady As Boolean
         Public specialAttack As SpecialAttackType
         ''' <summary>
@@ -57,18 +57,18 @@ Partial Public Class PortalScript
         ''' </summary>
         Dim _chargeDurationMs As Short
         Public timerSpecialAttackDown As Date
-        Dim _grabbedProp As Prop
+        Dim _poleTarget As Prop
         ''' <summary>
         ''' Byte step fields hold 0 to 255 and start at 0, so step 0 is where every new instance
         ''' begins. Stepping below 0 or past 255 does not fit the type.
         ''' </summary>
-        Dim _grabState As Byte
-        Dim _grabbedProp2 As Prop
+        Dim _poleGrabStage As Byte
+        Dim _heldPole As Prop
         Dim _attachOffset As Vector3
         Dim _weaponHash As Integer
         Dim _spawnedVehicle As Vehicle
         Dim _isLifting As Boolean
-        Dim _phase As Byte
+        Dim _dronePhase As Byte
         Dim _phaseStartTime As Date
         Dim _aimDirection As Vector3
         Dim _aimOffset As Vector3
@@ -83,26 +83,26 @@ Partial Public Class PortalScript
         Public protectedEntities As List(Of Entity)
         Public portalsList As List(Of TPortal)
         Dim _stage As Byte
-        Dim _stageStartTime4 As Date
-        Dim _anchorPosition As Vector3
-        Dim _startPosition As Vector3
-        Dim _middlePosition As Vector3
-        Dim _endPosition As Vector3
-        Dim _effectHandles3 As List(Of Integer)
+        Dim _portalStageTime As Date
+        Dim _portalIniPos As Vector3
+        Dim _portalFacing As Vector3
+        Dim _portalDestPos As Vector3
+        Dim _portalDestDir As Vector3
+        Dim _portalTrailFx As List(Of Integer)
         Dim _currentPortal As TPortal
-        Dim _isCancelled As Boolean
+        Dim _instantPortal As Boolean
         Dim FleeStage As Byte
         Dim FocusPed As Ped
         Dim _focusStartTime As Date
         Dim LastCheckTime As Date
         Dim _camera As Camera
-        Dim ManagedPeds As List(Of Ped)
-        Dim FleeingPeds As List(Of Ped)
+        Dim _sparedPeds As List(Of Ped)
+        Dim _snapVictims As List(Of Ped)
         Dim Agents As List(Of PedAgent)
         Dim TimeCycleStrength As Double
         Dim _timeCycleActive As Boolean
         Public massKill_keepTasks As Boolean
-        Dim TrackedEntities As List(Of Entity)
+        Dim _hiddenEntities As List(Of Entity)
         Dim FleeCooldown As Double
         Dim _fleeRadius As Double
         Dim TargetState As Byte
@@ -118,36 +118,36 @@ Partial Public Class PortalScript
         Dim _targetJustAcquired As Boolean
         Dim _liftStatus As Object
         Dim _heldEntity As Entity
-        Dim _stageStartTime2 As Date
-        Dim _hasLanded As Boolean
-        Dim _liftedEntity As Entity
+        Dim _liftStageTime As Date
+        Dim _slamMode As Boolean
+        Dim _throwTarget As Entity
         Dim _stoneAttackStage As Byte
         Dim _stoneAttackTime As Date
         Dim _targetStone As TStonePed
-        Dim _heldEntity2 As Entity
-        Dim _lastAttackTime As Date
+        Dim _stoneVictim As Entity
+        Dim _stoneStartTime As Date
         Dim _affectedHandles As List(Of Integer)
-        Dim _chargeSound2 As T3DSoundPlayer
+        Dim _stoneChargeSound As T3DSoundPlayer
         Dim _stoneTargets As List(Of TStonePed)
-        Dim _pendingAnimStop As Byte
-        Dim _animStopTime As Date
-        Dim _lastUpdateTime As Date
-        Dim _lastEffectTime As Date
-        Dim _heldEntity3 As Entity
+        Dim _soulStage As Byte
+        Dim _soulStartTime As Date
+        Dim _lastSoulDamageTime As Date
+        Dim _lastSoulPartTime As Date
+        Dim _soulVictim As Entity
         Dim _lastSoundTime As Date
-        Dim _chargeSound As T3DSoundPlayer
+        Dim _soulSound As T3DSoundPlayer
         Dim _handEffects As List(Of HandPowerEffect)
         Dim _nearbyPeds As List(Of Ped)
         Dim _lastScanTime As Date
         Dim _slowMoActive As Boolean
-        Dim _attackState As Byte
+        Dim _blackHoleStage As Byte
         Dim _attackStateTime As Date
-        Dim _attackTarget As Entity
+        Dim _blackHoleTarget As Entity
         Dim _blackHoleStartTime As Date
-        Dim _chargeSound3 As T3DSoundPlayer
+        Dim _blackHoleSound As T3DSoundPlayer
         Dim _activeBlackHole As TBlackHole
         Public blackHoles As List(Of TBlackHole)
-        Dim _throwTimer As Byte
+        Dim _freezeStage As Byte
         Dim _stateChangedAt As Date
         Dim _stateCheckedAt As Date
         Dim _pulledEntities As List(Of Entity)
@@ -217,12 +217,12 @@ Partial Public Class PortalScript
         Dim _previousTarget As Entity
         Dim _chargeLevel3 As Double
         Dim _shockWaveStrength As Double
-        Dim _chargeLevel As Byte
+        Dim _beamStage As Byte
         Dim _chargeLevelTime As Date
-        Dim _chargeSound4 As T3DSoundPlayer
+        Dim _beamSound As T3DSoundPlayer
         Dim _explosionPending As Boolean
         Dim _lastRaycastTime As Date
-        Dim _effectHandles2 As List(Of Integer)
+        Dim _handBeamFx As List(Of Integer)
         Dim _handProp As Prop
         Public handOffset As Vector3
         Public handOffsetCoef As Double
@@ -250,12 +250,12 @@ Partial Public Class PortalScript
         Public grabEntWithMindTarget As Entity
         Public grabEntWithMind_step As Byte
         Dim _stageStartTime3 As Date
-        Dim _chargeSound5 As T3DSoundPlayer
+        Dim _grabSound As T3DSoundPlayer
         Dim _animStopPending As Boolean
         Dim _isFalling As Boolean
-        Dim FallDistance As Double
-        Dim LeftBoneLost As Boolean
-        Dim RightBoneLost As Boolean
+        Dim _smoothedSpeed As Double
+        Dim _rightFootLifted As Boolean
+        Dim _leftFootLifted As Boolean
         Dim _boneCheckTime As Date
         Dim _lastFallTime As Date
         Dim IsAttackPending As Boolean
@@ -263,7 +263,7 @@ Partial Public Class PortalScript
         Dim LandingPending As Boolean
         Dim KeepUpright As Boolean
         Dim LastCheckTime2 As Date
-        Dim LiftStage As Byte
+        Dim _jumpAnimStage As Byte
         Dim LastSprintStopTime As Date
         Dim LastSprintTime As Date
         Dim IsHighFall As Boolean
@@ -324,7 +324,7 @@ Partial Public Class PortalScript
         ''' </summary>
         Dim _glowColor As System.Drawing.Color
         Public bWasChargingJump As Boolean
-        Dim _chargeSound6 As T3DSoundPlayer
+        Dim _jumpChargeSound As T3DSoundPlayer
         Public bIgnoreNextJumpCall As Boolean
         Public bJumping As Boolean
 
@@ -354,7 +354,7 @@ Partial Public Class PortalScript
         Dim CameraShakeDone As Boolean
         Dim ThresholdMs As Double
         Dim AttackState As Byte
-        Dim _lastFallSpeed As Double
+        Dim _peakVerticalSpeed As Double
         Dim _lastJumpTime As Date
         Dim _impactTime As Date
         Dim _groundTarget As Vector3

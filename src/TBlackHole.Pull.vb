@@ -127,7 +127,7 @@ Partial Public Class PortalScript
                 ' The player and peds with MaxHealth of 300 or more are not hidden; they are
                 ' ragdolled and shot, and pulling goes on.
                 If Not (THelper.entityIs(victim, Game.Player.Character) OrElse (THelper.isPed(victim) AndAlso victim.MaxHealth >= 300)) Then
-                    PortalScript.HideEntity(victim, _script.TrackedEntities)
+                    PortalScript.HideEntity(victim, _script._hiddenEntities)
                 Else
                     If THelper.isPed(victim) Then
                         THelper.setPedToRagdoll(CType(victim, Ped), 1000, 1000, 0, True, True, False)
