@@ -4,7 +4,7 @@
 Public Module TokenDecoder
 
 #Region "Joins"
-    ' Main menu (PortalScript.3 adds, PortalScript.5 compares): the Enabled item, the suits item (added only when
+    ' Main menu (PortalScript.Initialize adds, PortalScript.MenuKeys compares): the Enabled item, the suits item (added only when
     ' _isPlayerInTrain), then the seven items in the order they are compared. ItemSettingsMenu is compared but
     ' no item adds it; ItemMainHeader needs none (selecting it does nothing).
     Public Const ItemEnabled As String = EnabledItemKey
@@ -17,7 +17,7 @@ Public Module TokenDecoder
     Public Const ItemReleaseKillers As String = MainItem6Key
     Public Const ItemShowInfo As String = MainItem7Key
 
-    ' Settings menu (PortalScript.3 adds, PortalScript.5 compares): paired by the value each item shows, the
+    ' Settings menu (PortalScript.Initialize adds, PortalScript.MenuKeys compares): paired by the value each item shows, the
     ' remaining empty items by position (hotkey editor first, back last).
     Public Const ItemHotkeysMenu As String = SettingsItem1Key
     Public Const ItemSoundMethod As String = SoundMethodItemKey
@@ -37,8 +37,8 @@ Public Module TokenDecoder
     Public Const ItemCouple As String = SaveItemKey
     Public Const ItemSettingsBack As String = ResetItemKey
 
-    ' Suits, allies, enemies and killers menus: entry prefixes and back items added (PortalScript.3) and
-    ' compared (PortalScript.5).
+    ' Suits, allies, enemies and killers menus: entry prefixes and back items added (PortalScript.Initialize) and
+    ' compared (PortalScript.MenuKeys).
     Public Const ActorItemPrefix As String = AimItemPrefix
     Public Const ItemActorsBack As String = AimBackKey
     Public Const AllyItemPrefix As String = CacheItemPrefix
@@ -52,8 +52,8 @@ Public Module TokenDecoder
     Public Const ToggleItemKey As String = ToggleItemName
     Public Const CloseItemKey As String = CloseItemName
 
-    ' Settings ini: each value written by the settings menu (PortalScript.5, .7) under the section and key it is
-    ' read back from at load (PortalScript.3).
+    ' Settings ini: each value written by the settings menu (PortalScript.MenuKeys, .RedSky) under the section and key it is
+    ' read back from at load (PortalScript.Initialize).
     Public Const FreezeSection As String = FrozenSection
     Public Const FreezeKey As String = FrozenKey
     Public Const HudSection As String = ShowHudSection
@@ -74,7 +74,7 @@ Public Module TokenDecoder
     Public Const PowerSection As String = GlovePowerSection
     Public Const PowerKey As String = GlovePowerKey
 
-    ' Camera ini (PortalScript.8): the camera preset written and read; the wheel distance saved under one key
+    ' Camera ini (PortalScript.Targeting): the camera preset written and read; the wheel distance saved under one key
     ' whichever way the wheel turns, and read back under the speed's name.
     Public Const CamModeWriteSection As String = CamModeReadSection
     Public Const CamModeWriteKey As String = CamModeReadKey
@@ -83,7 +83,7 @@ Public Module TokenDecoder
     Public Const CamSpeedSection As String = CamDistDecSection
     Public Const CamSpeedKey As String = CamDistDecKey
 
-    ' Keys ini (PortalScript.2): the open command is cleared where it is read.
+    ' Keys ini (PortalScript.Refresh): the open command is cleared where it is read.
     Public Const ResetSection As String = CommandSection
     Public Const ResetKey As String = CommandKey
 
