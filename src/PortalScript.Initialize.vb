@@ -30,53 +30,53 @@ Partial Public Class PortalScript
             _isDerailed = False
             ' Now.Millisecond only ranges from 0 to 999, so there are at most 1000 distinct seeds.
             _random = New System.Random(Now.Millisecond)
-            _routeState = New IniFile(TokenDecoder.KeysIniPath)
+            _keysIni = New IniFile(TokenDecoder.KeysIniPath)
             ' The current binding is passed as the default, so a missing entry keeps the existing
             ' hotkey.
-            _nextHotkey = _routeState.ReadKeys(TokenDecoder.NextHotkeySection, TokenDecoder.NextHotkeyKey, _nextHotkey, True)
-            _hotkeyModifier = _routeState.ReadKeys(TokenDecoder.PreviousHotkeySection, TokenDecoder.PreviousHotkeyKey, _hotkeyModifier, True)
+            _menuKey = _keysIni.ReadKeys(TokenDecoder.NextHotkeySection, TokenDecoder.NextHotkeyKey, _menuKey, True)
+            _menuKeyModifier = _keysIni.ReadKeys(TokenDecoder.PreviousHotkeySection, TokenDecoder.PreviousHotkeyKey, _menuKeyModifier, True)
             ' This overwrites the file in the scripts folder named after this script with
             ' _settingsPath on every load.
             writer = New StreamWriter(TokenDecoder.ScriptsFolder & THelper.getScriptname() & TokenDecoder.PathFileExtension)
             writer.Write(_settingsPath)
             writer.Close()
             writer.Dispose()
-            _configFile = New IniFile("")
-            _configFile.ReadString(TokenDecoder.VersionSection, TokenDecoder.VersionKey, TokenDecoder.VersionDefault, True)
-            THelper.setScreenHeightCoef(_configFile.ReadDouble(TokenDecoder.ScreenHeightSection, TokenDecoder.ScreenHeightKey, THelper.getScreenHeightCoef(), True))
-            THelper.setScreenWidthCoef(_configFile.ReadDouble(TokenDecoder.ScreenWidthSection, TokenDecoder.ScreenWidthKey, THelper.getScreenwidthCoef(), True))
+            _settingsIni = New IniFile("")
+            _settingsIni.ReadString(TokenDecoder.VersionSection, TokenDecoder.VersionKey, TokenDecoder.VersionDefault, True)
+            THelper.setScreenHeightCoef(_settingsIni.ReadDouble(TokenDecoder.ScreenHeightSection, TokenDecoder.ScreenHeightKey, THelper.getScreenHeightCoef(), True))
+            THelper.setScreenWidthCoef(_settingsIni.ReadDouble(TokenDecoder.ScreenWidthSection, TokenDecoder.ScreenWidthKey, THelper.getScreenwidthCoef(), True))
             ' Only the exact text "1" counts as on. A missing key falls back to "0", so the custom
             ' screen coefficient stays off.
-            THelper.setbUseCustomScreenCoef(_configFile.ReadString(TokenDecoder.CustomScreenSection, TokenDecoder.CustomScreenKey, "0", True) = "1")
+            THelper.setbUseCustomScreenCoef(_settingsIni.ReadString(TokenDecoder.CustomScreenSection, TokenDecoder.CustomScreenKey, "0", True) = "1")
             ' A missing key falls back to "1", so the script is enabled. Any other text, such as
             ' "true", counts as off.
-            _isEnabled = _configFile.ReadString(TokenDecoder.EnabledSection, TokenDecoder.EnabledKey, "1", True) = "1"
-            _derailChance = _configFile.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _derailChance, True)
-            MainEntity = New ControlSettings(_settingsPath & _playerName, False)
+            _isEnabled = _settingsIni.ReadString(TokenDecoder.EnabledSection, TokenDecoder.EnabledKey, "1", True) = "1"
+            _derailChance = _settingsIni.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _derailChance, True)
+            MainMenu = New ControlSettings(_settingsPath & _playerName, False)
             ' CStr on a Boolean gives "True" or "False", and that is the text this item shows.
-            MainEntity.AddItem(TokenDecoder.EnabledItemKey, TokenDecoder.EnabledItemText, CStr(_isEnabled), -1)
+            MainMenu.AddItem(TokenDecoder.EnabledItemKey, TokenDecoder.EnabledItemText, CStr(_isEnabled), -1)
             flag = _isPlayerInTrain
             ' This item exists only when _isPlayerInTrain is set, so the indexes of the items
             ' below it shift by one.
-            If flag Then MainEntity.AddItem(TokenDecoder.TrainItemKey, TokenDecoder.TrainItemText, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem1Key, TokenDecoder.MainItem1Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem2Key, TokenDecoder.MainItem2Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem3Key, TokenDecoder.MainItem3Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem4Key, TokenDecoder.MainItem4Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem5Key, TokenDecoder.MainItem5Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.MainItem6Key, TokenDecoder.MainItem6Text, "", -1).textColor = MainEntity.AccentColor
-            MainEntity.AddItem(TokenDecoder.MainItem7Key, TokenDecoder.MainItem7Text, "", -1)
-            MainEntity.AddItem(TokenDecoder.ItemSettingsMenu, TokenDecoder.SettingsMenuSuffix, "", -1)
+            If flag Then MainMenu.AddItem(TokenDecoder.TrainItemKey, TokenDecoder.TrainItemText, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem1Key, TokenDecoder.MainItem1Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem2Key, TokenDecoder.MainItem2Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem3Key, TokenDecoder.MainItem3Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem4Key, TokenDecoder.MainItem4Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem5Key, TokenDecoder.MainItem5Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.MainItem6Key, TokenDecoder.MainItem6Text, "", -1).textColor = MainMenu.AccentColor
+            MainMenu.AddItem(TokenDecoder.MainItem7Key, TokenDecoder.MainItem7Text, "", -1)
+            MainMenu.AddItem(TokenDecoder.ItemSettingsMenu, TokenDecoder.SettingsMenuSuffix, "", -1)
             flag = _isPlayerInTrain
             ' When this branch is skipped, the four submenu fields keep whatever they held before,
             ' and those values are still added to _cameraController.Menus further down.
             If flag Then
                 _signalState = New GameData()
                 _signalState.Load(ReticleTextureDictionary & TokenDecoder.DataFileSuffix, TokenDecoder.DataRootNode)
-                _aimMenu = New ControlSettings(TokenDecoder.AimMenuTitle, False)
-                _cacheHandle = New ControlSettings(TokenDecoder.CacheMenuTitle, False)
-                _extraEntity = New ControlSettings(TokenDecoder.ExtraMenuTitle, False)
-                _logHandle = New ControlSettings(TokenDecoder.LogMenuTitle, False)
+                _suitsMenu = New ControlSettings(TokenDecoder.AimMenuTitle, False)
+                _alliesMenu = New ControlSettings(TokenDecoder.CacheMenuTitle, False)
+                _enemiesMenu = New ControlSettings(TokenDecoder.ExtraMenuTitle, False)
+                _killersMenu = New ControlSettings(TokenDecoder.LogMenuTitle, False)
                 ' One ActorStats object is shared by the four items built for each entry, so a
                 ' change made through one menu is seen by the other three.
                 For Each entry In _signalState.Entries
@@ -85,70 +85,70 @@ Partial Public Class PortalScript
                     ' duplicate entries repeat that first number. For example, a second copy of
                     ' entry 1 is also labelled "1 - …". It also scans the list for each item, so
                     ' the cost grows with the square of the entry count.
-                    _aimMenu.AddItem(TokenDecoder.AimItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _cacheHandle.AddItem(TokenDecoder.CacheItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _extraEntity.AddItem(TokenDecoder.ExtraItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _logHandle.AddItem(TokenDecoder.LogItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _suitsMenu.AddItem(TokenDecoder.AimItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _alliesMenu.AddItem(TokenDecoder.CacheItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _enemiesMenu.AddItem(TokenDecoder.ExtraItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _killersMenu.AddItem(TokenDecoder.LogItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
                 Next
                 ' The back item is added after the loop so it always comes last, below every
                 ' entry.
-                _aimMenu.AddItem(TokenDecoder.AimBackKey, TokenDecoder.AimBackText, "", -1)
-                _aimMenu.ParentMenu = MainEntity
-                _cacheHandle.AddItem(TokenDecoder.CacheBackKey, TokenDecoder.CacheBackText, "", -1)
-                _cacheHandle.ParentMenu = MainEntity
-                _extraEntity.AddItem(TokenDecoder.ExtraBackKey, TokenDecoder.ExtraBackText, "", -1)
-                _extraEntity.ParentMenu = MainEntity
-                _logHandle.AddItem(TokenDecoder.LogBackKey, TokenDecoder.LogBackText, "", -1)
-                _logHandle.ParentMenu = MainEntity
+                _suitsMenu.AddItem(TokenDecoder.AimBackKey, TokenDecoder.AimBackText, "", -1)
+                _suitsMenu.ParentMenu = MainMenu
+                _alliesMenu.AddItem(TokenDecoder.CacheBackKey, TokenDecoder.CacheBackText, "", -1)
+                _alliesMenu.ParentMenu = MainMenu
+                _enemiesMenu.AddItem(TokenDecoder.ExtraBackKey, TokenDecoder.ExtraBackText, "", -1)
+                _enemiesMenu.ParentMenu = MainMenu
+                _killersMenu.AddItem(TokenDecoder.LogBackKey, TokenDecoder.LogBackText, "", -1)
+                _killersMenu.ParentMenu = MainMenu
             End If
             ' Each option uses its current field value as the default, so a missing key keeps the
             ' field's initial value. These reads must come before the settings menu below, which
             ' copies the values into its items as text.
-            _isFrozen = _configFile.ReadBool(TokenDecoder.FrozenSection, TokenDecoder.FrozenKey, _isFrozen, True)
-            _cameraMode = _configFile.ReadInt(TokenDecoder.SpawnLimitSection, TokenDecoder.SpawnLimitKey, _cameraMode, True)
-            _aimDistance = _configFile.ReadDouble(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, _aimDistance, True)
-            _aimHeightScale = _configFile.ReadDouble(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, _aimHeightScale, True)
-            _showHud = _configFile.ReadBool(TokenDecoder.ShowHudSection, TokenDecoder.ShowHudKey, _showHud, True)
-            _hotkeysEnabled = _configFile.ReadBool(TokenDecoder.HotkeysEnabledSection, TokenDecoder.HotkeysEnabledKey, _hotkeysEnabled, True)
-            _autoSpawn = _configFile.ReadBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn, True)
-            _doubleTapArmed = _configFile.ReadBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed, True)
-            _throttleStep = _configFile.ReadDouble(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, _throttleStep, True)
-            _recoverStep = _configFile.ReadDouble(TokenDecoder.ThrottleLimitSection, TokenDecoder.ThrottleLimitKey, _recoverStep, True)
-            _isReversing = _configFile.ReadBool(TokenDecoder.ReversingSection, TokenDecoder.ReversingKey, _isReversing, True)
-            _massKillEnabled = _configFile.ReadBool(TokenDecoder.AutoBrakeSection, TokenDecoder.AutoBrakeKey, _massKillEnabled, True)
-            _doorsLocked = _configFile.ReadBool(TokenDecoder.DoorsLockedSection, TokenDecoder.DoorsLockedKey, _doorsLocked, True)
-            _horn = _configFile.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _horn, True)
-            BackupHandle = New ControlSettings(_settingsPath & TokenDecoder.SettingsMenuSuffix, False)
-            BackupHandle.AddItem(TokenDecoder.SettingsItem1Key, TokenDecoder.SettingsItem1Text, "", -1)
-            BackupHandle.AddItem(TokenDecoder.SoundMethodItemKey, TokenDecoder.SoundMethodItemText, THelper.getPlaysoundMethodStr(), -1)
+            _isFrozen = _settingsIni.ReadBool(TokenDecoder.FrozenSection, TokenDecoder.FrozenKey, _isFrozen, True)
+            _cameraMode = _settingsIni.ReadInt(TokenDecoder.SpawnLimitSection, TokenDecoder.SpawnLimitKey, _cameraMode, True)
+            _aimDistance = _settingsIni.ReadDouble(TokenDecoder.AimDistanceSection, TokenDecoder.AimDistanceKey, _aimDistance, True)
+            _aimHeightScale = _settingsIni.ReadDouble(TokenDecoder.AimHeightSection, TokenDecoder.AimHeightKey, _aimHeightScale, True)
+            _showHud = _settingsIni.ReadBool(TokenDecoder.ShowHudSection, TokenDecoder.ShowHudKey, _showHud, True)
+            _hotkeysEnabled = _settingsIni.ReadBool(TokenDecoder.HotkeysEnabledSection, TokenDecoder.HotkeysEnabledKey, _hotkeysEnabled, True)
+            _autoSpawn = _settingsIni.ReadBool(TokenDecoder.AutoSpawnSection, TokenDecoder.AutoSpawnKey, _autoSpawn, True)
+            _doubleTapArmed = _settingsIni.ReadBool(TokenDecoder.DoubleTapSection, TokenDecoder.DoubleTapKey, _doubleTapArmed, True)
+            _throttleStep = _settingsIni.ReadDouble(TokenDecoder.ThrottleStepSection, TokenDecoder.ThrottleStepKey, _throttleStep, True)
+            _recoverStep = _settingsIni.ReadDouble(TokenDecoder.ThrottleLimitSection, TokenDecoder.ThrottleLimitKey, _recoverStep, True)
+            _isReversing = _settingsIni.ReadBool(TokenDecoder.ReversingSection, TokenDecoder.ReversingKey, _isReversing, True)
+            _massKillEnabled = _settingsIni.ReadBool(TokenDecoder.AutoBrakeSection, TokenDecoder.AutoBrakeKey, _massKillEnabled, True)
+            _doorsLocked = _settingsIni.ReadBool(TokenDecoder.DoorsLockedSection, TokenDecoder.DoorsLockedKey, _doorsLocked, True)
+            _horn = _settingsIni.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _horn, True)
+            SettingsMenu = New ControlSettings(_settingsPath & TokenDecoder.SettingsMenuSuffix, False)
+            SettingsMenu.AddItem(TokenDecoder.SettingsItem1Key, TokenDecoder.SettingsItem1Text, "", -1)
+            SettingsMenu.AddItem(TokenDecoder.SoundMethodItemKey, TokenDecoder.SoundMethodItemText, THelper.getPlaysoundMethodStr(), -1)
             ' The status text is captured once, here. It does not follow later changes unless the
             ' item is updated elsewhere.
-            BackupHandle.AddItem(TokenDecoder.StatusItemKey, TokenDecoder.StatusItemText, GetStatusText(), -1)
-            BackupHandle.AddItem(TokenDecoder.AimDistanceItemKey, TokenDecoder.AimDistanceItemText, CStr(_aimDistance), -1)
-            BackupHandle.AddItem(TokenDecoder.AimHeightItemKey, TokenDecoder.AimHeightItemText, CStr(_aimHeightScale), -1)
-            BackupHandle.AddItem(TokenDecoder.FrozenItemKey, TokenDecoder.FrozenItemText, CStr(_isFrozen), -1)
-            BackupHandle.AddItem(TokenDecoder.ShowHudItemKey, TokenDecoder.ShowHudItemText, CStr(_showHud), -1)
-            BackupHandle.AddItem(TokenDecoder.HotkeysEnabledItemKey, TokenDecoder.HotkeysEnabledItemText, CStr(_hotkeysEnabled), -1)
-            BackupHandle.AddItem(TokenDecoder.AutoSpawnItemKey, TokenDecoder.AutoSpawnItemText, CStr(_autoSpawn), -1)
-            BackupHandle.AddItem(TokenDecoder.DoubleTapItemKey, TokenDecoder.DoubleTapItemText, CStr(_doubleTapArmed), -1)
-            BackupHandle.AddItem(TokenDecoder.ThrottleStepItemKey, TokenDecoder.ThrottleStepItemText, CStr(_throttleStep), -1)
-            BackupHandle.AddItem(TokenDecoder.ThrottleLimitItemKey, TokenDecoder.ThrottleLimitItemText, CStr(_recoverStep), -1)
-            BackupHandle.AddItem(TokenDecoder.ReversingItemKey, TokenDecoder.ReversingItemText, CStr(_isReversing), -1)
-            BackupHandle.AddItem(TokenDecoder.AutoBrakeItemKey, TokenDecoder.AutoBrakeItemText, CStr(_massKillEnabled), -1)
-            BackupHandle.AddItem(TokenDecoder.DoorsLockedItemKey, TokenDecoder.DoorsLockedItemText, CStr(_doorsLocked), -1)
-            BackupHandle.AddItem(TokenDecoder.SaveItemKey, TokenDecoder.SaveItemText, "", -1)
-            BackupHandle.AddItem(TokenDecoder.ResetItemKey, TokenDecoder.ResetItemText, "", -1)
-            BackupHandle.ParentMenu = MainEntity
+            SettingsMenu.AddItem(TokenDecoder.StatusItemKey, TokenDecoder.StatusItemText, GetStatusText(), -1)
+            SettingsMenu.AddItem(TokenDecoder.AimDistanceItemKey, TokenDecoder.AimDistanceItemText, CStr(_aimDistance), -1)
+            SettingsMenu.AddItem(TokenDecoder.AimHeightItemKey, TokenDecoder.AimHeightItemText, CStr(_aimHeightScale), -1)
+            SettingsMenu.AddItem(TokenDecoder.FrozenItemKey, TokenDecoder.FrozenItemText, CStr(_isFrozen), -1)
+            SettingsMenu.AddItem(TokenDecoder.ShowHudItemKey, TokenDecoder.ShowHudItemText, CStr(_showHud), -1)
+            SettingsMenu.AddItem(TokenDecoder.HotkeysEnabledItemKey, TokenDecoder.HotkeysEnabledItemText, CStr(_hotkeysEnabled), -1)
+            SettingsMenu.AddItem(TokenDecoder.AutoSpawnItemKey, TokenDecoder.AutoSpawnItemText, CStr(_autoSpawn), -1)
+            SettingsMenu.AddItem(TokenDecoder.DoubleTapItemKey, TokenDecoder.DoubleTapItemText, CStr(_doubleTapArmed), -1)
+            SettingsMenu.AddItem(TokenDecoder.ThrottleStepItemKey, TokenDecoder.ThrottleStepItemText, CStr(_throttleStep), -1)
+            SettingsMenu.AddItem(TokenDecoder.ThrottleLimitItemKey, TokenDecoder.ThrottleLimitItemText, CStr(_recoverStep), -1)
+            SettingsMenu.AddItem(TokenDecoder.ReversingItemKey, TokenDecoder.ReversingItemText, CStr(_isReversing), -1)
+            SettingsMenu.AddItem(TokenDecoder.AutoBrakeItemKey, TokenDecoder.AutoBrakeItemText, CStr(_massKillEnabled), -1)
+            SettingsMenu.AddItem(TokenDecoder.DoorsLockedItemKey, TokenDecoder.DoorsLockedItemText, CStr(_doorsLocked), -1)
+            SettingsMenu.AddItem(TokenDecoder.SaveItemKey, TokenDecoder.SaveItemText, "", -1)
+            SettingsMenu.AddItem(TokenDecoder.ResetItemKey, TokenDecoder.ResetItemText, "", -1)
+            SettingsMenu.ParentMenu = MainMenu
             LoadParticleEffect()
             SyncSecondaryEntity()
             ' The lamp-pole models that can be used as weapons.
             FillCarriageIds()
-            _trainSpeedLabel = _configFile.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _trainSpeedLabel, True)
-            _maxSpeed2 = _configFile.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _maxSpeed2, True)
+            _trainSpeedLabel = _settingsIni.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _trainSpeedLabel, True)
+            _maxSpeed2 = _settingsIni.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _maxSpeed2, True)
             _derailTrain = New THelper.TDerailTrain()
             ' The integer from the file is converted to SpecialAttackType with no range check. A
             ' number that matches no named member is still stored.
-            _glovePower = CType(_configFile.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
+            _glovePower = CType(_settingsIni.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
             ' Model hashes are signed 32-bit values, which is why some of them are negative.
             _trainModels.Add(New Model(736590427))
             _carModels.Add(New Model(1835700637))
@@ -240,33 +240,33 @@ Partial Public Class PortalScript
             _infoDisplay.addInfo(TokenDecoder.InfoLine78)
             _infoDisplay.addInfo(TokenDecoder.InfoLine79)
             ' Each hotkey pairs a keyboard control with a controller button as its defaults.
-            ' Passing _configFile to each one lets its binding come from the settings file.
+            ' Passing _settingsIni to each one lets its binding come from the settings file.
             _hotkeys = New THelper.THotkeySystem(TokenDecoder.HotkeySystemName)
-            _throttleUpKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _configFile, "")
-            _throttleDownKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _configFile, "")
-            _brakeKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _configFile, "")
-            _reverseKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _configFile, "")
+            _throttleUpKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _settingsIni, "")
+            _throttleDownKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _settingsIni, "")
+            _brakeKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _settingsIni, "")
+            _reverseKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _settingsIni, "")
             ' This is the only hotkey given a non-empty final argument.
-            _aimKey = _hotkeys.addHotkey(TokenDecoder.AimHotkey, THelper.controls.INPUT_AIM, THelper.controllerControls.button_l_trigger, _configFile, "Aim")
-            _jumpKey = _hotkeys.addHotkey(TokenDecoder.JumpHotkey, THelper.controls.INPUT_JUMP, THelper.controllerControls.button_x, _configFile, "")
-            _attackKey = _hotkeys.addHotkey(TokenDecoder.AttackHotkey, THelper.controls.INPUT_RELOAD, THelper.controllerControls.button_r_shoulder, _configFile, "")
-            _cameraKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _configFile, "")
-            _contextKey = _hotkeys.addHotkey(TokenDecoder.ContextHotkey, THelper.controls.INPUT_CONTEXT, THelper.controllerControls.button_l_shoulder, _configFile, "")
-            _speedKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _configFile, "")
-            _grabKey = _hotkeys.addHotkey(TokenDecoder.GrabHotkey, THelper.controls.INPUT_COVER, THelper.controllerControls.button_b, _configFile, "")
-            _pauseKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _configFile, "")
-            _resetKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _configFile, "")
+            _aimKey = _hotkeys.addHotkey(TokenDecoder.AimHotkey, THelper.controls.INPUT_AIM, THelper.controllerControls.button_l_trigger, _settingsIni, "Aim")
+            _jumpKey = _hotkeys.addHotkey(TokenDecoder.JumpHotkey, THelper.controls.INPUT_JUMP, THelper.controllerControls.button_x, _settingsIni, "")
+            _attackKey = _hotkeys.addHotkey(TokenDecoder.AttackHotkey, THelper.controls.INPUT_RELOAD, THelper.controllerControls.button_r_shoulder, _settingsIni, "")
+            _cameraKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _settingsIni, "")
+            _contextKey = _hotkeys.addHotkey(TokenDecoder.ContextHotkey, THelper.controls.INPUT_CONTEXT, THelper.controllerControls.button_l_shoulder, _settingsIni, "")
+            _speedKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _settingsIni, "")
+            _grabKey = _hotkeys.addHotkey(TokenDecoder.GrabHotkey, THelper.controls.INPUT_COVER, THelper.controllerControls.button_b, _settingsIni, "")
+            _pauseKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _settingsIni, "")
+            _resetKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _settingsIni, "")
             _cameraController = New CameraController()
             _cameraController.Caption = _settingsPath
             _cameraController.Width = 200
             _cameraController.Subtitle = TokenDecoder.ControllerSubtitle
             ' All menus are registered before Initialize is called on the next lines.
-            _cameraController.Menus.Add(BackupHandle)
-            _cameraController.Menus.Add(_aimMenu)
-            _cameraController.Menus.Add(_cacheHandle)
-            _cameraController.Menus.Add(_extraEntity)
-            _cameraController.Menus.Add(_logHandle)
-            _cameraController.Menus.Add(MainEntity)
+            _cameraController.Menus.Add(SettingsMenu)
+            _cameraController.Menus.Add(_suitsMenu)
+            _cameraController.Menus.Add(_alliesMenu)
+            _cameraController.Menus.Add(_enemiesMenu)
+            _cameraController.Menus.Add(_killersMenu)
+            _cameraController.Menus.Add(MainMenu)
             _cameraController.Initialize()
             ' MethodBase.GetCurrentMethod().ToString() describes this method by its return type,
             ' name and parameters. The comparison ignores case and surrounding spaces. Renaming

@@ -14,15 +14,15 @@ Partial Public Class PortalScript
     End Sub
 
     Private Sub ReleaseEntities()
-        ' BackupHandle and _aimMenu may be Nothing; they are then skipped.
-        If BackupHandle IsNot Nothing Then BackupHandle.Release()
-        If _aimMenu IsNot Nothing Then _aimMenu.Release()
+        ' SettingsMenu and _suitsMenu may be Nothing; they are then skipped.
+        If SettingsMenu IsNot Nothing Then SettingsMenu.Release()
+        If _suitsMenu IsNot Nothing Then _suitsMenu.Release()
         ' Unlike the two above, these four are released unchecked, so each must be assigned before
         ' this runs.
-        _cacheHandle.Release()
-        _extraEntity.Release()
-        _logHandle.Release()
-        MainEntity.Release()
+        _alliesMenu.Release()
+        _enemiesMenu.Release()
+        _killersMenu.Release()
+        MainMenu.Release()
     End Sub
 
 End Class

@@ -16,7 +16,7 @@ Partial Public Class PortalScript
     Private Sub ToggleEnabled()
         _isEnabled = Not _isEnabled
         ' Saved on every toggle, so the state persists right away.
-        _configFile.WriteBool(TokenDecoder.SettingsSection, TokenDecoder.EnabledKey, _isEnabled)
+        _settingsIni.WriteBool(TokenDecoder.SettingsSection, TokenDecoder.EnabledKey, _isEnabled)
     End Sub
 
     Private Sub ScriptKeyDown(sender As Object, e As KeyEventArgs)
@@ -145,7 +145,7 @@ Partial Public Class PortalScript
         _glovePower = _carriageList.specialAttack
         THelper.HUD_selectedPower = CInt(_glovePower)
         ' Saved as the integer value, so the stored setting follows the enum's numbering.
-        _configFile.WriteRawValue(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_glovePower)))
+        _settingsIni.WriteRawValue(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_glovePower)))
     End Sub
 
 #End Region

@@ -14,22 +14,22 @@ Partial Public Class PortalScript
         Dim elapsed As TimeSpan = current.Subtract(_lastRefresh)
         If elapsed.TotalMilliseconds > 1000.0R Then
             _lastRefresh = Now
-            If _routeState.ReadString(TokenDecoder.CommandSection, TokenDecoder.CommandKey, "", True) = THelper.getScriptname() Then
-                _routeState.WriteRawValue(TokenDecoder.ResetSection, TokenDecoder.ResetKey, "")
+            If _keysIni.ReadString(TokenDecoder.CommandSection, TokenDecoder.CommandKey, "", True) = THelper.getScriptname() Then
+                _keysIni.WriteRawValue(TokenDecoder.ResetSection, TokenDecoder.ResetKey, "")
                 If Not Initialize() Then
                     Return
                 End If
-                ' BackupHandle, _aimMenu and MainEntity may be Nothing and are skipped. The next
+                ' SettingsMenu, _suitsMenu and MainMenu may be Nothing and are skipped. The next
                 ' three are reset unguarded, so they must be set before any matching command
                 ' arrives.
-                If BackupHandle IsNot Nothing Then BackupHandle.Reset()
-                If _aimMenu IsNot Nothing Then _aimMenu.Reset()
-                _cacheHandle.Reset()
-                _extraEntity.Reset()
-                _logHandle.Reset()
-                If MainEntity IsNot Nothing Then
-                    MainEntity.Reset()
-                    MainEntity.Apply()
+                If SettingsMenu IsNot Nothing Then SettingsMenu.Reset()
+                If _suitsMenu IsNot Nothing Then _suitsMenu.Reset()
+                _alliesMenu.Reset()
+                _enemiesMenu.Reset()
+                _killersMenu.Reset()
+                If MainMenu IsNot Nothing Then
+                    MainMenu.Reset()
+                    MainMenu.Apply()
                 End If
                 If _cameraController.Update() Then
                     Return

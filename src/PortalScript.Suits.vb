@@ -30,7 +30,7 @@ Partial Public Class PortalScript
                 ' passed to addThanos, which toggles it on or off.
                 If Not suitEnt Is Nothing Then
 
-                    For Each thstr As ControlSettings.ListItem In _aimMenu.Data.itens
+                    For Each thstr As ControlSettings.ListItem In _suitsMenu.Data.itens
                         If Not thstr.obj Is Nothing AndAlso DirectCast(thstr.obj, ActorStats).suit Is suitEnt Then  'verifica se o thanos desta lista está no suit
                             addThanos(DirectCast(thstr.obj, ActorStats))
                         End If
@@ -104,7 +104,7 @@ Partial Public Class PortalScript
 
                         If Not THelper.showMessage(TokenDecoder.SuitPromptStart & thanosEnt.suit.senhasuit & TokenDecoder.SuitPromptEnd, _settingsPath, True, "Ok", True) Then
 
-                            _aimMenu.LastInputTime = Now
+                            _suitsMenu.LastInputTime = Now
 
                             Return
 
@@ -142,7 +142,7 @@ Partial Public Class PortalScript
 
                     GTA.Script.Wait(1000)
 
-                    _aimMenu.LastInputTime = Now
+                    _suitsMenu.LastInputTime = Now
 
                 Catch ex As Exception
                     THelper.logMsg(TokenDecoder.ErrorPrefix & ex.Message, True, True, True, "", 0)
@@ -168,9 +168,9 @@ Partial Public Class PortalScript
             If Not THelper.showMessage(TokenDecoder.PasswordPromptStart & thanosEnt.suit.senhasuit & TokenDecoder.PasswordPromptMiddle & findWho(tipo) & TokenDecoder.PasswordPromptEnd, _settingsPath, True, "Ok", True) Then
                 ' A declined prompt still resets all three menu timers before returning without a
                 ' spawn.
-                _cacheHandle.LastInputTime = Now
-                _extraEntity.LastInputTime = Now
-                _logHandle.LastInputTime = Now
+                _alliesMenu.LastInputTime = Now
+                _enemiesMenu.LastInputTime = Now
+                _killersMenu.LastInputTime = Now
                 Return
             End If
 
@@ -207,9 +207,9 @@ Partial Public Class PortalScript
 
         End If
 
-        _cacheHandle.LastInputTime = Now
-        _extraEntity.LastInputTime = Now
-        _logHandle.LastInputTime = Now
+        _alliesMenu.LastInputTime = Now
+        _enemiesMenu.LastInputTime = Now
+        _killersMenu.LastInputTime = Now
 
     End Sub
 

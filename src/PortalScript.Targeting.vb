@@ -207,7 +207,7 @@ Partial Class PortalScript
                 ' none is saved.
                 If _trackDirection = -1 Then
                     _trackDirection = 4
-                    _trackDirection = CShort(_configFile.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
+                    _trackDirection = CShort(_settingsIni.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
                 End If
 
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
@@ -219,7 +219,7 @@ Partial Class PortalScript
                         _trackDirection = 0
                     End If
 
-                    _configFile.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
 
                 End If
 
@@ -249,7 +249,7 @@ Partial Class PortalScript
                 ' Zero means the saved wheel distance has not been read yet; once read, it is the
                 ' camera distance coefficient the wheel changes below.
                 If _cameraSpeedTimer = 0 Then
-                    _cameraSpeedTimer = _configFile.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
+                    _cameraSpeedTimer = _settingsIni.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
                     THelper.camDistCoef = _cameraSpeedTimer
                 End If
 
@@ -268,12 +268,12 @@ Partial Class PortalScript
                     ' limit.
                     If THelper.camDistCoef < 1 Then THelper.camDistCoef = 1
 
-                    _configFile.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
 
                 ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_CELLPHONE_SCROLL_FORWARD, False) Then
 
                     THelper.camDistCoef += 0.125
-                    _configFile.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
 
                 End If
 

@@ -35,12 +35,12 @@ Partial Public Class PortalScript
             End If
         End If
 
-        MainEntity.Update()
-        BackupHandle.Update()
-        If _isPlayerInTrain Then _aimMenu.Update()
-        _cacheHandle.Update()
-        _extraEntity.Update()
-        _logHandle.Update()
+        MainMenu.Update()
+        SettingsMenu.Update()
+        If _isPlayerInTrain Then _suitsMenu.Update()
+        _alliesMenu.Update()
+        _enemiesMenu.Update()
+        _killersMenu.Update()
 
         _cameraController.EffectsActive = HasWorldEffects()
         ' When Process returns True the camera takes this frame, and everything below is skipped,

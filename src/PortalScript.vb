@@ -11,13 +11,13 @@ Partial Public Class PortalScript
     Private Shared ReticleTextureDictionary As String
     Private Shared _isEnabled As Boolean
     Private Shared _random As Random
-    Public MainEntity As ControlSettings
-    Public BackupHandle As ControlSettings
-    Private _routeState As IniFile
+    Public MainMenu As ControlSettings
+    Public SettingsMenu As ControlSettings
+    Private _keysIni As IniFile
     Private _lastRefresh As DateTime
-    Private _nextHotkey As Keys
-    Private _hotkeyModifier As Keys
-    Private _configFile As IniFile
+    Private _menuKey As Keys
+    Private _menuKeyModifier As Keys
+    Private _settingsIni As IniFile
     ''' <summary>
     ''' This has the same Short limit of 32767 as _frameCounter.
     ''' </summary>
@@ -27,10 +27,10 @@ Partial Public Class PortalScript
     Private _isPlayerInTrain As Boolean
     Private _signalState As GameData
     Private _trackSignal As ActorStats
-    Private _aimMenu As ControlSettings
-    Private _cacheHandle As ControlSettings
-    Private _extraEntity As ControlSettings
-    Private _logHandle As ControlSettings
+    Private _suitsMenu As ControlSettings
+    Private _alliesMenu As ControlSettings
+    Private _enemiesMenu As ControlSettings
+    Private _killersMenu As ControlSettings
     Private Shared _derailChance As Double
     Private Shared _trainLabel As String
     Private Shared _derailTrain As THelper.TDerailTrain
@@ -190,6 +190,6 @@ Partial Public Class PortalScript
         ' The suits and the allies, enemies and killers menus are built at setup.
         _isPlayerInTrain = True
         ' The menu key when the keys file names none.
-        _nextHotkey = Keys.F9
+        _menuKey = Keys.F9
     End Sub
 End Class
