@@ -152,7 +152,7 @@ Partial Public Class PortalScript
 		''' AI value for a wearer other than the player), or 1 for anyone without a suit.
 		''' </summary>
 		Private Function targetDamCoef(target As Entity) As Double
-			For Each wearer As Effects In PortalScript._activeEntities2
+			For Each wearer As Effects In PortalScript._allEffects
 				If Exists(wearer.user) AndAlso entityIs(wearer.user, target) Then
 					If wearer.bPlayer Then Return wearer.suit.damageTakeCoef
 					Return wearer.suit.AI_damageTakeCoef

@@ -26,8 +26,8 @@ Partial Public Class PortalScript
 		Dim aimDir As Vector3 = GetAimDirection2()
 		' Walks backwards so that RemoveAt(i) below does not shift the indices of holes still to
 		' be checked.
-		For i As Integer = _carriageList.blackHoles.Count - 1 To 0 Step -1
-			Dim hole As Effects.TBlackHole = _carriageList.blackHoles(i)
+		For i As Integer = _playerEffects.blackHoles.Count - 1 To 0 Step -1
+			Dim hole As Effects.TBlackHole = _playerEffects.blackHoles(i)
 			' Takes the point on the aim ray at the hole's distance from the camera. The hole
 			' counts as aimed at when that point lies within half its size, never less than 1
 			' unit. For example, size 6 gives 3 units and size 1 gives 1.
@@ -36,7 +36,7 @@ Partial Public Class PortalScript
 				ControlSettings.DrawText(TokenDecoder.BlackHolePrefix & GetStatusText2() & TokenDecoder.BlackHoleSuffix, 0.847, 0.9, textColor, False, True, 0.25, 0, True)
 				If CBool(_resetKey.justPressed()) Then
 					hole.remove()
-					_carriageList.blackHoles.RemoveAt(i)
+					_playerEffects.blackHoles.RemoveAt(i)
 				End If
 			End If
 		Next
@@ -46,8 +46,8 @@ Partial Public Class PortalScript
 		Dim textColor As Color
 		Dim camPos As Vector3 = THelper.getPlayerCamPos()
 		Dim aimDir As Vector3 = GetAimDirection2()
-		For i As Integer = _carriageList.portalsList.Count - 1 To 0 Step -1
-			Dim portal As Effects.TPortal = _carriageList.portalsList(i)
+		For i As Integer = _playerEffects.portalsList.Count - 1 To 0 Step -1
+			Dim portal As Effects.TPortal = _playerEffects.portalsList(i)
 			' A portal is aimed at when either end lies within 1 unit of the aim ray, measured the
 			' same way as for black holes.
 			If portal.destPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.destPos)) < 1.0F OrElse portal.iniPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.iniPos)) < 1.0F Then
@@ -61,8 +61,8 @@ Partial Public Class PortalScript
 	End Sub
 
 	Private Function HasWorldEffects() As Boolean
-		' OrElse short-circuits, so _activeEntities2 is read only when _carriageList is Nothing.
-		Return _carriageList IsNot Nothing OrElse _activeEntities2.Count > 0
+		' OrElse short-circuits, so _allEffects is read only when _playerEffects is Nothing.
+		Return _playerEffects IsNot Nothing OrElse _allEffects.Count > 0
 	End Function
 
 	''' <summary>

@@ -17,7 +17,7 @@ Partial Public Class PortalScript
 
         ''' <summary>
         ''' The powers of pUser wearing pSuit. The caller sets damageCoef (and specialAttack) after this.
-        ''' The instance joins _activeEntities2, so OnTick calls its UpdateFrame every frame until
+        ''' The instance joins _allEffects, so OnTick calls its UpdateFrame every frame until
         ''' remove takes it out again.
         ''' </summary>
         Public Sub New(ByVal pUser As Ped, ByVal pSuit As ActorStats)
@@ -100,7 +100,7 @@ Partial Public Class PortalScript
             InitMeleeAttacks()
             PreloadSmashModels()
 
-            PortalScript._activeEntities2.Add(Me)
+            PortalScript._allEffects.Add(Me)
         End Sub
 
         Private Sub ApplyHandOffset()
@@ -219,7 +219,7 @@ Partial Public Class PortalScript
             Try : liftThrown.Release()
             Catch : End Try
 
-            PortalScript._activeEntities2.Remove(Me)
+            PortalScript._allEffects.Remove(Me)
 
             ReleaseBlackHole()
             CancelStage()

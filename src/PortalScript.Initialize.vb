@@ -8,26 +8,26 @@ Partial Public Class PortalScript
 #Region "Load once everything is finally loaded"
     ''' <summary>
     ''' Runs the one-time setup. It returns False only when setup is still pending and less than 200
-    ''' ms have passed since _lastSpawnTime. It returns True once setup has run on this call or an
+    ''' ms have passed since _createdAt. It returns True once setup has run on this call or an
     ''' earlier one.
     ''' </summary>
     Private Function Initialize() As Boolean
         ' This reset runs on every call, including calls that skip setup or return False.
         GameGlobals.ClockSnapshot.Mode = ModeFlag.Default
-        If _isDerailed Then
+        If _setupPending Then
             Dim writer As StreamWriter
             Dim entry As GameData.Entry
             Dim stats As ActorStats
             Dim started As DateTime = Now
-            Dim elapsed As TimeSpan = started.Subtract(_lastSpawnTime)
-            ' If this is True, the method returns with _isDerailed still set, so a later call
-            ' tries again. _lastSpawnTime is not updated here. For example, a gap of 150 ms
+            Dim elapsed As TimeSpan = started.Subtract(_createdAt)
+            ' If this is True, the method returns with _setupPending still set, so a later call
+            ' tries again. _createdAt is not updated here. For example, a gap of 150 ms
             ' returns False and a gap of 250 ms continues.
             Dim flag As Boolean = elapsed.TotalMilliseconds < 200
             If flag Then Return False
             ' The flag is cleared before any file or menu work. If a later step throws, setup will
             ' not run again on the next call.
-            _isDerailed = False
+            _setupPending = False
             ' Now.Millisecond only ranges from 0 to 999, so there are at most 1000 distinct seeds.
             _random = New System.Random(Now.Millisecond)
             _keysIni = New IniFile(TokenDecoder.KeysIniPath)
@@ -55,8 +55,8 @@ Partial Public Class PortalScript
             MainMenu = New ControlSettings(_settingsPath & _playerName, False)
             ' CStr on a Boolean gives "True" or "False", and that is the text this item shows.
             MainMenu.AddItem(TokenDecoder.EnabledItemKey, TokenDecoder.EnabledItemText, CStr(_isEnabled), -1)
-            flag = _isPlayerInTrain
-            ' This item exists only when _isPlayerInTrain is set, so the indexes of the items
+            flag = _suitMenusEnabled
+            ' This item exists only when _suitMenusEnabled is set, so the indexes of the items
             ' below it shift by one.
             If flag Then MainMenu.AddItem(TokenDecoder.TrainItemKey, TokenDecoder.TrainItemText, "", -1)
             MainMenu.AddItem(TokenDecoder.MainItem1Key, TokenDecoder.MainItem1Text, "", -1)
@@ -67,28 +67,28 @@ Partial Public Class PortalScript
             MainMenu.AddItem(TokenDecoder.MainItem6Key, TokenDecoder.MainItem6Text, "", -1).textColor = MainMenu.AccentColor
             MainMenu.AddItem(TokenDecoder.MainItem7Key, TokenDecoder.MainItem7Text, "", -1)
             MainMenu.AddItem(TokenDecoder.ItemSettingsMenu, TokenDecoder.SettingsMenuSuffix, "", -1)
-            flag = _isPlayerInTrain
+            flag = _suitMenusEnabled
             ' When this branch is skipped, the four submenu fields keep whatever they held before,
             ' and those values are still added to _cameraController.Menus further down.
             If flag Then
-                _signalState = New GameData()
-                _signalState.Load(ReticleTextureDictionary & TokenDecoder.DataFileSuffix, TokenDecoder.DataRootNode)
+                _suitData = New GameData()
+                _suitData.Load(ReticleTextureDictionary & TokenDecoder.DataFileSuffix, TokenDecoder.DataRootNode)
                 _suitsMenu = New ControlSettings(TokenDecoder.AimMenuTitle, False)
                 _alliesMenu = New ControlSettings(TokenDecoder.CacheMenuTitle, False)
                 _enemiesMenu = New ControlSettings(TokenDecoder.ExtraMenuTitle, False)
                 _killersMenu = New ControlSettings(TokenDecoder.LogMenuTitle, False)
                 ' One ActorStats object is shared by the four items built for each entry, so a
                 ' change made through one menu is seen by the other three.
-                For Each entry In _signalState.Entries
+                For Each entry In _suitData.Entries
                     stats = New ActorStats(entry)
                     ' Items are numbered from 1. IndexOf returns the first equal entry, so
                     ' duplicate entries repeat that first number. For example, a second copy of
                     ' entry 1 is also labelled "1 - …". It also scans the list for each item, so
                     ' the cost grows with the square of the entry count.
-                    _suitsMenu.AddItem(TokenDecoder.AimItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _alliesMenu.AddItem(TokenDecoder.CacheItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _enemiesMenu.AddItem(TokenDecoder.ExtraItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
-                    _killersMenu.AddItem(TokenDecoder.LogItemPrefix & CStr(entry.Id), CStr(_signalState.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _suitsMenu.AddItem(TokenDecoder.AimItemPrefix & CStr(entry.Id), CStr(_suitData.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _alliesMenu.AddItem(TokenDecoder.CacheItemPrefix & CStr(entry.Id), CStr(_suitData.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _enemiesMenu.AddItem(TokenDecoder.ExtraItemPrefix & CStr(entry.Id), CStr(_suitData.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
+                    _killersMenu.AddItem(TokenDecoder.LogItemPrefix & CStr(entry.Id), CStr(_suitData.Entries.IndexOf(entry) + 1) & " - " & entry.Name, "", -1).obj = stats
                 Next
                 ' The back item is added after the loop so it always comes last, below every
                 ' entry.

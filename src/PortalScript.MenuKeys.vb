@@ -100,15 +100,15 @@ Partial Public Class PortalScript
                 ElseIf SettingsMenu.GetSelectedItem().name = TokenDecoder.ItemCouple Then
                     ' The flag is flipped first and set back to False on each refusal, so it stays
                     ' True only when placement actually starts.
-                    _isCoupled = Not _isCoupled
-                    If _isCoupled Then
-                        If _carriageList IsNot Nothing AndAlso _carriageList.attackInProgress() Then
-                            _isCoupled = False
+                    _inPlacementMode = Not _inPlacementMode
+                    If _inPlacementMode Then
+                        If _playerEffects IsNot Nothing AndAlso _playerEffects.attackInProgress() Then
+                            _inPlacementMode = False
                             UI.ShowSubtitle(TokenDecoder.AttackInProgressMessage, 2000)
                             Return
                         End If
-                        If _carriageList Is Nothing Then
-                            _isCoupled = False
+                        If _playerEffects Is Nothing Then
+                            _inPlacementMode = False
                             THelper.showMessage(TokenDecoder.NoCarriageMessage, _settingsPath, False, "Ok", True)
                             ' The input time is restamped after the message, so the menu's input
                             ' timing counts from now.
@@ -116,13 +116,13 @@ Partial Public Class PortalScript
                             Return
                         End If
                         SettingsMenu.Hide()
-                        _selectedStone = _carriageList.stones(0)
-                        ' The carriage count is taken from the player's current wanted level at
+                        _selectedStone = _playerEffects.stones(0)
+                        ' The saved wanted level is taken from the player's current wanted level at
                         ' the moment placement starts.
-                        _carriageCount = Game.Player.WantedLevel
+                        _savedWantedLevel = Game.Player.WantedLevel
                         ' The effect is created 350 units above the ground beneath the player,
                         ' facing the camera direction. offset is never assigned before this call.
-                        Dim portal As Effects.TPortal = _carriageList.createPortal(THelper.getGroundPos(Game.Player.Character.Position) + Vector3.WorldUp * 350.0F, THelper.getPlayerCamDir(), True, offset, 1.0)
+                        Dim portal As Effects.TPortal = _playerEffects.createPortal(THelper.getGroundPos(Game.Player.Character.Position) + Vector3.WorldUp * 350.0F, THelper.getPlayerCamDir(), True, offset, 1.0)
                         ' createPortal may return Nothing, in which case placement continues
                         ' without these overrides.
                         If portal IsNot Nothing Then
@@ -146,7 +146,7 @@ Partial Public Class PortalScript
                     End If
                     ' The keep-tasks flag is cleared on every toggle, whether mass kill turns on
                     ' or off.
-                    If _carriageList IsNot Nothing Then _carriageList.massKill_keepTasks = False
+                    If _playerEffects IsNot Nothing Then _playerEffects.massKill_keepTasks = False
                     SettingsMenu.LastInputTime = Now
                 ElseIf SettingsMenu.GetSelectedItem().name = TokenDecoder.ItemLockDoors Then
                     _doorsLocked = Not _doorsLocked
@@ -194,7 +194,7 @@ Partial Public Class PortalScript
                     SettingsMenu.GetSelectedItem().value = CStr(_aimHeightScale)
                 End If
 
-            ElseIf _isPlayerInTrain AndAlso _suitsMenu.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
+            ElseIf _suitMenusEnabled AndAlso _suitsMenu.ProcessKey(key) = ControlSettings.MenuAction.selectItem Then
                 If _suitsMenu.GetSelectedItem().name = TokenDecoder.ItemActorsBack Then
                     _suitsMenu.Hide()
                     MainMenu.Show()

@@ -11,43 +11,43 @@ Partial Public Class PortalScript
     ''' checked.
     ''' </summary>
     Private Sub ReleaseAllies(ally As Boolean)
-        For i As Integer = _activeEntities.Count - 1 To 0 Step -1
-            If _activeEntities(i).type = Allegiance.Ally Then
-                _activeEntities(i).remove(ally)
-                _activeEntities.RemoveAt(i)
+        For i As Integer = _spawnedWearers.Count - 1 To 0 Step -1
+            If _spawnedWearers(i).type = Allegiance.Ally Then
+                _spawnedWearers(i).remove(ally)
+                _spawnedWearers.RemoveAt(i)
             End If
         Next
     End Sub
 
     Private Sub ReleaseEnemies(enemy As Boolean)
-        For i As Integer = _activeEntities.Count - 1 To 0 Step -1
-            If _activeEntities(i).type = Allegiance.enemy Then
-                _activeEntities(i).remove(enemy)
-                _activeEntities.RemoveAt(i)
+        For i As Integer = _spawnedWearers.Count - 1 To 0 Step -1
+            If _spawnedWearers(i).type = Allegiance.enemy Then
+                _spawnedWearers(i).remove(enemy)
+                _spawnedWearers.RemoveAt(i)
             End If
         Next
     End Sub
 
     Private Sub ReleaseKillers(killer As Boolean)
-        For i As Integer = _activeEntities.Count - 1 To 0 Step -1
-            If _activeEntities(i).type = Allegiance.killer Then
-                _activeEntities(i).remove(killer)
-                _activeEntities.RemoveAt(i)
+        For i As Integer = _spawnedWearers.Count - 1 To 0 Step -1
+            If _spawnedWearers(i).type = Allegiance.killer Then
+                _spawnedWearers(i).remove(killer)
+                _spawnedWearers.RemoveAt(i)
             End If
         Next
     End Sub
 
     ''' <summary>
     ''' Runs once per frame and returns True while edit mode stays open. It returns False when not
-    ''' coupled, when there is no list, or after cancel has closed the mode.
+    ''' placing, when there is no player effects, or after cancel has closed the mode.
     ''' </summary>
     Private Function UpdatePlacementMode() As Boolean
         Dim textColor As Color
-        If _isCoupled AndAlso _carriageList IsNot Nothing Then
+        If _inPlacementMode AndAlso _playerEffects IsNot Nothing Then
             ' Defaults to the first stone, so stones must not be empty here.
-            If _selectedStone Is Nothing Then _selectedStone = _carriageList.stones(0)
+            If _selectedStone Is Nothing Then _selectedStone = _playerEffects.stones(0)
 
-            For Each p As Effects.TGlovePowerFX In _carriageList.stones
+            For Each p As Effects.TGlovePowerFX In _playerEffects.stones
                 p.debug()
             Next
 
@@ -128,7 +128,7 @@ Partial Public Class PortalScript
             If THelper._iskeyPressed(Keys.ControlKey) AndAlso THelper._iskeyPressed(Keys.S) Then
                 UI.ShowSubtitle(TokenDecoder.SaveMessage, 1000)
                 ' Saves every stone, not only the selected one.
-                For Each st As Effects.TGlovePowerFX In _carriageList.stones
+                For Each st As Effects.TGlovePowerFX In _playerEffects.stones
                     st.saveOffset()
                 Next
                 ' Blocks the script for a second so a held Ctrl+S saves once, not every frame.
@@ -148,15 +148,15 @@ Partial Public Class PortalScript
                 ' Wraps at both ends. With 3 stones, right from index 2 gives 0 and left from 0
                 ' gives 2. If the selected stone is not in the list, IndexOf is -1, so right picks
                 ' index 0.
-                Dim i As Integer = _carriageList.stones.IndexOf(_selectedStone) + n
+                Dim i As Integer = _playerEffects.stones.IndexOf(_selectedStone) + n
 
-                If i > _carriageList.stones.Count - 1 Then
+                If i > _playerEffects.stones.Count - 1 Then
                     i = 0
                 ElseIf i < 0 Then
-                    i = _carriageList.stones.Count - 1
+                    i = _playerEffects.stones.Count - 1
                 End If
 
-                _selectedStone = _carriageList.stones(i)
+                _selectedStone = _playerEffects.stones(i)
             End If
 
             ControlSettings.DrawText(_selectedStone.name + TokenDecoder.OffsetLabel + _selectedStone.offset.ToString(), 0.75, 0.465, textColor, False, True, 0.3, 0, True)
@@ -192,11 +192,11 @@ Partial Public Class PortalScript
 
     Private Sub ExitPlacementMode()
         ' Clearing this makes the next UpdatePlacementMode return False at once.
-        _isCoupled = False
+        _inPlacementMode = False
         Game.Player.Character.Task.ClearAllImmediately()
         Game.Player.Character.FreezePosition = False
-        ' Wanted level is restored from _carriageCount after being held at 0.
-        Game.Player.WantedLevel = _carriageCount
-        If _carriageList IsNot Nothing Then _carriageList.groundSmashAttack()
+        ' Wanted level is restored from _savedWantedLevel after being held at 0.
+        Game.Player.WantedLevel = _savedWantedLevel
+        If _playerEffects IsNot Nothing Then _playerEffects.groundSmashAttack()
     End Sub
 End Class

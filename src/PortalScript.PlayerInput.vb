@@ -12,9 +12,9 @@ Partial Public Class PortalScript
 
     Private Sub ProcessPlayerInput()
 
-        If _carriageList IsNot Nothing Then
-            If Not THelper.Exists(_carriageList.user) Then Exit Sub
-            If Not _carriageList.user.IsAlive Then Exit Sub
+        If _playerEffects IsNot Nothing Then
+            If Not THelper.Exists(_playerEffects.user) Then Exit Sub
+            If Not _playerEffects.user.IsAlive Then Exit Sub
 
             ProcessBlackHoles()
             ProcessPortals()
@@ -34,50 +34,50 @@ Partial Public Class PortalScript
             ' Slow motion needs the double tap armed and aim held over 200 ms. Any other frame
             ' restores normal time.
             If _doubleTapArmed AndAlso _aimHeld AndAlso Now.Subtract(_aimPressedTime).TotalMilliseconds > 200 Then
-                _carriageList.slowMoTime()
+                _playerEffects.slowMoTime()
             Else
-                _carriageList.restoreSlowMoTime()
+                _playerEffects.restoreSlowMoTime()
             End If
             If THelper.isButtonPressed(controls.INPUT_MOVE_UP_ONLY) Then
-                _carriageList.timerMoveFwd = Now
+                _playerEffects.timerMoveFwd = Now
             ElseIf THelper.isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then
-                _carriageList.timerMoveBwd = Now
+                _playerEffects.timerMoveBwd = Now
             End If
             If THelper.isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then
-                _carriageList.timerMoveLeft = Now
+                _playerEffects.timerMoveLeft = Now
             ElseIf THelper.isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then
-                _carriageList.timerMoveRight = Now
+                _playerEffects.timerMoveRight = Now
             End If
 
             Dim camHeading As Double = THelper.directionToHeading(THelper.getPlayerCamDir)
             Dim desiredMoveRadialHeading As Double = 0
             ' A direction counts as held for 100 ms after it was last seen pressed. Left wins over
             ' right, and forward over back.
-            If Now.Subtract(_carriageList.timerMoveLeft).TotalMilliseconds < 100 Then
+            If Now.Subtract(_playerEffects.timerMoveLeft).TotalMilliseconds < 100 Then
                 desiredMoveRadialHeading += 90
-                If Now.Subtract(_carriageList.timerMoveFwd).TotalMilliseconds < 100 Then
+                If Now.Subtract(_playerEffects.timerMoveFwd).TotalMilliseconds < 100 Then
                     desiredMoveRadialHeading += -45
-                ElseIf Now.Subtract(_carriageList.timerMoveBwd).TotalMilliseconds < 100 Then
+                ElseIf Now.Subtract(_playerEffects.timerMoveBwd).TotalMilliseconds < 100 Then
                     desiredMoveRadialHeading += 45
                 End If
-            ElseIf Now.Subtract(_carriageList.timerMoveRight).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(_playerEffects.timerMoveRight).TotalMilliseconds < 100 Then
                 desiredMoveRadialHeading += -90
-                If Now.Subtract(_carriageList.timerMoveFwd).TotalMilliseconds < 100 Then
+                If Now.Subtract(_playerEffects.timerMoveFwd).TotalMilliseconds < 100 Then
                     desiredMoveRadialHeading += 45
-                ElseIf Now.Subtract(_carriageList.timerMoveBwd).TotalMilliseconds < 100 Then
+                ElseIf Now.Subtract(_playerEffects.timerMoveBwd).TotalMilliseconds < 100 Then
                     ' Assigned rather than added, so right plus back ends at 225 instead of the
                     ' -135 a sum would give; the easing below works on the raw number, not the
                     ' angle.
                     desiredMoveRadialHeading = 225
                 End If
-            ElseIf Now.Subtract(_carriageList.timerMoveBwd).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(_playerEffects.timerMoveBwd).TotalMilliseconds < 100 Then
                 desiredMoveRadialHeading += 180
             End If
 
             ' A target more than 45 degrees from the eased offset, such as forward to left (0 to
             ' 90), drops the sprint level to three times its minimum.
             If System.Math.Abs(_checkInterval - desiredMoveRadialHeading) > 45 Then
-                _carriageList.sprintLevel = _carriageList.sprintMinLevel * 3
+                _playerEffects.sprintLevel = _playerEffects.sprintMinLevel * 3
             End If
 
             ' Eases the offset 10% of the remaining gap per frame. From 0 toward 90 it reads 9,
@@ -86,16 +86,16 @@ Partial Public Class PortalScript
 
             ' The eased offset is relative to the camera heading, so forward always follows the
             ' view.
-            _carriageList.setRunDir(THelper.HeadingToDirection(camHeading + _checkInterval))
+            _playerEffects.setRunDir(THelper.HeadingToDirection(camHeading + _checkInterval))
 
             If Not _jumpKey.isPressed Then
-                _carriageList.bIgnoreNextJumpCall = False
-                _carriageList.chargeJump(True)
+                _playerEffects.bIgnoreNextJumpCall = False
+                _playerEffects.chargeJump(True)
             Else
-                _carriageList.chargeJump(False)
+                _playerEffects.chargeJump(False)
             End If
             If _speedKey.isPressed Then
-                _carriageList.timerSprinting = Now
+                _playerEffects.timerSprinting = Now
             End If
 
             If _aimKey.justPressed Then
@@ -105,7 +105,7 @@ Partial Public Class PortalScript
                 _lastChargeTapTime = Now
                 If _chargeTapCount > 1 Then
                     _chargeTapCount = 0
-                    _carriageList.freezeTime()
+                    _playerEffects.freezeTime()
                 End If
             End If
             ' After 300 ms with no second press, the pending tap is dropped.
@@ -116,48 +116,48 @@ Partial Public Class PortalScript
 
 
             If _attackKey.justPressed Then
-                _carriageList.startChargeAttack()
+                _playerEffects.startChargeAttack()
             ElseIf _attackKey.justReleased Then
-                _carriageList.attack(_aimHeld)
+                _playerEffects.attack(_aimHeld)
             End If
             ' The camera key works as a charge attack only when nothing can be grabbed or a mind
             ' grab is under way. The special attack below still fires on the same press.
-            If Not _carriageList.canGrabEnt() OrElse _carriageList.grabEntWithMind_step > 0 Then
+            If Not _playerEffects.canGrabEnt() OrElse _playerEffects.grabEntWithMind_step > 0 Then
                 If _cameraKey.justPressed Then
-                    _carriageList.startChargeAttack()
+                    _playerEffects.startChargeAttack()
                 ElseIf _cameraKey.justReleased Then
-                    _carriageList.attack(_aimHeld)
+                    _playerEffects.attack(_aimHeld)
                 End If
             End If
 
             If _cameraKey.isPressed Then
-                _carriageList.timerSpecialAttackDown = Now
+                _playerEffects.timerSpecialAttackDown = Now
             End If
             If _cameraKey.justPressed Then
-                _carriageList.startChargeSpecialAttack()
+                _playerEffects.startChargeSpecialAttack()
             ElseIf _cameraKey.justReleased Then
-                _carriageList.attack_specialAttack()
+                _playerEffects.attack_specialAttack()
             End If
             ' The context key, switched off for the game above, selects the next special attack.
             If _contextKey.justPressed Then NextSpecialAttack()
 
             ' The same press that starts the charge attack also calls the ground smash.
             If _attackKey.justPressed Then
-                _carriageList.groundSmashAttack()
+                _playerEffects.groundSmashAttack()
             End If
             If _grabKey.justPressed Then
                 _grabPressedTime = Now
                 ' During a mind grab the press grabs at once. The flag stops the release from
                 ' grabbing a second time.
-                If _carriageList.grabEntWithMind_step > 0 Then
-                    _carriageList.grabEnt()
+                If _playerEffects.grabEntWithMind_step > 0 Then
+                    _playerEffects.grabEnt()
                     _entityGrabbed = True
                 End If
                 _grabHeld = True
             ElseIf _grabKey.justReleased Then
-                If _carriageList.grabEntWithMind_step = 0 Then
+                If _playerEffects.grabEntWithMind_step = 0 Then
                     If Not _entityGrabbed Then
-                        _carriageList.grabEnt()
+                        _playerEffects.grabEnt()
                     Else
                         _entityGrabbed = False
                     End If
@@ -168,7 +168,7 @@ Partial Public Class PortalScript
                     ' Holding past 200 ms calls the mind grab start on every frame the key stays
                     ' down.
                     If Now.Subtract(_grabPressedTime).TotalMilliseconds > 200 Then
-                        _carriageList.startgrabEntWithMind()
+                        _playerEffects.startgrabEntWithMind()
                     End If
                 End If
             Else
@@ -179,30 +179,30 @@ Partial Public Class PortalScript
                 Dim targetGroundPos As Vector3 = _defaultPortalPos
                 ' In the air or sprinting the default position is ignored. A live target overrides
                 ' it with a point 2.5 above that target.
-                If _carriageList.bJumping OrElse _carriageList.falling() OrElse _carriageList.shouldSprint Then
-                    targetGroundPos = _carriageList.targetedGroundPos + GTA.Math.Vector3.WorldUp * 0.5 + _carriageList.targetedGroundDir
-                    If THelper.Exists(_carriageList.currentTarget) Then
-                        targetGroundPos = _carriageList.currentTarget.Position + GTA.Math.Vector3.WorldUp * 2.5
+                If _playerEffects.bJumping OrElse _playerEffects.falling() OrElse _playerEffects.shouldSprint Then
+                    targetGroundPos = _playerEffects.targetedGroundPos + GTA.Math.Vector3.WorldUp * 0.5 + _playerEffects.targetedGroundDir
+                    If THelper.Exists(_playerEffects.currentTarget) Then
+                        targetGroundPos = _playerEffects.currentTarget.Position + GTA.Math.Vector3.WorldUp * 2.5
                     End If
                 Else
                     If targetGroundPos = Vector3.Zero Then
-                        targetGroundPos = _carriageList.targetedGroundPos + GTA.Math.Vector3.WorldUp * 0.5 + _carriageList.targetedGroundDir
+                        targetGroundPos = _playerEffects.targetedGroundPos + GTA.Math.Vector3.WorldUp * 0.5 + _playerEffects.targetedGroundDir
                         ' On a steep face (|Z| over 0.5) the portal is lifted 2 and pulled back
                         ' against the direction, not pushed along it.
-                        If System.Math.Abs(_carriageList.targetedGroundDir.Z) > 0.5 Then
-                            targetGroundPos = _carriageList.targetedGroundPos + GTA.Math.Vector3.WorldUp * 2 - _carriageList.targetedGroundDir
+                        If System.Math.Abs(_playerEffects.targetedGroundDir.Z) > 0.5 Then
+                            targetGroundPos = _playerEffects.targetedGroundPos + GTA.Math.Vector3.WorldUp * 2 - _playerEffects.targetedGroundDir
                         End If
                     End If
                 End If
                 ' A zero position means none was found, so no portal is made.
                 If targetGroundPos <> Vector3.Zero Then
-                    Dim bSprint As Boolean = _carriageList.bJumping OrElse _carriageList.falling() OrElse _carriageList.groundSmashAttackInProgress() OrElse _carriageList.shouldSprint
-                    Dim portal = _carriageList.createPortal(targetGroundPos, _carriageList.targetedGroundDir, bSprint, Nothing, 1)
+                    Dim bSprint As Boolean = _playerEffects.bJumping OrElse _playerEffects.falling() OrElse _playerEffects.groundSmashAttackInProgress() OrElse _playerEffects.shouldSprint
+                    Dim portal = _playerEffects.createPortal(targetGroundPos, _playerEffects.targetedGroundDir, bSprint, Nothing, 1)
                     If Not portal Is Nothing Then
                         ' Ground detection is switched on only when the default position was used
                         ' unchanged.
                         portal.bDetectGroundPos = (targetGroundPos = _defaultPortalPos)
-                        portal.targetedEnt = _carriageList.currentTarget
+                        portal.targetedEnt = _playerEffects.currentTarget
                         If _doorsLocked AndAlso bSprint Then
                             portal.timeToDelete = 1000
                         End If

@@ -113,23 +113,23 @@ Partial Public Class PortalScript
 #Region "Special Attacks"
 
     Private Function GetSpecialAttackName() As String
-        If _carriageList.specialAttack = SpecialAttackType.glove_shoot Then
+        If _playerEffects.specialAttack = SpecialAttackType.glove_shoot Then
             Return TokenDecoder.NameGloveShoot
-        ElseIf _carriageList.specialAttack = SpecialAttackType.meteor_rain Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.meteor_rain Then
             Return TokenDecoder.NameMeteorRain
-        ElseIf _carriageList.specialAttack = SpecialAttackType.steal_soul Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.steal_soul Then
             Return TokenDecoder.NameStealSoul
-        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_stone Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.turn_into_stone Then
             Return TokenDecoder.NameTurnIntoStone
-        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_water Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.turn_into_water Then
             Return TokenDecoder.NameTurnIntoWater
-        ElseIf _carriageList.specialAttack = SpecialAttackType.turn_into_animal Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.turn_into_animal Then
             Return TokenDecoder.NameTurnIntoAnimal
-        ElseIf _carriageList.specialAttack = SpecialAttackType.black_hole Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.black_hole Then
             Return TokenDecoder.NameBlackHole
-        ElseIf _carriageList.specialAttack = SpecialAttackType.teleport_car_crash Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.teleport_car_crash Then
             Return TokenDecoder.NameTeleportCarCrash
-        ElseIf _carriageList.specialAttack = SpecialAttackType.mass_kill Then
+        ElseIf _playerEffects.specialAttack = SpecialAttackType.mass_kill Then
             Return TokenDecoder.NameMassKill
         Else
             Return TokenDecoder.NameUnknown
@@ -137,12 +137,12 @@ Partial Public Class PortalScript
     End Function
 
     Private Sub NextSpecialAttack()
-        _carriageList.specialAttack += 1
+        _playerEffects.specialAttack += 1
         ' Going past _gloveHolder wraps back to _gloveState, and this happens before the subtitle
         ' so it never names an out-of-range power.
-        If _carriageList.specialAttack > _gloveHolder Then _carriageList.specialAttack = _gloveState
+        If _playerEffects.specialAttack > _gloveHolder Then _playerEffects.specialAttack = _gloveState
         GTA.UI.ShowSubtitle(TokenDecoder.PowerPrefix & GetSpecialAttackName())
-        _glovePower = _carriageList.specialAttack
+        _glovePower = _playerEffects.specialAttack
         THelper.HUD_selectedPower = CInt(_glovePower)
         ' Saved as the integer value, so the stored setting follows the enum's numbering.
         _settingsIni.WriteRawValue(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_glovePower)))

@@ -10,7 +10,7 @@ Partial Public Class PortalScript
 
     ''' <summary>
     ''' Any non-None key goes to ProcessHotkey first, even when the script is disabled; the suit
-    ''' toggle below needs both the enabled and in-train flags.
+    ''' toggle below needs both the enabled and suit-menus flags.
     ''' </summary>
     Private Sub HandleKeyPress(ByVal hkey As Keys)
 
@@ -20,11 +20,11 @@ Partial Public Class PortalScript
 
         ProcessHotkey(hkey)
 
-        If _isEnabled AndAlso _isPlayerInTrain Then
+        If _isEnabled AndAlso _suitMenusEnabled Then
 
             If THelper._iskeyPressed(Keys.ControlKey) Then
 
-                suitEnt = _signalState.setSuitBySuitGround(hkey)
+                suitEnt = _suitData.setSuitBySuitGround(hkey)
 
                 ' Each listed actor whose suit is this exact instance (reference compare) is
                 ' passed to addThanos, which toggles it on or off.
@@ -55,7 +55,7 @@ Partial Public Class PortalScript
 
             ' Choosing the suit already worn takes it off; any other suit replaces the current
             ' one.
-            If _trackSignal Is thanosEnt Then
+            If _wornSuit Is thanosEnt Then
 
                 'tenta tirar do traje
                 Try
@@ -65,11 +65,11 @@ Partial Public Class PortalScript
 
                     ' Effects are removed and the suit detached before both references are
                     ' cleared, so nothing stays attached to the player.
-                    _carriageList.remove(False, False)
-                    _trackSignal.suit.Detach(False, False)
+                    _playerEffects.remove(False, False)
+                    _wornSuit.suit.Detach(False, False)
 
-                    _trackSignal = Nothing
-                    _carriageList = Nothing
+                    _wornSuit = Nothing
+                    _playerEffects = Nothing
 
                     ' Restores the player's normal health limits once the suit is off: max 200,
                     ' current 100.
@@ -122,23 +122,23 @@ Partial Public Class PortalScript
                     GTA.Script.Wait(200)
 
                     ' Removes any previously worn suit first, so only one is attached at a time.
-                    If Not _carriageList Is Nothing Then _carriageList.remove(False, False)
-                    If Not _trackSignal Is Nothing Then _trackSignal.suit.Detach(False, False)
+                    If Not _playerEffects Is Nothing Then _playerEffects.remove(False, False)
+                    If Not _wornSuit Is Nothing Then _wornSuit.suit.Detach(False, False)
 
-                    _trackSignal = thanosEnt
+                    _wornSuit = thanosEnt
 
                     LiftController.PlaceAt(DirectCast(GTA.Game.Player.Character, GTA.Entity).Position)
 
-                    _trackSignal.suit.PutOn(GTA.Game.Player.Character, False, False, False)
+                    _wornSuit.suit.PutOn(GTA.Game.Player.Character, False, False, False)
 
                     'TORNA ATIVO A ENT
-                    _carriageList = New Effects(GTA.Game.Player.Character, _trackSignal) 'ativo
+                    _playerEffects = New Effects(GTA.Game.Player.Character, _wornSuit) 'ativo
 
                     ' This must come after the Effects object is constructed.
-                    If erroSuit Then _carriageList.handOffsetCoef = 0
+                    If erroSuit Then _playerEffects.handOffsetCoef = 0
 
-                    _carriageList.damageCoef = _trackSignal.damageCauseCoef
-                    _carriageList.specialAttack = _glovePower
+                    _playerEffects.damageCoef = _wornSuit.damageCauseCoef
+                    _playerEffects.specialAttack = _glovePower
 
                     GTA.Script.Wait(1000)
 
@@ -185,7 +185,7 @@ Partial Public Class PortalScript
 
         behavior.type = tipo
 
-        ' Only a behavior with _isOk set is started and kept in _activeEntities.
+        ' Only a behavior with _isOk set is started and kept in _spawnedWearers.
         If behavior._isOk Then
 
             GTA.UI.ShowSubtitle(TokenDecoder.SpawnedPrefix & findWho(behavior.type) & TokenDecoder.SpawnedSuffix)
@@ -199,7 +199,7 @@ Partial Public Class PortalScript
             End If
 
             behavior.startUp()
-            _activeEntities.Add(behavior)
+            _spawnedWearers.Add(behavior)
 
         Else
 

@@ -29,10 +29,10 @@ Partial Class PortalScript
 
         ' The current target is kept during an attack, except while the glove or stone shot is in
         ' progress, so those two can still retarget.
-        If _carriageList.attackInProgress() AndAlso Not _carriageList.gloveShoot_inProgress() AndAlso Not _carriageList.turnIntoStoneShoot_inProgress() Then Exit Sub
-        If _carriageList.bChargingSpecialAttack AndAlso _carriageList.grabEntWithMind_step > 0 Then Exit Sub
+        If _playerEffects.attackInProgress() AndAlso Not _playerEffects.gloveShoot_inProgress() AndAlso Not _playerEffects.turnIntoStoneShoot_inProgress() Then Exit Sub
+        If _playerEffects.bChargingSpecialAttack AndAlso _playerEffects.grabEntWithMind_step > 0 Then Exit Sub
         ' The teleport car crash keeps its locked target while charging.
-        If _carriageList.bChargingSpecialAttack AndAlso THelper.Exists(_carriageList.currentTarget) AndAlso _carriageList.specialAttack = SpecialAttackType.teleport_car_crash Then Exit Sub
+        If _playerEffects.bChargingSpecialAttack AndAlso THelper.Exists(_playerEffects.currentTarget) AndAlso _playerEffects.specialAttack = SpecialAttackType.teleport_car_crash Then Exit Sub
 
         Dim camPos As Vector3 = THelper.getPlayerCamPos()
         Dim direction As Vector3 = Vector3.Normalize(TargetPosition - camPos)
@@ -40,7 +40,7 @@ Partial Class PortalScript
         ' The search radius is 75, doubled to 150 while falling or jumping.
         Dim radius As Byte = 75
 
-        If _carriageList.falling() OrElse _carriageList.bJumping Then
+        If _playerEffects.falling() OrElse _playerEffects.bJumping Then
             radius = 150
         End If
 
@@ -52,15 +52,15 @@ Partial Class PortalScript
 
         ' The thrown entity, and any passengers if it is a vehicle, are passed to the
         ' targeted-entity search as extra candidates.
-        If THelper.Exists(_carriageList.liftThrown.thrownEntity) Then
+        If THelper.Exists(_playerEffects.liftThrown.thrownEntity) Then
 
-            potentialTargets.Add(_carriageList.liftThrown.thrownEntity.Handle)
+            potentialTargets.Add(_playerEffects.liftThrown.thrownEntity.Handle)
 
             'Thrown vehicle passengers are also potential targets
 
-            If THelper.isVehicle(_carriageList.liftThrown.thrownEntity) Then
+            If THelper.isVehicle(_playerEffects.liftThrown.thrownEntity) Then
 
-                For Each p As Ped In THelper.getVehPassengers(_carriageList.liftThrown.thrownEntity)
+                For Each p As Ped In THelper.getVehPassengers(_playerEffects.liftThrown.thrownEntity)
                     Try
                         If THelper.Exists(p) Then potentialTargets.Add(p.Handle)
                     Catch
@@ -73,26 +73,26 @@ Partial Class PortalScript
 
         '-------------------------------------------Get current target
 
-        _carriageList.currentTarget = GetLampPole()
+        _playerEffects.currentTarget = GetLampPole()
 
         ' A usable lamp pole aimed at directly takes priority over the general entity search.
-        If Not THelper.Exists(_carriageList.currentTarget) Then
-            _carriageList.currentTarget = THelper.getTargetedEntity(Nothing, 2, True, True, True, potentialTargets, True, camPos, direction, True, True, False)
+        If Not THelper.Exists(_playerEffects.currentTarget) Then
+            _playerEffects.currentTarget = THelper.getTargetedEntity(Nothing, 2, True, True, True, potentialTargets, True, camPos, direction, True, True, False)
         End If
 
-        If THelper.Exists(_carriageList.currentTarget) Then
+        If THelper.Exists(_playerEffects.currentTarget) Then
 
-            Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, _carriageList.currentTarget.Position, IntersectOptions.Everything, Game.Player.Character)
+            Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, _playerEffects.currentTarget.Position, IntersectOptions.Everything, Game.Player.Character)
 
             ' The target is dropped when another entity blocks the line from the gameplay camera.
             ' A ray that hits no entity keeps the target.
-            If ray.DitHitEntity AndAlso Not THelper.entityIs(ray.HitEntity, _carriageList.currentTarget) Then _carriageList.currentTarget = Nothing
+            If ray.DitHitEntity AndAlso Not THelper.entityIs(ray.HitEntity, _playerEffects.currentTarget) Then _playerEffects.currentTarget = Nothing
 
         End If
 
         '-------------------------------------------If target is invisible, set to Nothing unless it has a stone statue around it
 
-        If THelper.Exists(_carriageList.currentTarget) AndAlso Not _carriageList.currentTarget.IsVisible AndAlso _carriageList.getStoneEnt(_carriageList.currentTarget) Is Nothing Then _carriageList.currentTarget = Nothing
+        If THelper.Exists(_playerEffects.currentTarget) AndAlso Not _playerEffects.currentTarget.IsVisible AndAlso _playerEffects.getStoneEnt(_playerEffects.currentTarget) Is Nothing Then _playerEffects.currentTarget = Nothing
 
     End Sub
 
@@ -167,7 +167,7 @@ Partial Class PortalScript
 
         Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, TargetPosition, IntersectOptions.Everything, Game.Player.Character)
 
-        If ray.DitHitEntity AndAlso _carriageList.isLampPole(ray.HitEntity) AndAlso _carriageList.isLampPoleOk(ray.HitEntity) Then
+        If ray.DitHitEntity AndAlso _playerEffects.isLampPole(ray.HitEntity) AndAlso _playerEffects.isLampPoleOk(ray.HitEntity) Then
             Return ray.HitEntity
         End If
 
@@ -184,7 +184,7 @@ Partial Class PortalScript
 
                 Dim speed As Vector3 = Game.Player.Character.Velocity
 
-                If speed.Length < 5 AndAlso Not _carriageList.shouldSprint() AndAlso Not _carriageList.shouldWalk() AndAlso Not _carriageList.attackInProgress() AndAlso Not THelper.getLookingBehind(200) AndAlso _carriageList.inIdleAnims() Then
+                If speed.Length < 5 AndAlso Not _playerEffects.shouldSprint() AndAlso Not _playerEffects.shouldWalk() AndAlso Not _playerEffects.attackInProgress() AndAlso Not THelper.getLookingBehind(200) AndAlso _playerEffects.inIdleAnims() Then
 
                     Dim camDir As Vector3 = THelper.getPlayerCamDir()
                     camDir.Z = 0

@@ -13,17 +13,17 @@ Partial Public Class PortalScript
 
         RedSkyEffect()
         Dim bDead As Boolean = Game.Player.Character.IsDead
-        If Not bDead AndAlso _isMoving Then
+        If Not bDead AndAlso _wasDead Then
             OnPlayerRespawned(True)
             ReleaseKillers(True)
         End If
         ' Keep this frame's death state so that next frame the check above fires once, on the
         ' dead-to-alive change.
-        _isMoving = bDead
+        _wasDead = bDead
 
         _derailTrain.derailedTrainsTick()
         UpdateMeleeSystem()
-        _hotkeys.tick(_carriageList IsNot Nothing)
+        _hotkeys.tick(_playerEffects IsNot Nothing)
         CheckRefresh()
 
         _isSpawning = THelper.usingController()
@@ -37,7 +37,7 @@ Partial Public Class PortalScript
 
         MainMenu.Update()
         SettingsMenu.Update()
-        If _isPlayerInTrain Then _suitsMenu.Update()
+        If _suitMenusEnabled Then _suitsMenu.Update()
         _alliesMenu.Update()
         _enemiesMenu.Update()
         _killersMenu.Update()
@@ -56,33 +56,33 @@ Partial Public Class PortalScript
         _frameCounter += _frameStep
         If _frameCounter > 1000 Then _frameCounter = 0
 
-        If _activeEntities2.Count > 0 AndAlso _hasDerailed Then
+        If _allEffects.Count > 0 AndAlso _hasDerailed Then
             _hasDerailed = False
             THelper.checkPTFXPropAux()
         End If
 
         Dim meleeSpeed As Double = 1.0
         ' Frozen time makes melee run at 2.1 speed instead of 1.0.
-        If _carriageList IsNot Nothing AndAlso _carriageList.timeFrozen() Then meleeSpeed = 2.1
+        If _playerEffects IsNot Nothing AndAlso _playerEffects.timeFrozen() Then meleeSpeed = 2.1
         THelper.meleeAttacksTick(meleeSpeed)
 
-        If _carriageList IsNot Nothing Then
+        If _playerEffects IsNot Nothing Then
             UpdatePlacementMode()
             If Not THelper.getLookingBehind(200) Then
-                _carriageList.attackDir = GetAimDirection2()
-                _carriageList.attackPos = TargetPosition
+                _playerEffects.attackDir = GetAimDirection2()
+                _playerEffects.attackPos = TargetPosition
             Else
                 ' When looking behind, attackDir keeps its last value.
-                _carriageList.attackPos = Vector3.Zero
+                _playerEffects.attackPos = Vector3.Zero
             End If
-            If Not _isCoupled Then
+            If Not _inPlacementMode Then
                 UpdatePowersWheel()
                 ProcessPlayerInput()
                 AcquireTarget()
                 DrawAimReticle()
             End If
-            If _carriageList.bTeleported Then
-                _carriageList.bTeleported = False
+            If _playerEffects.bTeleported Then
+                _playerEffects.bTeleported = False
                 StartRedSky()
             End If
             ' The counter wraps to 0 after passing 1000. With a step of 1 this fires at 300, 600,
@@ -94,24 +94,24 @@ Partial Public Class PortalScript
 
         ' Walk backwards so removing a failing effect does not shift the entries still to be
         ' visited. A throwing effect is logged and removed so the rest still update this frame.
-        For i As Integer = _activeEntities2.Count - 1 To 0 Step -1
+        For i As Integer = _allEffects.Count - 1 To 0 Step -1
             Try
-                _activeEntities2(i).UpdateFrame()
+                _allEffects(i).UpdateFrame()
             Catch ex As Exception
                 THelper.logMsg(TokenDecoder.EffectErrorPrefix & ex.Message & TokenDecoder.EffectStackSeparator & ex.StackTrace, True, True, True, "", 0)
-                _activeEntities2(i).remove(Not _activeEntities2(i).bPlayer, False)
+                _allEffects(i).remove(Not _allEffects(i).bPlayer, False)
             End Try
         Next
 
         ' Walk backwards because a failing attack is removed with RemoveAt(j), which only shifts
         ' the entries already visited.
-        For j As Integer = _activeEntities.Count - 1 To 0 Step -1
+        For j As Integer = _spawnedWearers.Count - 1 To 0 Step -1
             Try
-                _activeEntities(j).RunBehaviour()
+                _spawnedWearers(j).RunBehaviour()
             Catch ex As Exception
                 THelper.logMsg(TokenDecoder.AttackErrorPrefix & ex.Message & TokenDecoder.AttackStackSeparator & ex.StackTrace, True, True, True, "", 0)
-                _activeEntities(j).remove(False)
-                _activeEntities.RemoveAt(j)
+                _spawnedWearers(j).remove(False)
+                _spawnedWearers.RemoveAt(j)
             End Try
         Next
     End Sub
@@ -153,25 +153,25 @@ Partial Public Class PortalScript
             endPos = camPos + camDir * 100.0F + rightDir * 10.0F * CSng(_aimDistance) + Vector3.WorldUp * 15.0F * CSng(_aimHeightScale)
         End If
 
-        Dim hit As RaycastResult = World.Raycast(camPos, endPos, IntersectOptions.Everything, _carriageList.user)
+        Dim hit As RaycastResult = World.Raycast(camPos, endPos, IntersectOptions.Everything, _playerEffects.user)
         ' If the thin ray misses, retry with a 0.2-radius capsule. Both casts ignore the user.
-        If Not hit.DitHitAnything Then hit = World.RaycastCapsule(camPos, endPos, 0.2F, IntersectOptions.Everything, _carriageList.user)
+        If Not hit.DitHitAnything Then hit = World.RaycastCapsule(camPos, endPos, 0.2F, IntersectOptions.Everything, _playerEffects.user)
         ' Place the target one unit past the hit along the camera direction. With no hit it stays
         ' at the far end of the ray.
         If hit.DitHitAnything Then endPos = hit.HitCoords + camDir
         TargetPosition = endPos
         ' The aimed surface for the portal key and the black hole: where the aim meets it (zero when
         ' it meets nothing), its normal, and whether it is a wall (a normal less than half upright).
-        _carriageList.targetedGroundPos = If(hit.DitHitAnything, hit.HitCoords, Vector3.Zero)
-        _carriageList.targetedGroundDir = hit.SurfaceNormal
-        _carriageList.targetedGround_isWall = System.Math.Abs(hit.SurfaceNormal.Z) < 0.5
+        _playerEffects.targetedGroundPos = If(hit.DitHitAnything, hit.HitCoords, Vector3.Zero)
+        _playerEffects.targetedGroundDir = hit.SurfaceNormal
+        _playerEffects.targetedGround_isWall = System.Math.Abs(hit.SurfaceNormal.Z) < 0.5
 
         If Not THelper.getLookingBehind(200) Then
             Dim size As New Vector2(0.0266F, 0.0449F)
             ' A negative half size centres the texture on the projected point.
             Dim offset As Vector2 = size * -0.5F
             PrepareReticle()
-            If THelper.Exists(_carriageList.currentTarget) Then
+            If THelper.Exists(_playerEffects.currentTarget) Then
                 _reticleColor = Color.Red
             ElseIf _isBraking Then
                 THelper.drawTextureAux(ReticleTextureDictionary & TokenDecoder.ReticleLockTexture, THelper.Convert3dTo2d(TargetPosition) + offset * 0.5F, size * 0.5F, 0.0, Color.Yellow, 100, 0, 0, 1.0, emptyVector)
@@ -182,7 +182,7 @@ Partial Public Class PortalScript
             Dim defaultColor As Color = Color.FromArgb(255, 150, 150, 255)
             If _reticleColor <> defaultColor Then _reticleColor = defaultColor
             THelper.drawTextureAux(ReticleTextureDictionary & TokenDecoder.ReticleTexture, THelper.Convert3dTo2d(TargetPosition) + offset, size, 0.0, drawColor, 100, 1, 1, 1.0, emptyVector)
-            If THelper.Exists(_carriageList.currentTarget) Then THelper.drawTargetIndicatorV2(_carriageList.currentTarget, 1.0, MarkerType.UpsideDownCone, 200S, 0S, 0S, 150S)
+            If THelper.Exists(_playerEffects.currentTarget) Then THelper.drawTargetIndicatorV2(_playerEffects.currentTarget, 1.0, MarkerType.UpsideDownCone, 200S, 0S, 0S, 150S)
         End If
     End Sub
 

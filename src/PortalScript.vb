@@ -22,11 +22,11 @@ Partial Public Class PortalScript
     ''' This has the same Short limit of 32767 as _frameCounter.
     ''' </summary>
     Private _frameStep As Short
-    Private _isDerailed As Boolean
-    Private _lastSpawnTime As DateTime
-    Private _isPlayerInTrain As Boolean
-    Private _signalState As GameData
-    Private _trackSignal As ActorStats
+    Private _setupPending As Boolean
+    Private _createdAt As DateTime
+    Private _suitMenusEnabled As Boolean
+    Private _suitData As GameData
+    Private _wornSuit As ActorStats
     Private _suitsMenu As ControlSettings
     Private _alliesMenu As ControlSettings
     Private _enemiesMenu As ControlSettings
@@ -77,7 +77,7 @@ Partial Public Class PortalScript
     Private _pauseKey As THelper.THotkeySystem.THotkey
     Private _resetKey As THelper.THotkeySystem.THotkey
     Private _infoDisplay As THelper.TInfoDisplay
-    Private _activeEntities As List(Of AttackBehavior)
+    Private _spawnedWearers As List(Of AttackBehavior)
     ''' <summary>
     ''' A Short holds at most 32767, so a per-frame counter that is never reset overflows.
     ''' </summary>
@@ -101,12 +101,12 @@ Partial Public Class PortalScript
     Private Shared _glovePower As SpecialAttackType
     Private _lastGloveTime As DateTime
     Private _lastDerailTime As DateTime
-    Private _isMoving As Boolean
+    Private _wasDead As Boolean
     Private _selectedStone As Effects.TGlovePowerFX
-    Private _carriageCount As Integer
-    Private _isCoupled As Boolean
-    Private _carriageList As Effects
-    Private Shared _activeEntities2 As List(Of Effects)
+    Private _savedWantedLevel As Integer
+    Private _inPlacementMode As Boolean
+    Private _playerEffects As Effects
+    Private Shared _allEffects As List(Of Effects)
     Private TargetPosition As Vector3
     Private _reticleColor As Color
     Private _aimDistance As Double
@@ -168,7 +168,7 @@ Partial Public Class PortalScript
         ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder, the
         ' first and last power that NextSpecialAttack cycles through, are set in Sub New.
         _glovePower = SpecialAttackType.glove_shoot
-        _activeEntities2 = New List(Of Effects)()
+        _allEffects = New List(Of Effects)()
     End Sub
 
     ''' <summary>
@@ -179,16 +179,16 @@ Partial Public Class PortalScript
         AddHandler Tick, AddressOf OnTick
         AddHandler KeyDown, AddressOf ScriptKeyDown
         ' Setup is pending; Initialize runs it once, 200 ms after the script was created.
-        _isDerailed = True
-        _lastSpawnTime = Now
-        _activeEntities = New List(Of AttackBehavior)()
+        _setupPending = True
+        _createdAt = Now
+        _spawnedWearers = New List(Of AttackBehavior)()
         _frameStep = 1
         _gloveState = SpecialAttackType.glove_shoot
         _gloveHolder = SpecialAttackType.mass_kill
         ' -1: the camera preset has not been read from the settings file yet.
         _trackDirection = -1
         ' The suits and the allies, enemies and killers menus are built at setup.
-        _isPlayerInTrain = True
+        _suitMenusEnabled = True
         ' The menu key when the keys file names none.
         _menuKey = Keys.F9
     End Sub

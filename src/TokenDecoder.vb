@@ -5,7 +5,7 @@ Public Module TokenDecoder
 
 #Region "Joins"
     ' Main menu (PortalScript.Initialize adds, PortalScript.MenuKeys compares): the Enabled item, the suits item (added only when
-    ' _isPlayerInTrain), then the seven items in the order they are compared. ItemSettingsMenu is compared but
+    ' _suitMenusEnabled), then the seven items in the order they are compared. ItemSettingsMenu is compared but
     ' no item adds it; ItemMainHeader needs none (selecting it does nothing).
     Public Const ItemEnabled As String = EnabledItemKey
     Public Const ItemActorsMenu As String = TrainItemKey
