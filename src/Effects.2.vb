@@ -120,8 +120,8 @@ Partial Public Class PortalScript
         Private Sub ShootPed(owner As Ped, endZ As Integer)
             THelper.fireSingleBullet(owner.Position + Vector3.WorldDown * 0.3F, owner.Position + Vector3.WorldUp * 10, user, 1, 100, _weaponHash, True, True, True, True)
             Dim daco As Double = 1
-            ' Player and allies deal unscaled damage; other attackers also scale by _horn.
-            If Not bAlly AndAlso Not bPlayer Then daco = PortalScript._horn
+            ' Player and allies deal unscaled damage; other attackers also scale by _enemyDamageScale.
+            If Not bAlly AndAlso Not bPlayer Then daco = PortalScript._enemyDamageScale
             ' For example, endZ 50 with damageCoef 0.8 and daco 1 deals CInt(40.0) = 40; CInt
             ' rounds halves to even.
             THelper.damagePed(owner, CInt(endZ * damageCoef * daco), 1)

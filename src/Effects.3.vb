@@ -197,8 +197,8 @@ Partial Public Class PortalScript
 				_endPosition = pDir
 				_currentPortal = New TPortal(_anchorPosition, _middlePosition, _endPosition, _startPosition, Me, pSizeCoef)
 				portalsList.Add(_currentPortal)
-				' Once the list holds more than _maxTrains portals, the oldest one is removed.
-				If portalsList.Count > _maxTrains Then portalsList(0).remove()
+				' Once the list holds more than _maxPortals portals, the oldest one is removed.
+				If portalsList.Count > _maxPortals Then portalsList(0).remove()
 				_currentPortal.bInstantMode = _isCancelled
 				spaceStone.StartGlow()
 				_stage = 1

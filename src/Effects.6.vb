@@ -112,7 +112,7 @@ Partial Public Class PortalScript
                         THelper.anim_playPedAnim(user, TokenDecoder.me, TokenDecoder.t1fPWCNZmKFr0KW98lAslavYW7OqoptcwmCWbP6OqoptcwmCWbPAlJKBCO1aO59A, 8, THelper.animFlags.unk2_air, False, 1, 0.096, True)
                     Else
                         THelper.anim_setAnimSpeed(user, TokenDecoder.gfxF1cVaQgvL1gfxF1cVaQgvL7Y6UcmOcmyGWa6dTrHdzSnbqjuAdTrHdzSnbqjA, TokenDecoder.Xve0enpbNSqZ2TGiiQNzbN0aT7TGiiQNzbN0aT6mkQ2IB5nbAQ5Ap3Y67NSQzBKA, 2)
-                        THelper.play3DSound(PortalScript.ReticleTextureDictionary + TokenDecoder.p3Y67NSQzBKO32YwUsBfcQ9T177VO9jnVaOMgw67VO9jnVaOMgwAyLsWYamQ9LFA + PortalScript._trainLabel, user, False, 1, 150, False, False)
+                        THelper.play3DSound(PortalScript._resourcesPath + TokenDecoder.p3Y67NSQzBKO32YwUsBfcQ9T177VO9jnVaOMgw67VO9jnVaOMgwAyLsWYamQ9LFA + PortalScript._soundSuffix, user, False, 1, 150, False, False)
                         _pendingAnimStop = 2
                     End If
                 Else
@@ -127,7 +127,7 @@ Partial Public Class PortalScript
                                 _chargeSound = Nothing
                             End If
 
-                            _chargeSound = THelper.play3DSound(PortalScript.ReticleTextureDictionary + TokenDecoder.ajcTbZt0lRPY6aC6QWMCqw0aB7WXmVLw1qecmU6WXmVLw1qecmUAjAHDulm1RCKA + PortalScript._trainLabel, user, False, 1, 150, False, False)
+                            _chargeSound = THelper.play3DSound(PortalScript._resourcesPath + TokenDecoder.ajcTbZt0lRPY6aC6QWMCqw0aB7WXmVLw1qecmU6WXmVLw1qecmUAjAHDulm1RCKA + PortalScript._soundSuffix, user, False, 1, 150, False, False)
 
                             THelper.playPainSound(DirectCast(_heldEntity3, Ped), THelper.TPainType.pain_long)
                         End If

@@ -145,7 +145,7 @@ Partial Public Class PortalScript
                         THelper.anim_playPedAnim(user, TokenDecoder.IntroPlayAnimDict, TokenDecoder.IntroPlayAnimName, 8, THelper.animFlags.unk2_air, False, 1, 0.096, True)
                     Else
                         THelper.anim_setAnimSpeed(user, TokenDecoder.IntroSpeedAnimDict, TokenDecoder.IntroSpeedAnimName, 2)
-                        THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ImpactSoundName & PortalScript._trainLabel, user, False, 1, 150, False, False)
+                        THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.ImpactSoundName & PortalScript._soundSuffix, user, False, 1, 150, False, False)
                         _attackState = 2
                     End If
                 ElseIf _attackState = 2 Then
@@ -157,7 +157,7 @@ Partial Public Class PortalScript
                             _chargeSound3.stopPlay(True)
                             _chargeSound3 = Nothing
                         End If
-                        _chargeSound3 = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.StartSoundName & PortalScript._trainLabel, user, False, 1, 150, False, False)
+                        _chargeSound3 = THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.StartSoundName & PortalScript._soundSuffix, user, False, 1, 150, False, False)
                         _activeBlackHole = New TBlackHole(getHandPos() + Vector3.WorldUp * 0.2, Me)
                     End If
                 ElseIf _attackState = 3 Then

@@ -31,7 +31,7 @@ Partial Public Class PortalScript
                         THelper.anim_playPedAnim(user, TokenDecoder.AnimDict02, TokenDecoder.AnimName02, 8, THelper.animFlags.unk2_air, False, 1, 0, True)
                     Else
                         _chargeLevel = 2
-                        THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.SoundName01 & _trainLabel, user, False, 1, 150, False, False)
+                        THelper.play3DSound(_resourcesPath & TokenDecoder.SoundName01 & _soundSuffix, user, False, 1, 150, False, False)
                     End If
                 ElseIf _chargeLevel = 2 Then
                     'continue playing jump anim until anim is finished
@@ -64,7 +64,7 @@ Partial Public Class PortalScript
                         THelper.anim_setAnimSpeed(user, TokenDecoder.AnimDict13, TokenDecoder.AnimName13, 0.01)
                         THelper.anim_setAnimTime(user, TokenDecoder.AnimDict14, TokenDecoder.AnimName14, 0.2679)
 
-                        _chargeSound4 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.SoundName02 & _trainLabel, user, False, 1, 150, False, False)
+                        _chargeSound4 = THelper.play3DSound(_resourcesPath & TokenDecoder.SoundName02 & _soundSuffix, user, False, 1, 150, False, False)
                         _stageTime = Now()
                     End If
                 ElseIf _chargeLevel = 5 Then

@@ -65,7 +65,7 @@ Partial Public Class PortalScript
                 ReleaseGrabbedEntity()
                 ' The charge sound starts only on the first charging call, because
                 ' bWasChargingJump turns True just below.
-                If Not bWasChargingJump Then _chargeSound6 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeSoundName & _trainLabel, user, False, 1, 150,
+                If Not bWasChargingJump Then _chargeSound6 = THelper.play3DSound(_resourcesPath & TokenDecoder.ChargeSoundName & _soundSuffix, user, False, 1, 150,
                     False, False)
                 _glowColor = powerStone.fxColor
                 powerStone.StartGlow()
@@ -141,7 +141,7 @@ Partial Public Class PortalScript
                 If ChargeLevel > 1 Then ChargeLevel = 1
                 ' Volume is the charge times 6, kept within 0.75..1, so a charge of 0.2 or more
                 ' plays at full volume.
-                THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.JumpSoundName & _trainLabel, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,
+                THelper.play3DSound(_resourcesPath & TokenDecoder.JumpSoundName & _soundSuffix, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,
                     False, False)
                 If Not _chargeSound6 Is Nothing Then _chargeSound6.stopPlay(True)
                 _chargeDuration = 0

@@ -51,12 +51,12 @@ Partial Public Class PortalScript
                         _currentPortal.startOpenFX()
                         If Not _hotkeysEnabled Then
                             If Not _isCancelled Then
-                                THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.OpenFxSound & _trainLabel, user, False, 1.0, 150.0, False, False)
+                                THelper.play3DSound(_resourcesPath & TokenDecoder.OpenFxSound & _soundSuffix, user, False, 1.0, 150.0, False, False)
                             Else
-                                THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.OpenFxSoundAlt & _trainLabel, user, False, 1.0, 150.0, False, False)
+                                THelper.play3DSound(_resourcesPath & TokenDecoder.OpenFxSoundAlt & _soundSuffix, user, False, 1.0, 150.0, False, False)
                             End If
                         Else
-                            THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.OpenFxSoundAlt2 & _trainLabel, user, False, 1.0, 150.0, False, False)
+                            THelper.play3DSound(_resourcesPath & TokenDecoder.OpenFxSoundAlt2 & _soundSuffix, user, False, 1.0, 150.0, False, False)
                         End If
                     End If
                 Else

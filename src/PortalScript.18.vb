@@ -50,7 +50,7 @@ Partial Public Class PortalScript
                         End If
                         FleeStage = 2
                         TimeCycleStrength = 0.0
-                        THelper.play3DSound(PortalScript.ReticleTextureDictionary + TokenDecoder.SnapChargeSound + PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+                        THelper.play3DSound(PortalScript._resourcesPath + TokenDecoder.SnapChargeSound + PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
                         Exit Select
                     Case 2
                         ' Waits until the anim reaches this phase, then freezes it there and
@@ -84,7 +84,7 @@ Partial Public Class PortalScript
                             End If
                             ' Moves the anim just past the held phase to release the pose.
                             THelper.anim_setAnimTime(user, TokenDecoder.SnapAnimDictRelease, TokenDecoder.SnapAnimNameRelease, 0.14903636276722)
-                            THelper.play3DSound(PortalScript.ReticleTextureDictionary + TokenDecoder.SnapReleaseSound + PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+                            THelper.play3DSound(PortalScript._resourcesPath + TokenDecoder.SnapReleaseSound + PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
                             TimeCycleStrength = 1.04
                             THelper.changeTimeCycle(TokenDecoder.SnapTimeCycleName, TimeCycleStrength)
                             startShockWaveFX(5.0, user.GetBoneCoord(Bone.IK_L_Foot), 1.0, False)

@@ -25,7 +25,7 @@ Partial Public Class PortalScript
                         THelper.anim_playPedAnim(user, TokenDecoder.StoneAnimDictB, TokenDecoder.StoneAnimNameB, 8, THelper.animFlags.unk2_air, False, 1, 0.096, True)
                     Else
                         THelper.anim_setAnimSpeed(user, TokenDecoder.StoneAnimDictC, TokenDecoder.StoneAnimNameC, 2)
-                        THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeSoundName & _trainLabel, user, False, 1, 150, False, False)
+                        THelper.play3DSound(_resourcesPath & TokenDecoder.ChargeSoundName & _soundSuffix, user, False, 1, 150, False, False)
                         _stoneAttackStage = 2
                     End If
                 ElseIf _stoneAttackStage = 2 Then
@@ -36,7 +36,7 @@ Partial Public Class PortalScript
                             _chargeSound2.stopPlay(True)
                             _chargeSound2 = Nothing
                         End If
-                        _chargeSound2 = THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ChargeLoopSoundName & _trainLabel, user, False, 1, 150, False, False)
+                        _chargeSound2 = THelper.play3DSound(_resourcesPath & TokenDecoder.ChargeLoopSoundName & _soundSuffix, user, False, 1, 150, False, False)
                     End If
                 ElseIf _stoneAttackStage = 3 Then
                     StartHandBeamFX(realityStone, o)
@@ -135,12 +135,12 @@ Partial Public Class PortalScript
         Private Sub ReleaseStone()
             If _targetStone IsNot Nothing Then
                 If Not _targetStone.bIsStone Then
-                    THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.StoneTransformSoundName & _trainLabel, user, False, 1, 150, False, False)
+                    THelper.play3DSound(_resourcesPath & TokenDecoder.StoneTransformSoundName & _soundSuffix, user, False, 1, 150, False, False)
                     _targetStone.type = specialAttack
                     _targetStone.turnIntoStone()
                     _stoneTargets.Add(_targetStone)
                 Else
-                    THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.StoneExplodeSoundName & _trainLabel, user, False, 1.2, 150, False, False)
+                    THelper.play3DSound(_resourcesPath & TokenDecoder.StoneExplodeSoundName & _soundSuffix, user, False, 1.2, 150, False, False)
                     _targetStone.explode()
                 End If
                 _targetStone = Nothing

@@ -50,8 +50,8 @@ Partial Public Class PortalScript
                     _activeBlackHole.bReleased = True
                     blackHoles.Add(_activeBlackHole)
                     ' Only the oldest hole is dropped, and one per release, so the list stays
-                    ' within _maxCarts only if it never exceeded it before.
-                    If blackHoles.Count > PortalScript._maxCarts Then
+                    ' within _maxBlackHoles only if it never exceeded it before.
+                    If blackHoles.Count > PortalScript._maxBlackHoles Then
                         blackHoles(0).remove()
                         blackHoles.RemoveAt(0)
                     End If
@@ -124,15 +124,15 @@ Partial Public Class PortalScript
                     If moving OrElse Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneHoldCheckDict, TokenDecoder.TimeStoneHoldCheckName, 0.314) OrElse Now.Subtract(_stateChangedAt).TotalMilliseconds > 1000 Then
                         ' A speed of 0.01 all but stops the hand pose while the flash plays.
                         THelper.anim_setAnimSpeed(user, TokenDecoder.TimeStoneHoldDict, TokenDecoder.TimeStoneHoldName, 0.01)
-                        THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.TimeStoneSound & PortalScript._trainLabel, user, False, 1, 150, False, False)
+                        THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.TimeStoneSound & PortalScript._soundSuffix, user, False, 1, 150, False, False)
                         Dim flash As New TEnergyExplosion(user.GetBoneCoord(Bone.IK_L_Hand) + THelper.RotationToDirection(user.Rotation) * 0.5F, Me, timeStone.fxColor)
                         flash.pushForce = 0
                         flash.fxforce = 5
                         flash.fxAlphaCoef = 0.00251
                         flash.fxLightAlphaCoef = 0.25
                         flash.radius = 0
-                        If PortalScript._trainSpeedLabel <> "" AndAlso PortalScript._maxSpeed2 > 0 Then
-                            THelper.changeTimeCycle(PortalScript._trainSpeedLabel, PortalScript._maxSpeed2)
+                        If PortalScript._timeFreezeTimecycle <> "" AndAlso PortalScript._timeFreezeStrength > 0 Then
+                            THelper.changeTimeCycle(PortalScript._timeFreezeTimecycle, PortalScript._timeFreezeStrength)
                         End If
                         _stateChangedAt = Now
                         _throwTimer = 3
@@ -147,9 +147,9 @@ Partial Public Class PortalScript
                 ElseIf _throwTimer = 4 Then
                     ' The screen filter is reapplied once a second for as long as time stays
                     ' frozen.
-                    If Now.Subtract(_stateChangedAt).TotalMilliseconds > 1000 AndAlso PortalScript._trainSpeedLabel <> "" AndAlso PortalScript._maxSpeed2 > 0 Then
+                    If Now.Subtract(_stateChangedAt).TotalMilliseconds > 1000 AndAlso PortalScript._timeFreezeTimecycle <> "" AndAlso PortalScript._timeFreezeStrength > 0 Then
                         _stateChangedAt = Now
-                        THelper.changeTimeCycle(PortalScript._trainSpeedLabel, PortalScript._maxSpeed2)
+                        THelper.changeTimeCycle(PortalScript._timeFreezeTimecycle, PortalScript._timeFreezeStrength)
                     End If
                 ElseIf _throwTimer = 5 Then
                     If Not moving AndAlso Not THelper.anim_isPlayingPedAnim(user, TokenDecoder.TimeStoneEndCheckDict, TokenDecoder.TimeStoneEndCheckName, 1) Then

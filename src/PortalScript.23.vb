@@ -47,9 +47,9 @@ Partial Public Class PortalScript
 				' Zeroing the timer makes later calls do nothing until it is set again.
 				_throwTimer = 0
 				Game.TimeScale = 1.0F
-				THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundSubfolder & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+				THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.SoundSubfolder & PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
 
-				If (PortalScript._trainSpeedLabel <> "" AndAlso PortalScript._maxSpeed2 > 0.0) Then
+				If (PortalScript._timeFreezeTimecycle <> "" AndAlso PortalScript._timeFreezeStrength > 0.0) Then
 					THelper.clearTimeCycle()
 				End If
 

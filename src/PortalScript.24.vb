@@ -49,7 +49,7 @@ Partial Public Class PortalScript
                     Else
                         anim_setAnimSpeed(user, "ik_take_selfie", "selfie_exit_front", 0.01)
                         anim_setAnimTime(user, "ik_take_selfie", "selfie_exit_front", 0.4111)
-                        _snapBeginSound = play3DSound(ReticleTextureDictionary & "_snap_begin" & _trainLabel, user, False, 1, 150, False, False)
+                        _snapBeginSound = play3DSound(_resourcesPath & "_snap_begin" & _soundSuffix, user, False, 1, 150, False, False)
 
                         ShootState = 2
 
@@ -67,7 +67,7 @@ Partial Public Class PortalScript
                     ' aiming. For example, 2000 gives 3000 ms.
                     If dv > _chargeDurationMs + 1000 OrElse (_isAiming AndAlso dv > 300) Then
                         ShootState = 3
-                        play3DSound(ReticleTextureDictionary & "_snap_end" & _trainLabel, user, False, 1, 150, False, False)
+                        play3DSound(_resourcesPath & "_snap_end" & _soundSuffix, user, False, 1, 150, False, False)
                         ' True only when the charge ran to the full timeout. That mode later fires
                         ' a single burst.
                         _specialModeActive = dv > _chargeDurationMs + 1000

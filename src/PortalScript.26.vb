@@ -33,7 +33,7 @@ Partial Public Class PortalScript
 							' and timestamp are set once.
 							_animStage = 2
 
-							THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ChargeSoundName & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+							THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.ChargeSoundName & PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
 
 							_particleHandles.Add(THelper.ptfx_startOnPedBone(user, 36029, TokenDecoder.GlowFxAssetA, TokenDecoder.GlowFxNameA, getHandOffset() * 0.8F, New Vector3(0, 0, 0), 1.0, 100.0))
 							THelper.ptfx_setColorValues(_particleHandles(_particleHandles.Count - 1), _glowColor.R, _glowColor.G, _glowColor.B)
@@ -118,12 +118,12 @@ Partial Public Class PortalScript
 						ElseIf bPlayer AndAlso fxSize > 0.8 Then
 							fxSize = 3.0
 						End If
-						Dim pHandle = THelper.ptfx_startOnPedBone(user, 36029, TokenDecoder.SmashFxAsset, TokenDecoder.SmashFxName, getHandOffset(), New Vector3(0, 0, 0), 0.0001, 2000 * PortalScript._brakeForce * fxSize)
+						Dim pHandle = THelper.ptfx_startOnPedBone(user, 36029, TokenDecoder.SmashFxAsset, TokenDecoder.SmashFxName, getHandOffset(), New Vector3(0, 0, 0), 0.0001, 2000 * PortalScript._ptfxScale * fxSize)
 						THelper.ptfx_setColorValues(pHandle, _glowColor.R, _glowColor.G, _glowColor.B)
 
 						THelper.addTempFX(pHandle, user, 1000, -1.0, -1.0, True)
 
-						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SmashSoundName & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+						THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.SmashSoundName & PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
 						PushNearbyEntities(fxSize)
 						FireShotAndDispatch()
 						' Restarts the clock for the 1000 ms wait in stage 4.

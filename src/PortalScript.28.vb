@@ -38,7 +38,7 @@ Partial Public Class PortalScript
                 GTA.Native.Function.Call(Hash.SET_PED_DESIRED_HEADING, user, THelper.directionToHeading(attackDir) - 25)
 
                 StopParticleEffects()
-                THelper.play3DSound(ReticleTextureDictionary + TokenDecoder.ChargeReleaseSound + _trainLabel, user, False, 1, 150, False, False)
+                THelper.play3DSound(_resourcesPath + TokenDecoder.ChargeReleaseSound + _soundSuffix, user, False, 1, 150, False, False)
 
                 If _chargeSound4 IsNot Nothing Then _chargeSound4.stopPlay(True)
             End If
@@ -103,18 +103,18 @@ Partial Public Class PortalScript
         End Sub
 
         ''' <summary>
-        ''' True for a prop of one of the lamp-pole models that FillCarriageIds lists.
+        ''' True for a prop of one of the lamp-pole models that FillLampPoleHashes lists.
         ''' </summary>
         Public Function isLampPole(ent As Entity) As Boolean
-            Return THelper.Exists(ent) AndAlso _carriageIds.Contains(ent.Model.Hash)
+            Return THelper.Exists(ent) AndAlso _lampPoleHashes.Contains(ent.Model.Hash)
         End Function
 
         Private Function FindClosestProp(maxDistance As Double) As Prop
             Dim userPos As Vector3 = user.Position
 
-            ' The first model in _carriageIds with any prop in range wins, even if a later model's
+            ' The first model in _lampPoleHashes with any prop in range wins, even if a later model's
             ' prop is nearer.
-            For Each modelHash As Integer In _carriageIds
+            For Each modelHash As Integer In _lampPoleHashes
                 Dim found As Prop = THelper.getClosestProp(modelHash, userPos, maxDistance, False)
                 If THelper.Exists(found) Then Return found
             Next
@@ -133,7 +133,7 @@ Partial Public Class PortalScript
 
             If withExtra Then soundNames.Add(TokenDecoder.EffortSoundExtra)
 
-            Dim soundPath As String = ReticleTextureDictionary & TokenDecoder.EffortSoundFolder & soundNames(_random.Next(0, soundNames.Count)) & "" & _trainLabel
+            Dim soundPath As String = _resourcesPath & TokenDecoder.EffortSoundFolder & soundNames(_random.Next(0, soundNames.Count)) & "" & _soundSuffix
             THelper.play3DSound(soundPath, user, False, 0.8, 150, False, False)
         End Sub
 

@@ -26,7 +26,7 @@ Partial Public Class PortalScript
 						_chargeSound5.stopPlay(True)
 						_chargeSound5 = Nothing
 					End If
-					_chargeSound5 = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.GrabStartSound & PortalScript._trainLabel, user, True, 1.0, 150.0, False, False)
+					_chargeSound5 = THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.GrabStartSound & PortalScript._soundSuffix, user, True, 1.0, 150.0, False, False)
 					grabEntWithMind_step = 2
 				ElseIf grabEntWithMind_step = 2 Then
 					mindStone.StartGlow()
@@ -45,7 +45,7 @@ Partial Public Class PortalScript
 							_chargeSound5.stopPlay(True)
 							_chargeSound5 = Nothing
 						End If
-						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ThrowSound & PortalScript._trainLabel, user, False, 1.0, 150.0, False, False)
+						THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.ThrowSound & PortalScript._soundSuffix, user, False, 1.0, 150.0, False, False)
 					End If
 				ElseIf grabEntWithMind_step = 4 Then
 					PullGrabbedEntity()

@@ -56,7 +56,7 @@ Partial Public Class PortalScript
 					If user.Velocity.Length > 10 Then radius = 1
 					If Not bScream Then
 						' Next(1, 3) yields 1 or 2.
-						THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._trainLabel, start, False, radius, 150, False, False)
+						THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.SoundName & _random.Next(1, 3) & "_SWEETENER03" & PortalScript._soundSuffix, start, False, radius, 150, False, False)
 					End If
 				End If
 

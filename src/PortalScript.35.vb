@@ -85,7 +85,7 @@ Partial Public Class PortalScript
                         ' State 2 is entered only once the slam clip is seen playing, so the
                         ' sound, charge release and shockwave fire once per attack.
                         AttackState = 2
-                        THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.SlamSoundPrefix & CStr(PortalScript._random.Next(1, 4)) & "" & PortalScript._trainLabel, user, False, 0.8, 150, False, False)
+                        THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.SlamSoundPrefix & CStr(PortalScript._random.Next(1, 4)) & "" & PortalScript._soundSuffix, user, False, 0.8, 150, False, False)
                         lockPlayerFreeAim(False)
                         b = 1
                         If IsLongThrow Then b = 3

@@ -36,7 +36,7 @@ Partial Public Class PortalScript
                 Try
                     ' Random.Next excludes its upper bound, so the index stays inside the list. An
                     ' empty list throws and no prop is made.
-                    Dim propModel As Model = PortalScript._trainModels(PortalScript._random.Next(0, PortalScript._trainModels.Count))
+                    Dim propModel As Model = PortalScript._stonePedPropModels(PortalScript._random.Next(0, PortalScript._stonePedPropModels.Count))
                     ' The victim must be a Ped. Any other entity fails the cast and is caught.
                     Dim ped As Ped = DirectCast(victim, Ped)
                     propModel.Request()
@@ -59,7 +59,7 @@ Partial Public Class PortalScript
 
             Private Sub SpawnAttachedProp(boneName As String, Optional offset As Vector3 = Nothing, Optional model As Model = Nothing)
                 Try
-                    Dim propModel As Model = PortalScript._pedModels(PortalScript._random.Next(0, PortalScript._pedModels.Count))
+                    Dim propModel As Model = PortalScript._stoneVehiclePropModels(PortalScript._random.Next(0, PortalScript._stoneVehiclePropModels.Count))
                     Dim prop As Prop
                     ' The victim must be a Vehicle here.
                     Dim veh As Vehicle = DirectCast(victim, Vehicle)

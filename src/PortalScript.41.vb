@@ -112,9 +112,9 @@ Partial Public Class PortalScript
 
                     ' The particle's size is fixed when it is created. New glowSizeCoef or
                     ' tempSizeCoef values only show after stopGlow clears the id. At coefficients
-                    ' of 1 the scale is 50 × _brakeForce.
+                    ' of 1 the scale is 50 × _ptfxScale.
                     If Me._glowEffectId = 0 Then
-                        Me._glowEffectId = THelper.ptfx_startOnPedBone(_script.user, Bone.SKEL_R_Forearm, TokenDecoder.GlowAsset, TokenDecoder.GlowEffect, offset, Vector3.Zero, 0.0001, 1000 * 0.05 * _brakeForce * tempSizeCoef * glowSizeCoef)
+                        Me._glowEffectId = THelper.ptfx_startOnPedBone(_script.user, Bone.SKEL_R_Forearm, TokenDecoder.GlowAsset, TokenDecoder.GlowEffect, offset, Vector3.Zero, 0.0001, 1000 * 0.05 * _ptfxScale * tempSizeCoef * glowSizeCoef)
                     End If
                     THelper.ptfx_setColorValues(_glowEffectId, fxColor.R, fxColor.G, fxColor.B)
 

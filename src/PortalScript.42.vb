@@ -106,7 +106,7 @@ Partial Public Class PortalScript
                     _pullSound.stopPlay(True)
                     _pullSound = Nothing
                 End If
-                _pullSound = THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.P5q4gGoJeKEM80288WTyJwXzG30288WTyJwXzG5sXiWlG5WlWauAwrJBtrRX03fA & PortalScript._trainLabel, pos, False, 1.0, 65.0, False, False)
+                _pullSound = THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.P5q4gGoJeKEM80288WTyJwXzG30288WTyJwXzG5sXiWlG5WlWauAwrJBtrRX03fA & PortalScript._soundSuffix, pos, False, 1.0, 65.0, False, False)
                 If target.Model.IsTrain Then PortalScript._derailTrain.derailTrain(target, _script.user, True)
                 ' Debris size is capped at 5 however large the hole grows.
                 Dim scale As Double = System.Math.Min(5.0, _size)

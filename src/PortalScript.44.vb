@@ -26,7 +26,7 @@ Partial Public Class PortalScript
                         Dim guntanks As Boolean = _preloadedModelHashes.Contains(Me.obj.Model.Hash)
                         Dim wsfx As Boolean = Me.obj.IsInWater
                         If guntanks Then
-                            THelper.play3DSound(ReticleTextureDictionary & TokenDecoder.ExplosionSoundName & _trainLabel, Me.obj, False, 2, 2000, False, False)
+                            THelper.play3DSound(_resourcesPath & TokenDecoder.ExplosionSoundName & _soundSuffix, Me.obj, False, 2, 2000, False, False)
                         End If
                         If Not guntanks Then
                             THelper.addExplosion(Me.obj.Position, THelper.TExplosionType.Train, 0.25, 0.1, Not wsfx, True, Nothing)

@@ -51,7 +51,7 @@ Partial Public Class PortalScript
             ' A missing key falls back to "1", so the script is enabled. Any other text, such as
             ' "true", counts as off.
             _isEnabled = _settingsIni.ReadString(TokenDecoder.EnabledSection, TokenDecoder.EnabledKey, "1", True) = "1"
-            _derailChance = _settingsIni.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _derailChance, True)
+            _portalSizeScale = _settingsIni.ReadDouble(TokenDecoder.DerailChanceSection, TokenDecoder.DerailChanceKey, _portalSizeScale, True)
             MainMenu = New ControlSettings(_settingsPath & _playerName, False)
             ' CStr on a Boolean gives "True" or "False", and that is the text this item shows.
             MainMenu.AddItem(TokenDecoder.EnabledItemKey, TokenDecoder.EnabledItemText, CStr(_isEnabled), -1)
@@ -72,7 +72,7 @@ Partial Public Class PortalScript
             ' and those values are still added to _cameraController.Menus further down.
             If flag Then
                 _suitData = New GameData()
-                _suitData.Load(ReticleTextureDictionary & TokenDecoder.DataFileSuffix, TokenDecoder.DataRootNode)
+                _suitData.Load(_resourcesPath & TokenDecoder.DataFileSuffix, TokenDecoder.DataRootNode)
                 _suitsMenu = New ControlSettings(TokenDecoder.AimMenuTitle, False)
                 _alliesMenu = New ControlSettings(TokenDecoder.CacheMenuTitle, False)
                 _enemiesMenu = New ControlSettings(TokenDecoder.ExtraMenuTitle, False)
@@ -117,7 +117,7 @@ Partial Public Class PortalScript
             _isReversing = _settingsIni.ReadBool(TokenDecoder.ReversingSection, TokenDecoder.ReversingKey, _isReversing, True)
             _massKillEnabled = _settingsIni.ReadBool(TokenDecoder.AutoBrakeSection, TokenDecoder.AutoBrakeKey, _massKillEnabled, True)
             _doorsLocked = _settingsIni.ReadBool(TokenDecoder.DoorsLockedSection, TokenDecoder.DoorsLockedKey, _doorsLocked, True)
-            _horn = _settingsIni.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _horn, True)
+            _enemyDamageScale = _settingsIni.ReadDouble(TokenDecoder.HornSection, TokenDecoder.HornKey, _enemyDamageScale, True)
             SettingsMenu = New ControlSettings(_settingsPath & TokenDecoder.SettingsMenuSuffix, False)
             SettingsMenu.AddItem(TokenDecoder.SettingsItem1Key, TokenDecoder.SettingsItem1Text, "", -1)
             SettingsMenu.AddItem(TokenDecoder.SoundMethodItemKey, TokenDecoder.SoundMethodItemText, THelper.getPlaysoundMethodStr(), -1)
@@ -142,21 +142,21 @@ Partial Public Class PortalScript
             LoadParticleEffect()
             SyncSecondaryEntity()
             ' The lamp-pole models that can be used as weapons.
-            FillCarriageIds()
-            _trainSpeedLabel = _settingsIni.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _trainSpeedLabel, True)
-            _maxSpeed2 = _settingsIni.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _maxSpeed2, True)
+            FillLampPoleHashes()
+            _timeFreezeTimecycle = _settingsIni.ReadString(TokenDecoder.SpeedLabelSection, TokenDecoder.SpeedLabelKey, _timeFreezeTimecycle, True)
+            _timeFreezeStrength = _settingsIni.ReadDouble(TokenDecoder.MaxSpeedSection, TokenDecoder.MaxSpeedKey, _timeFreezeStrength, True)
             _derailTrain = New THelper.TDerailTrain()
             ' The integer from the file is converted to SpecialAttackType with no range check. A
             ' number that matches no named member is still stored.
             _glovePower = CType(_settingsIni.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
             ' Model hashes are signed 32-bit values, which is why some of them are negative.
-            _trainModels.Add(New Model(736590427))
+            _stonePedPropModels.Add(New Model(736590427))
             _carModels.Add(New Model(1835700637))
             _carModels.Add(New Model(-608997843))
             _carModels.Add(New Model(-1204312266))
             _carModels.Add(New Model(-949664367))
-            _pedModels.Add(New Model(-1714089399))
-            _pedModels.Add(New Model(-432178804))
+            _stoneVehiclePropModels.Add(New Model(-1714089399))
+            _stoneVehiclePropModels.Add(New Model(-432178804))
             _infoDisplay = New THelper.TInfoDisplay()
             ' Info lines are added in order from 1 to 79. Inserting or reordering a call changes
             ' the order in which the lines are stored.

@@ -216,7 +216,7 @@ Partial Public Class PortalScript
 
     Private Function GetStatusText2() As String
 
-        If _isSpawning Then Return TokenDecoder.sx Else Return TokenDecoder.sbQYrvmg7VHb9KTisEkWUK4XE3PPfa4JgVkgdXBPPfa4JgVkgdXAkGqIo6RhwFBA
+        If _usingController Then Return TokenDecoder.sx Else Return TokenDecoder.sbQYrvmg7VHb9KTisEkWUK4XE3PPfa4JgVkgdXBPPfa4JgVkgdXAkGqIo6RhwFBA
 
     End Function
 

@@ -151,12 +151,12 @@ Partial Class PortalScript
 
             'Targeting cursor
 
-            THelper.drawTextureAuxSpinSizeFix(ReticleTextureDictionary + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _orbitAngle, color, 100, 0, 0, 1, Nothing)
+            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _orbitAngle, color, 100, 0, 0, 1, Nothing)
 
             'Reticle label
 
             cursorPos2d += New Vector2(0.0, 0.005)
-            THelper.drawTextureAuxSpinSizeFix(ReticleTextureDictionary + TokenDecoder.ReticleLabelTexture, cursorPos2d, gSize, 0, color, 100, 0, 0, 1, Nothing)
+            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleLabelTexture, cursorPos2d, gSize, 0, color, 100, 0, 0, 1, Nothing)
 
         End If
 

@@ -26,8 +26,8 @@ Partial Public Class PortalScript
         _hotkeys.tick(_playerEffects IsNot Nothing)
         CheckRefresh()
 
-        _isSpawning = THelper.usingController()
-        If _isSpawning Then
+        _usingController = THelper.usingController()
+        If _usingController Then
             If THelper.control_showMenuPressed() Then
                 ReleaseEntities()
             ElseIf THelper.control_selectMenuItemPressed() Then
@@ -56,8 +56,8 @@ Partial Public Class PortalScript
         _frameCounter += _frameStep
         If _frameCounter > 1000 Then _frameCounter = 0
 
-        If _allEffects.Count > 0 AndAlso _hasDerailed Then
-            _hasDerailed = False
+        If _allEffects.Count > 0 AndAlso _propFxCheckPending Then
+            _propFxCheckPending = False
             THelper.checkPTFXPropAux()
         End If
 
@@ -174,14 +174,14 @@ Partial Public Class PortalScript
             If THelper.Exists(_playerEffects.currentTarget) Then
                 _reticleColor = Color.Red
             ElseIf _isBraking Then
-                THelper.drawTextureAux(ReticleTextureDictionary & TokenDecoder.ReticleLockTexture, THelper.Convert3dTo2d(TargetPosition) + offset * 0.5F, size * 0.5F, 0.0, Color.Yellow, 100, 0, 0, 1.0, emptyVector)
+                THelper.drawTextureAux(_resourcesPath & TokenDecoder.ReticleLockTexture, THelper.Convert3dTo2d(TargetPosition) + offset * 0.5F, size * 0.5F, 0.0, Color.Yellow, 100, 0, 0, 1.0, emptyVector)
             End If
             ' Use this frame's colour, then reset to the default, so red lasts only while a target
             ' exists.
             Dim drawColor As Color = _reticleColor
             Dim defaultColor As Color = Color.FromArgb(255, 150, 150, 255)
             If _reticleColor <> defaultColor Then _reticleColor = defaultColor
-            THelper.drawTextureAux(ReticleTextureDictionary & TokenDecoder.ReticleTexture, THelper.Convert3dTo2d(TargetPosition) + offset, size, 0.0, drawColor, 100, 1, 1, 1.0, emptyVector)
+            THelper.drawTextureAux(_resourcesPath & TokenDecoder.ReticleTexture, THelper.Convert3dTo2d(TargetPosition) + offset, size, 0.0, drawColor, 100, 1, 1, 1.0, emptyVector)
             If THelper.Exists(_playerEffects.currentTarget) Then THelper.drawTargetIndicatorV2(_playerEffects.currentTarget, 1.0, MarkerType.UpsideDownCone, 200S, 0S, 0S, 150S)
         End If
     End Sub

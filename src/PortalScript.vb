@@ -8,7 +8,7 @@ Partial Public Class PortalScript
     Private _playerName As String
     Private _trainModelName As String
     Private _statusText As String
-    Private Shared ReticleTextureDictionary As String
+    Private Shared _resourcesPath As String
     Private Shared _isEnabled As Boolean
     Private Shared _random As Random
     Public MainMenu As ControlSettings
@@ -31,20 +31,20 @@ Partial Public Class PortalScript
     Private _alliesMenu As ControlSettings
     Private _enemiesMenu As ControlSettings
     Private _killersMenu As ControlSettings
-    Private Shared _derailChance As Double
-    Private Shared _trainLabel As String
+    Private Shared _portalSizeScale As Double
+    Private Shared _soundSuffix As String
     Private Shared _derailTrain As THelper.TDerailTrain
-    Private Shared _brakeForce As Double
-    Private Shared _trainSpeedLabel As String
-    Private Shared _maxSpeed2 As Double
+    Private Shared _ptfxScale As Double
+    Private Shared _timeFreezeTimecycle As String
+    Private Shared _timeFreezeStrength As Double
     Private Shared _isFrozen As Boolean
     Private Shared _frozenCount As Integer
-    Private Shared _trainModels As List(Of Model)
+    Private Shared _stonePedPropModels As List(Of Model)
     Private Shared _carModels As List(Of Model)
-    Private Shared _pedModels As List(Of Model)
-    Private Shared _maxCarts As Integer
+    Private Shared _stoneVehiclePropModels As List(Of Model)
+    Private Shared _maxBlackHoles As Integer
     Private Shared _cartSpacing As Double
-    Private Shared _maxTrains As Integer
+    Private Shared _maxPortals As Integer
     Private Shared _showHud As Boolean
     Private Shared _hotkeysEnabled As Boolean
     Private Shared _autoSpawn As Boolean
@@ -55,7 +55,7 @@ Partial Public Class PortalScript
     Private Shared _massKillEnabled As Boolean
     Private Shared _isAudioEnabled As Boolean
     Private Shared _doorsLocked As Boolean
-    Private Shared _horn As Double
+    Private Shared _enemyDamageScale As Double
     ''' <summary>
     ''' Instance fields with no initializer start as Nothing, False or 0. Reference members such as
     ''' these hotkeys must be assigned before they are dereferenced.
@@ -82,10 +82,10 @@ Partial Public Class PortalScript
     ''' A Short holds at most 32767, so a per-frame counter that is never reset overflows.
     ''' </summary>
     Private Shared _frameCounter As Short
-    Private Shared _isSpawning As Boolean
-    Private _hasDerailed As Boolean
+    Private Shared _usingController As Boolean
+    Private _propFxCheckPending As Boolean
     Private _cameraController As CameraController
-    Private Shared _carriageIds As List(Of Integer)
+    Private Shared _lampPoleHashes As List(Of Integer)
     Private _trackX As Double
     Private _trackY As Double
     ''' <summary>
@@ -135,24 +135,24 @@ Partial Public Class PortalScript
     ''' </summary>
     Shared Sub New()
         _settingsPath = TokenDecoder.UhiTuKiaq4OX9k8QCB7ZnfhP95oVYs0jjn6Fk38oVYs0jjn6Fk3A1xxEmXMbJqIA
-        ReticleTextureDictionary = TokenDecoder.pt
+        _resourcesPath = TokenDecoder.pt
         ' This is a shared field, so changing it switches behaviour for all instances at once.
         _isEnabled = True
-        _derailChance = 1.2
-        _trainLabel = TokenDecoder.Gaj3HuWbTByDCKXIl7WgAIm765KXIl7WgAIm768oNZ5rIRoWMgmAkKT9iWFotwUA
-        _brakeForce = 0.25
-        _trainSpeedLabel = TokenDecoder.kKT9iWFotwU20UBPXZIyAsY1J6Y7cCito0U5oc8Y7cCito0U5ocAbb6ZOiTp44NA
-        _maxSpeed2 = 0.94
+        _portalSizeScale = 1.2
+        _soundSuffix = TokenDecoder.Gaj3HuWbTByDCKXIl7WgAIm765KXIl7WgAIm768oNZ5rIRoWMgmAkKT9iWFotwUA
+        _ptfxScale = 0.25
+        _timeFreezeTimecycle = TokenDecoder.kKT9iWFotwU20UBPXZIyAsY1J6Y7cCito0U5oc8Y7cCito0U5ocAbb6ZOiTp44NA
+        _timeFreezeStrength = 0.94
         _isFrozen = False
         _frozenCount = 0
         ' The shared lists are created here so later Add or Count calls never meet Nothing. Any
         ' instance that fills them changes what every other instance sees.
-        _trainModels = New List(Of Model)()
+        _stonePedPropModels = New List(Of Model)()
         _carModels = New List(Of Model)()
-        _pedModels = New List(Of Model)()
-        _maxCarts = 3
+        _stoneVehiclePropModels = New List(Of Model)()
+        _maxBlackHoles = 3
         _cartSpacing = 2.5
-        _maxTrains = 3
+        _maxPortals = 3
         _showHud = True
         _hotkeysEnabled = True
         _autoSpawn = True
@@ -161,10 +161,10 @@ Partial Public Class PortalScript
         _isReversing = True
         _isAudioEnabled = True
         _doorsLocked = True
-        _horn = 0.7
+        _enemyDamageScale = 0.7
         _frameCounter = 0
-        _isSpawning = False
-        _carriageIds = New List(Of Integer)()
+        _usingController = False
+        _lampPoleHashes = New List(Of Integer)()
         ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder, the
         ' first and last power that NextSpecialAttack cycles through, are set in Sub New.
         _glovePower = SpecialAttackType.glove_shoot

@@ -158,8 +158,8 @@ Partial Public Class PortalScript
                 ' entity's own velocity.
                 If pForcedVelocity <> Nothing Then v = pForcedVelocity
                 If f Then rot = New Vector3(0, 0, 180)
-                THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.PortalSoundDest & PortalScript._trainLabel, destPos, False, 0.7, 35, False, False)
-                THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.PortalSoundOrigin & PortalScript._trainLabel, iniPos, False, 0.7, 35, False, False)
+                THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.PortalSoundDest & PortalScript._soundSuffix, destPos, False, 0.7, 35, False, False)
+                THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.PortalSoundOrigin & PortalScript._soundSuffix, iniPos, False, 0.7, 35, False, False)
                 AttachBriefly(e, destPos, rot)
                 ' Remembering this entity lets UpdateDestination carry it along while the ground
                 ' is still being searched.
@@ -208,8 +208,8 @@ Partial Public Class PortalScript
                 Dim f As Boolean = Abs(_entryDirection.Z) < 0.5
                 Dim rot = Vector3.Zero
                 If f Then rot = New Vector3(0, 0, 180)
-                THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ReturnSoundDest & PortalScript._trainLabel, destPos, False, 0.7, 35, False, False)
-                THelper.play3DSound(PortalScript.ReticleTextureDictionary & TokenDecoder.ReturnSoundOrigin & PortalScript._trainLabel, iniPos, False, 0.7, 35, False, False)
+                THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.ReturnSoundDest & PortalScript._soundSuffix, destPos, False, 0.7, 35, False, False)
+                THelper.play3DSound(PortalScript._resourcesPath & TokenDecoder.ReturnSoundOrigin & PortalScript._soundSuffix, iniPos, False, 0.7, 35, False, False)
                 AttachBriefly(pEntity, iniPos, rot)
                 Dim dirN As Vector3 = THelper.directionToRotation(Vector3.Normalize(v), 0)
                 If isRagdollPed Then

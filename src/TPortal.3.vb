@@ -133,7 +133,7 @@ Partial Public Class PortalScript
 
 
             Public Function getSizeCoef() As Double
-                Return PortalScript._derailChance * _damageAmount
+                Return PortalScript._portalSizeScale * _damageAmount
             End Function
 
             Public Sub remove()
