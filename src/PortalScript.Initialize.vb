@@ -123,7 +123,7 @@ Partial Public Class PortalScript
             SettingsMenu.AddItem(TokenDecoder.SoundMethodItemKey, TokenDecoder.SoundMethodItemText, THelper.getPlaysoundMethodStr(), -1)
             ' The status text is captured once, here. It does not follow later changes unless the
             ' item is updated elsewhere.
-            SettingsMenu.AddItem(TokenDecoder.StatusItemKey, TokenDecoder.StatusItemText, GetStatusText(), -1)
+            SettingsMenu.AddItem(TokenDecoder.StatusItemKey, TokenDecoder.StatusItemText, GetCameraModeText(), -1)
             SettingsMenu.AddItem(TokenDecoder.AimDistanceItemKey, TokenDecoder.AimDistanceItemText, CStr(_aimDistance), -1)
             SettingsMenu.AddItem(TokenDecoder.AimHeightItemKey, TokenDecoder.AimHeightItemText, CStr(_aimHeightScale), -1)
             SettingsMenu.AddItem(TokenDecoder.FrozenItemKey, TokenDecoder.FrozenItemText, CStr(_isFrozen), -1)
@@ -148,7 +148,7 @@ Partial Public Class PortalScript
             _derailTrain = New THelper.TDerailTrain()
             ' The integer from the file is converted to SpecialAttackType with no range check. A
             ' number that matches no named member is still stored.
-            _glovePower = CType(_settingsIni.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_glovePower), True), SpecialAttackType)
+            _selectedPower = CType(_settingsIni.ReadInt(TokenDecoder.GlovePowerSection, TokenDecoder.GlovePowerKey, CInt(_selectedPower), True), SpecialAttackType)
             ' Model hashes are signed 32-bit values, which is why some of them are negative.
             _stonePedPropModels.Add(New Model(736590427))
             _carModels.Add(New Model(1835700637))
@@ -242,20 +242,20 @@ Partial Public Class PortalScript
             ' Each hotkey pairs a keyboard control with a controller button as its defaults.
             ' Passing _settingsIni to each one lets its binding come from the settings file.
             _hotkeys = New THelper.THotkeySystem(TokenDecoder.HotkeySystemName)
-            _throttleUpKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _settingsIni, "")
-            _throttleDownKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _settingsIni, "")
-            _brakeKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _settingsIni, "")
-            _reverseKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _settingsIni, "")
+            _moveForwardKey = _hotkeys.addHotkey(TokenDecoder.ThrottleUpHotkey, THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controllerControls.button_l_stick_u, _settingsIni, "")
+            _moveBackKey = _hotkeys.addHotkey(TokenDecoder.ThrottleDownHotkey, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controllerControls.button_l_stick_d, _settingsIni, "")
+            _moveLeftKey = _hotkeys.addHotkey(TokenDecoder.BrakeHotkey, THelper.controls.INPUT_MOVE_LEFT_ONLY, THelper.controllerControls.button_l_stick_l, _settingsIni, "")
+            _moveRightKey = _hotkeys.addHotkey(TokenDecoder.ReverseHotkey, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controllerControls.button_l_stick_r, _settingsIni, "")
             ' This is the only hotkey given a non-empty final argument.
             _aimKey = _hotkeys.addHotkey(TokenDecoder.AimHotkey, THelper.controls.INPUT_AIM, THelper.controllerControls.button_l_trigger, _settingsIni, "Aim")
             _jumpKey = _hotkeys.addHotkey(TokenDecoder.JumpHotkey, THelper.controls.INPUT_JUMP, THelper.controllerControls.button_x, _settingsIni, "")
             _attackKey = _hotkeys.addHotkey(TokenDecoder.AttackHotkey, THelper.controls.INPUT_RELOAD, THelper.controllerControls.button_r_shoulder, _settingsIni, "")
-            _cameraKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _settingsIni, "")
+            _specialAttackKey = _hotkeys.addHotkey(TokenDecoder.CameraHotkey, THelper.controls.INPUT_ATTACK, THelper.controllerControls.button_r_trigger, _settingsIni, "")
             _contextKey = _hotkeys.addHotkey(TokenDecoder.ContextHotkey, THelper.controls.INPUT_CONTEXT, THelper.controllerControls.button_l_shoulder, _settingsIni, "")
-            _speedKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _settingsIni, "")
+            _sprintKey = _hotkeys.addHotkey(TokenDecoder.SpeedHotkey, THelper.controls.INPUT_SPRINT, THelper.controllerControls.button_a, _settingsIni, "")
             _grabKey = _hotkeys.addHotkey(TokenDecoder.GrabHotkey, THelper.controls.INPUT_COVER, THelper.controllerControls.button_b, _settingsIni, "")
-            _pauseKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _settingsIni, "")
-            _resetKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _settingsIni, "")
+            _portalKey = _hotkeys.addHotkey(TokenDecoder.PauseHotkey, THelper.controls.INPUT_REPLAY_TOOLS, THelper.controllerControls.button_dpad_r, _settingsIni, "")
+            _deleteKey = _hotkeys.addHotkey(TokenDecoder.ResetHotkey, THelper.controls.INPUT_FRONTEND_DELETE, THelper.controllerControls.button_dpad_l, _settingsIni, "")
             _cameraController = New CameraController()
             _cameraController.Caption = _settingsPath
             _cameraController.Width = 200

@@ -176,7 +176,7 @@ Partial Public Class PortalScript
                     If _cameraMode > 2 Then _cameraMode = 0
                     _settingsIni.WriteRawValue(TokenDecoder.CameraModeSection, TokenDecoder.CameraModeKey, CStr(_cameraMode))
                     ' The item shows status text rather than the raw mode number.
-                    SettingsMenu.GetSelectedItem().value = GetStatusText()
+                    SettingsMenu.GetSelectedItem().value = GetCameraModeText()
                     ' The current camera is dropped after a mode change.
                     THelper.deactivateCam()
                 ElseIf SettingsMenu.GetSelectedItem().name = TokenDecoder.ItemAimDistance Then

@@ -76,17 +76,17 @@ Partial Public Class PortalScript
 
             ' A target more than 45 degrees from the eased offset, such as forward to left (0 to
             ' 90), drops the sprint level to three times its minimum.
-            If System.Math.Abs(_checkInterval - desiredMoveRadialHeading) > 45 Then
+            If System.Math.Abs(_runHeadingOffset - desiredMoveRadialHeading) > 45 Then
                 _playerEffects.sprintLevel = _playerEffects.sprintMinLevel * 3
             End If
 
             ' Eases the offset 10% of the remaining gap per frame. From 0 toward 90 it reads 9,
             ' then 17.1, then about 24.4.
-            _checkInterval = _checkInterval + ((desiredMoveRadialHeading - _checkInterval) * 0.1)
+            _runHeadingOffset = _runHeadingOffset + ((desiredMoveRadialHeading - _runHeadingOffset) * 0.1)
 
             ' The eased offset is relative to the camera heading, so forward always follows the
             ' view.
-            _playerEffects.setRunDir(THelper.HeadingToDirection(camHeading + _checkInterval))
+            _playerEffects.setRunDir(THelper.HeadingToDirection(camHeading + _runHeadingOffset))
 
             If Not _jumpKey.isPressed Then
                 _playerEffects.bIgnoreNextJumpCall = False
@@ -94,24 +94,24 @@ Partial Public Class PortalScript
             Else
                 _playerEffects.chargeJump(False)
             End If
-            If _speedKey.isPressed Then
+            If _sprintKey.isPressed Then
                 _playerEffects.timerSprinting = Now
             End If
 
             If _aimKey.justPressed Then
                 ' A second aim press within 300 ms of the first freezes time. The count resets so
                 ' a third press does not fire it again.
-                _chargeTapCount = _chargeTapCount + 1
-                _lastChargeTapTime = Now
-                If _chargeTapCount > 1 Then
-                    _chargeTapCount = 0
+                _aimTapCount = _aimTapCount + 1
+                _lastAimTapTime = Now
+                If _aimTapCount > 1 Then
+                    _aimTapCount = 0
                     _playerEffects.freezeTime()
                 End If
             End If
             ' After 300 ms with no second press, the pending tap is dropped.
-            If Now.Subtract(_lastChargeTapTime).TotalMilliseconds > 300 Then
-                _lastChargeTapTime = Now
-                _chargeTapCount = 0
+            If Now.Subtract(_lastAimTapTime).TotalMilliseconds > 300 Then
+                _lastAimTapTime = Now
+                _aimTapCount = 0
             End If
 
 
@@ -120,22 +120,22 @@ Partial Public Class PortalScript
             ElseIf _attackKey.justReleased Then
                 _playerEffects.attack(_aimHeld)
             End If
-            ' The camera key works as a charge attack only when nothing can be grabbed or a mind
+            ' The special attack key works as a charge attack only when nothing can be grabbed or a mind
             ' grab is under way. The special attack below still fires on the same press.
             If Not _playerEffects.canGrabEnt() OrElse _playerEffects.grabEntWithMind_step > 0 Then
-                If _cameraKey.justPressed Then
+                If _specialAttackKey.justPressed Then
                     _playerEffects.startChargeAttack()
-                ElseIf _cameraKey.justReleased Then
+                ElseIf _specialAttackKey.justReleased Then
                     _playerEffects.attack(_aimHeld)
                 End If
             End If
 
-            If _cameraKey.isPressed Then
+            If _specialAttackKey.isPressed Then
                 _playerEffects.timerSpecialAttackDown = Now
             End If
-            If _cameraKey.justPressed Then
+            If _specialAttackKey.justPressed Then
                 _playerEffects.startChargeSpecialAttack()
-            ElseIf _cameraKey.justReleased Then
+            ElseIf _specialAttackKey.justReleased Then
                 _playerEffects.attack_specialAttack()
             End If
             ' The context key, switched off for the game above, selects the next special attack.
@@ -175,7 +175,7 @@ Partial Public Class PortalScript
                 _grabHeld = False
             End If
 
-            If _pauseKey.justPressed Then
+            If _portalKey.justPressed Then
                 Dim targetGroundPos As Vector3 = _defaultPortalPos
                 ' In the air or sprinting the default position is ignored. A live target overrides
                 ' it with a point 2.5 above that target.
@@ -214,7 +214,7 @@ Partial Public Class PortalScript
 
     End Sub
 
-    Private Function GetStatusText2() As String
+    Private Function GetDeleteKeyLabel() As String
 
         If _usingController Then Return TokenDecoder.sx Else Return TokenDecoder.sbQYrvmg7VHb9KTisEkWUK4XE3PPfa4JgVkgdXBPPfa4JgVkgdXAkGqIo6RhwFBA
 

@@ -59,35 +59,35 @@ Partial Public Class PortalScript
 #Region "Clouds"
 
     ''' <summary>
-    ''' _gloveSlot drives the effect: 0 idle, 1 start at full strength, 2 ramp up by 0.05 per call
+    ''' _redSkyState drives the effect: 0 idle, 1 start at full strength, 2 ramp up by 0.05 per call
     ''' until above 1.0, 3 fade out.
     ''' </summary>
     Private Sub RedSkyEffect()
-        If _gloveSlot > 0 Then
-            If _gloveSlot = 1 Then
+        If _redSkyState > 0 Then
+            If _redSkyState = 1 Then
                 Dim timecycleName As String
                 timecycleName = TokenDecoder.RedSkyTimecycleA
-                _trackX = 1.0
+                _redSkyPeak = 1.0
                 timecycleName = TokenDecoder.RedSkyTimecycleB
-                _trackY = _trackX
-                THelper.changeTimeCycle(timecycleName, _trackY)
+                _redSkyStrength = _redSkyPeak
+                THelper.changeTimeCycle(timecycleName, _redSkyStrength)
                 ' Starting goes straight to fading, since strength is already 1.0.
-                _gloveSlot = 3
-            ElseIf _gloveSlot = 2 Then
-                _trackY += 0.05
-                THelper.setTimeCycleForce(_trackY)
-                If _trackY > 1.0 Then
-                    _gloveSlot = 3
+                _redSkyState = 3
+            ElseIf _redSkyState = 2 Then
+                _redSkyStrength += 0.05
+                THelper.setTimeCycleForce(_redSkyStrength)
+                If _redSkyStrength > 1.0 Then
+                    _redSkyState = 3
                 End If
-            ElseIf _gloveSlot = 3 Then
-                ' Fade-out step is 0.015 times _trackX; with _trackX at 1.0 a full strength of 1.0
+            ElseIf _redSkyState = 3 Then
+                ' Fade-out step is 0.015 times _redSkyPeak; with _redSkyPeak at 1.0 a full strength of 1.0
                 ' reaches zero after about 67 calls.
-                _trackY -= 0.015 * (_trackX / 1.0)
+                _redSkyStrength -= 0.015 * (_redSkyPeak / 1.0)
 
                 ' Strength at or below zero ends the effect and resets the state to 0 instead of
                 ' applying a non-positive force.
-                If _trackY > 0.0 Then
-                    THelper.setTimeCycleForce(_trackY)
+                If _redSkyStrength > 0.0 Then
+                    THelper.setTimeCycleForce(_redSkyStrength)
                 Else
                     NormalSkyEffect()
                 End If
@@ -97,15 +97,15 @@ Partial Public Class PortalScript
 
     Private Sub NormalSkyEffect()
         ' Clears the timecycle only while an effect is active, so repeated calls do nothing.
-        If _gloveSlot > 0 Then
-            _gloveSlot = 0
+        If _redSkyState > 0 Then
+            _redSkyState = 0
             THelper.clearTimeCycle()
         End If
     End Sub
 
     Private Sub StartRedSky()
         ' Only starts from idle, so a call during a running effect does not restart it.
-        If _gloveSlot = 0 Then _gloveSlot = 1
+        If _redSkyState = 0 Then _redSkyState = 1
     End Sub
 
 #End Region
@@ -138,14 +138,14 @@ Partial Public Class PortalScript
 
     Private Sub NextSpecialAttack()
         _playerEffects.specialAttack += 1
-        ' Going past _gloveHolder wraps back to _gloveState, and this happens before the subtitle
+        ' Going past _lastPower wraps back to _firstPower, and this happens before the subtitle
         ' so it never names an out-of-range power.
-        If _playerEffects.specialAttack > _gloveHolder Then _playerEffects.specialAttack = _gloveState
+        If _playerEffects.specialAttack > _lastPower Then _playerEffects.specialAttack = _firstPower
         GTA.UI.ShowSubtitle(TokenDecoder.PowerPrefix & GetSpecialAttackName())
-        _glovePower = _playerEffects.specialAttack
-        THelper.HUD_selectedPower = CInt(_glovePower)
+        _selectedPower = _playerEffects.specialAttack
+        THelper.HUD_selectedPower = CInt(_selectedPower)
         ' Saved as the integer value, so the stored setting follows the enum's numbering.
-        _settingsIni.WriteRawValue(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_glovePower)))
+        _settingsIni.WriteRawValue(TokenDecoder.PowerSection, TokenDecoder.PowerKey, CStr(CInt(_selectedPower)))
     End Sub
 
 #End Region

@@ -42,7 +42,7 @@ Partial Public Class PortalScript
     ''' _cameraMode is Shared, so all instances report one status. Values other than 0, 1 and 2,
     ''' including negative ones, give StatusUnknown.
     ''' </summary>
-    Private Function GetStatusText() As String
+    Private Function GetCameraModeText() As String
         If _cameraMode = 0 Then
             Return TokenDecoder.StatusIdle
         ElseIf _cameraMode = 1 Then

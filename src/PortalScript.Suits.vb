@@ -138,7 +138,7 @@ Partial Public Class PortalScript
                     If erroSuit Then _playerEffects.handOffsetCoef = 0
 
                     _playerEffects.damageCoef = _wornSuit.damageCauseCoef
-                    _playerEffects.specialAttack = _glovePower
+                    _playerEffects.specialAttack = _selectedPower
 
                     GTA.Script.Wait(1000)
 

@@ -17,14 +17,14 @@ Partial Class PortalScript
     ''' <summary> Draws the reticle and picks the entity the player is aiming at as the current target. The target is picked only every 100 ms. </summary>
     Private Sub AcquireTarget()
 
-        DrawReticle()
+        DrawWaypointReticle()
 
-        ' DrawReticle runs on every call, before the throttle, so the reticle keeps spinning
+        ' DrawWaypointReticle runs on every call, before the throttle, so the reticle keeps spinning
         ' smoothly while target picking runs only when more than 100 ms have passed.
-        If Now.Subtract(_lastCheckTime).TotalMilliseconds <= 100 Then
+        If Now.Subtract(_lastTargetPickTime).TotalMilliseconds <= 100 Then
             Exit Sub
         Else
-            _lastCheckTime = Now
+            _lastTargetPickTime = Now
         End If
 
         ' The current target is kept during an attack, except while the glove or stone shot is in
@@ -102,7 +102,7 @@ Partial Class PortalScript
     End Function
 
     ''' <summary> Draws a spinning reticle and its label toward the map waypoint, setting the portal position when the player aims at it </summary>
-    Private Sub DrawReticle()
+    Private Sub DrawWaypointReticle()
 
         '-------------------------------------------Get waypoint ground position
 
@@ -176,7 +176,7 @@ Partial Class PortalScript
     End Function
 
     ''' <summary> Runs the aiming camera: the next camera button cycles predefined camera offsets and the mouse wheel changes the camera distance, both saved to the settings file </summary>
-    Private Sub UpdatePowersWheel()
+    Private Sub UpdateAimCamera()
 
         If Not THelper.bShowPowersSelectionWheel Then
 
@@ -205,25 +205,25 @@ Partial Class PortalScript
 
                 ' A value of -1 means the camera mode has not been read yet. 4 is the default when
                 ' none is saved.
-                If _trackDirection = -1 Then
-                    _trackDirection = 4
-                    _trackDirection = CShort(_settingsIni.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
+                If _camPreset = -1 Then
+                    _camPreset = 4
+                    _camPreset = CShort(_settingsIni.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _camPreset, True))
                 End If
 
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
 
-                    _trackDirection += 1
+                    _camPreset += 1
 
                     ' Modes cycle 0 to 5.
-                    If _trackDirection > 5 Then
-                        _trackDirection = 0
+                    If _camPreset > 5 Then
+                        _camPreset = 0
                     End If
 
-                    _settingsIni.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_camPreset))
 
                 End If
 
-                Dim res As Short = _trackDirection
+                Dim res As Short = _camPreset
 
                 ' Modes 3 to 5 repeat presets 0 to 2 with the right offset negated. For example,
                 ' mode 4 gives distance 4 and a right offset of -1.4.
@@ -248,9 +248,9 @@ Partial Class PortalScript
 
                 ' Zero means the saved wheel distance has not been read yet; once read, it is the
                 ' camera distance coefficient the wheel changes below.
-                If _cameraSpeedTimer = 0 Then
-                    _cameraSpeedTimer = _settingsIni.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
-                    THelper.camDistCoef = _cameraSpeedTimer
+                If _savedCamDistCoef = 0 Then
+                    _savedCamDistCoef = _settingsIni.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
+                    THelper.camDistCoef = _savedCamDistCoef
                 End If
 
                 ' Weapon switching is disabled so the scroll input only changes the camera

@@ -76,7 +76,7 @@ Partial Public Class PortalScript
                 _playerEffects.attackPos = Vector3.Zero
             End If
             If Not _inPlacementMode Then
-                UpdatePowersWheel()
+                UpdateAimCamera()
                 ProcessPlayerInput()
                 AcquireTarget()
                 DrawAimReticle()
@@ -132,7 +132,7 @@ Partial Public Class PortalScript
 
     ''' <summary>
     ''' Runs before the reticle colour and lock texture are chosen. Nothing in the code shows what
-    ''' it sets: _isBraking and _aimLockCount keep their values.
+    ''' it sets: _showLockMark and _aimLockCount keep their values.
     ''' </summary>
     Private Sub PrepareReticle()
     End Sub
@@ -173,7 +173,7 @@ Partial Public Class PortalScript
             PrepareReticle()
             If THelper.Exists(_playerEffects.currentTarget) Then
                 _reticleColor = Color.Red
-            ElseIf _isBraking Then
+            ElseIf _showLockMark Then
                 THelper.drawTextureAux(_resourcesPath & TokenDecoder.ReticleLockTexture, THelper.Convert3dTo2d(TargetPosition) + offset * 0.5F, size * 0.5F, 0.0, Color.Yellow, 100, 0, 0, 1.0, emptyVector)
             End If
             ' Use this frame's colour, then reset to the default, so red lasts only while a target

@@ -61,21 +61,21 @@ Partial Public Class PortalScript
     ''' these hotkeys must be assigned before they are dereferenced.
     ''' </summary>
     Private _hotkeys As THelper.THotkeySystem
-    Private _throttleUpKey As THelper.THotkeySystem.THotkey
-    Private _throttleDownKey As THelper.THotkeySystem.THotkey
-    Private _brakeKey As THelper.THotkeySystem.THotkey
-    Private _reverseKey As THelper.THotkeySystem.THotkey
+    Private _moveForwardKey As THelper.THotkeySystem.THotkey
+    Private _moveBackKey As THelper.THotkeySystem.THotkey
+    Private _moveLeftKey As THelper.THotkeySystem.THotkey
+    Private _moveRightKey As THelper.THotkeySystem.THotkey
     Private _hornKey As THelper.THotkeySystem.THotkey
     Private _lightsKey As THelper.THotkeySystem.THotkey
     Private _aimKey As THelper.THotkeySystem.THotkey
     Private _jumpKey As THelper.THotkeySystem.THotkey
     Private _attackKey As THelper.THotkeySystem.THotkey
-    Private _cameraKey As THelper.THotkeySystem.THotkey
+    Private _specialAttackKey As THelper.THotkeySystem.THotkey
     Private _contextKey As THelper.THotkeySystem.THotkey
-    Private _speedKey As THelper.THotkeySystem.THotkey
+    Private _sprintKey As THelper.THotkeySystem.THotkey
     Private _grabKey As THelper.THotkeySystem.THotkey
-    Private _pauseKey As THelper.THotkeySystem.THotkey
-    Private _resetKey As THelper.THotkeySystem.THotkey
+    Private _portalKey As THelper.THotkeySystem.THotkey
+    Private _deleteKey As THelper.THotkeySystem.THotkey
     Private _infoDisplay As THelper.TInfoDisplay
     Private _spawnedWearers As List(Of AttackBehavior)
     ''' <summary>
@@ -86,19 +86,19 @@ Partial Public Class PortalScript
     Private _propFxCheckPending As Boolean
     Private _cameraController As CameraController
     Private Shared _lampPoleHashes As List(Of Integer)
-    Private _trackX As Double
-    Private _trackY As Double
+    Private _redSkyPeak As Double
+    Private _redSkyStrength As Double
     ''' <summary>
     ''' A Byte holds 0 to 255 only. Assigning outside that range overflows.
     ''' </summary>
-    Private _gloveSlot As Byte
+    Private _redSkyState As Byte
     ''' <summary>
     ''' This starts at SpecialAttackType's zero value until assigned.
     ''' </summary>
-    Private _gloveState As SpecialAttackType
-    Private _gloveHolder As SpecialAttackType
+    Private _firstPower As SpecialAttackType
+    Private _lastPower As SpecialAttackType
     Private _powers As List(Of THelper.TPowers)
-    Private Shared _glovePower As SpecialAttackType
+    Private Shared _selectedPower As SpecialAttackType
     Private _lastGloveTime As DateTime
     Private _lastDerailTime As DateTime
     Private _wasDead As Boolean
@@ -111,18 +111,18 @@ Partial Public Class PortalScript
     Private _reticleColor As Color
     Private _aimDistance As Double
     Private _aimHeightScale As Double
-    Private _isBraking As Boolean
+    Private _showLockMark As Boolean
     Private _lastBrakeTime As DateTime
-    Private _lastCheckTime As DateTime
+    Private _lastTargetPickTime As DateTime
     Private _orbitAngle As Double
     Private _defaultPortalPos As Vector3
     Private _portalOpen As Boolean
     Private _portalClosing As Boolean
-    Private _cameraSpeedTimer As Double
-    Private _trackDirection As Short
-    Private _chargeTapCount As Integer
-    Private _lastChargeTapTime As DateTime
-    Private _checkInterval As Double
+    Private _savedCamDistCoef As Double
+    Private _camPreset As Short
+    Private _aimTapCount As Integer
+    Private _lastAimTapTime As DateTime
+    Private _runHeadingOffset As Double
     Private _lastTapTime As DateTime
     Private _grabPressedTime As DateTime
     Private _grabHeld As Boolean
@@ -165,9 +165,9 @@ Partial Public Class PortalScript
         _frameCounter = 0
         _usingController = False
         _lampPoleHashes = New List(Of Integer)()
-        ' The shared default is glove_shoot. The instance fields _gloveState and _gloveHolder, the
+        ' The shared default is glove_shoot. The instance fields _firstPower and _lastPower, the
         ' first and last power that NextSpecialAttack cycles through, are set in Sub New.
-        _glovePower = SpecialAttackType.glove_shoot
+        _selectedPower = SpecialAttackType.glove_shoot
         _allEffects = New List(Of Effects)()
     End Sub
 
@@ -183,10 +183,10 @@ Partial Public Class PortalScript
         _createdAt = Now
         _spawnedWearers = New List(Of AttackBehavior)()
         _frameStep = 1
-        _gloveState = SpecialAttackType.glove_shoot
-        _gloveHolder = SpecialAttackType.mass_kill
+        _firstPower = SpecialAttackType.glove_shoot
+        _lastPower = SpecialAttackType.mass_kill
         ' -1: the camera preset has not been read from the settings file yet.
-        _trackDirection = -1
+        _camPreset = -1
         ' The suits and the allies, enemies and killers menus are built at setup.
         _suitMenusEnabled = True
         ' The menu key when the keys file names none.
