@@ -34,7 +34,7 @@ Partial Public Class PortalScript
 			If hole.pos.DistanceTo(camPos + aimDir * camPos.DistanceTo(hole.pos)) < System.Math.Max(1.0, hole.getSize() * 0.5) Then
 				ControlSettings.DrawRect(0.93, 0.91, 0.18, 0.03, Color.Black)
 				ControlSettings.DrawText(TokenDecoder.BlackHolePrefix & GetDeleteKeyLabel() & TokenDecoder.BlackHoleSuffix, 0.847, 0.9, textColor, False, True, 0.25, 0, True)
-				If CBool(_deleteKey.justPressed()) Then
+				If _deleteKey.justPressed() Then
 					hole.remove()
 					_playerEffects.blackHoles.RemoveAt(i)
 				End If
@@ -53,7 +53,7 @@ Partial Public Class PortalScript
 			If portal.destPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.destPos)) < 1.0F OrElse portal.iniPos.DistanceTo(camPos + aimDir * camPos.DistanceTo(portal.iniPos)) < 1.0F Then
 				ControlSettings.DrawRect(0.93, 0.94, 0.18, 0.03, Color.Black)
 				ControlSettings.DrawText(TokenDecoder.PortalPrefix & GetDeleteKeyLabel() & TokenDecoder.PortalSuffix, 0.847, 0.93, textColor, False, True, 0.25, 0, True)
-				If CBool(_deleteKey.justPressed()) Then
+				If _deleteKey.justPressed() Then
 					portal.remove()
 				End If
 			End If

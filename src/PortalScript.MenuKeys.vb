@@ -13,7 +13,7 @@ Partial Public Class PortalScript
             ' set but not held, the key is not consumed and falls through to the menu handling
             ' below.
             If Not (_menuKeyModifier <> Keys.None AndAlso Not THelper._iskeyPressed(_menuKeyModifier)) Then
-                ReleaseEntities()
+                ReleaseMenus()
                 Return
             End If
         End If

@@ -13,7 +13,7 @@ Partial Public Class PortalScript
     Private Sub SyncSecondaryEntity()
     End Sub
 
-    Private Sub ReleaseEntities()
+    Private Sub ReleaseMenus()
         ' SettingsMenu and _suitsMenu may be Nothing; they are then skipped.
         If SettingsMenu IsNot Nothing Then SettingsMenu.Release()
         If _suitsMenu IsNot Nothing Then _suitsMenu.Release()

@@ -30,9 +30,9 @@ Partial Public Class PortalScript
                 ' passed to addThanos, which toggles it on or off.
                 If Not suitEnt Is Nothing Then
 
-                    For Each thstr As ControlSettings.ListItem In _suitsMenu.Data.itens
-                        If Not thstr.obj Is Nothing AndAlso DirectCast(thstr.obj, ActorStats).suit Is suitEnt Then  'verifica se o thanos desta lista está no suit
-                            addThanos(DirectCast(thstr.obj, ActorStats))
+                    For Each menuItem As ControlSettings.ListItem In _suitsMenu.Data.itens
+                        If Not menuItem.obj Is Nothing AndAlso DirectCast(menuItem.obj, ActorStats).suit Is suitEnt Then  'verifica se o thanos desta lista está no suit
+                            addThanos(DirectCast(menuItem.obj, ActorStats))
                         End If
                     Next
 

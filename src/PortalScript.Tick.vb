@@ -29,7 +29,7 @@ Partial Public Class PortalScript
         _usingController = THelper.usingController()
         If _usingController Then
             If THelper.control_showMenuPressed() Then
-                ReleaseEntities()
+                ReleaseMenus()
             ElseIf THelper.control_selectMenuItemPressed() Then
                 HandleKeyPress(Keys.Return)
             End If
@@ -45,7 +45,7 @@ Partial Public Class PortalScript
         _cameraController.EffectsActive = HasWorldEffects()
         ' When Process returns True the camera takes this frame, and everything below is skipped,
         ' including the effect and attack loops.
-        If Not _isEnabled OrElse CBool(_cameraController.Process(False, False, False)) Then
+        If Not _isEnabled OrElse _cameraController.Process(False, False, False) Then
             Return
         End If
 
