@@ -144,14 +144,14 @@ Partial Class PortalScript
             End If
 
             ' The reticle turns 0.425 degrees per call, or 1.7 while aimed at.
-            _orbitAngle += 1.7 * raySpeed
+            _waypointReticleAngle += 1.7 * raySpeed
 
             ' This keeps the angle in 0 to 360.
-            If _orbitAngle > 360 Then _orbitAngle = (_orbitAngle Mod 360)
+            If _waypointReticleAngle > 360 Then _waypointReticleAngle = (_waypointReticleAngle Mod 360)
 
             'Targeting cursor
 
-            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _orbitAngle, color, 100, 0, 0, 1, Nothing)
+            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _waypointReticleAngle, color, 100, 0, 0, 1, Nothing)
 
             'Reticle label
 

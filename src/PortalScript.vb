@@ -114,7 +114,7 @@ Partial Public Class PortalScript
     Private _showLockMark As Boolean
     Private _lastBrakeTime As DateTime
     Private _lastTargetPickTime As DateTime
-    Private _orbitAngle As Double
+    Private _waypointReticleAngle As Double
     Private _defaultPortalPos As Vector3
     Private _portalOpen As Boolean
     Private _portalClosing As Boolean
