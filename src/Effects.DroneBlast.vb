@@ -152,7 +152,7 @@ Partial Public Class PortalScript
 		''' AI value for a wearer other than the player), or 1 for anyone without a suit.
 		''' </summary>
 		Private Function targetDamCoef(target As Entity) As Double
-			For Each wearer As Effects In PortalScript._activeEntities2
+			For Each wearer As Effects In PortalScript._allEffects
 				If Exists(wearer.user) AndAlso entityIs(wearer.user, target) Then
 					If wearer.bPlayer Then Return wearer.suit.damageTakeCoef
 					Return wearer.suit.AI_damageTakeCoef
@@ -197,8 +197,8 @@ Partial Public Class PortalScript
 				_portalDestDir = pDir
 				_currentPortal = New TPortal(_portalIniPos, _portalDestPos, _portalDestDir, _portalFacing, Me, pSizeCoef)
 				portalsList.Add(_currentPortal)
-				' Once the list holds more than _maxTrains portals, the oldest one is removed.
-				If portalsList.Count > _maxTrains Then portalsList(0).remove()
+				' Once the list holds more than _maxPortals portals, the oldest one is removed.
+				If portalsList.Count > _maxPortals Then portalsList(0).remove()
 				_currentPortal.bInstantMode = _instantPortal
 				spaceStone.StartGlow()
 				_stage = 1

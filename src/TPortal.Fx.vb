@@ -133,7 +133,7 @@ Partial Public Class PortalScript
 
 
             Public Function getSizeCoef() As Double
-                Return PortalScript._derailChance * _sizeCoef
+                Return PortalScript._portalSizeScale * _sizeCoef
             End Function
 
             Public Sub remove()

@@ -17,22 +17,22 @@ Partial Class PortalScript
     ''' <summary> Draws the reticle and picks the entity the player is aiming at as the current target. The target is picked only every 100 ms. </summary>
     Private Sub AcquireTarget()
 
-        DrawReticle()
+        DrawWaypointReticle()
 
-        ' DrawReticle runs on every call, before the throttle, so the reticle keeps spinning
+        ' DrawWaypointReticle runs on every call, before the throttle, so the reticle keeps spinning
         ' smoothly while target picking runs only when more than 100 ms have passed.
-        If Now.Subtract(_lastCheckTime).TotalMilliseconds <= 100 Then
+        If Now.Subtract(_lastTargetPickTime).TotalMilliseconds <= 100 Then
             Exit Sub
         Else
-            _lastCheckTime = Now
+            _lastTargetPickTime = Now
         End If
 
         ' The current target is kept during an attack, except while the glove or stone shot is in
         ' progress, so those two can still retarget.
-        If _carriageList.attackInProgress() AndAlso Not _carriageList.gloveShoot_inProgress() AndAlso Not _carriageList.turnIntoStoneShoot_inProgress() Then Exit Sub
-        If _carriageList.bChargingSpecialAttack AndAlso _carriageList.grabEntWithMind_step > 0 Then Exit Sub
+        If _playerEffects.attackInProgress() AndAlso Not _playerEffects.gloveShoot_inProgress() AndAlso Not _playerEffects.turnIntoStoneShoot_inProgress() Then Exit Sub
+        If _playerEffects.bChargingSpecialAttack AndAlso _playerEffects.grabEntWithMind_step > 0 Then Exit Sub
         ' The teleport car crash keeps its locked target while charging.
-        If _carriageList.bChargingSpecialAttack AndAlso THelper.Exists(_carriageList.currentTarget) AndAlso _carriageList.specialAttack = SpecialAttackType.teleport_car_crash Then Exit Sub
+        If _playerEffects.bChargingSpecialAttack AndAlso THelper.Exists(_playerEffects.currentTarget) AndAlso _playerEffects.specialAttack = SpecialAttackType.teleport_car_crash Then Exit Sub
 
         Dim camPos As Vector3 = THelper.getPlayerCamPos()
         Dim direction As Vector3 = Vector3.Normalize(TargetPosition - camPos)
@@ -40,7 +40,7 @@ Partial Class PortalScript
         ' The search radius is 75, doubled to 150 while falling or jumping.
         Dim radius As Byte = 75
 
-        If _carriageList.falling() OrElse _carriageList.bJumping Then
+        If _playerEffects.falling() OrElse _playerEffects.bJumping Then
             radius = 150
         End If
 
@@ -52,15 +52,15 @@ Partial Class PortalScript
 
         ' The thrown entity, and any passengers if it is a vehicle, are passed to the
         ' targeted-entity search as extra candidates.
-        If THelper.Exists(_carriageList.liftThrown.thrownEntity) Then
+        If THelper.Exists(_playerEffects.liftThrown.thrownEntity) Then
 
-            potentialTargets.Add(_carriageList.liftThrown.thrownEntity.Handle)
+            potentialTargets.Add(_playerEffects.liftThrown.thrownEntity.Handle)
 
             'Thrown vehicle passengers are also potential targets
 
-            If THelper.isVehicle(_carriageList.liftThrown.thrownEntity) Then
+            If THelper.isVehicle(_playerEffects.liftThrown.thrownEntity) Then
 
-                For Each p As Ped In THelper.getVehPassengers(_carriageList.liftThrown.thrownEntity)
+                For Each p As Ped In THelper.getVehPassengers(_playerEffects.liftThrown.thrownEntity)
                     Try
                         If THelper.Exists(p) Then potentialTargets.Add(p.Handle)
                     Catch
@@ -73,26 +73,26 @@ Partial Class PortalScript
 
         '-------------------------------------------Get current target
 
-        _carriageList.currentTarget = GetLampPole()
+        _playerEffects.currentTarget = GetLampPole()
 
         ' A usable lamp pole aimed at directly takes priority over the general entity search.
-        If Not THelper.Exists(_carriageList.currentTarget) Then
-            _carriageList.currentTarget = THelper.getTargetedEntity(Nothing, 2, True, True, True, potentialTargets, True, camPos, direction, True, True, False)
+        If Not THelper.Exists(_playerEffects.currentTarget) Then
+            _playerEffects.currentTarget = THelper.getTargetedEntity(Nothing, 2, True, True, True, potentialTargets, True, camPos, direction, True, True, False)
         End If
 
-        If THelper.Exists(_carriageList.currentTarget) Then
+        If THelper.Exists(_playerEffects.currentTarget) Then
 
-            Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, _carriageList.currentTarget.Position, IntersectOptions.Everything, Game.Player.Character)
+            Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, _playerEffects.currentTarget.Position, IntersectOptions.Everything, Game.Player.Character)
 
             ' The target is dropped when another entity blocks the line from the gameplay camera.
             ' A ray that hits no entity keeps the target.
-            If ray.DitHitEntity AndAlso Not THelper.entityIs(ray.HitEntity, _carriageList.currentTarget) Then _carriageList.currentTarget = Nothing
+            If ray.DitHitEntity AndAlso Not THelper.entityIs(ray.HitEntity, _playerEffects.currentTarget) Then _playerEffects.currentTarget = Nothing
 
         End If
 
         '-------------------------------------------If target is invisible, set to Nothing unless it has a stone statue around it
 
-        If THelper.Exists(_carriageList.currentTarget) AndAlso Not _carriageList.currentTarget.IsVisible AndAlso _carriageList.getStoneEnt(_carriageList.currentTarget) Is Nothing Then _carriageList.currentTarget = Nothing
+        If THelper.Exists(_playerEffects.currentTarget) AndAlso Not _playerEffects.currentTarget.IsVisible AndAlso _playerEffects.getStoneEnt(_playerEffects.currentTarget) Is Nothing Then _playerEffects.currentTarget = Nothing
 
     End Sub
 
@@ -102,7 +102,7 @@ Partial Class PortalScript
     End Function
 
     ''' <summary> Draws a spinning reticle and its label toward the map waypoint, setting the portal position when the player aims at it </summary>
-    Private Sub DrawReticle()
+    Private Sub DrawWaypointReticle()
 
         '-------------------------------------------Get waypoint ground position
 
@@ -144,19 +144,19 @@ Partial Class PortalScript
             End If
 
             ' The reticle turns 0.425 degrees per call, or 1.7 while aimed at.
-            _orbitAngle += 1.7 * raySpeed
+            _waypointReticleAngle += 1.7 * raySpeed
 
             ' This keeps the angle in 0 to 360.
-            If _orbitAngle > 360 Then _orbitAngle = (_orbitAngle Mod 360)
+            If _waypointReticleAngle > 360 Then _waypointReticleAngle = (_waypointReticleAngle Mod 360)
 
             'Targeting cursor
 
-            THelper.drawTextureAuxSpinSizeFix(ReticleTextureDictionary + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _orbitAngle, color, 100, 0, 0, 1, Nothing)
+            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleTexture, cursorPos2d, gSize, _waypointReticleAngle, color, 100, 0, 0, 1, Nothing)
 
             'Reticle label
 
             cursorPos2d += New Vector2(0.0, 0.005)
-            THelper.drawTextureAuxSpinSizeFix(ReticleTextureDictionary + TokenDecoder.ReticleLabelTexture, cursorPos2d, gSize, 0, color, 100, 0, 0, 1, Nothing)
+            THelper.drawTextureAuxSpinSizeFix(_resourcesPath + TokenDecoder.ReticleLabelTexture, cursorPos2d, gSize, 0, color, 100, 0, 0, 1, Nothing)
 
         End If
 
@@ -167,7 +167,7 @@ Partial Class PortalScript
 
         Dim ray As RaycastResult = World.Raycast(GameplayCamera.Position, TargetPosition, IntersectOptions.Everything, Game.Player.Character)
 
-        If ray.DitHitEntity AndAlso _carriageList.isLampPole(ray.HitEntity) AndAlso _carriageList.isLampPoleOk(ray.HitEntity) Then
+        If ray.DitHitEntity AndAlso _playerEffects.isLampPole(ray.HitEntity) AndAlso _playerEffects.isLampPoleOk(ray.HitEntity) Then
             Return ray.HitEntity
         End If
 
@@ -176,7 +176,7 @@ Partial Class PortalScript
     End Function
 
     ''' <summary> Runs the aiming camera: the next camera button cycles predefined camera offsets and the mouse wheel changes the camera distance, both saved to the settings file </summary>
-    Private Sub UpdatePowersWheel()
+    Private Sub UpdateAimCamera()
 
         If Not THelper.bShowPowersSelectionWheel Then
 
@@ -184,7 +184,7 @@ Partial Class PortalScript
 
                 Dim speed As Vector3 = Game.Player.Character.Velocity
 
-                If speed.Length < 5 AndAlso Not _carriageList.shouldSprint() AndAlso Not _carriageList.shouldWalk() AndAlso Not _carriageList.attackInProgress() AndAlso Not THelper.getLookingBehind(200) AndAlso _carriageList.inIdleAnims() Then
+                If speed.Length < 5 AndAlso Not _playerEffects.shouldSprint() AndAlso Not _playerEffects.shouldWalk() AndAlso Not _playerEffects.attackInProgress() AndAlso Not THelper.getLookingBehind(200) AndAlso _playerEffects.inIdleAnims() Then
 
                     Dim camDir As Vector3 = THelper.getPlayerCamDir()
                     camDir.Z = 0
@@ -205,25 +205,25 @@ Partial Class PortalScript
 
                 ' A value of -1 means the camera mode has not been read yet. 4 is the default when
                 ' none is saved.
-                If _trackDirection = -1 Then
-                    _trackDirection = 4
-                    _trackDirection = CShort(_configFile.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _trackDirection, True))
+                If _camPreset = -1 Then
+                    _camPreset = 4
+                    _camPreset = CShort(_settingsIni.ReadInt(TokenDecoder.CamModeReadSection, TokenDecoder.CamModeReadKey, _camPreset, True))
                 End If
 
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
 
-                    _trackDirection += 1
+                    _camPreset += 1
 
                     ' Modes cycle 0 to 5.
-                    If _trackDirection > 5 Then
-                        _trackDirection = 0
+                    If _camPreset > 5 Then
+                        _camPreset = 0
                     End If
 
-                    _configFile.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_trackDirection))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamModeWriteSection, TokenDecoder.CamModeWriteKey, CStr(_camPreset))
 
                 End If
 
-                Dim res As Short = _trackDirection
+                Dim res As Short = _camPreset
 
                 ' Modes 3 to 5 repeat presets 0 to 2 with the right offset negated. For example,
                 ' mode 4 gives distance 4 and a right offset of -1.4.
@@ -248,9 +248,9 @@ Partial Class PortalScript
 
                 ' Zero means the saved wheel distance has not been read yet; once read, it is the
                 ' camera distance coefficient the wheel changes below.
-                If _cameraSpeedTimer = 0 Then
-                    _cameraSpeedTimer = _configFile.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
-                    THelper.camDistCoef = _cameraSpeedTimer
+                If _savedCamDistCoef = 0 Then
+                    _savedCamDistCoef = _settingsIni.ReadDouble(TokenDecoder.CamSpeedSection, TokenDecoder.CamSpeedKey, 1, True)
+                    THelper.camDistCoef = _savedCamDistCoef
                 End If
 
                 ' Weapon switching is disabled so the scroll input only changes the camera
@@ -268,12 +268,12 @@ Partial Class PortalScript
                     ' limit.
                     If THelper.camDistCoef < 1 Then THelper.camDistCoef = 1
 
-                    _configFile.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamDistDecSection, TokenDecoder.CamDistDecKey, CStr(THelper.camDistCoef))
 
                 ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_CELLPHONE_SCROLL_FORWARD, False) Then
 
                     THelper.camDistCoef += 0.125
-                    _configFile.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
+                    _settingsIni.WriteRawValue(TokenDecoder.CamDistIncSection, TokenDecoder.CamDistIncKey, CStr(THelper.camDistCoef))
 
                 End If
 
