@@ -104,7 +104,7 @@ Public Module TokenDecoder
     Public Const ImpactFxDict As String = ImpactFxAsset
 
     ' Meteor rain (Effects.MeteorRain) respawns a prop whose Tick threw unstableIssueText. AirborneProp.Tick
-    ' (PortalScript.43) throws two messages only when Not AbortOnFailure (the replaceable failures): the target
+    ' throws two messages only when Not AbortOnFailure (the replaceable failures): the target
     ' reached unstarted (whose AbortOnFailure twin is TargetReachedMessage) and the slow flight in frozen time.
     ' The normal end after detonation (DebugTimeoutMessage) is not replaced. unstableIssueText is used unqualified
     ' in Effects.MeteorRain; as a member of this Module it resolves there.
