@@ -465,7 +465,7 @@ Public Module TokenDecoder
     Public Const JumpStopName4 As String = LandRunPlayPrefix & "r"
 
     ' Sprint stop clip (Effects.SprintLoop _stopStage: checked, played, sped; EndSprintStopAnim, Effects.LandingAnims, stops it).
-    ' TPortal.HandleGrabInput checks and speeds it under the same names.
+    ' Effects.AirPose HandleGrabInput checks and speeds it under the same names.
     Public Const LandCheckDict As String = LandDict
     Public Const LandCheckAnim As String = LandAnim
     Public Const LandSpeedDict As String = LandDict
@@ -476,13 +476,13 @@ Public Module TokenDecoder
     ' Walk clip (Effects.SprintLoop: played as WalkAnimName with the sprint dict; StopSprint stops it as SprintStopAnim).
     Public Const SprintStopAnim As String = WalkAnimName
 
-    ' Fall clip (AttackBehavior.Movement PlayFallingAnim and TPortal.HandleGrabInput: checked and played).
+    ' Fall clip (AttackBehavior.Movement PlayFallingAnim and Effects.AirPose HandleGrabInput: checked and played).
     Public Const FallCheckDict As String = FallDict
     Public Const FallCheckAnim As String = FallAnim
     Public Const FallPlayDict As String = FallDict
     Public Const FallPlayAnim As String = FallAnim
 
-    ' Grab overlay (TPortal.HandleGrabInput: played as GrabOverlay, stopped in upright mode as OverlayStop).
+    ' Grab overlay (Effects.AirPose HandleGrabInput: played as GrabOverlay, stopped in upright mode as OverlayStop).
     Public Const OverlayStopDict As String = GrabOverlayDict
     Public Const OverlayStopAnim As String = GrabOverlayAnim
 
