@@ -46,58 +46,58 @@ Partial Public Class PortalScript
 
         Public Sub startShockWaveFX(sizeCoef As Double, pos As Vector3, pAlphaCoef As Double, pGreen As Boolean)
             ' A request made while a wave is running is dropped, not queued.
-            If _handStage = 0 Then
-                _handStage = 1
-                _handSpeed = sizeCoef
-                _handPosition = pos
-                _handVelocity = _handPosition
-                _handAlpha = pAlphaCoef
-                _handActive = pGreen
-                _handScale = 0.1
-                _handDistance = 1
-                _handTimer = 500
+            If _shockWaveStage = 0 Then
+                _shockWaveStage = 1
+                _shockWaveSize = sizeCoef
+                _shockWavePos = pos
+                _shockWaveFxPos = _shockWavePos
+                _shockWaveAlpha = pAlphaCoef
+                _shockWaveGreen = pGreen
+                _shockWaveScale = 0.1
+                _shockRingScale = 1
+                _shockWaveDuration = 500
                 THelper.checkPTFXPropAux()
-                _handStageTime = Now
+                _shockWaveStartTime = Now
             End If
         End Sub
 
         Private Sub UpdateShockWaveFX()
-            If _handStage > 0 Then
+            If _shockWaveStage > 0 Then
                 ' Both effects are created here rather than in startShockWaveFX and are retried on
                 ' each update until the auxiliary prop exists. Progress keeps running meanwhile.
-                If _handParticle = 0 AndAlso THelper.checkPTFXPropAux() Then
-                    _handParticle = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.ShockWaveFxAsset, TokenDecoder.ShockWaveFxName, THelper.ptfxPropAuxGetOffset(_handPosition), New Vector3(90, 0, 0), 1, 0.2 * _handAlpha, False)
-                    _handBoneIndex = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.ShockRingFxAsset, TokenDecoder.ShockRingFxName, THelper.ptfxPropAuxGetOffset(_handPosition), New Vector3(0, 0, 0), _handSpeed * 15, 0.35 * _handAlpha, False)
+                If _shockWaveFx = 0 AndAlso THelper.checkPTFXPropAux() Then
+                    _shockWaveFx = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.ShockWaveFxAsset, TokenDecoder.ShockWaveFxName, THelper.ptfxPropAuxGetOffset(_shockWavePos), New Vector3(90, 0, 0), 1, 0.2 * _shockWaveAlpha, False)
+                    _shockRingFx = THelper.ptfx_startOnEntity(THelper.ptfxPropAux, TokenDecoder.ShockRingFxAsset, TokenDecoder.ShockRingFxName, THelper.ptfxPropAuxGetOffset(_shockWavePos), New Vector3(0, 0, 0), _shockWaveSize * 15, 0.35 * _shockWaveAlpha, False)
                 End If
 
                 ' Progress is elapsed time over the duration: 250 ms of 500 gives 0.5. While time
                 ' is frozen it advances at 0.35 speed, so the wave lasts about 1429 ms.
-                Dim progress As Double = Now.Subtract(_handStageTime).TotalMilliseconds / _handTimer
+                Dim progress As Double = Now.Subtract(_shockWaveStartTime).TotalMilliseconds / _shockWaveDuration
                 If timeFrozen() Then progress *= 0.35
 
-                If _handParticle > 0 AndAlso progress >= 1 Then
-                    THelper.ptfx_remove(_handParticle, False)
-                    THelper.ptfx_remove(_handBoneIndex, False)
-                    _handParticle = 0
-                    _handStage = 0
+                If _shockWaveFx > 0 AndAlso progress >= 1 Then
+                    THelper.ptfx_remove(_shockWaveFx, False)
+                    THelper.ptfx_remove(_shockRingFx, False)
+                    _shockWaveFx = 0
+                    _shockWaveStage = 0
                 Else
                     ' Scale and descent grow per update call, not per elapsed time, so final size
                     ' depends on frame rate.
-                    _handScale += 2
-                    _handVelocity += Vector3.WorldDown * 0.045F
-                    THelper.ptfx_setScale(_handParticle, _handScale * _handSpeed)
-                    THelper.ptfx_setAlpha(_handParticle, 0.2 * (1 - progress) * _handAlpha)
-                    THelper.ptfx_setOffset(_handParticle, THelper.ptfxPropAuxGetOffset(_handVelocity), New Vector3(90, 0, 0))
+                    _shockWaveScale += 2
+                    _shockWaveFxPos += Vector3.WorldDown * 0.045F
+                    THelper.ptfx_setScale(_shockWaveFx, _shockWaveScale * _shockWaveSize)
+                    THelper.ptfx_setAlpha(_shockWaveFx, 0.2 * (1 - progress) * _shockWaveAlpha)
+                    THelper.ptfx_setOffset(_shockWaveFx, THelper.ptfxPropAuxGetOffset(_shockWaveFxPos), New Vector3(90, 0, 0))
 
-                    _handDistance += 0.1
-                    THelper.ptfx_setScale(_handBoneIndex, _handDistance * _handSpeed * 15)
+                    _shockRingScale += 0.1
+                    THelper.ptfx_setScale(_shockRingFx, _shockRingScale * _shockWaveSize * 15)
 
                     ' Fade hits zero at progress 2/3 (about 333 ms of 500), so the lights vanish
                     ' before the rings do.
                     Dim fade As Double = System.Math.Max(0, 1 - progress * 1.5)
                     Dim lightColor As Color = Color.FromArgb(255, 203, 135, 255)
-                    World.DrawLightWithRange(_handPosition + Vector3.WorldUp * 0.3F, lightColor, CSng(_handSpeed * 10), CSng(2 * fade * 5))
-                    World.DrawLightWithRange(_handPosition + Vector3.WorldUp * 0.3F, lightColor, CSng(_handSpeed * 1.35), CSng(100 * fade * 5))
+                    World.DrawLightWithRange(_shockWavePos + Vector3.WorldUp * 0.3F, lightColor, CSng(_shockWaveSize * 10), CSng(2 * fade * 5))
+                    World.DrawLightWithRange(_shockWavePos + Vector3.WorldUp * 0.3F, lightColor, CSng(_shockWaveSize * 1.35), CSng(100 * fade * 5))
                 End If
             End If
         End Sub

@@ -227,18 +227,18 @@ Partial Public Class PortalScript
         Public handOffset As Vector3
         Public handOffsetCoef As Double
         Dim _attackRequested As Boolean
-        Dim _handStage As Byte
-        Dim _handPosition As Vector3
-        Dim _handVelocity As Vector3
-        Dim _handSpeed As Double
-        Dim _handStageTime As Date
-        Dim _handDistance As Double
-        Dim _handActive As Boolean
-        Dim _handBoneIndex As Integer
-        Dim _handParticle As Integer
-        Dim _handScale As Double
-        Dim _handAlpha As Double
-        Dim _handTimer As Short
+        Dim _shockWaveStage As Byte
+        Dim _shockWavePos As Vector3
+        Dim _shockWaveFxPos As Vector3
+        Dim _shockWaveSize As Double
+        Dim _shockWaveStartTime As Date
+        Dim _shockRingScale As Double
+        Dim _shockWaveGreen As Boolean
+        Dim _shockRingFx As Integer
+        Dim _shockWaveFx As Integer
+        Dim _shockWaveScale As Double
+        Dim _shockWaveAlpha As Double
+        Dim _shockWaveDuration As Short
         Dim _animDict As String
         Dim _animName2 As String
         Dim _sprintSpeed As Double
