@@ -29,27 +29,27 @@ Partial Public Class PortalScript
                             bDecay = False
                             ' The cap is checked before adding, so the charge can overshoot 1 by
                             ' up to one step of 0.1.
-                            If _chargeDuration < 1 Then _chargeDuration += 0.1
+                            If _airThrust < 1 Then _airThrust += 0.1
                         ElseIf THelper.isButtonPressed(THelper.controls.INPUT_MOVE_DOWN_ONLY) Then
                             bDecay = False
                             ' Down drains ten times slower than up fills, at 0.01 per tick toward
                             ' -1. While moving forward it also cuts jumpBaseVel by 2% each tick.
-                            If _chargeDuration > -1 Then _chargeDuration -= 0.01
+                            If _airThrust > -1 Then _airThrust -= 0.01
                             If THelper.isEntMovingFwd(user, localVel) Then jumpBaseVel *= 0.98F
                         End If
 
-                        If _chargeDuration <> 0 Then
+                        If _airThrust <> 0 Then
                             If bDecay Then
                                 ' With neither key held, the charge decays by 1% per tick and
                                 ' snaps to 0 below 0.1. From 1 this takes about 230 ticks, since
                                 ' 0.99^229 is about 0.1.
-                                _chargeDuration *= 0.99
-                                If System.Math.Abs(_chargeDuration) < 0.1 Then _chargeDuration = 0
+                                _airThrust *= 0.99
+                                If System.Math.Abs(_airThrust) < 0.1 Then _airThrust = 0
                             End If
                         End If
                     Else
                         ' Touching ground or being a non-player user clears the charge at once.
-                        _chargeDuration = 0
+                        _airThrust = 0
                     End If
 
                     If Not WasAnimBlocked Then

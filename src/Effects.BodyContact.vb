@@ -40,7 +40,7 @@ Partial Public Class PortalScript
 
         Private Sub JumpToTarget()
             Dim fromPos As Vector3
-            If JumpCooldown > 0 Then Exit Sub
+            If JumpStage > 0 Then Exit Sub
             jump(fromPos, currentTarget, 0)
         End Sub
 

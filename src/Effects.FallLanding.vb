@@ -111,7 +111,7 @@ Partial Public Class PortalScript
 				End If
 
 				If Not (KeepUpright AndAlso Not user.IsRagdoll) Then
-					Dim adir As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 1.15F * CSng(GetChargeDuration())
+					Dim adir As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 1.15F * CSng(GetAirThrust())
 
 					If Not timeFrozen() Then
 						ApplyLaunchForce(user, Vector3.WorldDown + adir, forceOffset)

@@ -120,7 +120,7 @@ Partial Public Class PortalScript
                 End If
 
                 bJumping = True
-                JumpCooldown = 1
+                JumpStage = 1
                 WasAnimBlocked = False
                 MaxDistance = 10000
                 ' Horizontal momentum is carried at 1.5 times, with its speed capped at
@@ -144,7 +144,7 @@ Partial Public Class PortalScript
                 THelper.play3DSound(_resourcesPath & TokenDecoder.JumpSoundName & _soundSuffix, user, False, System.Math.Max(0.75, System.Math.Min(1, ChargeLevel * 6)), 150,
                     False, False)
                 If Not _jumpChargeSound Is Nothing Then _jumpChargeSound.stopPlay(True)
-                _chargeDuration = 0
+                _airThrust = 0
                 _jumpStartTime = Now : timerJumping = Now
             End If
         End Sub

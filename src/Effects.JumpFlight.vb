@@ -15,7 +15,7 @@ Partial Public Class PortalScript
 
 
         ''' <summary>
-        ''' Runs each tick while bJumping and advances one stage at a time through JumpCooldown.
+        ''' Runs each tick while bJumping and advances one stage at a time through JumpStage.
         ''' </summary>
         Private Sub UpdateJumpFlight()
 
@@ -33,7 +33,7 @@ Partial Public Class PortalScript
 
                 ' During the dive, a capsule cast from the body to 1 m below the lower foot ends
                 ' the dive on any hit.
-                If JumpCooldown = 4 Then
+                If JumpStage = 4 Then
                     Dim rightFoot As Vector3 = user.GetBoneCoord(Bone.IK_R_Foot)
                     Dim lowerFoot As Vector3 = user.GetBoneCoord(Bone.IK_L_Foot)
                     If rightFoot.Z < lowerFoot.Z Then
@@ -41,13 +41,13 @@ Partial Public Class PortalScript
                     End If
                     Dim footHit As RaycastResult = World.RaycastCapsule(user.Position, lowerFoot + Vector3.WorldDown * 1.0F, 0.2F, IntersectOptions.Everything, user)
                     If footHit.DitHitAnything Then
-                        JumpCooldown = 5
+                        JumpStage = 5
                     End If
                 End If
 
 
 
-                If JumpCooldown = 1 Then
+                If JumpStage = 1 Then
 
 
                     liftThrown.lastActionTime = Now
@@ -57,11 +57,11 @@ Partial Public Class PortalScript
                     If Not (anim_isPlayingPedAnim(user, TokenDecoder.CheckAnimDict, TokenDecoder.CheckAnimName, 1) OrElse AnimBlocked) Then
                         anim_playPedAnim(user, TokenDecoder.PlayAnimDict, TokenDecoder.PlayAnimName, 8, THelper.animFlags.unk2_air, False, 1, 0.321, True)
                     Else
-                        JumpCooldown = 2
+                        JumpStage = 2
                         anim_setAnimSpeed(user, TokenDecoder.SpeedAnimDict, TokenDecoder.SpeedAnimName, 1)
                         JumpStageTime = Now
                     End If
-                ElseIf JumpCooldown = 2 Then
+                ElseIf JumpStage = 2 Then
 
                     liftThrown.lastActionTime = Now
                     ' Near-zero speed pins the pose at phase 0.321, the same phase the start pose
@@ -84,16 +84,16 @@ Partial Public Class PortalScript
                             AimPoint = aimTarget
                             OriginPoint = user.Position
                             ThrowPower = 1.0
-                            ' ThrowDirection becomes an apex point, not a direction: 30% of the
+                            ' ApexPoint holds a direction at first, then the apex point: 30% of the
                             ' way across, raised max(10, 40% of distance) above the higher end.
                             ' For 50 m with both ends at Z 0, that is 15 m out and 20 m up.
-                            ThrowDirection = Vector3.Normalize(aimTarget - user.Position)
-                            ThrowDirection.Z = 0.0F
-                            ThrowDirection = user.Position + ThrowDirection * user.Position.DistanceTo(AimPoint) * 0.3F
-                            ThrowDirection.Z = CSng(System.Math.Max(user.Position.Z, aimTarget.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
+                            ApexPoint = Vector3.Normalize(aimTarget - user.Position)
+                            ApexPoint.Z = 0.0F
+                            ApexPoint = user.Position + ApexPoint * user.Position.DistanceTo(AimPoint) * 0.3F
+                            ApexPoint.Z = CSng(System.Math.Max(user.Position.Z, aimTarget.Z) + System.Math.Max(10.0, user.Position.DistanceTo(AimPoint) * 0.4))
                         End If
 
-                        JumpCooldown = 3
+                        JumpStage = 3
                         ForceScale = 1.0
                         PlayLandingEffects(user.Position + Vector3.WorldDown * 0.4F, False)
                         ReleaseCharge(0, 0.1, 0, 1, 0)
@@ -107,13 +107,13 @@ Partial Public Class PortalScript
                         IsHolding = False
                         JumpStageTime = Now
                     End If
-                ElseIf JumpCooldown = 3 Then
+                ElseIf JumpStage = 3 Then
 
                     HandleGrabInput()
                     If THelper.Exists(TargetEntity) Then TargetPosition = TargetEntity.Position
 
                     If TargetPosition <> Vector3.Zero Then
-                        Dim dist As Double = user.Position.DistanceTo(ThrowDirection)
+                        Dim dist As Double = user.Position.DistanceTo(ApexPoint)
                         ' The apex counts as reached within 2 m or once the distance starts
                         ' growing again. MaxDistance keeps the closest distance seen so far.
                         If dist < 2 OrElse dist > MaxDistance Then
@@ -126,11 +126,11 @@ Partial Public Class PortalScript
                         End If
 
                         If Not IsHolding Then
-                            SetEntityVelocity(user, Vector3.Normalize(ThrowDirection - user.Position) * 60.0F * CSng(ThrowPower), 1)
+                            SetEntityVelocity(user, Vector3.Normalize(ApexPoint - user.Position) * 60.0F * CSng(ThrowPower), 1)
                         Else
                             ' Holds 15 ms at the apex before diving.
                             If Now.Subtract(ReleaseTime).TotalMilliseconds > 15 Then
-                                JumpCooldown = 4
+                                JumpStage = 4
                                 IsHolding = False
                                 MaxDistance = 10000
                                 If THelper.Exists(TargetEntity) Then AimPoint = TargetEntity.Position + TargetEntity.Velocity * 0.15F
@@ -138,7 +138,7 @@ Partial Public Class PortalScript
                             End If
                         End If
                     Else
-                        Dim forward As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 5.0F * CSng(GetChargeDuration())
+                        Dim forward As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 5.0F * CSng(GetAirThrust())
                         Dim newVel As Vector3 = GetJumpVelocity() + forward
 
                         ApplyLaunchForce(user, Vector3.WorldUp * 60.0F * CSng(ChargeLevel) * 0.85F, Vector3.Zero)
@@ -150,13 +150,13 @@ Partial Public Class PortalScript
                         Dim secs As Double = Now.Subtract(JumpStageTime).TotalMilliseconds
                         If timeFrozen() Then secs *= 0.5
                         If secs > ThresholdMs Then
-                            JumpCooldown = 4
+                            JumpStage = 4
                             IsLongThrow = secs > 2000
                             ForceScale = 0
                             JumpStageTime = Now
                         End If
                     End If
-                ElseIf JumpCooldown = 4 Then
+                ElseIf JumpStage = 4 Then
                     ' With time frozen, the dive waits 500 ms first.
                     If Not timeFrozen() OrElse Now.Subtract(JumpStageTime).TotalMilliseconds > 500 Then
 
@@ -178,7 +178,7 @@ Partial Public Class PortalScript
                                 If ThrowPower < 1 Then ThrowPower += 0.01
                                 Dim remaining As Double = user.Position.DistanceTo(target)
                                 If remaining < 1.5 Then
-                                    JumpCooldown = 5
+                                    JumpStage = 5
                                 Else
                                     MaxDistance = remaining
                                 End If
@@ -186,7 +186,7 @@ Partial Public Class PortalScript
                                 ' about 67 ticks.
                                 If ForceScale < 1 Then ForceScale += 0.015
                             Else
-                                Dim forward2 As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 5.0F * CSng(GetChargeDuration())
+                                Dim forward2 As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeFront) - user.Position) * 5.0F * CSng(GetAirThrust())
                                 Dim newVel2 As Vector3 = GetJumpVelocity() + forward2
                                 ' Downward force stops once the fall passes 50 * GetForceFactor,
                                 ' which caps the fall speed. Horizontal velocity is replaced, but
@@ -209,7 +209,7 @@ Partial Public Class PortalScript
                             End If
                         End If
                     End If
-                ElseIf JumpCooldown = 5 Then
+                ElseIf JumpStage = 5 Then
                     HandleJumpLanding()
                 End If
             End If

@@ -122,7 +122,7 @@ Partial Public Class PortalScript
                     OrElse Now.Subtract(timerMoveLeft).TotalMilliseconds < 200 OrElse Now.Subtract(timerMoveRight).TotalMilliseconds < 200 Then
                     ' Any active jump state blocks walking, including a landing stage, a cooldown,
                     ' a jump, or a charge.
-                    If _jumpAnimStage = 0 AndAlso JumpCooldown = 0 AndAlso Not bJumping AndAlso Not bWasChargingJump Then Return True
+                    If _jumpAnimStage = 0 AndAlso JumpStage = 0 AndAlso Not bJumping AndAlso Not bWasChargingJump Then Return True
                 End If
             End If
             Return False

@@ -50,14 +50,14 @@ Partial Public Class PortalScript
             _attachOffset = Vector3.Zero
             ' Ground speed is _maxJumpSpeed per sprint level: a sprint starts at level 1 (10 m/s) and
             ' rises by 0.0225 a frame to the top level 4 (40 m/s); the walk goes at level 0.25. The
-            ' walk level and the top level are _effectProgress and _sprintDeceleration, and the clip
-            ' speed scale is _soundFade (Effects.SprintLoop).
+            ' walk level and the top level are _walkLevel and _sprintMaxLevel, and the clip
+            ' speed scale is _sprintAnimSpeedScale (Effects.SprintLoop).
             _maxJumpSpeed = 10
             sprintMinLevel = 1
             _sprintAcceleration = 1
-            _sprintDeceleration = 4
-            _soundFade = 1.2
-            _effectProgress = 0.25
+            _sprintMaxLevel = 4
+            _sprintAnimSpeedScale = 1.2
+            _walkLevel = 0.25
             sprintLevel = sprintMinLevel
             WalkMode = 1
             _sprintAnimDict = SprintAnimDict

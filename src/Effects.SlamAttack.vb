@@ -12,7 +12,7 @@ Partial Public Class PortalScript
         Private Sub HandleJumpLanding()
             If bJumping Then
                 bJumping = False
-                JumpCooldown = 0
+                JumpStage = 0
                 If THelper.anim_isPlayingPedAnim(user, TokenDecoder.JumpDict1, TokenDecoder.JumpClip1, 1) Then THelper.anim_stopPedAnim(user, TokenDecoder.JumpDict2, TokenDecoder.JumpClip2, 2.0)
                 StopAnims()
                 Disable_controls(20)

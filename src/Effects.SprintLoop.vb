@@ -13,8 +13,8 @@ Partial Public Class PortalScript
                 If (sprinting OrElse walking) AndAlso Not attackInProgress() Then
                     ' Limits the push of nearby entities to once every 500 ms, within a radius of
                     ' 20.
-                    If Now.Subtract(_lastSoundCheck).TotalMilliseconds > 500 Then
-                        _lastSoundCheck = Now
+                    If Now.Subtract(_lastFleeTime).TotalMilliseconds > 500 Then
+                        _lastFleeTime = Now
                         MakeNearbyPedsFlee(user.Position, 20)
                     End If
                     EndSprintStopAnim()
@@ -32,7 +32,7 @@ Partial Public Class PortalScript
                         StopSprint()
                         Return
                     End If
-                    If bJumping AndAlso JumpCooldown > 1 Then
+                    If bJumping AndAlso JumpStage > 1 Then
                         StopSprint()
                         Return
                     End If
@@ -78,7 +78,7 @@ Partial Public Class PortalScript
                     Else
                         _sprintStartAnim = ""
                         Dim heading As Double = THelper.directionToHeading(sprintDir)
-                        Dim headingDelta As Double = _soundLevel - heading
+                        Dim headingDelta As Double = _lastSprintHeading - heading
                         ' A heading change of more than 1 stamps the turn time, and that leans the
                         ' body for 100 ms.
                         If headingDelta < -1 Then
@@ -86,7 +86,7 @@ Partial Public Class PortalScript
                         ElseIf headingDelta > 1 Then
                             _lastTurnRightTime = Now
                         End If
-                        _soundLevel = heading
+                        _lastSprintHeading = heading
                     End If
                     ' Movement is driven only while the clip is already playing or the play step
                     ' is skipped. The frame that starts the clip applies no velocity.
@@ -99,7 +99,7 @@ Partial Public Class PortalScript
                             Else
                                 ' Clip speed follows sprint level but stays within 0.75 to 1.1.
                                 ' With level 3, max 4 and scale 1.2, it plays at 0.9.
-                                Dim speed As Double = System.Math.Min(1.1, System.Math.Max(0.75, sprintLevel / _sprintDeceleration * _soundFade))
+                                Dim speed As Double = System.Math.Min(1.1, System.Math.Max(0.75, sprintLevel / _sprintMaxLevel * _sprintAnimSpeedScale))
                                 If walking Then speed = 1
                                 THelper.anim_setAnimSpeed(user, animDict, animName, speed)
                             End If
@@ -120,16 +120,16 @@ Partial Public Class PortalScript
                             lean = 15
                         End If
                         If walking Then lean *= 0.5
-                        _effectIntensity += (lean - _effectIntensity) * 0.1
-                        user.Rotation = THelper.directionToRotation(sprintDir, _effectIntensity)
-                        If walking Then sprintLevel = _effectProgress
+                        _sprintLean += (lean - _sprintLean) * 0.1
+                        user.Rotation = THelper.directionToRotation(sprintDir, _sprintLean)
+                        If walking Then sprintLevel = _walkLevel
                         ' Velocity is moveDir times _maxJumpSpeed times sprintLevel, so the level
                         ' scales ground speed directly.
                         SetEntityVelocity(user, moveDir * CSng(_maxJumpSpeed) * CSng(sprintLevel), 1)
                         ' The level ramps by 0.0225 times _sprintAcceleration per frame and is
-                        ' capped below. Walking holds it at _effectProgress.
+                        ' capped below. Walking holds it at _walkLevel.
                         If Not walking Then sprintLevel += 0.0225 * _sprintAcceleration
-                        If sprintLevel > _sprintDeceleration Then sprintLevel = _sprintDeceleration
+                        If sprintLevel > _sprintMaxLevel Then sprintLevel = _sprintMaxLevel
                     End If
                     _effectFinished = False
                 Else

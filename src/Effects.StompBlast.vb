@@ -206,12 +206,12 @@ Partial Public Class PortalScript
             End If
         End Sub
 
-        Private Function GetChargeDuration() As Double
+        Private Function GetAirThrust() As Double
             If Not timeFrozen() Then
-                Return _chargeDuration
+                Return _airThrust
             Else
-                ' Frozen time doubles the reported charge duration.
-                Return _chargeDuration * 2
+                ' Frozen time doubles the reported thrust.
+                Return _airThrust * 2
             End If
         End Function
     End Class

@@ -281,7 +281,7 @@ Partial Public Class PortalScript
         Public sprintLevel As Double
         Dim _sprintAcceleration As Double
         Public sprintMinLevel As Double
-        Dim _sprintDeceleration As Double
+        Dim _sprintMaxLevel As Double
         Dim _savedSprintDir As Vector3
         Dim IsSprinting As Boolean
         Dim _sprintAnimDict As String
@@ -298,17 +298,17 @@ Partial Public Class PortalScript
         Dim _stopRequested As Boolean
         Dim _stopStage As Byte
         Dim _stopStageTime As Date
-        Dim _soundLevel As Double
-        Dim _lastSoundCheck As Date
+        Dim _lastSprintHeading As Double
+        Dim _lastFleeTime As Date
 
-        Dim _soundFade As Double
+        Dim _sprintAnimSpeedScale As Double
 
         Dim _lastEffectStart As Date
         Dim _lastEffectEnd As Date
-        Dim _effectIntensity As Double
+        Dim _sprintLean As Double
 
         Dim _effectActive As Boolean
-        Dim _effectProgress As Double
+        Dim _walkLevel As Double
         Dim _effectFinished As Boolean
         Public stones As List(Of TGlovePowerFX)
         Public mindStone As TGlovePowerFX
@@ -329,15 +329,15 @@ Partial Public Class PortalScript
         Public bJumping As Boolean
 
         ''' <summary>
-        ''' Also a Short, so the cooldown is limited to the range -32768 to 32767.
+        ''' Also a Short, so the stage is limited to the range -32768 to 32767.
         ''' </summary>
-        Dim JumpCooldown As Short
+        Dim JumpStage As Short
         Dim _jumpStartTime As Date
         Public jumpBaseVel As Vector3
         Dim _jumpHeight As Double
         Dim TargetPosition As Vector3
         Dim TargetEntity As Entity
-        Dim ThrowDirection As Vector3
+        Dim ApexPoint As Vector3
         Dim AimPoint As Vector3
         Dim OriginPoint As Vector3
         Dim ThrowPower As Double
@@ -361,7 +361,7 @@ Partial Public Class PortalScript
         Dim _animationTime As Double
         Dim _chargeLevel2 As Double
         Public liftThrown As LiftController
-        Dim _chargeDuration As Double
+        Dim _airThrust As Double
         Dim _lastTurnRightTime As Date
         Dim _lastTurnLeftTime As Date
         Dim _grabProp As Prop
